@@ -1,0 +1,192 @@
+''' <summary>
+''' The column header sits in a group with no grouping expression, so it spans all rows and repeats
+''' on every page.
+''' </summary>
+Public Class HolidayListingDetails
+    Inherits Telerik.Reporting.Report
+    Friend WithEvents Detail As Telerik.Reporting.DetailSection
+    Friend WithEvents DayObserved As Telerik.Reporting.TextBox
+    Friend WithEvents Holiday As Telerik.Reporting.TextBox
+    Friend WithEvents labelsGroup As Telerik.Reporting.Group
+    Friend WithEvents GroupFooter As Telerik.Reporting.GroupFooterSection
+    Friend WithEvents GroupHeader As Telerik.Reporting.GroupHeaderSection
+    ''' <summary>
+    ''' Header boxes match their data boxes in left edge and width: 3+5+5+5+1 cm fills the 19 cm
+    ''' report width.
+    ''' </summary>
+    Friend WithEvents DayObservedHeader As Telerik.Reporting.TextBox
+    Friend WithEvents HolidayHeader As Telerik.Reporting.TextBox
+    Friend WithEvents HolidayTypeHeader As Telerik.Reporting.TextBox
+    Friend WithEvents HolidayType As Telerik.Reporting.TextBox
+    Friend WithEvents OccursHeader As Telerik.Reporting.TextBox
+    Friend WithEvents UpcomingDateHeader As Telerik.Reporting.TextBox
+    Friend WithEvents UpcomingDate As Telerik.Reporting.TextBox
+    Friend WithEvents Occurs As Telerik.Reporting.TextBox
+    Private Sub InitializeComponent()
+        Dim Group1 As Telerik.Reporting.Group = New Telerik.Reporting.Group()
+        Dim StyleRule1 As Telerik.Reporting.Drawing.StyleRule = New Telerik.Reporting.Drawing.StyleRule()
+        Dim StyleRule2 As Telerik.Reporting.Drawing.StyleRule = New Telerik.Reporting.Drawing.StyleRule()
+        Me.GroupFooter = New Telerik.Reporting.GroupFooterSection()
+        Me.GroupHeader = New Telerik.Reporting.GroupHeaderSection()
+        Me.DayObservedHeader = New Telerik.Reporting.TextBox()
+        Me.HolidayHeader = New Telerik.Reporting.TextBox()
+        Me.HolidayTypeHeader = New Telerik.Reporting.TextBox()
+        Me.OccursHeader = New Telerik.Reporting.TextBox()
+        Me.UpcomingDateHeader = New Telerik.Reporting.TextBox()
+        Me.Detail = New Telerik.Reporting.DetailSection()
+        Me.DayObserved = New Telerik.Reporting.TextBox()
+        Me.Holiday = New Telerik.Reporting.TextBox()
+        Me.HolidayType = New Telerik.Reporting.TextBox()
+        Me.UpcomingDate = New Telerik.Reporting.TextBox()
+        Me.Occurs = New Telerik.Reporting.TextBox()
+        CType(Me, System.ComponentModel.ISupportInitialize).BeginInit()
+        '
+        'GroupFooter
+        '
+        Me.GroupFooter.Height = Telerik.Reporting.Drawing.Unit.Cm(0R)
+        Me.GroupFooter.Name = "GroupFooter"
+        Me.GroupFooter.Style.Visible = False
+        '
+        'GroupHeader
+        '
+        Me.GroupHeader.Height = Telerik.Reporting.Drawing.Unit.Cm(0.64999997615814209R)
+        Me.GroupHeader.Items.AddRange(New Telerik.Reporting.ReportItemBase() {Me.DayObservedHeader, Me.HolidayHeader, Me.HolidayTypeHeader, Me.OccursHeader, Me.UpcomingDateHeader})
+        Me.GroupHeader.Name = "GroupHeader"
+        Me.GroupHeader.PrintOnEveryPage = True
+        Me.GroupHeader.Style.BorderColor.Bottom = System.Drawing.Color.FromArgb(CType(CType(51, Byte), Integer), CType(CType(153, Byte), Integer), CType(CType(255, Byte), Integer))
+        Me.GroupHeader.Style.BorderStyle.Default = Telerik.Reporting.Drawing.BorderType.Double
+        Me.GroupHeader.Style.BorderStyle.Left = Telerik.Reporting.Drawing.BorderType.Solid
+        Me.GroupHeader.Style.BorderStyle.Right = Telerik.Reporting.Drawing.BorderType.Solid
+        Me.GroupHeader.Style.BorderStyle.Top = Telerik.Reporting.Drawing.BorderType.Solid
+        '
+        'DayObservedHeader
+        '
+        Me.DayObservedHeader.CanGrow = True
+        Me.DayObservedHeader.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(8R), Telerik.Reporting.Drawing.Unit.Cm(0R))
+        Me.DayObservedHeader.Name = "DayObservedHeader"
+        Me.DayObservedHeader.Size = New Telerik.Reporting.Drawing.SizeU(Telerik.Reporting.Drawing.Unit.Cm(5R), Telerik.Reporting.Drawing.Unit.Cm(0.60000002384185791R))
+        Me.DayObservedHeader.StyleName = "Caption"
+        Me.DayObservedHeader.Value = "= My.Localize(""DayObserved"")"
+        '
+        'HolidayHeader
+        '
+        Me.HolidayHeader.CanGrow = True
+        Me.HolidayHeader.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(3R), Telerik.Reporting.Drawing.Unit.Cm(0R))
+        Me.HolidayHeader.Name = "HolidayHeader"
+        Me.HolidayHeader.Size = New Telerik.Reporting.Drawing.SizeU(Telerik.Reporting.Drawing.Unit.Cm(5R), Telerik.Reporting.Drawing.Unit.Cm(0.60000002384185791R))
+        Me.HolidayHeader.StyleName = "Caption"
+        Me.HolidayHeader.Value = "= My.Localize(""Holiday"")"
+        '
+        'HolidayTypeHeader
+        '
+        Me.HolidayTypeHeader.CanGrow = True
+        Me.HolidayTypeHeader.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(18R), Telerik.Reporting.Drawing.Unit.Cm(0R))
+        Me.HolidayTypeHeader.Name = "HolidayTypeHeader"
+        Me.HolidayTypeHeader.Size = New Telerik.Reporting.Drawing.SizeU(Telerik.Reporting.Drawing.Unit.Cm(1R), Telerik.Reporting.Drawing.Unit.Cm(0.60000002384185791R))
+        Me.HolidayTypeHeader.Style.TextAlign = Telerik.Reporting.Drawing.HorizontalAlign.Center
+        Me.HolidayTypeHeader.StyleName = "Caption"
+        Me.HolidayTypeHeader.Value = "= My.Localize(""Type"")"
+        '
+        'OccursHeader
+        '
+        Me.OccursHeader.CanGrow = True
+        Me.OccursHeader.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(13R), Telerik.Reporting.Drawing.Unit.Cm(0R))
+        Me.OccursHeader.Name = "OccursHeader"
+        Me.OccursHeader.Size = New Telerik.Reporting.Drawing.SizeU(Telerik.Reporting.Drawing.Unit.Cm(5R), Telerik.Reporting.Drawing.Unit.Cm(0.60000002384185791R))
+        Me.OccursHeader.StyleName = "Caption"
+        Me.OccursHeader.Value = "= My.Localize(""Occurs"")"
+        '
+        'UpcomingDateHeader
+        '
+        Me.UpcomingDateHeader.CanGrow = True
+        Me.UpcomingDateHeader.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(0R), Telerik.Reporting.Drawing.Unit.Cm(0R))
+        Me.UpcomingDateHeader.Name = "UpcomingDateHeader"
+        Me.UpcomingDateHeader.Size = New Telerik.Reporting.Drawing.SizeU(Telerik.Reporting.Drawing.Unit.Cm(3R), Telerik.Reporting.Drawing.Unit.Cm(0.60000002384185791R))
+        Me.UpcomingDateHeader.StyleName = "Caption"
+        Me.UpcomingDateHeader.Value = "= My.Localize(""Date1"")"
+        '
+        'Detail
+        '
+        Me.Detail.Height = Telerik.Reporting.Drawing.Unit.Cm(0.60000002384185791R)
+        Me.Detail.Items.AddRange(New Telerik.Reporting.ReportItemBase() {Me.DayObserved, Me.Holiday, Me.HolidayType, Me.UpcomingDate, Me.Occurs})
+        Me.Detail.KeepTogether = False
+        Me.Detail.Name = "Detail"
+        '
+        'DayObserved
+        '
+        Me.DayObserved.CanGrow = True
+        Me.DayObserved.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(8R), Telerik.Reporting.Drawing.Unit.Cm(0R))
+        Me.DayObserved.Name = "DayObserved"
+        Me.DayObserved.Size = New Telerik.Reporting.Drawing.SizeU(Telerik.Reporting.Drawing.Unit.Cm(5R), Telerik.Reporting.Drawing.Unit.Cm(0.60000002384185791R))
+        Me.DayObserved.StyleName = "Data"
+        Me.DayObserved.Value = "= Fields.DayObserved"
+        '
+        'Holiday
+        '
+        Me.Holiday.CanGrow = True
+        Me.Holiday.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(3R), Telerik.Reporting.Drawing.Unit.Cm(0R))
+        Me.Holiday.Name = "Holiday"
+        Me.Holiday.Size = New Telerik.Reporting.Drawing.SizeU(Telerik.Reporting.Drawing.Unit.Cm(5R), Telerik.Reporting.Drawing.Unit.Cm(0.60000002384185791R))
+        Me.Holiday.StyleName = "Data"
+        Me.Holiday.Value = "=Fields.Name"
+        '
+        'HolidayType
+        '
+        Me.HolidayType.CanGrow = True
+        Me.HolidayType.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(18R), Telerik.Reporting.Drawing.Unit.Cm(0R))
+        Me.HolidayType.Name = "HolidayType"
+        Me.HolidayType.Size = New Telerik.Reporting.Drawing.SizeU(Telerik.Reporting.Drawing.Unit.Cm(1R), Telerik.Reporting.Drawing.Unit.Cm(0.60000002384185791R))
+        Me.HolidayType.Style.TextAlign = Telerik.Reporting.Drawing.HorizontalAlign.Center
+        Me.HolidayType.StyleName = "Data"
+        Me.HolidayType.Value = "=Fields.HolidayType"
+        '
+        'UpcomingDate
+        '
+        Me.UpcomingDate.CanGrow = True
+        Me.UpcomingDate.Format = "{0:dd MMM yyyy}"
+        Me.UpcomingDate.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(0R), Telerik.Reporting.Drawing.Unit.Cm(0R))
+        Me.UpcomingDate.Name = "UpcomingDate"
+        Me.UpcomingDate.Size = New Telerik.Reporting.Drawing.SizeU(Telerik.Reporting.Drawing.Unit.Cm(3R), Telerik.Reporting.Drawing.Unit.Cm(0.60000002384185791R))
+        Me.UpcomingDate.StyleName = "Data"
+        Me.UpcomingDate.Value = "= Fields.HolidayDate"
+        '
+        'Occurs
+        '
+        Me.Occurs.CanGrow = True
+        Me.Occurs.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(13R), Telerik.Reporting.Drawing.Unit.Cm(0R))
+        Me.Occurs.Name = "Occurs"
+        Me.Occurs.Size = New Telerik.Reporting.Drawing.SizeU(Telerik.Reporting.Drawing.Unit.Cm(5R), Telerik.Reporting.Drawing.Unit.Cm(0.60000002384185791R))
+        Me.Occurs.StyleName = "Data"
+        Me.Occurs.Value = "=Fields.RecurrenceMode"
+        '
+        'labelsGroup
+        '
+        Group1.GroupFooter = Me.GroupFooter
+        Group1.GroupHeader = Me.GroupHeader
+        Group1.Name = "labelsGroup"
+        '
+        'HolidayListingDetails
+        '
+        Me.Groups.AddRange(New Telerik.Reporting.Group() {Group1})
+        Me.Items.AddRange(New Telerik.Reporting.ReportItemBase() {Me.GroupHeader, Me.GroupFooter, Me.Detail})
+        Me.Name = "HolidayListingDetails"
+        Me.PageSettings.Landscape = False
+        Me.PageSettings.Margins = New Telerik.Reporting.Drawing.MarginsU(Telerik.Reporting.Drawing.Unit.Cm(0R), Telerik.Reporting.Drawing.Unit.Cm(0R), Telerik.Reporting.Drawing.Unit.Cm(0R), Telerik.Reporting.Drawing.Unit.Cm(0R))
+        Me.PageSettings.PaperKind = System.Drawing.Printing.PaperKind.Letter
+        Me.Style.BackgroundColor = System.Drawing.Color.White
+        StyleRule1.Selectors.AddRange(New Telerik.Reporting.Drawing.ISelector() {New Telerik.Reporting.Drawing.StyleSelector("Caption")})
+        StyleRule1.Style.Font.Bold = True
+        StyleRule1.Style.VerticalAlign = Telerik.Reporting.Drawing.VerticalAlign.Middle
+        StyleRule2.Selectors.AddRange(New Telerik.Reporting.Drawing.ISelector() {New Telerik.Reporting.Drawing.StyleSelector("Data")})
+        StyleRule2.Style.VerticalAlign = Telerik.Reporting.Drawing.VerticalAlign.Middle
+        Me.StyleSheet.AddRange(New Telerik.Reporting.Drawing.StyleRule() {StyleRule1, StyleRule2})
+        Me.UnitOfMeasure = Telerik.Reporting.Drawing.UnitType.Cm
+        Me.Width = Telerik.Reporting.Drawing.Unit.Cm(19R)
+        CType(Me, System.ComponentModel.ISupportInitialize).EndInit()
+
+    End Sub
+
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+End Class

@@ -1,0 +1,21 @@
+Imports System.Xml.Serialization
+Imports System.Windows
+
+Namespace LayoutSerializer
+    ''' <summary>
+    ''' Input pane state; renaming a property orphans that value in saved layouts.
+    ''' </summary>
+    Public Class InputStatusPane
+        Inherits Pane
+
+        <XmlAttribute()> _
+        Public Property SelectedSite As String
+        <XmlAttribute()> _
+        Public Property SelectedPanel As String
+        ''' <summary>
+        ''' A missing attribute loads as False.
+        ''' </summary>
+        <XmlAttribute()> _
+        Public Property TextMode As Boolean
+    End Class
+End Namespace

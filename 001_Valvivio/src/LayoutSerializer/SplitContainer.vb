@@ -1,0 +1,367 @@
+Imports Telerik.Windows
+Imports Telerik.Windows.Controls
+
+Namespace LayoutSerializer
+
+''' <summary>
+''' XML-serializable snapshot of one RadSplitContainer. Items holds nested SplitContainer and
+''' PaneGroup entries, so a whole docking tree saves and restores recursively from one root.
+''' </summary>
+Public Class SplitContainer
+
+#Region " Properties "
+
+    ''' <summary>
+    ''' This is excluded from XML, so it is Nothing after deserialization, and the serializer never
+    ''' follows it back up the tree.
+    ''' </summary>
+    <Xml.Serialization.XmlIgnore()> _
+    Public Property ParentContainer() As SplitContainer
+
+    <Xml.Serialization.XmlAttribute()> _
+    Public Property SerializationTag() As String
+
+    Private _InitialPosition As Docking.DockState
+
+    <System.ComponentModel.DefaultValue(0)> _
+    <Xml.Serialization.XmlAttribute()> _
+     Public Property InitialPosition() As Docking.DockState
+        Get
+            Return _InitialPosition
+        End Get
+        Set(ByVal value As Docking.DockState)
+            _InitialPosition = value
+        End Set
+    End Property
+
+    Private _FloatingWidth As Double
+
+    <System.ComponentModel.DefaultValue(0)> _
+    <Xml.Serialization.XmlAttribute()> _
+    Public Property FloatingWidth() As Double
+        Get
+            Return _FloatingWidth
+        End Get
+        Set(ByVal value As Double)
+            _FloatingWidth = value
+        End Set
+    End Property
+
+    Private _FloatingHeight As Double
+
+    <System.ComponentModel.DefaultValue(0)> _
+    <Xml.Serialization.XmlAttribute()> _
+    Public Property FloatingHeight() As Double
+        Get
+            Return _FloatingHeight
+        End Get
+        Set(ByVal value As Double)
+            _FloatingHeight = value
+        End Set
+    End Property
+
+    Private _FloatingX As Double
+
+    <System.ComponentModel.DefaultValue(0)> _
+    <Xml.Serialization.XmlAttribute()> _
+     Public Property FloatingX() As Double
+        Get
+            Return _FloatingX
+        End Get
+        Set(ByVal value As Double)
+            _FloatingX = value
+        End Set
+    End Property
+
+    Private _FloatingY As Double
+
+    <System.ComponentModel.DefaultValue(0)> _
+    <Xml.Serialization.XmlAttribute()> _
+    Public Property FloatingY() As Double
+        Get
+            Return _FloatingY
+        End Get
+        Set(ByVal value As Double)
+            _FloatingY = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Holds "True" or "False" from Boolean.ToString, and is set only for floating roots. Elsewhere
+    ''' it stays Nothing and the attribute is omitted.
+    ''' </summary>
+    Private _IsInOpenWindow As String
+
+    <Xml.Serialization.XmlAttribute()> _
+    Public Property IsInOpenWindow() As String
+        Get
+            Return _IsInOpenWindow
+        End Get
+        Set(ByVal value As String)
+            _IsInOpenWindow = value
+        End Set
+    End Property
+
+    Private _WindowZIndex As Integer
+
+    <System.ComponentModel.DefaultValue(0)> _
+    <Xml.Serialization.XmlAttribute()> _
+    Public Property WindowZIndex() As Integer
+        Get
+            Return _WindowZIndex
+        End Get
+        Set(ByVal value As Integer)
+            _WindowZIndex = value
+        End Set
+    End Property
+
+    Private _Dock As Docking.DockState
+
+    <System.ComponentModel.DefaultValue(0)> _
+    <Xml.Serialization.XmlAttribute()> _
+    Public Property Dock() As Docking.DockState
+        Get
+            Return _Dock
+        End Get
+        Set(ByVal value As Docking.DockState)
+            _Dock = value
+        End Set
+    End Property
+
+    Private _Width As Double
+
+    <System.ComponentModel.DefaultValue(0)> _
+    <Xml.Serialization.XmlAttribute()> _
+    Public Property Width() As Double
+        Get
+            Return _Width
+        End Get
+        Set(ByVal value As Double)
+            _Width = value
+        End Set
+    End Property
+
+    Private _Height As Double
+
+    <System.ComponentModel.DefaultValue(0)> _
+    <Xml.Serialization.XmlAttribute()> _
+    Public Property Height() As Double
+        Get
+            Return _Height
+        End Get
+        Set(ByVal value As Double)
+            _Height = value
+        End Set
+    End Property
+
+    Private _RelativeWidth As Double
+
+    <System.ComponentModel.DefaultValue(0)> _
+    <Xml.Serialization.XmlAttribute()> _
+    Public Property RelativeWidth() As Double
+        Get
+            Return _RelativeWidth
+        End Get
+        Set(ByVal value As Double)
+            _RelativeWidth = value
+        End Set
+    End Property
+
+    Private _RelativeHeight As Double
+
+    <System.ComponentModel.DefaultValue(0)> _
+    <Xml.Serialization.XmlAttribute()> _
+    Public Property RelativeHeight() As Double
+        Get
+            Return _RelativeHeight
+        End Get
+        Set(ByVal value As Double)
+            _RelativeHeight = value
+        End Set
+    End Property
+
+    <Xml.Serialization.XmlAttribute()> _
+    Public Property IsAutoGenerated As String
+
+    Private _Orientation As System.Windows.Controls.Orientation
+
+    <System.ComponentModel.DefaultValue(0)> _
+    <Xml.Serialization.XmlAttribute()> _
+    Public Property Orientation() As System.Windows.Controls.Orientation
+        Get
+            Return _Orientation
+        End Get
+        Set(ByVal value As System.Windows.Controls.Orientation)
+            _Orientation = value
+        End Set
+    End Property
+
+    <Xml.Serialization.XmlAttribute()> _
+    Public Property SplitterChange As String
+
+#End Region
+
+#Region "Methods"
+
+    Public Shared Function CreateFromRadSplitContainer(ByVal existingRadSplitContainer As Telerik.Windows.Controls.RadSplitContainer) As SplitContainer
+        Dim ReturnSplitContainer As New SplitContainer
+        Dim items As System.Windows.Controls.ItemCollection = existingRadSplitContainer.Items
+
+        ' The tag is copied only when it was set locally on this element. Otherwise it stays
+        ' Nothing and no attribute is written.
+        If existingRadSplitContainer.ReadLocalValue(Controls.RadDocking.SerializationTagProperty) IsNot System.Windows.DependencyProperty.UnsetValue Then
+            ReturnSplitContainer.SerializationTag = Controls.RadDocking.GetSerializationTag(existingRadSplitContainer)
+        End If
+
+        ' Only a root container carries floating or docking data. Nested containers record just
+        ' their relative size.
+        If existingRadSplitContainer.ParentContainer Is Nothing Then
+
+            ' A root inside a tool window is saved as floating, with the window's size, position,
+            ' visibility and z-order.
+            Dim ParentWindow = Controls.Docking.DockingLogicalTreeHelper.GetParentToolWindow(existingRadSplitContainer)
+            If ParentWindow IsNot Nothing Then
+                ReturnSplitContainer.InitialPosition = Controls.Docking.DockState.FloatingDockable
+                ReturnSplitContainer.FloatingWidth = ParentWindow.Width
+                ReturnSplitContainer.FloatingHeight = ParentWindow.Height
+                ReturnSplitContainer.FloatingX = ParentWindow.Left
+                ReturnSplitContainer.FloatingY = ParentWindow.Top
+                ReturnSplitContainer.IsInOpenWindow = (ParentWindow.Visibility = System.Windows.Visibility.Visible).ToString
+                ReturnSplitContainer.WindowZIndex = ParentWindow.GetZIndex
+
+            ElseIf Not TypeOf existingRadSplitContainer.Parent Is Controls.Docking.DocumentHost Then
+
+                Dim ContainerState As Controls.Docking.DockState = Controls.RadDocking.GetDockState(existingRadSplitContainer)
+
+                ReturnSplitContainer.Dock = ContainerState
+
+                ' A left or right dock only needs a width. A NaN width is not stored, so it stays
+                ' 0 and restore skips it.
+                If ContainerState = Controls.Docking.DockState.DockedLeft OrElse ContainerState = Controls.Docking.DockState.DockedRight Then
+                    If (Not Double.IsNaN(existingRadSplitContainer.Width)) Then
+                        ReturnSplitContainer.Width = existingRadSplitContainer.Width
+                        ' This jumps past the top/bottom branch, which cannot match a left or
+                        ' right dock anyway.
+                        GoTo SkipHeight
+                    End If
+                End If
+
+                If ContainerState = Controls.Docking.DockState.DockedTop OrElse ContainerState = Controls.Docking.DockState.DockedBottom Then
+                    If (Not Double.IsNaN(existingRadSplitContainer.Height)) Then
+                        ReturnSplitContainer.Height = existingRadSplitContainer.Height
+                    End If
+                End If
+            End If
+        End If
+SkipHeight:
+
+        ' Relative size is recorded only when the parent shares its space among two or more items,
+        ' as a percentage. For example, a child 300 px wide in a 1200 px parent gives
+        ' RelativeWidth 25.
+        If TypeOf (existingRadSplitContainer.Parent) Is RadSplitContainer AndAlso
+            CType(existingRadSplitContainer.Parent, RadSplitContainer).Items.Count > 1 Then
+
+            ' A zero parent size would make the division give Infinity or NaN, so the value is
+            ' left at 0.
+            If CType(existingRadSplitContainer.Parent, RadSplitContainer).RenderSize.Width <> 0 Then
+                ReturnSplitContainer.RelativeWidth = (existingRadSplitContainer.RenderSize.Width / CType(existingRadSplitContainer.Parent, RadSplitContainer).RenderSize.Width) * 100
+            End If
+
+            If CType(existingRadSplitContainer.Parent, RadSplitContainer).RenderSize.Height <> 0 Then
+                ReturnSplitContainer.RelativeHeight = (existingRadSplitContainer.RenderSize.Height / CType(existingRadSplitContainer.Parent, RadSplitContainer).RenderSize.Height) * 100
+            End If
+        End If
+
+        ReturnSplitContainer.Orientation = existingRadSplitContainer.Orientation
+
+        ' The number of children kept so far. Children with no items are dropped, so the array
+        ' grows one slot at a time and stays gap-free. If every child is dropped, Items stays
+        ' Nothing, and this container is dropped by its own parent in turn.
+        Dim i As Integer = 0
+
+        For index = 0 To items.Count - 1
+            If TypeOf (items(index)) Is Telerik.Windows.Controls.RadSplitContainer Then
+                Dim SplitContainer As SplitContainer = SplitContainer.CreateFromRadSplitContainer(items(index))
+                If SplitContainer.Items IsNot Nothing AndAlso SplitContainer.Items.Length > 0 Then
+                    ReDim Preserve ReturnSplitContainer.Items(i)
+                    ReturnSplitContainer.Items(i) = SplitContainer
+                    i = i + 1
+                End If
+            Else
+                ' Any item that is not a split container is converted to RadPaneGroup here, and
+                ' the conversion fails for any other type.
+                Dim PaneGroup As PaneGroup = PaneGroup.CreateFromRadPaneGroup(items(index))
+                If PaneGroup.Items IsNot Nothing AndAlso PaneGroup.Items.Length > 0 Then
+                    ReDim Preserve ReturnSplitContainer.Items(i)
+                    ReturnSplitContainer.Items(i) = PaneGroup
+                    i = i + 1
+                End If
+            End If
+        Next
+
+        Return ReturnSplitContainer
+
+    End Function
+
+    Public Function GetRadSplitContainer() As Telerik.Windows.Controls.RadSplitContainer
+        Dim ReturnRadSplitContainer As New Telerik.Windows.Controls.RadSplitContainer
+
+        If String.IsNullOrWhiteSpace(Me.SerializationTag) = False Then
+            Telerik.Windows.Controls.RadDocking.SetSerializationTag(ReturnRadSplitContainer, Me.SerializationTag)
+        End If
+
+        ' A floating container takes its floating size and location. Dock, Width and Height are
+        ' ignored for it.
+        If Me.InitialPosition = Telerik.Windows.Controls.Docking.DockState.FloatingDockable Or Me.InitialPosition = Telerik.Windows.Controls.Docking.DockState.FloatingOnly Then
+            ReturnRadSplitContainer.InitialPosition = Me.InitialPosition
+            Telerik.Windows.Controls.RadDocking.SetFloatingSize(ReturnRadSplitContainer, New System.Windows.Size(Me.FloatingWidth, Me.FloatingHeight))
+            Telerik.Windows.Controls.RadDocking.SetFloatingLocation(ReturnRadSplitContainer, New System.Windows.Point(Me.FloatingX, Me.FloatingY))
+        Else
+            Telerik.Windows.Controls.RadDocking.SetDockState(ReturnRadSplitContainer, Me.Dock)
+            ' Zero means not recorded, so the control keeps its automatic size.
+            If Me.Width > 0 Then
+                ReturnRadSplitContainer.Width = Me.Width
+            End If
+            If Me.Height > 0 Then
+                ReturnRadSplitContainer.Height = Me.Height
+            End If
+
+        End If
+
+        ReturnRadSplitContainer.Orientation = Me.Orientation
+
+        ' On a Double, "<> Nothing" means non-zero. Relative size is restored only when both
+        ' values were recorded; otherwise the control keeps its default proportion.
+        If Me.RelativeWidth <> Nothing AndAlso Me.RelativeHeight <> Nothing Then
+            Telerik.Windows.Controls.ProportionalStackPanel.SetRelativeSize(ReturnRadSplitContainer, New System.Windows.Size(Me.RelativeWidth, Me.RelativeHeight))
+        End If
+
+        If Me.Items IsNot Nothing Then
+            Dim ContainerContent As Object
+
+            ' The calls are late-bound on Object, and child order is preserved.
+            For Each InnerContainer In Me.Items
+                ContainerContent = InnerContainer
+                If TypeOf (ContainerContent) Is SplitContainer Then
+                    ReturnRadSplitContainer.Items.Add(ContainerContent.GetRadSplitContainer())
+                Else
+                    ReturnRadSplitContainer.Items.Add(ContainerContent.GetRadPaneGroup())
+                End If
+            Next
+        End If
+
+        Return ReturnRadSplitContainer
+    End Function
+
+#End Region
+
+    ''' <summary>
+    ''' These element names are the saved format. Renaming "RadPaneGroup" or "RadSplitContainer", or
+    ''' dropping a type, stops previously saved layouts from reading back.
+    ''' </summary>
+    <Xml.Serialization.XmlArrayItem("RadPaneGroup", GetType(PaneGroup)),
+     Xml.Serialization.XmlArrayItem("RadSplitContainer", GetType(SplitContainer))>
+    Public Items() As Object
+End Class
+
+End Namespace

@@ -1,0 +1,56 @@
+Imports Valvivio.ResourceTools
+
+''' <summary>
+''' A list entry that pairs a value type with its localized display name.
+''' </summary>
+Class TypeListItem
+    Inherits ViewModelBase
+
+#Region "Backing Fields"
+    Private _valueType As Type
+    Private _name As String
+    Private _nameResourceKey As String
+#End Region 'Backing Fields
+
+#Region "PropertyChangedEventArgs"
+    Private ValueTypeChangedEventArgs As New System.ComponentModel.PropertyChangedEventArgs("ValueType")
+    Private NameChangedEventArgs As New System.ComponentModel.PropertyChangedEventArgs("Name")
+#End Region 'PropertyChangedEventArgs
+    Public Property ValueType As Type
+        Get
+            Return _valueType
+        End Get
+        Set(value As Type)
+            _valueType = value
+            RaisePropertyChangedEvent(Me, ValueTypeChangedEventArgs)
+        End Set
+    End Property
+    Public Property Name As String
+        Get
+            Return _name
+        End Get
+        Set(value As String)
+            _name = value
+            RaisePropertyChangedEvent(Me, NameChangedEventArgs)
+        End Set
+    End Property
+
+    Public Sub New(ByVal nameResourceKey As String, ByVal type As Type)
+        ' The key is kept so the name can be reloaded when the culture changes.
+        _nameResourceKey = nameResourceKey
+        Name = CStr(LocalizationExtension.GetResource(_nameResourceKey, Nothing))
+        ValueType = type
+        ' Reloading Name on a culture change raises Name, so bound text switches language without
+        ' rebuilding the list.
+        AddHandler LocalizationExtension.CurrentCultureChanged, AddressOf CultureChanged
+    End Sub
+
+    Public Overrides Function Validate(ByVal propertyName As String) As Boolean
+        Dim valid As Boolean = True
+        Return valid
+    End Function
+
+    Private Sub CultureChanged()
+        Name = CStr(LocalizationExtension.GetResource(_nameResourceKey, Nothing))
+    End Sub
+End Class

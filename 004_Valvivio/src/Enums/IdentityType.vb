@@ -1,0 +1,47 @@
+Imports Valvivio.Enums.EnumExtensions
+
+Namespace Enums
+    ''' <summary>
+    ''' Members are lowercase extensions without the dot, with several spellings for one format
+    ''' (jpg, jpeg, jpe). Values are implicit, from 0 to 11.
+    ''' </summary>
+    Public Enum ImageExtension
+        jpg
+        jpeg
+        jpe
+        bmp
+        gif
+        ico
+        png
+        tif
+        tiff
+        hdp
+        jxr
+        wdp
+    End Enum
+
+    Public Enum ImageType
+        <LocalizedDescription("Photo", GetType(My.Resources.EnumResource))>
+        Photo
+        <LocalizedDescription("ID", GetType(My.Resources.EnumResource))>
+        ID
+        <LocalizedDescription("BusinessCard", GetType(My.Resources.EnumResource))>
+        BusinessCard
+        <LocalizedDescription("Template", GetType(My.Resources.EnumResource))>
+        Template
+        <LocalizedDescription("Device", GetType(My.Resources.EnumResource))>
+        Device
+    End Enum
+
+    ''' <summary>
+    ''' Valvivio is 0, so an unassigned field reads as Valvivio.
+    ''' </summary>
+    Public Enum IdentityType
+        <LocalizedDescription("Valvivio", GetType(My.Resources.EnumResource))>
+        Valvivio
+        <LocalizedDescription("MSAM", GetType(My.Resources.EnumResource))>
+        MSAM
+        <LocalizedDescription("ADDS", GetType(My.Resources.EnumResource))>
+        ADDS
+    End Enum
+End Namespace

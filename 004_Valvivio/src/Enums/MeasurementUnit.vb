@@ -1,0 +1,12 @@
+Imports Valvivio.Enums.EnumExtensions
+
+Namespace Enums
+    ''' <summary>
+    ''' Values are implicit. Inches is 0, so an unassigned field reads as Inches.
+    ''' </summary>
+    Public Enum MeasurementUnit
+        <LocalizedDescription("Inches", GetType(My.Resources.EnumResource))> Inches
+        <LocalizedDescription("Millimeters", GetType(My.Resources.EnumResource))> Millimeters
+        <LocalizedDescription("Centimeters", GetType(My.Resources.EnumResource))> Centimeters
+    End Enum
+End Namespace

@@ -1,0 +1,51 @@
+Namespace Enums
+
+    ''' <summary>
+    ''' Values run 102 to 113 without gaps; none is 0, so an unassigned field of this type matches
+    ''' no member.
+    ''' </summary>
+    Public Enum VideoDeviceManufacturerEnum
+
+        <LocalizedDescription("Exacq", GetType(My.Resources.EnumResource))>
+        Exacq = 102
+
+        <LocalizedDescription("Milestone", GetType(My.Resources.EnumResource))>
+        Milestone = 103
+
+        <LocalizedDescription("OpenEye", GetType(My.Resources.EnumResource))>
+        OpenEye = 104
+
+
+        <LocalizedDescription("OpenEyeESeries", GetType(My.Resources.EnumResource))>
+        OpenEyeESeries = 105
+
+        <LocalizedDescription("Avigilon", GetType(My.Resources.EnumResource))>
+        Avigilon = 106
+
+        <LocalizedDescription("i3International", GetType(My.Resources.EnumResource))>
+        i3International = 107
+
+        <LocalizedDescription("ONSSI", GetType(My.Resources.EnumResource))>
+        ONSSI = 108
+
+        <LocalizedDescription("ValvivioSpec", GetType(My.Resources.EnumResource))>
+        ValvivioSpec = 109
+
+        <LocalizedDescription("Salient", GetType(My.Resources.EnumResource))>
+        Salient = 110
+
+        <LocalizedDescription("Toshiba", GetType(My.Resources.EnumResource))>
+        Toshiba = 111
+
+        <LocalizedDescription("ToshibaESeries", GetType(My.Resources.EnumResource))>
+        ToshibaESeries = 112
+
+        ''' <summary>
+        ''' A new maker would take 114; each description key equals its member name.
+        ''' </summary>
+        <LocalizedDescription("Hikvision", GetType(My.Resources.EnumResource))>
+        Hikvision = 113
+
+    End Enum
+
+End Namespace

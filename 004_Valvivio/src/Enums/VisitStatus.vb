@@ -1,0 +1,31 @@
+#Region " Imports "
+
+
+#End Region
+
+Namespace Enums
+
+    ''' <summary>
+    ''' Implicit values 0 to 4 follow declaration order, so Expected is 0 and the default; inserting
+    ''' a member renumbers later ones.
+    ''' </summary>
+    Public Enum VisitStatus
+
+        <LocalizedDescription("Expected", GetType(My.Resources.EnumResource))>
+        Expected
+
+        <LocalizedDescription("DelayedArrival", GetType(My.Resources.EnumResource))>
+        DelayedArrival
+
+        <LocalizedDescription("Arrived", GetType(My.Resources.EnumResource))>
+        Arrived
+
+        <LocalizedDescription("Departed", GetType(My.Resources.EnumResource))>
+        Departed
+
+        <LocalizedDescription("Cancelled", GetType(My.Resources.EnumResource))>
+        Cancelled
+
+    End Enum
+
+End Namespace
