@@ -39,6 +39,15 @@ namespace EPLEXW950CardAssembler
 
         UNKNOWN = 0x0C
     }
+
+    /// <summary>
+    /// User card kinds. The assembler builds every user card alike and reads none of them, so
+    /// only the default stands.
+    /// </summary>
+    public enum eEPLEXW950CardTypeUser
+    {
+        UNKNOWN = 0x00
+    }
     /// <summary>
     /// Holds the input fields and the 44-byte output image. The assembler reads only the category,
     /// the command type, SiteID and ZACID, and writes only CardRawData.
