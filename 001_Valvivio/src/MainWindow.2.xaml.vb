@@ -24,14 +24,6 @@ Partial Public Class MainWindow
     Inherits System.Windows.Window
 
     ''' <summary>
-    ''' Minimum primary screen size in WPF device-independent units. ResolutionMessage receives the
-    ''' title, then the width, then the height.
-    ''' </summary>
-    Public Const AURORAMINHEIGHT As Double = 768
-    Public Const AURORAMINWIDTH As Double = 1024
-
-
-    ''' <summary>
     ''' Each start-up check ends the process with End before InitializeComponent, so a failed check
     ''' never builds the window.
     ''' </summary>
@@ -307,6 +299,17 @@ Partial Public Class MainWindow
                 End If
             End If
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Runs on the worker's thread, so the health queries do not hold up the window.
+    ''' </summary>
+    Private Sub CheckSystemHealthBGWorkerDoWork(ByVal sender As Object, ByVal e As DoWorkEventArgs)
+        CheckSystemHealth()
+    End Sub
+
+    Private Sub CheckSystemHealthRunWorkerCompletedWork(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
+        CheckSystemHealthComplete()
     End Sub
 
     Private Sub theIcon_MouseEnter(sender As System.Object, e As System.Windows.Input.MouseEventArgs)

@@ -24,9 +24,6 @@ Imports Valvivio.Enums
 Partial Public Class MainWindow
     Inherits System.Windows.Window
 
-    Friend WithEvents UserPreferencesItem As System.Windows.Controls.MenuItem
-    Friend WithEvents ContentFrame As System.Windows.Controls.Frame
-
 #Region "Startup / Overview"
 
 #Region "View Menu"

@@ -349,6 +349,21 @@ Partial Public Class MainWindow
         End If
     End Sub
 
+    ''' <summary>
+    ''' The culture switch runs on the worker's thread; BeginLanguageSwitch hands the page work to
+    ''' the UI thread.
+    ''' </summary>
+    Private Sub SwitchLanguageBGWorkerDoWork(ByVal sender As Object, ByVal e As DoWorkEventArgs)
+        BeginLanguageSwitch()
+    End Sub
+
+    ''' <summary>
+    ''' Runs back on the UI thread once the switch is done.
+    ''' </summary>
+    Private Sub LanguageSwitchBGWorkerRunWorkerCompleted(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
+        LanguageSwitchCleanup()
+    End Sub
+
     Private Sub BeginLanguageSwitch()
         Dim invokeDel As New LanguageSwitchDel(AddressOf LanguageSwitchNavigateHome)
         ' Dispatcher.Invoke runs LanguageSwitchNavigateHome on the window's UI thread and blocks

@@ -133,8 +133,6 @@ Partial Public Class MainWindow
         End If
     End Sub
 
-    Private Delegate Sub DatabaseStateChangedHandlerDelegate(ByVal sender As Object, ByVal e As Valvivio.DAL.DatabaseStateChangedEventArgs)
-
     Public Sub SoftwareConnectionNoLongerValid()
         ' Same sequence as DatabaseConnectionLost: stop the heartbeat, wait for OK, then dispose
         ' and end the process.

@@ -11,7 +11,6 @@ Partial Public Class MainWindow
     '=============================================================================
     Private Delegate Sub ClosePopupDelegate()
     Private Delegate Sub LanguageSwitchDel()
-    Private _contentLoaded As Boolean
     '=============================================================================
 
 End Class

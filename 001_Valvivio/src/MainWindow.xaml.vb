@@ -54,7 +54,7 @@ Partial Public Class MainWindow
     Private WithEvents _commonOptionalFieldSetup As OptionalFieldSetup
     Private WithEvents _masterHolidaySetup As MasterHolidaySetup
     Private WithEvents _globalCardTemplateSetup As CardTemplateEditor
-    Private WithEvents _hardwareSetup As Hardware
+    Private WithEvents _hardwareSetup As HardwareSetup
     Private WithEvents _siteInformation As SiteInformation
     Private WithEvents _groupSetup As GroupSetup
     Private WithEvents _assignSiteOptionalField As SiteOptionalFieldAssignment
@@ -86,6 +86,7 @@ Partial Public Class MainWindow
     ''' These are device-independent units of 1/96 inch, not physical pixels, so 1024 by 768 shrinks
     ''' or grows with the display's DPI setting. Because they are Public Const, other assemblies
     ''' copy the values in when they compile. A change reaches them only after they are rebuilt.
+    ''' ResolutionMessage receives the title, then the width, then the height.
     ''' </summary>
     Public Const AURORAMINHEIGHT As Double = 768.0
     Public Const AURORAMINWIDTH As Double = 1024.0
@@ -100,78 +101,26 @@ Partial Public Class MainWindow
     ''' These control fields are WithEvents so that Handles clauses can bind to them. Their events
     ''' reach this class only while the field refers to the live control.
     ''' </summary>
-    Friend WithEvents MainDockPanel As Grid
     Friend WithEvents TopBar As Grid
-    Friend WithEvents ClickableGlobe As Button
     Friend WithEvents GlobeImage As Image
-    ''' <summary>
-    ''' This field is named Popup, so inside this class a bare "Popup" means the field, not the
-    ''' type. Declarations that need the Popup type must therefore use a qualified name, as this
-    ''' line, the one before it and CurrentSitesPopup do.
-    ''' </summary>
-    Friend WithEvents Popup As System.Windows.Controls.Primitives.Popup
     Friend WithEvents SubmenuBorder As Border
     Friend WithEvents HealthProblemsItemsControl As ItemsControl
-    Friend WithEvents NewTransactions As TextBlock
-    Friend WithEvents OldDbHealthProblem As TextBlock
-    Friend WithEvents NumberOfInactivePanelsText As TextBlock
-    Friend WithEvents NumberOfLowBatteriesText As TextBlock
-    Friend WithEvents PanelConnectionCount As TextBlock
-    Friend WithEvents HealthProblemsSoftwareRegistrationText As TextBlock
-    Friend WithEvents DatabaseSizeTextBlock As TextBlock
     Friend WithEvents NoBackupHealthProblem As TextBlock
-    Friend WithEvents IsRegisteredInfo As TextBlock
-    Friend WithEvents DatabaseConnection As TextBlock
-    Friend WithEvents PageTitle As TextBlock
     Friend WithEvents UserOptionsSection As StackPanel
-    Friend WithEvents MenuToggle As ToggleButton
-    Friend WithEvents WorkingSitesCountImage As Image
     Friend WithEvents UserWorkingSitesItem As MenuItem
-    Friend WithEvents CurrentWorkingSitesManager As ManageCurrentWorkingSites
-    Friend WithEvents UserPreferencesItem As MenuItem
-    Friend WithEvents ResetStatusWindowItem As MenuItem
-    Friend WithEvents LanguageOpts As MenuItem
-    Friend WithEvents ToolsItem As MenuItem
-    Friend WithEvents ToolsNetworkConnItem As MenuItem
-    Friend WithEvents ToolsWindowServicesItem As MenuItem
-    Friend WithEvents ToolsDeviceManagerItem As MenuItem
-    Friend WithEvents ToolsEventViewerItem As MenuItem
-    Friend WithEvents ToolsWindowsFirewallItem As MenuItem
-    Friend WithEvents ToolsWindowsSysInfoItem As MenuItem
-    Friend WithEvents HelpItem As MenuItem
-    Friend WithEvents AuroraHelpItem As MenuItem
-    Friend WithEvents DemonstrationItem As MenuItem
-    Friend WithEvents AboutItem As MenuItem
-    Friend WithEvents QuitItem As MenuItem
-    Friend WithEvents CurrentSitesInfo As Expander
-    Friend WithEvents CurrentSitesText As TextBlock
+    ''' <summary>
+    ''' The XAML names an element Popup, so inside this class a bare "Popup" means that field, not
+    ''' the type. Declarations that need the Popup type use a qualified name, as this one does.
+    ''' </summary>
     Friend WithEvents CurrentSitesPopup As System.Windows.Controls.Primitives.Popup
     Friend WithEvents CurrentSitesPopupContent As Border
-    Friend WithEvents CurrentSiteDetails As ItemsControl
-    Friend WithEvents ContentFrame As Frame
     Friend WithEvents BottomBar As Grid
     Friend WithEvents RefreshAndLastUpdateDetails As StackPanel
-    Friend WithEvents RefreshButton As Button
     Friend WithEvents SaveExitButtons As StackPanel
-    Friend WithEvents SaveButton As Button
-    Friend WithEvents BackButton As Telerik.Windows.Controls.RadSplitButton
     Friend WithEvents LoginControls As Grid
     Friend WithEvents LoginSection As Grid
-    Friend WithEvents UserNamelbl As Label
-    Friend WithEvents UserName As TextBox
-    Friend WithEvents Passwordlbl As Label
-    Friend WithEvents UserPassword As PasswordBox
-    Friend WithEvents NewPasswordlbl As Label
-    Friend WithEvents NewPassword As PasswordBox
-    Friend WithEvents ReenterPasswordlbl As Label
-    Friend WithEvents ReenterPassword As PasswordBox
-    Friend WithEvents LoginButton As Button
-    Friend WithEvents LoginMessage As TextBlock
     Friend WithEvents BubbleBarSection As Grid
     Friend WithEvents MainPageLargeToolTip As Grid
-    Friend WithEvents HighlightedItemFeature As TextBlock
-    Friend WithEvents HighlightedItemDetails As TextBlock
-    Friend WithEvents BubbleBarMenu As BubbleBarMenu
 
 #Region "Application Events"
 

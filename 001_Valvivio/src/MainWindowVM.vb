@@ -1,5 +1,4 @@
 Imports System.Threading
-Imports System.Windows
 Imports Valvivio.ResourceTools
 
 
@@ -72,7 +71,7 @@ Class MainWindowVM
             Me._previousCulture = Threading.Thread.CurrentThread.CurrentUICulture
             ' A supported value is applied to the UI culture, the formatting culture and the
             ' localization extension together.
-            If Me.SupportedCultures.Count(Function(x) x.Culture.Equals(value)) > 0 Then
+            If Me.SupportedCultures.Where(Function(x) x.Culture.Equals(value)).Count > 0 Then
                 System.Threading.Thread.CurrentThread.CurrentUICulture = value
                 System.Threading.Thread.CurrentThread.CurrentCulture = value
                 Valvivio.ResourceTools.LocalizationExtension.CurrentCulture = value

@@ -142,6 +142,17 @@ Partial Class MainWindow
             Return _databaseMaintenanceSetup
         End Get
     End Property
+
+    ''' <summary>
+    ''' Save and Refresh serve the scheduled backup tab only.
+    ''' </summary>
+    Private Sub DatabaseMaintenance_BackupScheduleDisplayed(ByVal sender As Object, ByVal e As EventArgs)
+        ShowUpdateControls()
+    End Sub
+
+    Private Sub DatabaseMaintenance_OtherTabsDisplayed(ByVal sender As Object, ByVal e As EventArgs)
+        HideUpdateControls()
+    End Sub
 #End Region
 
 #Region "Bulk Pages"
