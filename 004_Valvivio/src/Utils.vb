@@ -444,7 +444,7 @@ End Module
 ''' Several attributes are allowed, but GetEnumResource reads only the first.
 ''' </summary>
 <AttributeUsage(AttributeTargets.All, Inherited:=False, AllowMultiple:=True)> _
-Public NotInheritable Class LocalizedDescriptionAttribute
+Public Class LocalizedDescriptionAttribute
     Inherits DescriptionAttribute
 
     Private ReadOnly _resourcesType As Type

@@ -61,10 +61,46 @@ Namespace Enums
         <LocalizedDescription("ChangePasswordAttemptFailed", GetType(EnumResource))> [ChangePasswordAttemptFailed] = 33
         <LocalizedDescription("MigrationCompleted", GetType(EnumResource))> [MigrationCompleted] = 34
 
-        ''' <summary>
-        ''' ResetAntiPassBack is the highest value at 35, so the next new member takes 36.
-        ''' </summary>
         <LocalizedDescription("ResetAntiPassBack", GetType(EnumResource))> [ResetAntiPassBack] = 35
+
+        ''' <summary>
+        ''' The members the callers name beyond ResetAntiPassBack follow from 36; WirelessCommandSent
+        ''' is the highest value at 69, so the next new member takes 70.
+        ''' </summary>
+        <LocalizedDescription("AddReportTask", GetType(EnumResource))> [AddReportTask] = 36
+        <LocalizedDescription("ChangeReaderModeAttempted", GetType(EnumResource))> [ChangeReaderModeAttempted] = 37
+        <LocalizedDescription("ChangeScheduleAttempted", GetType(EnumResource))> [ChangeScheduleAttempted] = 38
+        <LocalizedDescription("ChangeScheduleTempAttempted", GetType(EnumResource))> [ChangeScheduleTempAttempted] = 39
+        <LocalizedDescription("CommandToIntrusionAreaSucceeded", GetType(EnumResource))> [CommandToIntrusionAreaSucceeded] = 40
+        <LocalizedDescription("CredentialDeleted", GetType(EnumResource))> [CredentialDeleted] = 41
+        <LocalizedDescription("DefaultPhotoChange", GetType(EnumResource))> [DefaultPhotoChange] = 42
+        <LocalizedDescription("DeviceUpload", GetType(EnumResource))> [DeviceUpload] = 43
+        <LocalizedDescription("DisarmCommandToIntrusionAreaSucceeded", GetType(EnumResource))> [DisarmCommandToIntrusionAreaSucceeded] = 44
+        <LocalizedDescription("DoorLock", GetType(EnumResource))> [DoorLock] = 45
+        <LocalizedDescription("DoorPulse", GetType(EnumResource))> [DoorPulse] = 46
+        <LocalizedDescription("DoorUnlock", GetType(EnumResource))> [DoorUnlock] = 47
+        <LocalizedDescription("EPlexOperationDelete", GetType(EnumResource))> [EPlexOperationDelete] = 48
+        <LocalizedDescription("Enabled", GetType(EnumResource))> [Enabled] = 49
+        <LocalizedDescription("FailedDatabaseBackup", GetType(EnumResource))> [FailedDatabaseBackup] = 50
+        <LocalizedDescription("FailedScheduledDbBackups", GetType(EnumResource))> [FailedScheduledDbBackups] = 51
+        <LocalizedDescription("LevelUpload", GetType(EnumResource))> [LevelUpload] = 52
+        <LocalizedDescription("LockDown", GetType(EnumResource))> [LockDown] = 53
+        <LocalizedDescription("Modified", GetType(EnumResource))> [Modified] = 54
+        <LocalizedDescription("ModifyCredentialSetting", GetType(EnumResource))> [ModifyCredentialSetting] = 55
+        <LocalizedDescription("PageDevice", GetType(EnumResource))> [PageDevice] = 56
+        <LocalizedDescription("PanelPendingPackagesDeleted", GetType(EnumResource))> [PanelPendingPackagesDeleted] = 57
+        <LocalizedDescription("SecureFloorAttempted", GetType(EnumResource))> [SecureFloorAttempted] = 58
+        <LocalizedDescription("TimeZoneAdded", GetType(EnumResource))> [TimeZoneAdded] = 59
+        <LocalizedDescription("TimeZoneDeleted", GetType(EnumResource))> [TimeZoneDeleted] = 60
+        <LocalizedDescription("TimeZoneEdited", GetType(EnumResource))> [TimeZoneEdited] = 61
+        <LocalizedDescription("TimeZoneToggleAttempted", GetType(EnumResource))> [TimeZoneToggleAttempted] = 62
+        <LocalizedDescription("UnknownError", GetType(EnumResource))> [UnknownError] = 63
+        <LocalizedDescription("UnlockDown", GetType(EnumResource))> [UnlockDown] = 64
+        <LocalizedDescription("UnsecureFloorAttempted", GetType(EnumResource))> [UnsecureFloorAttempted] = 65
+        <LocalizedDescription("UpdateTransaction", GetType(EnumResource))> [UpdateTransaction] = 66
+        <LocalizedDescription("Upload", GetType(EnumResource))> [Upload] = 67
+        <LocalizedDescription("UserDefinedCategory1", GetType(EnumResource))> [UserDefinedCategory1] = 68
+        <LocalizedDescription("WirelessCommandSent", GetType(EnumResource))> [WirelessCommandSent] = 69
     End Enum
 
 End Namespace
