@@ -647,6 +647,12 @@ Namespace My.Resources
             End Get
         End Property
 
+        Public Shared ReadOnly Property LengthCustomUniqueIdentifier() As String
+            Get
+                Return ResourceManager.GetString("LengthCustomUniqueIdentifier", resourceCulture)
+            End Get
+        End Property
+
         Public Shared ReadOnly Property LengthDefaultGateway() As String
             Get
                 Return ResourceManager.GetString("LengthDefaultGateway", resourceCulture)
@@ -692,6 +698,12 @@ Namespace My.Resources
         Public Shared ReadOnly Property LengthEPlexMasterPIN() As String
             Get
                 Return ResourceManager.GetString("LengthEPlexMasterPIN", resourceCulture)
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property LengthFaxNumber() As String
+            Get
+                Return ResourceManager.GetString("LengthFaxNumber", resourceCulture)
             End Get
         End Property
 
@@ -770,6 +782,12 @@ Namespace My.Resources
         Public Shared ReadOnly Property LengthPassword() As String
             Get
                 Return ResourceManager.GetString("LengthPassword", resourceCulture)
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property LengthPhoneNumber() As String
+            Get
+                Return ResourceManager.GetString("LengthPhoneNumber", resourceCulture)
             End Get
         End Property
 
@@ -1775,6 +1793,12 @@ Namespace My.Resources
             End Get
         End Property
 
+        Public Shared ReadOnly Property RequiredConnectionType() As String
+            Get
+                Return ResourceManager.GetString("RequiredConnectionType", resourceCulture)
+            End Get
+        End Property
+
         Public Shared ReadOnly Property RequiredContactPerson() As String
             Get
                 Return ResourceManager.GetString("RequiredContactPerson", resourceCulture)
@@ -1826,6 +1850,12 @@ Namespace My.Resources
         Public Shared ReadOnly Property RequiredDeviceType() As String
             Get
                 Return ResourceManager.GetString("RequiredDeviceType", resourceCulture)
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property RequiredDHCP() As String
+            Get
+                Return ResourceManager.GetString("RequiredDHCP", resourceCulture)
             End Get
         End Property
 
