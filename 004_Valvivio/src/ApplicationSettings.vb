@@ -10,7 +10,7 @@ Partial Public Class ApplicationSettings
 
 #Region "Fields"
     Private Shared _instance As New ApplicationSettings
-    Private Shared _appSettings As AppSettings
+    Private Shared _appSettings As DatabaseSettings
     Private Shared _connectionString As String
     Private Shared ReadOnly _settingsLock As New Object
 #End Region
@@ -100,13 +100,13 @@ Partial Public Class ApplicationSettings
     ''' The settings stored in the database, read on first use. Nothing while the database cannot
     ''' be reached or holds no settings; the next read tries again.
     ''' </summary>
-    Public Shared ReadOnly Property AppSettings As AppSettings
+    Public Shared ReadOnly Property AppSettings As DatabaseSettings
         Get
             If _appSettings Is Nothing Then
                 SyncLock _settingsLock
                     If _appSettings Is Nothing Then
                         Dim row As DataRow = DAL.Settings.GetSettings
-                        If row IsNot Nothing Then _appSettings = New AppSettings(row)
+                        If row IsNot Nothing Then _appSettings = New DatabaseSettings(row)
                     End If
                 End SyncLock
             End If
@@ -119,7 +119,7 @@ Partial Public Class ApplicationSettings
     ''' </summary>
     Public Shared ReadOnly Property LoggingLevel As Enums.LoggingLevel
         Get
-            Dim settings As AppSettings = AppSettings
+            Dim settings As DatabaseSettings = AppSettings
             Return If(settings Is Nothing, Enums.LoggingLevel.Basic, settings.LoggingLevel)
         End Get
     End Property
@@ -137,10 +137,11 @@ Partial Public Class ApplicationSettings
 End Class
 
 ''' <summary>
-''' The settings row of the ApplicationSettings table. Read-only here; the settings are edited
-''' in the database.
+''' The settings row of the ApplicationSettings table, as ApplicationSettings.AppSettings gives
+''' it. Read-only here; the settings are edited in the database. (Named apart from the AppSettings
+''' property, so files that import ApplicationSettings reach the property by that name.)
 ''' </summary>
-Public Class AppSettings
+Public Class DatabaseSettings
 
     Private _row As DataRow
     Private _customSiteIdentifier As CustomUniqueIdentifier

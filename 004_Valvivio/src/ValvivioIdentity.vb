@@ -465,7 +465,7 @@ Public Class ValvivioIdentity
                     _sysTransaction = Nothing
                 End If
                 ' The row is released only when no other connection still uses this user name.
-                If Valvivio.DAL.ValvivioPrincipal.PrincipalSoftwareConnectionsCount(Name) = 0 AndAlso _row IsNot Nothing Then
+                If Valvivio.DAL.ValvivioPrincipals.PrincipalSoftwareConnectionsCount(Name) = 0 AndAlso _row IsNot Nothing Then
                     If _validationErrors IsNot Nothing Then
                         _validationErrors.Clear()
                         _validationErrors = Nothing

@@ -25,8 +25,8 @@ Public Class ValvivioPrincipalList
     ''' </summary>
     Private Sub Initialize(ByVal parent As ValvivioPrincipal)
         _principal = parent
-        AddHandler DAL.ValvivioPrincipal.NewPrincipalFound, AddressOf NewPrincipalFoundHandler
-        AddHandler DAL.ValvivioPrincipal.PrincipalDeletedFromDatabase, AddressOf PrincipalDeletedFromDatabaseHandler
+        AddHandler DAL.ValvivioPrincipals.NewPrincipalFound, AddressOf NewPrincipalFoundHandler
+        AddHandler DAL.ValvivioPrincipals.PrincipalDeletedFromDatabase, AddressOf PrincipalDeletedFromDatabaseHandler
 
         'Enable the refresh timer
         RefreshTimer.Enabled = True
@@ -577,9 +577,9 @@ Public Class ValvivioPrincipalList
 
         If _principal IsNot Nothing Then
             'Only those users whose Rowversion is greater than this one should be updated
-            Dim maxRowVersion As Int64 = DAL.ValvivioPrincipal.GetMaxRowVersion()
+            Dim maxRowVersion As Int64 = DAL.ValvivioPrincipals.GetMaxRowVersion()
             'Refresh the list of principals
-            DAL.ValvivioPrincipal.Populate(_principal.ID, preserveChanges)
+            DAL.ValvivioPrincipals.Populate(_principal.ID, preserveChanges)
 
             'This will reload all info for all the users that were changed in any way
             'Update the rights for the current user
@@ -660,8 +660,8 @@ Public Class ValvivioPrincipalList
                 If _principal IsNot Nothing Then
                     ' The Shared DAL events would otherwise keep this list alive and keep calling
                     ' it.
-                    RemoveHandler DAL.ValvivioPrincipal.NewPrincipalFound, AddressOf NewPrincipalFoundHandler
-                    RemoveHandler DAL.ValvivioPrincipal.PrincipalDeletedFromDatabase, AddressOf PrincipalDeletedFromDatabaseHandler
+                    RemoveHandler DAL.ValvivioPrincipals.NewPrincipalFound, AddressOf NewPrincipalFoundHandler
+                    RemoveHandler DAL.ValvivioPrincipals.PrincipalDeletedFromDatabase, AddressOf PrincipalDeletedFromDatabaseHandler
 
                     If _refreshTimer IsNot Nothing Then
                         ' Close stops further Elapsed events before the handler is removed and the

@@ -125,7 +125,7 @@ Friend Class AvailableLicenses
     'managing the available licenses
 
 
-    Public Shared Function ClaimReverseNetworkLicense(ByVal parent As Panel, ByVal row As DataRow, ByVal transaction As DbTransaction) As DataRow
+    Public Shared Function ClaimReverseNetworkLicense(ByVal parent As Global.Valvivio.Panel, ByVal row As DataRow, ByVal transaction As DbTransaction) As DataRow
         ' The row is looked up only when the caller did not pass one. If none is found,
         ' NoLicensesAvailableException is thrown rather than Nothing being returned.
         If row Is Nothing Then
@@ -140,7 +140,7 @@ Friend Class AvailableLicenses
         End If
         Return row
     End Function
-    Public Shared Function ClaimReverseNetworkLicense(ByVal parent As Panel, ByVal transaction As DbTransaction) As AssignableReverseNetworkLicense
+    Public Shared Function ClaimReverseNetworkLicense(ByVal parent As Global.Valvivio.Panel, ByVal transaction As DbTransaction) As AssignableReverseNetworkLicense
         Dim result As DataRow = ClaimReverseNetworkLicense(parent, Nothing, transaction)
         If Not result Is Nothing Then
             Return New AssignableReverseNetworkLicense(result, parent)
@@ -148,7 +148,7 @@ Friend Class AvailableLicenses
         Return Nothing
     End Function
 
-    Public Shared Function ReleaseReverseNetwork(ByVal parent As Panel, ByVal row As DataRow, ByVal transaction As DbTransaction) As DataRow
+    Public Shared Function ReleaseReverseNetwork(ByVal parent As Global.Valvivio.Panel, ByVal row As DataRow, ByVal transaction As DbTransaction) As DataRow
         If row Is Nothing Then
             ' When the panel holds no licence, the lookup falls back to an unassigned row.
             ' Releasing that row only writes nulls over nulls and still counts as success.
@@ -160,7 +160,7 @@ Friend Class AvailableLicenses
         Return row
     End Function
 
-    Public Shared Function ReleaseReverseNetwork(ByVal parent As Panel, ByVal transaction As DbTransaction) As AssignableReverseNetworkLicense
+    Public Shared Function ReleaseReverseNetwork(ByVal parent As Global.Valvivio.Panel, ByVal transaction As DbTransaction) As AssignableReverseNetworkLicense
         Dim row As DataRow = GetAvailableLicense(parent.ID, LicenseType.ReverseNetworkSingle, transaction)
         ' Because of that fallback, a licence object can be returned even when the panel held
         ' none.
@@ -172,7 +172,7 @@ Friend Class AvailableLicenses
     End Function
 
 
-    Public Shared Function ClaimEnterpriseLockoutLicense(ByVal parent As Panel, ByVal row As DataRow, ByVal transaction As DbTransaction) As DataRow
+    Public Shared Function ClaimEnterpriseLockoutLicense(ByVal parent As Global.Valvivio.Panel, ByVal row As DataRow, ByVal transaction As DbTransaction) As DataRow
         If row Is Nothing Then
             row = GetAvailableLicense(parent.ID, LicenseType.EnterpriseSingleClient, transaction)
         End If
@@ -184,14 +184,14 @@ Friend Class AvailableLicenses
         Return row
     End Function
 
-    Public Shared Function ClaimEnterpriseLockoutLicense(ByVal parent As Panel, ByVal transaction As DbTransaction) As AssignableEnterpriseLicense
+    Public Shared Function ClaimEnterpriseLockoutLicense(ByVal parent As Global.Valvivio.Panel, ByVal transaction As DbTransaction) As AssignableEnterpriseLicense
         Dim result As DataRow = ClaimEnterpriseLockoutLicense(parent, Nothing, transaction)
         If Not result Is Nothing Then
             Return New AssignableEnterpriseLicense(result, parent)
         End If
         Return Nothing
     End Function
-    Public Shared Function ReleaseEnterpriseLockout(ByVal parent As Panel, ByVal row As DataRow, ByVal transaction As DbTransaction) As DataRow
+    Public Shared Function ReleaseEnterpriseLockout(ByVal parent As Global.Valvivio.Panel, ByVal row As DataRow, ByVal transaction As DbTransaction) As DataRow
         If row Is Nothing Then
             row = GetAvailableLicense(parent.ID, LicenseType.EnterpriseSingleClient, transaction)
         End If
@@ -199,7 +199,7 @@ Friend Class AvailableLicenses
         Return row
     End Function
 
-    Public Shared Function ReleaseEnterpriseLockout(ByVal parent As Panel, ByVal transaction As DbTransaction) As AssignableEnterpriseLicense
+    Public Shared Function ReleaseEnterpriseLockout(ByVal parent As Global.Valvivio.Panel, ByVal transaction As DbTransaction) As AssignableEnterpriseLicense
         Dim row As DataRow = GetAvailableLicense(parent.ID, LicenseType.EnterpriseSingleClient, transaction)
         If Not row Is Nothing Then
             Release(row, transaction)

@@ -237,14 +237,14 @@ Friend Class JoinValvivioPrincipalSites
     ''' the Site table is read when the result is enumerated. A site missing from
     ''' ApplicationSettings.Sites yields Nothing.
     ''' </summary>
-    Public Shared Function GetSites(ByVal principalID As Guid) As IEnumerable(Of Site)
-        Dim sites As HelperClasses.MTObservableCollection(Of Site) = ApplicationSettings.Sites
+    Public Shared Function GetSites(ByVal principalID As Guid) As IEnumerable(Of Global.Valvivio.Site)
+        Dim sites As HelperClasses.MTObservableCollection(Of Global.Valvivio.Site) = ApplicationSettings.Sites
         Populate(principalID, False)
 
         ' Returns an empty sequence, not Nothing, when there is no site collection or either
         ' schema is missing.
         If sites Is Nothing OrElse ds.Tables("Site").Columns.Count = 0 OrElse table.Columns.Count = 0 Then
-            Return Enumerable.Empty(Of Site)()
+            Return Enumerable.Empty(Of Global.Valvivio.Site)()
         End If
 
         ' Deleted rows are left out, since reading their current values would throw. The list is a
