@@ -1,17 +1,47 @@
 ''' <summary>
-''' The lists every part of the program shares, made on first use.
+''' The lists every part of the program shares, each made on first use and kept up to date by
+''' the events of its data layer.
 ''' </summary>
 Partial Public Class ApplicationSettings
 
-    Private Shared _sites As New HelperClasses.MTObservableCollection(Of Site)
+    Private Shared _timeZones As TimeZoneList
+    Private Shared _deviceStatusImages As DeviceStatusImageList
+    Private Shared _globalCardTemplates As CardTemplateList
+    Private Shared ReadOnly _listsLock As New Object
 
     ''' <summary>
-    ''' One object per site: every list that shows a site shows this object, so a change made in
-    ''' one place shows everywhere. Filled as users' site lists load, and by saved new sites.
+    ''' All schedules of the installation.
     ''' </summary>
-    Public Shared ReadOnly Property Sites As HelperClasses.MTObservableCollection(Of Site)
+    Public Shared ReadOnly Property TimeZones As TimeZoneList
         Get
-            Return _sites
+            SyncLock _listsLock
+                If _timeZones Is Nothing Then _timeZones = New TimeZoneList
+            End SyncLock
+            Return _timeZones
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The images that show device states.
+    ''' </summary>
+    Public Shared ReadOnly Property DeviceStatusImages As DeviceStatusImageList
+        Get
+            SyncLock _listsLock
+                If _deviceStatusImages Is Nothing Then _deviceStatusImages = New DeviceStatusImageList
+            End SyncLock
+            Return _deviceStatusImages
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The card templates shared by all sites.
+    ''' </summary>
+    Public Shared ReadOnly Property GlobalCardTemplates As CardTemplateList
+        Get
+            SyncLock _listsLock
+                If _globalCardTemplates Is Nothing Then _globalCardTemplates = New CardTemplateList
+            End SyncLock
+            Return _globalCardTemplates
         End Get
     End Property
 
