@@ -225,7 +225,7 @@ Friend Class AuxiliaryOutput
         Return DAL.GetMaxRowVersion(tableName, "Panel_ID", panelID)
     End Function
 
-    Public Shared Function GetAuxiliaryOutputs(ByVal panel As ACU) As IEnumerable(Of Valvivio.AuxiliaryOutput)
+    Public Shared Function GetAuxiliaryOutputs(ByVal panel As Global.Valvivio.ACU) As IEnumerable(Of Valvivio.AuxiliaryOutput)
         ' If Populate exits early because the database is unreachable, the rows already cached are
         ' returned.
         Populate(panel.ID)
@@ -289,7 +289,7 @@ Friend Class AuxiliaryOutput
         ' Only the shared table is searched; nothing is loaded from the database here.
         Dim qOutputs = From row In ds.Tables(tableName)
                 Where Object.Equals(row("ID"), outputID)
-                Select New Valvivio.AuxiliaryOutput(row, CType(row("Panel_ID"), ACU))
+                Select New Valvivio.AuxiliaryOutput(row, CType(row("Panel_ID"), Global.Valvivio.ACU))
         ' The query indexer returns Nothing when no row matches.
         Return qOutputs(0)
     End Function

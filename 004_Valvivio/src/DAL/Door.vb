@@ -210,7 +210,7 @@ Friend Class Door
         Return Common.GetMaxRowVersion(tableName, "Panel_ID", panelID)
     End Function
 
-    Public Shared Function GetDoors(ByVal panel As ACU) As IEnumerable(Of Valvivio.Door)
+    Public Shared Function GetDoors(ByVal panel As Global.Valvivio.ACU) As IEnumerable(Of Valvivio.Door)
         ' Refreshes the panel from the database first, so each call queries the database when it
         ' is reachable.
         Populate(panel.ID, False, Nothing)
