@@ -198,7 +198,7 @@ Public Class AntiPassback
 
 #Region "Save, Refresh, Delete, etc"
 
-  Protected Friend Sub Save(transaction As Common.DbTransaction)
+  Protected Friend Sub Save(transaction As Data.Common.DbTransaction)
 
     ' A change in the executive group range alone is enough to trigger a save.
     If WasModified OrElse (Not _executiveGroups Is Nothing AndAlso _executiveGroups.WasModified) Then

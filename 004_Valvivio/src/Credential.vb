@@ -4,6 +4,7 @@ Imports System.Runtime.Serialization
 Imports System.Text
 Imports System.Threading
 Imports System.Data.Common
+Imports Valvivio.HelperClasses
 
 <DataContract()> _
 Public Class Credential

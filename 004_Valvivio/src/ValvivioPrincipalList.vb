@@ -201,7 +201,7 @@ Public Class ValvivioPrincipalList
     ''' AcceptChanges after commit or RejectChanges after rollback. Audit entries left by an earlier
     ''' Save are disposed first, so a repeated Save does not keep stale ones.
     ''' </summary>
-    Protected Friend Sub Save(ByVal transaction As Common.DbTransaction)
+    Protected Friend Sub Save(ByVal transaction As Data.Common.DbTransaction)
         'Validate the principal
         If Not TypeOf Threading.Thread.CurrentPrincipal Is ValvivioPrincipal Then
             Throw New Security.SecurityException

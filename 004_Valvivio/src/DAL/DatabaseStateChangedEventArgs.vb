@@ -10,6 +10,9 @@ Public Class DatabaseStateChangedEventArgs
     Public Enum DatabaseState
         Available
         Unavailable
+        ' The client's names for the same two states.
+        KeyNotSet = Available
+        ConnectionFailed = Unavailable
     End Enum
 End Class
 End Namespace

@@ -94,7 +94,7 @@ Friend Class IOCBRule
     Public Shared Sub Populate(ByVal acuID As Guid, Optional ByVal keepChanges As Boolean = False, Optional ByVal modifiedIDs As List(Of Guid) = Nothing)
         ' After one failed open this flag makes every later Populate return at once without
         ' loading anything.
-        If CanConnect = False Then Exit Sub
+        If DatabaseState.CanConnect = False Then Exit Sub
         If table.Columns.Count = 0 Then If Common.FillSchema(table) = False Then Exit Sub
 
         ' This is an empty copy with the same schema and key, so the fetch never touches the
@@ -109,7 +109,7 @@ Friend Class IOCBRule
                 theAdapter.SelectCommand.Connection.Open()
             Catch ex As Exception
                 ErrorManagement.LogError(ex.ToString)
-                CanConnect = False
+                DatabaseState.CanConnect = False
                 Return
             End Try
 

@@ -80,7 +80,7 @@ Friend Class License
 #End Region
 
   Friend Shared Sub Populate(Optional ByVal keepChanges As Boolean = False, Optional ByVal modifiedIDs As List(Of Guid) = Nothing)
-    If Not CanConnect Then Exit Sub
+    If Not DatabaseState.CanConnect Then Exit Sub
 
     ' The schema may still be empty if it could not be read when the type was initialised.
     If table.Columns.Count = 0 Then
@@ -98,7 +98,7 @@ Friend Class License
       Catch ex As Exception
         ErrorManagement.LogError(ex.ToString)
         ' After a failed open every later Populate exits at once, until CanConnect is set again.
-        CanConnect = False
+        DatabaseState.CanConnect = False
         Exit Sub
       End Try
 
@@ -273,7 +273,7 @@ Friend Class License
     Catch ex As Exception
       ErrorManagement.LogError(ex.ToString)
       ' A failure here also stops later Populate calls from connecting.
-      CanConnect = False
+      DatabaseState.CanConnect = False
     End Try
   End Sub
 End Class

@@ -178,7 +178,7 @@ Friend Class SMTP
         ' again.
         Dim tSmallestData = From r As DataRow In ds.Tables(tableName)
 
-        Dim iMaxRowVersion As Long = GetMaxRowVersion(tSmallestData)
+        Dim iMaxRowVersion As Long = Common.GetMaxRowVersion(tSmallestData)
 
         ' Pick up the changes
 
