@@ -34,10 +34,13 @@ Friend Module Common
     ''' </summary>
     Public Function GetNewConnection(Optional ByVal multipleActiveResultSets As Boolean = False) As DbConnection
         ' While the database cannot be reached the edition cannot be read; the check waits for a
-        ' connection that works.
+        ' connection that works, and a check during which the connection failed does not count.
         If Not _dbTypeCheckRetrieved AndAlso DatabaseState.CanConnect Then
-            _dbTypeIsValid = SoftwareRegistration.DatabaseTypeIsValid
-            _dbTypeCheckRetrieved = True
+            Dim isValid As Boolean = SoftwareRegistration.DatabaseTypeIsValid
+            If DatabaseState.CanConnect Then
+                _dbTypeIsValid = isValid
+                _dbTypeCheckRetrieved = True
+            End If
         End If
 
         If _dbTypeCheckRetrieved AndAlso Not _dbTypeIsValid Then
