@@ -2765,6 +2765,20 @@ AS
     VALUES (@TimeZone_ID, @Panel_ID, @Status)
     SELECT [RowVersion] FROM [TimeZoneStatus] WHERE [TimeZone_ID] = @TimeZone_ID AND [Panel_ID] = @Panel_ID
 GO
+CREATE PROCEDURE [InsertTimeZone]
+    @ID uniqueidentifier,
+    @Name nvarchar(50),
+    @Type int,
+    @GlobalMessage bit,
+    @SecurityLevel int,
+    @LastUpdate datetime,
+    @LastUpdateBy uniqueidentifier,
+    @Deleted bit
+AS
+    INSERT INTO [TimeZone] ([ID], [Name], [Type], [GlobalMessage], [SecurityLevel], [LastUpdate], [LastUpdateBy], [Deleted])
+    VALUES (@ID, @Name, @Type, @GlobalMessage, @SecurityLevel, @LastUpdate, @LastUpdateBy, @Deleted)
+    SELECT [RowVersion] FROM [TimeZone] WHERE [ID] = @ID
+GO
 
 CREATE PROCEDURE [InsertTotalPeopleByHourReport]
     @Site_ID uniqueidentifier,
@@ -4541,6 +4555,29 @@ AS
     WHERE [PrincipalID] = @PrincipalID AND [MachineName] = @MachineName AND [SoftwareName] = @SoftwareName
 GO
 
+CREATE PROCEDURE [UpdateTimeZone]
+    @Name nvarchar(50),
+    @Type int,
+    @GlobalMessage bit,
+    @SecurityLevel int,
+    @LastUpdate datetime,
+    @LastUpdateBy uniqueidentifier,
+    @Deleted bit,
+    @Original_ID uniqueidentifier,
+    @Original_RowVersion binary(8)
+AS
+    UPDATE [TimeZone]
+    SET [Name] = @Name,
+        [Type] = @Type,
+        [GlobalMessage] = @GlobalMessage,
+        [SecurityLevel] = @SecurityLevel,
+        [LastUpdate] = @LastUpdate,
+        [LastUpdateBy] = @LastUpdateBy,
+        [Deleted] = @Deleted
+    WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
+    IF @@ROWCOUNT > 0
+        SELECT [RowVersion] FROM [TimeZone] WHERE [ID] = @Original_ID
+GO
 CREATE PROCEDURE [UpdateTimeZoneStatus]
     @TimeZone_ID uniqueidentifier,
     @Panel_ID uniqueidentifier,
@@ -4991,6 +5028,17 @@ AS
     DELETE FROM ServerPackage WHERE Site_ID = @siteID AND [Status] = 1
 GO
 
+-- A time zone is marked deleted with its schedules, and leaves the sites and panels.
+CREATE PROCEDURE [sp_deleteTimeZone]
+    @timeZoneID uniqueidentifier,
+    @principalID uniqueidentifier
+AS
+    UPDATE TimeZone SET Deleted = 1, LastUpdate = GETUTCDATE(), LastUpdateBy = @principalID WHERE ID = @timeZoneID
+    UPDATE Schedule SET Deleted = 1 WHERE TimeZone_ID = @timeZoneID
+    DELETE FROM SiteTimeZones WHERE TimeZone_ID = @timeZoneID
+    DELETE FROM TimeZoneStatus WHERE TimeZone_ID = @timeZoneID
+    DELETE FROM Present3TimeZones WHERE TimeZone_ID = @timeZoneID
+GO
 CREATE PROCEDURE [sp_deleteTimeZoneSettingBySite]
     @siteID uniqueidentifier,
     @timeZoneID uniqueidentifier
@@ -5313,6 +5361,13 @@ GO
 -- dealer (ContactType 0) and customer (ContactType 1) rows ship empty.
 INSERT INTO ApplicationContact (ID, ContactType, IsRegistered) VALUES (NEWID(), 0, 0)
 INSERT INTO ApplicationContact (ID, ContactType, IsRegistered) VALUES (NEWID(), 1, 0)
+GO
+
+-- The built-in time zones under the IDs DAL.TimeZone gives them: No Access, 24 hours, and
+-- Always for E-Plex locks (Type 1).
+INSERT INTO TimeZone (ID, Name, Type, GlobalMessage, Deleted) VALUES ('846E966E-0000-0000-0000-0000846E966E', N'No Access', 0, 0, 0)
+INSERT INTO TimeZone (ID, Name, Type, GlobalMessage, Deleted) VALUES ('846E966E-2400-2400-2400-2400846E966E', N'24HR', 0, 0, 0)
+INSERT INTO TimeZone (ID, Name, Type, GlobalMessage, Deleted) VALUES ('846E966E-2401-2401-2401-2401846E966E', N'Always', 1, 0, 0)
 GO
 
 -- The schema's version, for CheckDatabaseVersion and DatabaseMaintenance.DatabaseVersion.

@@ -726,12 +726,12 @@ Public Class TimeZoneSettingsBySiteList
     Friend Sub AcceptChanges()
         Dim tzList = New List(Of TimeZone)
 
-        For Each item In _deletedItems
+        For Each item As TimeZoneSettingsBySite In _deletedItems
             item.AcceptChanges()
             tzList.Add(item.TimeZone)
         Next
 
-        For Each item In Me.Items
+        For Each item As TimeZoneSettingsBySite In Me.Items
             If Not Object.Equals(item.TimeZone.ID, NATimeZoneID) AndAlso _
                Not Object.Equals(item.TimeZone.ID, AllDayTimeZoneID) AndAlso _
                Not Object.Equals(item.TimeZone.ID, AlwaysTimeZoneID) Then
@@ -850,7 +850,7 @@ Public Class TimeZoneSettingsBySiteList
     ''' </summary>
     Private Sub TimeZonePoolChanged(ByVal sender As Object, ByVal e As System.Collections.Specialized.NotifyCollectionChangedEventArgs)
         If e.Action = Collections.Specialized.NotifyCollectionChangedAction.Remove Then
-            For Each item In e.OldItems
+            For Each item As Object In e.OldItems
                 Dim id As Guid = item.id
                 Dim existingItem As TimeZoneSettingsBySite = Me.Items.FirstOrDefault(Function(i) i.TimeZone IsNot Nothing AndAlso _
                                                                                                    Object.Equals(i.TimeZone.ID, id))

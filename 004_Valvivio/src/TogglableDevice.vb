@@ -77,7 +77,7 @@ Inherits Device
             _propertyHistory.Add("AssignedTimeZone", AssignedTimeZone, Me, False, "", True, Nothing)
             _assignedTimeZone = value
             If _assignedTimeZone Is Nothing Then
-                _row("TimeZone_ID") = TimeZone.NATimeZoneID
+                _row("TimeZone_ID") = DAL.TimeZone.NATimeZoneID
             Else
                 _row("TimeZone_ID") = AssignedTimeZone.ID
             End If

@@ -193,7 +193,7 @@ Namespace DAL
         ''' </summary>
         ''' <param name="site"></param>
         ''' <remarks></remarks>
-        Public Shared Function GetSiteTimeZones(ByVal site As Site) As IEnumerable(Of TimeZoneSettingsBySite)
+        Public Shared Function GetSiteTimeZones(ByVal site As Valvivio.Site) As IEnumerable(Of TimeZoneSettingsBySite)
 
             'populates the datatable with all the SiteTimeZones for the Site
             Populate(site.ID)

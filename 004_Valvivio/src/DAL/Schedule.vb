@@ -316,7 +316,7 @@ Namespace DAL
             Return Common.GetMaxRowVersion(tableName, "TimeZone_ID", timezoneID)
         End Function
 
-        Public Shared Function GetSchedules(timeZone As TimeZone, Optional keepChanges As Boolean = False, Optional modifiedIDs As List(Of Guid) = Nothing) As IEnumerable(Of Valvivio.Schedule)
+        Public Shared Function GetSchedules(timeZone As Valvivio.TimeZone, Optional keepChanges As Boolean = False, Optional modifiedIDs As List(Of Guid) = Nothing) As IEnumerable(Of Valvivio.Schedule)
             Populate(timeZone.ID, keepChanges, modifiedIDs)
 
             ' If the schema never loaded, callers get an empty sequence rather than an error.
