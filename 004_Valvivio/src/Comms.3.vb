@@ -1,9 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.Threading
-Imports Valvivio.PanelMessages
 Imports Valvivio.DAL
-Imports Valvivio.Classes
-Imports UsbLibrary
 Imports System.Linq
 
 Partial Friend Class Comms
@@ -13,7 +10,7 @@ Partial Friend Class Comms
     ''' </summary>
     ''' <param name="p">The panel whose readers are serialized</param>
     ''' <returns>Returns the list of DataRows created</returns>
-    Public Shared Function CreateP3PackageRows(ByVal p As Classes.Panel)
+    Public Shared Function CreateP3PackageRows(ByVal p As ACU)
         Dim auths As New List(Of DataRow)
         Dim present3 As Boolean = False
         ' This is never assigned, so every row built here carries Guid.Empty.
@@ -147,7 +144,7 @@ Partial Friend Class Comms
     ''' </summary>
     ''' <param name="p">The panel whose readers are serialized</param>
     ''' <returns>Returns the list of DataRows created</returns>
-    Public Shared Function CreateReaderPackageRows(p As Panel)
+    Public Shared Function CreateReaderPackageRows(p As ACU)
 
         Dim readerCount As Integer
         Dim direction As String
@@ -239,7 +236,7 @@ Partial Friend Class Comms
     ''' <summary>
     ''' Creates an aux device package
     ''' </summary>
-    Shared Sub CreateAuxInputPackage(p As Panel)
+    Shared Sub CreateAuxInputPackage(p As ACU)
 
         Dim AuxDeviceNames As String
         Dim AuxDeviceInput As Input
@@ -265,7 +262,7 @@ Partial Friend Class Comms
     ''' <summary>
     ''' Creates an aux device package row
     ''' </summary>
-    Shared Function CreateAuxInputPackageRow(p As Panel)
+    Shared Function CreateAuxInputPackageRow(p As ACU)
 
         Dim AuxDeviceNames As String
         Dim AuxDeviceInput As Input
@@ -286,7 +283,7 @@ Partial Friend Class Comms
     ''' <summary>
     ''' Sends input assignment information for all ports to the panel
     ''' </summary>
-    Shared Sub CreateInputsAssignedOutputsPackage(p As Panel)
+    Shared Sub CreateInputsAssignedOutputsPackage(p As ACU)
 
         Dim InputConnectionNames As String
         Dim AssignedInput As Input
@@ -309,7 +306,7 @@ Partial Friend Class Comms
     ''' <summary>
     ''' Creates a InputsAssignedOutputs row
     ''' </summary>
-    Shared Function CreateInputsAssignedOutputsPackageRow(p As Panel)
+    Shared Function CreateInputsAssignedOutputsPackageRow(p As ACU)
 
         Dim InputConnectionNames As String
         Dim AssignedInput As Input
@@ -329,7 +326,7 @@ Partial Friend Class Comms
     ''' <summary>
     ''' Creates a door alarms package
     ''' </summary>
-    Shared Sub CreateDoorAlarmsPackage(p As Panel)
+    Shared Sub CreateDoorAlarmsPackage(p As ACU)
         ' Positions 1 to 8 hold the forced-entry output for doors 1 to 8, and positions 9 to 16
         ' hold the held-open output. Door 2 held open to output 5 puts ChrW(5) at position 10.
         Dim DoorAlarmAssignedOutputs As String = New String(vbNullChar, 16)
@@ -352,7 +349,7 @@ Partial Friend Class Comms
     ''' <summary>
     ''' Creates a door alarms package row
     ''' </summary>
-    Shared Function CreateDoorAlarmsPackageRows(p As Panel)
+    Shared Function CreateDoorAlarmsPackageRows(p As ACU)
         Dim warningsalarms As New List(Of DataRow)
         Dim DoorAlarmAssignedOutputs As String = New String(vbNullChar, 16)
         Dim DoorAlarmOutputConnectionNames As String = New String(vbNullChar, 16)

@@ -189,7 +189,7 @@ Namespace DAL
         ''' database is unreachable or the schema cannot be loaded. It throws a wrapped exception
         ''' when the save fails.
         ''' </summary>
-        Public Shared Sub NewPackage(ByVal Site As Guid, ByVal Panel As Guid, ByVal Type As Integer, ByVal AccessType_ID As Guid, ByVal Package As String, ByVal RequestedAction As Integer, ByVal MemoryLocation As String, ByVal MemoryBank As Integer, ByVal Amount As Integer, ByVal Answer As String, Optional ByVal Priority As Enums.PackagePriority = Enums.PackagePriority.Normal)
+        Public Shared Sub NewPackage(ByVal Site As Guid, ByVal Panel As Guid, ByVal Type As Integer, ByVal AccessType_ID As Guid, ByVal Package As String, ByVal RequestedAction As Integer, ByVal MemoryLocation As String, ByVal MemoryBank As Integer, ByVal Amount As Integer, Optional ByVal Answer As String = Nothing, Optional ByVal Priority As Enums.PackagePriority = Enums.PackagePriority.Normal)
             If Not DatabaseState.CanConnect Then Return
 
             If table.Columns.Count = 0 AndAlso Not FillSchema(table) Then Return
@@ -246,7 +246,7 @@ Namespace DAL
         ''' Nothing when the schema cannot be loaded. The caller uses Add, Save and AcceptChanges to
         ''' complete it.
         ''' </summary>
-        Public Shared Function NewPackageRow(ByVal Site As Guid, ByVal Panel As Guid, ByVal Type As Integer, ByVal AccessType_ID As Guid, ByVal Package As String, ByVal RequestedAction As Integer, ByVal MemoryLocation As String, ByVal MemoryBank As Integer, ByVal Amount As Integer, ByVal Answer As String, Optional ByVal Priority As Enums.PackagePriority = Enums.PackagePriority.Normal)
+        Public Shared Function NewPackageRow(ByVal Site As Guid, ByVal Panel As Guid, ByVal Type As Integer, ByVal AccessType_ID As Guid, ByVal Package As String, ByVal RequestedAction As Integer, ByVal MemoryLocation As String, ByVal MemoryBank As Integer, ByVal Amount As Integer, Optional ByVal Answer As String = Nothing, Optional ByVal Priority As Enums.PackagePriority = Enums.PackagePriority.Normal)
             If table.Columns.Count = 0 AndAlso Not FillSchema(table) Then Return Nothing
 
             Dim row As DataRow = CreateRow(tableName)
