@@ -33,5 +33,20 @@ Namespace Enums
         MobileBLE = 12
         <LocalizedDescription("PINOnly", GetType(My.Resources.EnumResource))>
         PINOnly = 13
+        <LocalizedDescription("Kaba", GetType(My.Resources.EnumResource))>
+        Kaba = 14
+        <LocalizedDescription("AgencyCard", GetType(My.Resources.EnumResource))>
+        AgencyCard = 15
+        ''' <summary>
+        ''' Other names the client's filters use: RSA is the MobileBLE card (offered when the RSA
+        ''' key exists), CYVORIA the agency card (offered with that licence), EntrExcel the
+        ''' integrated 17-byte credential.
+        ''' </summary>
+        <LocalizedDescription("MobileBLE", GetType(My.Resources.EnumResource))>
+        RSA = MobileBLE
+        <LocalizedDescription("AgencyCard", GetType(My.Resources.EnumResource))>
+        CYVORIA = AgencyCard
+        <LocalizedDescription("SymelorIntegratedCredential17Byte", GetType(My.Resources.EnumResource))>
+        EntrExcel = SymelorIntegratedCredential17Byte
     End Enum
 End Namespace

@@ -223,6 +223,15 @@ Namespace Enums
         <LocalizedDescription("InactiveOnly", GetType(My.Resources.EnumResource))> _
         InactiveOnly
 
+        ''' <summary>
+        ''' The names the credential searches use: valid cards are the active ones, both means all.
+        ''' </summary>
+        <LocalizedDescription("ActiveOnly", GetType(My.Resources.EnumResource))> _
+        Valid = ActiveOnly
+
+        <LocalizedDescription("All", GetType(My.Resources.EnumResource))> _
+        Both = All
+
     End Enum
 
     Public Enum BulkUpdateAction
@@ -253,6 +262,27 @@ Namespace Enums
 
         <LocalizedDescription("RemovePeopleFromSite", GetType(My.Resources.EnumResource))> _
         RemovePeopleFromSite
+
+        ''' <summary>
+        ''' The names the bulk update page uses for the actions above.
+        ''' </summary>
+        <LocalizedDescription("Activate", GetType(My.Resources.EnumResource))> _
+        ActivatePeople = Activate
+
+        <LocalizedDescription("Deactivate", GetType(My.Resources.EnumResource))> _
+        DeactivatePeople = Deactivate
+
+        <LocalizedDescription("Delete", GetType(My.Resources.EnumResource))> _
+        DeletePeople = Delete
+
+        <LocalizedDescription("EditOptionalFields", GetType(My.Resources.EnumResource))> _
+        UpdateOptionalFields = EditOptionalFields
+
+        <LocalizedDescription("AddGroupAccess", GetType(My.Resources.EnumResource))> _
+        AddCardsToGroups = AddGroupAccess
+
+        <LocalizedDescription("RemoveGroupAccess", GetType(My.Resources.EnumResource))> _
+        RemoveCardsFromGroups = RemoveGroupAccess
 
     End Enum
 

@@ -31,6 +31,12 @@ Namespace Enums
         Template
         <LocalizedDescription("Device", GetType(My.Resources.EnumResource))>
         Device
+        <LocalizedDescription("Normal", GetType(My.Resources.EnumResource))>
+        Normal
+        <LocalizedDescription("Graphic", GetType(My.Resources.EnumResource))>
+        Graphic
+        <LocalizedDescription("Signature", GetType(My.Resources.EnumResource))>
+        Signature
     End Enum
 
     ''' <summary>
