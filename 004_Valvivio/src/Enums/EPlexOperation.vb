@@ -62,9 +62,9 @@ Namespace Enums
 		KeyPadIndividualPassage = 93
 		<LocalizedDescription("KeyPadIndividualPassageOrLockdownCancel", GetType(My.Resources.EnumResource))>
 		KeyPadIndividualPassageOrLockdownCancel = 94
-		<LocalizedDescription("KeyPadEmergencyLockDown", GetType(My.Resources.EnumResource))>
+		<LocalizedDescription("KeypadEmergencyLockdown", GetType(My.Resources.EnumResource))>
 		KeyPadEmergencyLockDown = 95
-		<LocalizedDescription("KeyPadEmergencyPassage", GetType(My.Resources.EnumResource))>
+		<LocalizedDescription("KeypadEmergencyPassage", GetType(My.Resources.EnumResource))>
 		KeyPadEmergencyPassage = 96
 		<LocalizedDescription("KeyPadEmergencyNormal", GetType(My.Resources.EnumResource))>
 		KeyPadEmergencyNormal = 97

@@ -234,7 +234,7 @@ Namespace Enums
         NotUsed = 0
         <LocalizedDescription("DoorToggle", GetType(My.Resources.EnumResource))>
         DoorToggle
-        <LocalizedDescription("Lockdown", GetType(My.Resources.EnumResource))>
+        <LocalizedDescription("LockDown", GetType(My.Resources.EnumResource))>
         Lockdown
         <LocalizedDescription("EmergencyPassage", GetType(My.Resources.EnumResource))>
         EmergencyPassage
