@@ -1,6 +1,7 @@
 Imports System.ComponentModel
 Imports System.Drawing
 Imports System.IO
+Imports Valvivio.ResourceTools
 
 
 Public Partial Class DeviceStatusImagesSetup

@@ -3,6 +3,7 @@ Imports Telerik.Windows.Controls.GridView
 Imports System.Threading
 Imports Telerik.Reporting
 Imports Telerik.Reporting.Processing
+Imports Valvivio.ResourceTools
 
 Public Partial Class DoorAccessGrantedReportPage
 

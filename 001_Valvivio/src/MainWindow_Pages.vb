@@ -69,9 +69,6 @@ Partial Class MainWindow
         Get
             If _userPage Is Nothing Then
                 _userPage = New UserPage
-                ' The handler is attached only inside the Is Nothing check, so it is never added
-                ' twice.
-                AddHandler _userPage.Loaded, AddressOf UserPage_Loaded
             End If
             Return _userPage
         End Get

@@ -20,6 +20,15 @@ Partial Public Class PersonSearch
     Friend Property AddPersonCommand As Commands.RelayCommand
     Private _personPage As Page
 
+    ''' <summary>
+    ''' personPage is shared by the add and open actions; each sets its DataContext just before
+    ''' navigating.
+    ''' </summary>
+    Sub New(ByVal personPage As Page)
+        Me.InitializeComponent()
+        _personPage = personPage
+    End Sub
+
     Private _peopleInGrid As ObservableCollection(Of Guid)
     Private _sortByOptions As Dictionary(Of String, String)
     Private _sortDirectionOptions As Dictionary(Of String, String)

@@ -1,0 +1,4 @@
+// Stand-in for Telerik.Windows.Controls.Input: maps its XAML namespace URI onto the stand-in's namespaces.
+using System.Windows.Markup;
+
+[assembly: XmlnsDefinition("http://schemas.telerik.com/2008/xaml/presentation", "Telerik.Windows.Controls")]
