@@ -8,23 +8,23 @@ Imports Valvivio
 ''' Property names are given as strings, so renaming NewPassword or NewPasswordVerification must
 ''' be repeated here.
 ''' </summary>
-<PropertiesMustMatch("NewPassword", "NewPasswordVerification", ErrorMessageResourceName:="PasswordDoesNotMatch", ErrorMessageResourceType:=GetType(My.Resources.DataValidation))> _
+<PropertiesMustMatch("NewPassword", "NewPasswordVerification", ErrorMessageResourceName:="PasswordDoesNotMatch", ErrorMessageResourceType:=GetType(Valvivio.My.Resources.DataValidation))> _
 Public Class LogOnModel
 
-    <DisplayName("User Name"), Required(ErrorMessageResourceName:="RequiredUserName", ErrorMessageResourceType:=GetType(My.Resources.DataValidation))> _
+    <DisplayName("User Name"), Required(ErrorMessageResourceName:="RequiredUserName", ErrorMessageResourceType:=GetType(Valvivio.My.Resources.DataValidation))> _
     Public Property UserName As String
 
-    <DataType(DataType.Password), Required(ErrorMessageResourceName:="PasswordRequired", ErrorMessageResourceType:=GetType(My.Resources.DataValidation)), DisplayName("Password")> _
+    <DataType(DataType.Password), Required(ErrorMessageResourceName:="PasswordRequired", ErrorMessageResourceType:=GetType(Valvivio.My.Resources.DataValidation)), DisplayName("Password")> _
     Public Property Password As String
 
     ''' <summary>
     ''' Not Required, so an empty new password passes property validation; only length is
     ''' checked.
     ''' </summary>
-    <DataType(DataType.Password), DisplayName("New Password"), MaxLength(225, ErrorMessageResourceName:="LengthUserPassword", ErrorMessageResourceType:=GetType(My.Resources.DataValidation))> _
+    <DataType(DataType.Password), DisplayName("New Password"), MaxLength(225, ErrorMessageResourceName:="LengthUserPassword", ErrorMessageResourceType:=GetType(Valvivio.My.Resources.DataValidation))> _
     Public Property NewPassword As String
 
-    <DataType(DataType.Password), MaxLength(225, ErrorMessageResourceName:="LengthUserPassword", ErrorMessageResourceType:=GetType(My.Resources.DataValidation)), DisplayName("New Password Verification")> _
+    <DataType(DataType.Password), MaxLength(225, ErrorMessageResourceName:="LengthUserPassword", ErrorMessageResourceType:=GetType(Valvivio.My.Resources.DataValidation)), DisplayName("New Password Verification")> _
     Public Property NewPasswordVerification As String
 
     <DisplayName("Remember me?")> _
