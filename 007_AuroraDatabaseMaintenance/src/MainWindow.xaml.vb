@@ -29,7 +29,7 @@ Class MainWindow
         ButtonsGrid.IsEnabled = False
         FullSQLButton.IsEnabled = False
 
-        appTitle = FileAttributes.AssemblyTitle
+        appTitle = Valvivio.FileAttributes.AssemblyTitle
         Title = String.Format("{0} - Version {1}", appTitle,
                               System.Reflection.Assembly.GetExecutingAssembly().GetName().Version)
 
