@@ -16,7 +16,7 @@ Imports System.Collections.ObjectModel
 Imports System.Linq
 Imports Valvivio.Aurora.Model.ICAEntities
 
-Partial Public Class ACUSetup
+Partial Public Class HardwareSetup
     Inherits Page
     Implements IAuroraSetupControl
 

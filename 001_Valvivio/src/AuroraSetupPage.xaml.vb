@@ -7,45 +7,9 @@ Imports Telerik.Windows.Controls
 Imports Valvivio.DAL.DbExtensions
 Imports Valvivio.ResourceTools.LocalizationExtension
 
-Partial Public Class AuroraSetupPage
+Partial Public Class HardwareSetup
     Inherits Page
     Implements IAuroraSetupControl
-
-    Friend WithEvents WindowContent As System.Windows.Controls.Grid
-
-    Friend WithEvents AddPanel As Telerik.Windows.Controls.RadSplitButton
-
-    Friend WithEvents HardwareTypes As System.Windows.Controls.ListBox
-
-    Friend WithEvents SitesListing As System.Windows.Controls.ComboBox
-
-    Friend WithEvents PanelTabs As System.Windows.Controls.TabControl
-
-    Friend WithEvents Banks As Telerik.Windows.Controls.RadGridView
-
-    Friend WithEvents ACUsTab As System.Windows.Controls.TabItem
-
-    Friend WithEvents UnitDetailsContent As System.Windows.Controls.Grid
-
-    Friend WithEvents ACUPanelSetupTab As System.Windows.Controls.TabItem
-
-    Friend WithEvents DoorGroupTab As System.Windows.Controls.TabItem
-
-    Friend WithEvents DoorGroup_Details As System.Windows.Controls.Grid
-
-    Friend WithEvents ElevatorsTab As System.Windows.Controls.TabItem
-
-    Friend WithEvents bankSetup As ElevatorBankSetup
-
-    Friend WithEvents VideoDeviceTab As System.Windows.Controls.TabItem
-
-    Friend WithEvents VideoDeviceDetailsContent As System.Windows.Controls.Grid
-
-    Friend WithEvents IntrusionTab As System.Windows.Controls.TabItem
-
-    Friend WithEvents IntrusionSetupControl As IntrusionSetup
-
-    Private _pageManager As AuroraSetupPageManager
 
     ''' <summary>
     ''' Reloads every hardware collection of the current site. A collection that is Nothing is

@@ -159,7 +159,7 @@ Partial Public Class DeletedPeopleReportPage
          reportViewer.WindowStartupLocation = WindowStartupLocation.CenterOwner
          reportViewer.WindowState = WindowState.Maximized
          reportViewer.ShowDialog()
-      Catch ex As DAL.ValvivioDatabaseConnectionLostException
+      Catch ex As ValvivioDatabaseConnectionLostException
          MessageBox.Show(CType(LocalizationExtension.GetResource("DatabaseConnectionRunFail", Nothing), String), CType(LocalizationExtension.GetResource("DatabaseConnectionLost", Nothing), String), MessageBoxButton.OK, MessageBoxImage.Hand)
       End Try
    End Sub

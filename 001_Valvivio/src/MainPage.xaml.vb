@@ -3,6 +3,8 @@ Imports System.Windows.Controls
 Imports System.Windows.Media
 Imports System.ComponentModel
 Imports System.Drawing
+' Threading.Thread below is System.Threading's; the System.Windows import would otherwise give System.Windows.Threading.
+Imports Threading = System.Threading
 
 Public Partial Class MainPage
 

@@ -54,7 +54,7 @@ Partial Public Class MainWindow
             Catch ex As System.Data.Common.DbException
                 MessageBox.Show(Utils.GetResource("DatabaseNotFoundMessage"), FileAttributes.AssemblyTitle, MessageBoxButton.OK, MessageBoxImage.Error)
                 End
-            Catch ex As ValviVio.Engine.FailedLoginAttemptsExceededException
+            Catch ex As FailedLoginAttemptsExceededException
                 MessageBox.Show(ex.Message, FileAttributes.AssemblyTitle, MessageBoxButton.OK, MessageBoxImage.Error)
                 End
             Catch ex As ValidationException

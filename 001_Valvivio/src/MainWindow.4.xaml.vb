@@ -91,7 +91,7 @@ Partial Public Class MainWindow
                             ' DataContext.
                             personPage.SetPagingSource(Nothing)
                             personPage.DataContext = (CType(Thread.CurrentPrincipal, ValvivioPrincipal).People.Create)
-                        Catch exception As Exceptions.ValvivioDatabaseConnectionLostException
+                        Catch exception As ValvivioDatabaseConnectionLostException
                             MessageBox.Show(CStr(GetResource("DatabaseConnectionAddFail", Nothing)), CStr(GetResource("DatabaseConnectionLost", Nothing)), MessageBoxButton.OK, MessageBoxImage.Error)
                         End Try
                     Else

@@ -49,7 +49,7 @@ Partial Class MainWindow
         Dim bannerText As Text.StringBuilder = New Text.StringBuilder
         ' AndAlso short-circuits, so the DirectCasts below run only after the TypeOf check has
         ' passed.
-        If AppSettings IsNot Nothing AndAlso TypeOf Thread.CurrentPrincipal Is ValvivioPrincipal AndAlso AppSettings.CMACFeaturesEnabled AndAlso AppSettings.ForcedWorkingSites AndAlso
+        If ApplicationSettings.AppSettings IsNot Nothing AndAlso TypeOf Thread.CurrentPrincipal Is ValvivioPrincipal AndAlso ApplicationSettings.AppSettings.CMACFeaturesEnabled AndAlso ApplicationSettings.AppSettings.ForcedWorkingSites AndAlso
             DirectCast(Thread.CurrentPrincipal, ValvivioPrincipal).Sites.CanWorkWithMultipleSites AndAlso Not DirectCast(Thread.CurrentPrincipal, ValvivioPrincipal).Sites.IsWorkingWithAllSites AndAlso
             SoftwareRegistration.IsCYVORIALicense Then
             ' Each site adds "  name  |". For example, sites A and B give "  A  |  B  |".

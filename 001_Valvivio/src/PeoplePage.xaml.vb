@@ -43,7 +43,7 @@ Partial Public Class PersonPage
 #End Region
 
     'private region
-    Private _dialogStylesDictionary As ResourceDictionary
+    Private _dialogStylesDictionary As New ResourceDictionary
     ''' <summary>
     ''' The person currently displayed. Its PropertyChanged and Credentials.CollectionChanged
     ''' events are handled by this page only while it is the current person.
@@ -76,7 +76,6 @@ Partial Public Class PersonPage
     Private _selectedCredential As Credential
     Private _deletingCredential As Boolean
     Private _addingCredential As Boolean
-    Friend WithEvents PhotoSelector As ListBox
 
     'listbox filters
     Private _filterText As String
@@ -88,111 +87,9 @@ Partial Public Class PersonPage
     Private _isDragging As Boolean
 
     'Dictionary for valvivio styles
-    Private stylesDictionary As ResourceDictionary
+    Private stylesDictionary As New ResourceDictionary
 
     Private _scanTypes As ScanTypeVM
-
-    'Command Bindings
-    Friend WithEvents AddPerson As CommandBinding
-    Friend WithEvents RemovePerson As CommandBinding
-    Friend WithEvents PreviousPerson As CommandBinding
-    Friend WithEvents NextPerson As CommandBinding
-    Friend WithEvents AddCredentialFromTransaction As CommandBinding
-    Friend WithEvents PrintVisitorCard As CommandBinding
-    Friend WithEvents Scan As CommandBinding
-    Friend WithEvents OpenMobileBLECredentialsFile As CommandBinding
-    Friend WithEvents SendToPhone As CommandBinding
-
-    'Page controls
-    Friend WithEvents PersonContent As System.Windows.Controls.DockPanel
-    Friend WithEvents PersonInfoDockPanel As System.Windows.Controls.Grid
-    Friend WithEvents PersonInfo As System.Windows.Controls.Grid
-    Friend WithEvents PhotoSection As System.Windows.Controls.Grid
-    Friend WithEvents PhotoControls As System.Windows.Controls.Grid
-    Friend WithEvents AddPhoto As System.Windows.Controls.Button
-    Friend WithEvents EditPhoto As System.Windows.Controls.Button
-    Friend WithEvents DeletePhoto As System.Windows.Controls.Button
-    Friend WithEvents DisplayPhoto As System.Windows.Controls.Image
-    Friend WithEvents FullSizeImagePopup As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents FullSizeImage As System.Windows.Controls.Image
-    Friend WithEvents ScanningControls As System.Windows.Controls.StackPanel
-    Friend WithEvents ScanTypeButton As RadSplitButton
-    Friend WithEvents PersonInfoStackPanel As System.Windows.Controls.StackPanel
-    Friend WithEvents GivenName As System.Windows.Controls.TextBox
-    Friend WithEvents MiddleName As System.Windows.Controls.TextBox
-    Friend WithEvents Surname As System.Windows.Controls.TextBox
-    Friend WithEvents EmailAddress As System.Windows.Controls.TextBox
-    Friend WithEvents CustomPersonIDFields As System.Windows.Controls.StackPanel
-    Friend WithEvents CustomPersonIDLabel As System.Windows.Controls.Label
-    Friend WithEvents CustomPersonID As System.Windows.Controls.TextBox
-    Friend WithEvents [Type] As System.Windows.Controls.ComboBox
-    Friend WithEvents SecurityLevel As System.Windows.Controls.ComboBox
-    Friend WithEvents PersonActiveCheckBox As System.Windows.Controls.CheckBox
-    Friend WithEvents PersonPager As System.Windows.Controls.Grid
-    Friend WithEvents PersonTabs As System.Windows.Controls.TabControl
-    Friend WithEvents CredentialsTab As System.Windows.Controls.TabItem
-    Friend WithEvents CredentialInfoSection As System.Windows.Controls.GroupBox
-    Friend WithEvents AddCredential As RadSplitButton
-    Friend WithEvents OtherCredentialTypes As System.Windows.Controls.ListBox
-    Friend WithEvents PrintCredential As System.Windows.Controls.Button
-    Friend WithEvents DeleteCredential As System.Windows.Controls.Button
-    Friend WithEvents CredentialInfo As System.Windows.Controls.DockPanel
-    Friend WithEvents CardNumberDetails As System.Windows.Controls.Grid
-    Friend WithEvents CredentialNumberBindingGroup As System.Windows.Data.BindingGroup
-    Friend WithEvents BatchDockPanel As System.Windows.Controls.DockPanel
-    Friend WithEvents CardBatch As System.Windows.Controls.TextBox
-    Friend WithEvents CardNumberDockPanel As System.Windows.Controls.DockPanel
-    Friend WithEvents CardNumber As System.Windows.Controls.TextBox
-    Friend WithEvents MobileBLEPanel As System.Windows.Controls.DockPanel
-    Friend WithEvents OpenMobileBLEFileButton As System.Windows.Controls.Button
-    Friend WithEvents PINDockPanel As System.Windows.Controls.DockPanel
-    Friend WithEvents CardPin As System.Windows.Controls.TextBox
-    Friend WithEvents GeneratePIN As System.Windows.Controls.MenuItem
-    Friend WithEvents MaskedPINNumber As System.Windows.Controls.PasswordBox
-    Friend WithEvents CredentialNameDockPanel As System.Windows.Controls.DockPanel
-    Friend WithEvents CredentialName As System.Windows.Controls.TextBox
-    Friend WithEvents CloneCredential As RadSplitButton
-    Friend WithEvents CloneAs As System.Windows.Controls.ListBox
-    Friend WithEvents CredentialPagerStackPanel As System.Windows.Controls.DockPanel
-    Friend WithEvents PreviousCredential As System.Windows.Controls.Button
-    Friend WithEvents NextCredential As System.Windows.Controls.Button
-    Friend WithEvents CredentialPageSelector As System.Windows.Controls.ComboBox
-    Friend WithEvents ActiveCheckBox As System.Windows.Controls.CheckBox
-    Friend WithEvents CredentialAssignment As System.Windows.Controls.GroupBox
-    Friend WithEvents CredentialAssignmentContent As System.Windows.Controls.ContentControl
-    Friend WithEvents CredentialSettingsBySiteItemsControl As System.Windows.Controls.ListBox
-    Friend WithEvents OptionalFieldsTab As System.Windows.Controls.TabItem
-    Friend WithEvents CommonOptionalFieldsItemsControl As System.Windows.Controls.ItemsControl
-    Friend WithEvents OptionalFields As System.Windows.Controls.ListBox
-    Friend WithEvents GeneralInfoTab As System.Windows.Controls.TabItem
-    Friend WithEvents CommentDockPanel As System.Windows.Controls.DockPanel
-    Friend WithEvents CommentTextBox As System.Windows.Controls.TextBox
-    Friend WithEvents SiteEnrolmentTab As System.Windows.Controls.TabItem
-    Friend WithEvents SiteChangeCommandBinding As CommandBinding
-    Friend WithEvents SiteEnrolmentGridView As RadGridView
-    Friend WithEvents EnrollInAllSitesCheckBox As System.Windows.Controls.CheckBox
-    Friend WithEvents IntrusionUserComboBoxColumn As GridViewBoundColumnBase
-    Friend WithEvents TransactionsTab As System.Windows.Controls.TabItem
-    Friend WithEvents TransactionInfo As System.Windows.Controls.Grid
-    Friend WithEvents IsLiveCheckBox As System.Windows.Controls.CheckBox
-    Friend WithEvents IncludeNotFound As System.Windows.Controls.CheckBox
-    Friend WithEvents TransactionRefreshDisplay As System.Windows.Controls.TextBlock
-    Friend WithEvents TransRefresh As System.Windows.Controls.Button
-    Friend WithEvents TransactionsGrid As System.Windows.Controls.DataGrid
-    Friend WithEvents Visits As System.Windows.Controls.TabItem
-    Friend WithEvents ScheduleVisit As System.Windows.Controls.Button
-    Friend WithEvents ScheduledVisitsGridView As RadGridView
-    Friend WithEvents VisitDetailsGroupbox As System.Windows.Controls.GroupBox
-    Friend WithEvents VisitEditPanel As System.Windows.Controls.Grid
-    Friend WithEvents AttendeesGroupBox As System.Windows.Controls.GroupBox
-    Friend WithEvents ShowAddAttendeePopUp As System.Windows.Controls.Button
-    Friend WithEvents Attendees As System.Windows.Controls.ItemsControl
-    Friend WithEvents AddAttendeePopup As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents VisitorPersonNameCriteria As System.Windows.Controls.TextBox
-    Friend WithEvents VisitCommentDockPanel As System.Windows.Controls.DockPanel
-    Friend WithEvents Comment As System.Windows.Controls.TextBox
-    Friend WithEvents PreviewOptionalFieldsGroupBox As System.Windows.Controls.GroupBox
-    Friend WithEvents PreviewOptionalFieldsItemsControl As System.Windows.Controls.ItemsControl
 
     ''' <summary>
     ''' Runs once per AppDomain, the first time the type is used, so these shared collections

@@ -16,6 +16,20 @@ Partial Public Class PersonPage
 #Region " Methods "
 
   ''' <summary>
+  ''' Runs the scan chosen in the scan type drop-down.
+  ''' </summary>
+  Private Sub PerformScan()
+    Select Case ScanTypes.SelectedType
+      Case Enums.ScanType.DriversLicense
+        ScanDriversLicense()
+      Case Enums.ScanType.BusinessCard
+        ScanBusinessCard()
+      Case Enums.ScanType.ImageOnly
+        ScanImageOnly()
+    End Select
+  End Sub
+
+  ''' <summary>
   ''' Requires the card scanning licence and a loaded person. Without the licence a message is
   ''' shown; without a person it returns silently. The names are overwritten with whatever the
   ''' scanner returns.

@@ -292,7 +292,7 @@ Partial Public Class PersonPage
                     For Each errorstring In cardnumbervalidationlist
                         str.AppendLine(errorstring)
                     Next
-                    For Each err In validationerrors
+                    For Each err As ValvivioValidationError In validationerrors
                         Dim error_string As String = String.Format("{0}: {1}", DirectCast(err.Instance, Credential).DisplayName, err.ErrorMessage)
                         ' Errors already reported by the card number check are not listed twice.
                         If Not cardnumbervalidationlist.Contains(error_string) Then str.AppendLine(error_string)
@@ -314,7 +314,7 @@ Partial Public Class PersonPage
             Next
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("SelectedCredential"))
             If _deletingCredential Then
-                ValidateCardNumber() 'if a credential is deleted set the card number valid (so that add wont be disabled) 
+                ValidateCardNumber(Nothing) 'if a credential is deleted set the card number valid (so that add wont be disabled) 
             End If
         End Set
     End Property

@@ -20,6 +20,7 @@ Imports Telerik.Reporting
 Imports Telerik.Reporting.Processing
 
 Imports System.Text
+Imports System.ComponentModel
 Imports System.Runtime.CompilerServices
 
 Imports Valvivio.DAL

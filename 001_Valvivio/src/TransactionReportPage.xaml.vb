@@ -502,9 +502,9 @@ Partial Public Class TransactionReportPage
         Dim tr As TransactionReport = TryCast(e.Item, TransactionReport)
 
         ' If there are no transaction filters, then all transaction devices are allowed automatically.  If the user does not have any devices assigned to them, there is no sense in hiding them in this dialog.
-        If tr.SiteFilters IsNot Nothing And CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites IsNot Nothing Then
+        If tr.SiteFilters IsNot Nothing And CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites IsNot Nothing Then
             For Each filter In tr.SiteFilters
-                If CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites.FirstOrDefault(Function(i) i.ID = filter.Filter_ID) Is Nothing Then
+                If CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites.FirstOrDefault(Function(i) i.ID = filter.Filter_ID) Is Nothing Then
                     e.Accepted = False
                     Exit Sub
                 End If

@@ -6,7 +6,7 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports Valvivio.ResourceTools
 
-Partial Public Class q
+Partial Public Class HardwareSetup
     Inherits Page
     Implements IAuroraSetupControl
 

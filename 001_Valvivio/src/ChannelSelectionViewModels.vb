@@ -1,0 +1,61 @@
+''' <summary>
+''' The channel (camera number) chosen in the dialog that MainWindow shows before opening an
+''' Avigilon, ONSSI, Salient or Hikvision recorder. The dialog sets ChannelNumber and clears
+''' WasCancelled when the choice is confirmed; closed any other way, the choice counts as
+''' cancelled and no video opens.
+''' </summary>
+Public MustInherit Class ChannelSelectionViewModel
+
+    ''' <summary>
+    ''' Starts at the first camera.
+    ''' </summary>
+    Public Property ChannelNumber As Integer = 1
+
+    Public Property WasCancelled As Boolean = True
+
+    ''' <summary>
+    ''' The recorder whose channel is chosen; Nothing for Avigilon, whose dialog opens without it.
+    ''' </summary>
+    Public ReadOnly Property Device As VideoDevice
+
+    Protected Sub New(ByVal device As VideoDevice)
+        Me.Device = device
+    End Sub
+
+End Class
+
+Public Class AvigilonChannelSelectionViewModel
+    Inherits ChannelSelectionViewModel
+
+    Public Sub New()
+        MyBase.New(Nothing)
+    End Sub
+
+End Class
+
+Public Class ONSSIChannelSelectionViewModel
+    Inherits ChannelSelectionViewModel
+
+    Public Sub New(ByVal device As VideoDevice)
+        MyBase.New(device)
+    End Sub
+
+End Class
+
+Public Class SalientChannelSelectionViewModel
+    Inherits ChannelSelectionViewModel
+
+    Public Sub New(ByVal device As VideoDevice)
+        MyBase.New(device)
+    End Sub
+
+End Class
+
+Public Class HikvisionChannelSelectionViewModel
+    Inherits ChannelSelectionViewModel
+
+    Public Sub New(ByVal device As VideoDevice)
+        MyBase.New(device)
+    End Sub
+
+End Class
