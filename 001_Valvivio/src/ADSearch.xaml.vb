@@ -6,6 +6,7 @@ Imports System.Windows
 Imports System.Windows.Input
 Imports Valvivio.Enums
 Imports Valvivio.ResourceTools
+Imports IdentityType = Valvivio.Enums.IdentityType
 
 Partial Public Class ADSearch
     ''' <summary>

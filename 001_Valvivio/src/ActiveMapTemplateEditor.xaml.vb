@@ -167,7 +167,7 @@ Partial Public Class ActiveMapTemplateEditor
 
     Private Sub NewMap_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         ' The role is checked at click time, independent of the button's visibility binding.
-        If (TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Add-Maps")) Then
+        If (TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Add-Maps")) Then
             ' The site is set before AddNewMap so the new map belongs to the currently selected
             ' site.
             theMap.Site = CType(Me.DataContext, SiteViewModel).Site

@@ -709,7 +709,7 @@ Public MustInherit Class AuroraTemplate
                     ' The fill brush replaces the image, and both changes form one undo step.
                     au._background = Nothing
                     au.BackgroundBrush = newBrush
-                    au.stateWatcher.Add(bgState, bgBrush)
+                    au.stateWatcher.Add({bgState, bgBrush})
                 Case EditorMode.PhotoPlacement
 
                     ' Setting Mode re-enters this handler, which moves to the background layer in
@@ -1321,7 +1321,7 @@ Public MustInherit Class AuroraTemplate
         CurrentInkCanvas.Select(New List(Of UIElement))
         'deselect the ink canvas
         CurrentInkCanvas.IsHitTestVisible = False
-        _mainpulatorsContainer.SetValue(Panel.ZIndexProperty, If(_mainpulatorsContainer.Children.Count > 0, CurrentInkCanvas.GetValue(Panel.ZIndexProperty), 0))
+        _mainpulatorsContainer.SetValue(Canvas.ZIndexProperty, If(_mainpulatorsContainer.Children.Count > 0, CurrentInkCanvas.GetValue(Canvas.ZIndexProperty), 0))
     End Sub
 
     Private Function CreatePlaceableMapItem(element As FrameworkElement) As PlaceableMapItem
@@ -1513,7 +1513,7 @@ Public MustInherit Class AuroraTemplate
         If _selectedItemPrestates IsNot Nothing Then _selectedItemPrestates.Clear()
 
         _mainpulatorsContainer.Children.Clear()
-        _mainpulatorsContainer.SetValue(Panel.ZIndexProperty, 0)
+        _mainpulatorsContainer.SetValue(Canvas.ZIndexProperty, 0)
     End Sub
 
     Private Sub Undoer(e As StateMomentoEventArgs)

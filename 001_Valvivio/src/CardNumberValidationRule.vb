@@ -1,3 +1,4 @@
+Imports System.ComponentModel.DataAnnotations
 Imports System.Globalization
 
 ''' <summary>

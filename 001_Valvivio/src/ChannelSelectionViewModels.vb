@@ -1,17 +1,16 @@
 ''' <summary>
 ''' The channel (camera number) chosen in the dialog that MainWindow shows before opening an
-''' Avigilon, ONSSI, Salient or Hikvision recorder. The dialog sets ChannelNumber and clears
-''' WasCancelled when the choice is confirmed; closed any other way, the choice counts as
+''' Avigilon, ONSSI, Salient or Hikvision recorder (style AvigilonChannelSelectionStyle). Its Close
+''' command clears WasCancelled and closes the window; closed any other way, the choice counts as
 ''' cancelled and no video opens.
 ''' </summary>
-Public MustInherit Class ChannelSelectionViewModel
+Friend MustInherit Class ChannelSelectionViewModel
+    Inherits DialogViewModel
 
     ''' <summary>
     ''' Starts at the first camera.
     ''' </summary>
     Public Property ChannelNumber As Integer = 1
-
-    Public Property WasCancelled As Boolean = True
 
     ''' <summary>
     ''' The recorder whose channel is chosen; Nothing for Avigilon, whose dialog opens without it.
@@ -24,7 +23,7 @@ Public MustInherit Class ChannelSelectionViewModel
 
 End Class
 
-Public Class AvigilonChannelSelectionViewModel
+Friend Class AvigilonChannelSelectionViewModel
     Inherits ChannelSelectionViewModel
 
     Public Sub New()
@@ -33,7 +32,7 @@ Public Class AvigilonChannelSelectionViewModel
 
 End Class
 
-Public Class ONSSIChannelSelectionViewModel
+Friend Class ONSSIChannelSelectionViewModel
     Inherits ChannelSelectionViewModel
 
     Public Sub New(ByVal device As VideoDevice)
@@ -42,7 +41,7 @@ Public Class ONSSIChannelSelectionViewModel
 
 End Class
 
-Public Class SalientChannelSelectionViewModel
+Friend Class SalientChannelSelectionViewModel
     Inherits ChannelSelectionViewModel
 
     Public Sub New(ByVal device As VideoDevice)
@@ -51,7 +50,7 @@ Public Class SalientChannelSelectionViewModel
 
 End Class
 
-Public Class HikvisionChannelSelectionViewModel
+Friend Class HikvisionChannelSelectionViewModel
     Inherits ChannelSelectionViewModel
 
     Public Sub New(ByVal device As VideoDevice)

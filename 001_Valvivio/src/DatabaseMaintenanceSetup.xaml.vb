@@ -659,7 +659,7 @@ Public Class DatabaseMaintenanceSetup
                     MessageBox.Show(msg, LocalizationExtension.GetResource("ScheduledTask"), MessageBoxButton.OK, MessageBoxImage.Error)
                 End Try
             Else
-                For Each err In validationErrorList
+                For Each err As ValvivioValidationError In validationErrorList
                     Dim errMsg As String
 
                     ' determine error message
@@ -677,7 +677,7 @@ Public Class DatabaseMaintenanceSetup
 
                 'show errors from UI and domain layer.
                 Dim sb As New StringBuilder
-                For Each err In ErrorList
+                For Each err As String In ErrorList
                     sb.AppendLine(err)
                 Next
                 MessageBox.Show(sb.ToString, LocalizationExtension.GetResource("ScheduledTask"), MessageBoxButton.OK, MessageBoxImage.Error)

@@ -165,7 +165,7 @@ Public Class DeviceImageBitmapConverter
                 Else
                     ' The built-in pictures come as System.Drawing bitmaps, so they go through an
                     ' HBITMAP to become a WPF source.
-                    Dim bitmap As System.Drawing.Bitmap = TryCast(val, Drawing.Bitmap)
+                    Dim bitmap As System.Drawing.Bitmap = TryCast(val, System.Drawing.Bitmap)
                     Dim hbitmap As IntPtr = bitmap.GetHbitmap()
                     Dim source As BitmapSource = Imaging.CreateBitmapSourceFromHBitmap(hbitmap, IntPtr.Zero, Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions())
                     ' Freezing makes the source read-only so it can be shared across threads.

@@ -2,6 +2,7 @@ Imports System.ComponentModel
 Imports System.Drawing
 Imports System.IO
 Imports Valvivio.ResourceTools
+Imports Valvivio.DAL.DbExtensions
 
 
 Public Partial Class DeviceStatusImagesSetup

@@ -2,6 +2,8 @@ Imports System.ComponentModel
 Imports System.Windows
 Imports System.Windows.Input
 Imports Valvivio.Enums
+' Threading.Thread below is System.Threading's; the System.Windows import would otherwise give System.Windows.Threading.
+Imports Threading = System.Threading
 
 ''' <summary>
 ''' Status tile for an EPlexDoor. Its commands are wired through the CommandBindings in the XAML.

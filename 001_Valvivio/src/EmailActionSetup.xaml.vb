@@ -1,6 +1,8 @@
 Imports System.Windows
 Imports System.Windows.Controls
 Imports Telerik.Windows.Data
+' Threading.Thread below is System.Threading's; the System.Windows import would otherwise give System.Windows.Threading.
+Imports Threading = System.Threading
 
 ''' <summary>
 ''' Code-behind for the e-mail alert setup; DataContext must be an EmailAction, or the casts below

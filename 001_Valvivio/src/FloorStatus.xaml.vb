@@ -11,7 +11,7 @@ Imports System.Windows.Controls
 Imports System.Windows
 
 Public Class FloorStatus
-    Inherits Controls.AuroraTogglableDeviceStatus
+    Inherits AuroraTogglableDeviceStatus
 
     Public Shared TimedUnlockCommand As New RoutedCommand
 

@@ -2,6 +2,8 @@ Imports System.ComponentModel.DataAnnotations
 Imports System.Windows
 Imports System.Windows.Input
 Imports Aurora.Common.Behaviours
+' Threading.Thread below is System.Threading's; the System.Windows import would otherwise give System.Windows.Threading.
+Imports Threading = System.Threading
 
 Partial Public Class GatewayStatus
     Inherits AuroraTogglableDeviceStatus

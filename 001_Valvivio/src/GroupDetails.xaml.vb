@@ -33,9 +33,9 @@ Partial Public Class GroupDetails
             Exit Sub
         End If
 
-        ' Assumes the parent is a FrameworkElement whose DataContext is a GroupSiteViewModel.
+        ' Assumes the parent is a FrameworkElement whose DataContext is a GroupViewModel.
         ' Otherwise the casts throw.
-        Dim g As Group = CType(CType(gd.Parent, FrameworkElement).DataContext, GroupSiteViewModel).Group
+        Dim g As Group = CType(CType(gd.Parent, FrameworkElement).DataContext, GroupViewModel).Group
         If g Is Nothing Then
             Exit Sub
         End If

@@ -177,8 +177,8 @@ Public Class HolidayReports
       Dim messageBoxTitle As String = ResourceTools.LocalizationExtension.GetResource("HolidayReports", Nothing)
 
       ' To run any of these, the user must be allowed to run reports or to view holidays
-      If Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("CanRunReports") _
-      AndAlso Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-Holidays") Then
+      If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("CanRunReports") _
+      AndAlso Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-Holidays") Then
 
         ' Let the user know why they can't run the report
         Dim errorMessage As String = String.Format(ResourceTools.LocalizationExtension.GetResource("NoPermissionToRunReport", Nothing), messageBoxTitle)

@@ -76,7 +76,7 @@ Partial Public Class MainWindow
     Private WithEvents _timeZoneAssignmentReport As TimeZoneAssignmentReport
     Private WithEvents _transactionReportPage As TransactionReportPage
     Private WithEvents _readerAccessReport As ReaderAccessReport
-    Private WithEvents _present3Setup As PresentReader
+    Private WithEvents _present3Setup As Present3Setup
     Private WithEvents _applicationUtilities As ApplicationUtilities
     Private WithEvents _importPeopleSetup As ImportPeopleSetup
     Private WithEvents _exportPeopleSetup As ExportPeopleSetup

@@ -33,15 +33,15 @@ Partial Public Class ManageCurrentWorkingSites
     ReadOnly Property WorkingWithAllSitesMenuImageSource() As System.Windows.Media.Imaging.BitmapImage
         Get
 
-            Dim menuImage As Drawing.Bitmap = Nothing
+            Dim menuImage As System.Drawing.Bitmap = Nothing
             ' AndAlso short-circuits, so the DirectCast only runs after the TypeOf check passes.
             If TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal AndAlso System.Threading.Thread.CurrentPrincipal.Identity.IsAuthenticated AndAlso Not DirectCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites.IsWorkingWithAllSites Then
-                menuImage = DirectCast(ResourceTools.LocalizationExtension.GetResource("OrangeMenuImage", Nothing), Drawing.Bitmap)
+                menuImage = DirectCast(ResourceTools.LocalizationExtension.GetResource("OrangeMenuImage", Nothing), System.Drawing.Bitmap)
             End If
 
             'Use the default menu image if we didn't already set it based off if we're working with all sites or not
             If menuImage Is Nothing Then
-                menuImage = DirectCast(ResourceTools.LocalizationExtension.GetResource("MenuImage", Nothing), Drawing.Bitmap)
+                menuImage = DirectCast(ResourceTools.LocalizationExtension.GetResource("MenuImage", Nothing), System.Drawing.Bitmap)
             End If
 
             Dim bmp As New BitmapImage

@@ -311,8 +311,8 @@ Partial Public Class PanelStatusContent
         End If
 
         Dim tt As String = ""
-        Dim msg As String = GetEnumResource(Enums.UploadType.OnlyCredentials)
-        If MessageBox.Show(String.Format(GetResource("UploadMsg"), GetEnumResource(Enums.UploadType.OnlyCredentials)), msg,
+        Dim msg As String = Utils.GetEnumResource(Enums.UploadType.OnlyCredentials)
+        If MessageBox.Show(String.Format(GetResource("UploadMsg"), Utils.GetEnumResource(Enums.UploadType.OnlyCredentials)), msg,
                            MessageBoxButton.YesNoCancel, MessageBoxImage.Exclamation) = MessageBoxResult.Yes Then
 
             Try
@@ -329,7 +329,7 @@ Partial Public Class PanelStatusContent
                 MessageBox.Show(ex.Message, "Upload Error", MessageBoxButton.OK, MessageBoxImage.Error)
                 Exit Sub
             Catch ex As Exception
-                tt = String.Format(GetResource("UploadFailed"), GetEnumResource(Enums.UploadType.OnlyCredentials))
+                tt = String.Format(GetResource("UploadFailed"), Utils.GetEnumResource(Enums.UploadType.OnlyCredentials))
                 ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Upload Error", Environment.NewLine, ex.ToString, ex.StackTrace))
                 MessageBox.Show(tt, msg, MessageBoxButton.OK, MessageBoxImage.Error)
                 Exit Sub
@@ -506,8 +506,8 @@ Partial Public Class PanelStatusContent
 #Region "Panel Upload"
     Private Sub PanelUpload(P As Panel, UploadType As Enums.UploadType)
 
-        Dim opTitle As String = GetEnumResource(UploadType)
-        Dim msg As String = String.Format(GetResource("UploadMsg"), GetEnumResource(UploadType))
+        Dim opTitle As String = Utils.GetEnumResource(UploadType)
+        Dim msg As String = String.Format(GetResource("UploadMsg"), Utils.GetEnumResource(UploadType))
         ' Only Yes uploads. No and Cancel both leave the panel untouched.
         If MessageBox.Show(msg, opTitle, MessageBoxButton.YesNoCancel, MessageBoxImage.Exclamation) = MessageBoxResult.Yes Then
             Try
@@ -520,7 +520,7 @@ Partial Public Class PanelStatusContent
                 MessageBox.Show(ex.Message, "Upload Error", MessageBoxButton.OK, MessageBoxImage.Error)
                 Exit Sub
             Catch ex As Exception
-                msg = String.Format(GetResource("UploadFailed"), GetEnumResource(UploadType), P.Name)
+                msg = String.Format(GetResource("UploadFailed"), Utils.GetEnumResource(UploadType), P.Name)
                 ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Upload Error", Environment.NewLine, ex.ToString, ex.StackTrace))
                 MessageBox.Show(msg, opTitle, MessageBoxButton.OK, MessageBoxImage.Error)
                 Exit Sub

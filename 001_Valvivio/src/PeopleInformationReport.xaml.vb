@@ -129,7 +129,7 @@ Public Class PeopleInformationReport
 
 #Region "Methods"
     Private Sub PersonType_Filter(sender As Object, e As FilterEventArgs)
-        Dim principal As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
+        Dim principal As ValvivioPrincipal = TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
         ' Users in the ViewVisitorsOnly role see only visitor person types. With no
         ' ValvivioPrincipal, every type is shown.
         If principal IsNot Nothing AndAlso principal.IsInRole("ViewVisitorsOnly") AndAlso Not CType(e.Item, PersonType).IsVisitor Then
@@ -145,7 +145,7 @@ Public Class PeopleInformationReport
             Return False
         End If
         ' Either role is enough to run the report.
-        If Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("CanRunReports") AndAlso Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-People") Then
+        If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("CanRunReports") AndAlso Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-People") Then
             MessageBox.Show(String.Format(ResourceTools.LocalizationExtension.GetResource("NoPermissionToRunReport", Nothing), Me.Title), Title, MessageBoxButton.OK, MessageBoxImage.Error)
             Return False
         End If

@@ -37,7 +37,7 @@ Partial Public Class PersonPage
 #Region "Drag Drop"
 
     Private Sub DockPanel_PreviewMouseMove(ByVal sender As Object, ByVal e As System.Windows.Input.MouseEventArgs)
-        If e.LeftButton = Input.MouseButtonState.Pressed And Not _isDragging Then
+        If e.LeftButton = MouseButtonState.Pressed And Not _isDragging Then
             Dim position As Point = e.GetPosition(Nothing)
 
             If Math.Abs(position.X - _startPosition.X) > SystemParameters.MinimumHorizontalDragDistance OrElse Math.Abs(position.Y - _startPosition.Y) > SystemParameters.MinimumVerticalDragDistance Then

@@ -379,7 +379,7 @@ Partial Public Class PersonPage
                 For Each errorstring In cardnumbervalidationlist
                     str.AppendLine(errorstring)
                 Next
-                For Each err In validationerrors
+                For Each err As ValvivioValidationError In validationerrors
                     Dim error_string As String = String.Format("{0}: {1}", err.Instance, err.ErrorMessage)
                     If Not cardnumbervalidationlist.Contains(error_string) Then str.AppendLine(error_string)
                 Next

@@ -49,16 +49,20 @@ Public Class MobileBLEPendingToVisibilityConverter
 End Class
 
 ''' <summary>
-''' True when the person is enrolled in every site the current user works with.
+''' True when a person is enrolled in every site the current user works with, or a user account is
+''' assigned to every site the current user is enrolled in.
 ''' </summary>
 Public Class EnrolledInAllSitesConverter
     Implements IValueConverter
 
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
-        Dim person As Person = TryCast(value, Person)
         Dim principal As ValvivioPrincipal = TryCast(Thread.CurrentPrincipal, ValvivioPrincipal)
-        If person Is Nothing OrElse principal Is Nothing Then Return False
-        Return principal.Sites.All(Function(site) person.HasSettingsForSite(site))
+        If principal Is Nothing Then Return False
+        Dim person As Person = TryCast(value, Person)
+        If person IsNot Nothing Then Return principal.Sites.All(Function(site) person.HasSettingsForSite(site))
+        Dim account As ValvivioPrincipal = TryCast(value, ValvivioPrincipal)
+        If account IsNot Nothing Then Return principal.EnrolledSites.All(Function(site) account.EnrolledSites.Contains(site))
+        Return False
     End Function
 
     Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack

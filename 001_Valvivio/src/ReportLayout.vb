@@ -4,7 +4,8 @@ Imports Telerik.Reporting.Drawing
 ''' <summary>
 ''' Builds the items of the plain report layouts (DeletedPeople, PeopleList, GroupAccess,
 ''' GroupAccessReaders, GatewayInformation, MemoryViewReport, HolidaySummarySchedules,
-''' SiteDoorSchedules, SiteEPlexDoorSchedules): text boxes in the "Caption" and "Data" styles of
+''' SiteDoorSchedules, SiteEPlexDoorSchedules, ResponseContacts, ContactOptionalFields,
+''' EmergencyContacts): text boxes in the "Caption" and "Data" styles of
 ''' the designer-made layouts, list tables, and the page footer they all share.
 ''' </summary>
 Friend Module ReportLayout

@@ -20,3 +20,30 @@ Public Class RoleConverter
     End Function
 
 End Class
+
+''' <summary>
+''' Checks the user page's permission boxes: the bindings are the account shown and the tree's
+''' Permission or Group element. A Permission is checked when the account holds its role; a Group
+''' when it holds all roles under it, unchecked when none, and undetermined (Nothing) otherwise.
+''' </summary>
+Public Class PermissionCheckedConverter
+    Implements IMultiValueConverter
+
+    Public Function Convert(values() As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IMultiValueConverter.Convert
+        Dim principal As ValvivioPrincipal = TryCast(values(0), ValvivioPrincipal)
+        Dim element As Xml.XmlElement = TryCast(values(1), Xml.XmlElement)
+        If principal Is Nothing OrElse element Is Nothing Then Return False
+        If element.Name = "Permission" Then Return principal.IsInRole(element.InnerText)
+
+        Dim roles As List(Of String) = (From permission As Xml.XmlElement In element.SelectNodes(".//Permission") Select permission.InnerText).ToList
+        Dim held As Integer = roles.Where(Function(role) principal.IsInRole(role)).Count
+        If held = 0 Then Return False
+        If held = roles.Count Then Return True
+        Return Nothing
+    End Function
+
+    Public Function ConvertBack(value As Object, targetTypes() As Type, parameter As Object, culture As CultureInfo) As Object() Implements IMultiValueConverter.ConvertBack
+        Return Nothing
+    End Function
+
+End Class

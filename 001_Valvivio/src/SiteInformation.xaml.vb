@@ -250,7 +250,7 @@ Public Class SiteInformation : Inherits Page : Implements IAuroraSetupControl
         ' the bindings already failed.
         If Not ValidationHelper.IsValid(Me, dbErrors) Or Not SiteInfo.Validate(validationErrors) Then
             ValidationHelper.RevalidateBindings(Me, validationErrors)
-            For Each err In validationErrors
+            For Each err As ValvivioValidationError In validationErrors
                 Dim errorValue As String
 
                 ' Name is read late-bound, so the reflection check keeps instances without a
@@ -276,7 +276,7 @@ Public Class SiteInformation : Inherits Page : Implements IAuroraSetupControl
             Next
 
             Dim fullMessage As New StringBuilder
-            For Each err In dbErrors
+            For Each err As String In dbErrors
                 fullMessage.AppendLine(err)
             Next
 

@@ -14,6 +14,8 @@ Imports Valvivio.ResourceTools
 Imports Telerik.Windows.Controls
 Imports Valvivio.LayoutSerializer
 Imports Telerik.Windows.Controls.Docking
+' Threading.Thread below is System.Threading's; the System.Windows import would otherwise give System.Windows.Threading.
+Imports Threading = System.Threading
 
 Public Class StatusDock
     Implements IDisposable
@@ -41,7 +43,7 @@ Public Class StatusDock
                     status = TryCast(x.Deserialize(temp_ms), LayoutSerializer.StatusWindow)
                 End Using
 
-                Dim dimensions As Rect = Rect.Parse(status.RestoreBounds)
+                Dim dimensions As Windows.Rect = Windows.Rect.Parse(status.RestoreBounds)
                 Me.ParentWindow.Left = dimensions.Left
                 Me.ParentWindow.Top = dimensions.Top
                 Me.ParentWindow.Width = dimensions.Width
@@ -191,7 +193,7 @@ Public Class StatusDock
             Dim windowHandle = interopHelper.Handle
             Dim monitor = IntPtr.Zero
 
-            If Win32.GetSystemMetrics(Interop.SystemMetric.SM_CMONITORS) = 0 Then
+            If Win32.GetSystemMetrics(Interop.SM_CMONITORS) = 0 Then
                 monitor = New IntPtr(-1163005939)
             Else
                 ' Nearest means a monitor is returned even when the window lies off every screen.

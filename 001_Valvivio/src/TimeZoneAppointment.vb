@@ -148,7 +148,7 @@ Partial Class TimeZoneAppointment
             ' Returns seven values at Start's time of day, Sunday through Saturday of Start's
             ' week, sorted.
             Dim [set] As New SortedSet(Of DateTime)
-            For Each day In System.Enum.GetValues(GetType(DayOfWeek))
+            For Each day As DayOfWeek In System.Enum.GetValues(GetType(DayOfWeek))
                 Dim d As New DateTime(Start.Year, Start.Month, Start.Day, Start.Hour, Start.Minute, Start.Second)
                 d = d.AddDays((CInt(day) - CInt(Start.DayOfWeek)))
                 [set].Add(d)
@@ -167,7 +167,7 @@ Partial Class TimeZoneAppointment
             End If
 
             Dim [set] As New SortedSet(Of DateTime)
-            For Each day In System.Enum.GetValues(GetType(DayOfWeek))
+            For Each day As DayOfWeek In System.Enum.GetValues(GetType(DayOfWeek))
                 Dim d As New DateTime([End].Year, [End].Month, [End].Day, [End].Hour, [End].Minute, [End].Second)
                 d = d.AddDays((CInt(day) - CInt([End].DayOfWeek)))
                 [set].Add(d)
@@ -301,6 +301,10 @@ Partial Class TimeZoneAppointment
             Return hasStartPoint
         End Get
     End Property
+
+    Public Sub New()
+        MyBase.New()
+    End Sub
 
     Public Sub New(ByVal tp As TimePeriod, Optional ByVal isHolidayTP As Boolean = False)
         Me.New()

@@ -908,12 +908,12 @@ Partial Public Class TimeZoneCalendar
         ' above.
         If addingTimePeriod AndAlso tz.Type = Enums.ScheduleTypes.eTimezone Then
             If tz.TimeZoneTimePeriods.Any(Function(x) x.Day = proposedTimePeriod.Day) Then
-                MessageBox.Show(GetDataValidationResource("EPlexSchedules1TPperday"), ResourceTools.GetResource("TimeZone"), MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(Utils.GetDataValidationResource("EPlexSchedules1TPperday"), ResourceTools.GetResource("TimeZone"), MessageBoxButton.OK, MessageBoxImage.Error)
                 Return True
             End If
             If proposedTimePeriod.Day = proposedTimePeriod.EndDay AndAlso proposedTimePeriod.StartTime >= proposedTimePeriod.EndTime Then
                 'if Day = EndDay and StartTime >= EndTime then display error message
-                MessageBox.Show(GetDataValidationResource("EPlexScheduleTPCannotCross"), ResourceTools.GetResource("TimeZone"), MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(Utils.GetDataValidationResource("EPlexScheduleTPCannotCross"), ResourceTools.GetResource("TimeZone"), MessageBoxButton.OK, MessageBoxImage.Error)
                 Return True
             End If
         End If

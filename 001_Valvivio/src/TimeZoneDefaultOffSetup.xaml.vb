@@ -268,7 +268,7 @@ Public Class TimeZoneDefaultOffSetup
                 ' Each Add changes DefaultOffTimes, so each one triggers a refresh of all seven
                 ' weekday lists.
                 Dim weekEnds = New List(Of DayOfWeek) From {DayOfWeek.Monday, DayOfWeek.Tuesday, DayOfWeek.Wednesday, DayOfWeek.Thursday, DayOfWeek.Friday}
-                For Each Day In weekEnds
+                For Each Day As DayOfWeek In weekEnds
                     tz.AddDefaultOffTime(Day, New TimeSpan(Day, endTimeSelector.Value.Value.Hour, endTimeSelector.Value.Value.Minute, 0))
                 Next
 
@@ -282,7 +282,7 @@ Public Class TimeZoneDefaultOffSetup
             Dim tz As TimeZone = CType(DataContext, TimeZone)
             If tz IsNot Nothing Then
                 Dim weekEnds = New List(Of DayOfWeek) From {DayOfWeek.Monday, DayOfWeek.Tuesday, DayOfWeek.Wednesday, DayOfWeek.Thursday, DayOfWeek.Friday, DayOfWeek.Saturday, DayOfWeek.Sunday}
-                For Each Day In weekEnds
+                For Each Day As DayOfWeek In weekEnds
                     tz.AddDefaultOffTime(Day, New TimeSpan(Day, endTimeSelector.Value.Value.Hour, endTimeSelector.Value.Value.Minute, 0))
                 Next
 
@@ -298,7 +298,7 @@ Public Class TimeZoneDefaultOffSetup
                 ' This covers the same seven days as AddDefaultOffTimeMondayToSunday, then adds
                 ' all three holiday types with days parts 0, 1 and 2.
                 Dim weekEnds = New List(Of DayOfWeek) From {DayOfWeek.Monday, DayOfWeek.Tuesday, DayOfWeek.Wednesday, DayOfWeek.Thursday, DayOfWeek.Friday, DayOfWeek.Saturday, DayOfWeek.Sunday}
-                For Each Day In weekEnds
+                For Each Day As DayOfWeek In weekEnds
                     tz.AddDefaultOffTime(Day, New TimeSpan(Day, endTimeSelector.Value.Value.Hour, endTimeSelector.Value.Value.Minute, 0))
                 Next
                 tz.AddDefaultHolidayOffTime(1, New TimeSpan(0, endTimeSelector.Value.Value.Hour, endTimeSelector.Value.Value.Minute, 0))

@@ -183,7 +183,7 @@ Partial Public Class TotalPeopleByHourReportPage
         If ValidationHelper.IsValid(Me, ErrorMessages) = False Or CurrentReport.Validate(ValidationErrors) = False Then
 
             ' Fix the property names in the validation errors
-            For Each Err In ValidationErrors
+            For Each Err As ValvivioValidationError In ValidationErrors
 
                 ' Turn error messages into text
                 Dim Message As String
@@ -209,7 +209,7 @@ Partial Public Class TotalPeopleByHourReportPage
                 ' find the bound control for it.
                 Dim newpropertynames As New ObservableCollection(Of String)
 
-                For Each name In Err.PropertyNames
+                For Each name As String In Err.PropertyNames
                     newpropertynames.Add(String.Format("{0}.{1}", Err.Instance.GetType.Name, name))
                 Next
                 Err.PropertyNames = newpropertynames

@@ -1,6 +1,5 @@
 Imports System.Windows.Controls.Primitives
 Imports Telerik.Windows.Controls
-Imports Valvivio.DAL
 Imports Valvivio.Enums
 Imports Valvivio.ResourceTools
 

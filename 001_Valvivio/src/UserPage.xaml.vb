@@ -327,7 +327,7 @@ Public Class UserPage
                         pwLayer = Nothing
                         If errMsgs.Count > 0 Then
                             Dim errMsg As String = String.Format("{0}: {1}", ResourceTools.LocalizationExtension.GetResource("Password", Nothing), ResourceTools.LocalizationExtension.GetResource("PasswordRequired", Nothing))
-                            For Each err In errMsgs
+                            For Each err As String In errMsgs
                                 If err.ToString = errMsg Then
                                     errMsgs.Remove(err)
                                 End If
@@ -341,7 +341,7 @@ Public Class UserPage
                         rePWLayer = Nothing
                         If errMsgs.Count > 0 Then
                             Dim errMsg As String = String.Format("{0}: {1}", ResourceTools.LocalizationExtension.GetResource("Password", Nothing), ResourceTools.LocalizationExtension.GetResource("ReenterPasswordRequired", Nothing))
-                            For Each err In errMsgs
+                            For Each err As String In errMsgs
                                 If err.ToString = errMsg Then
                                     errMsgs.Remove(err)
                                 End If
@@ -488,11 +488,11 @@ Public Class UserPage
             'create error string to register to user
             Dim builder As New System.Text.StringBuilder
 
-            For Each err In errMsgs
+            For Each err As String In errMsgs
                 builder.AppendLine(err)
             Next
 
-            For Each err In validationErrors
+            For Each err As ValvivioValidationError In validationErrors
                 ' Each error is labelled with the localized text for its first property name, for
                 ' example "Password: message". Lines already present in errMsgs are skipped.
                 Dim errMsg As String = String.Format("{0}: {1}", ResourceTools.LocalizationExtension.GetResource(err.PropertyNames(0), Nothing), err.ErrorMessage)
@@ -845,7 +845,7 @@ Public Class UserPage
 
                 ' The presenter's first visual child is taken to be the items panel. Containers
                 ' can only be asked for once that panel exists.
-                Dim panel As Panel = CType(VisualTreeHelper.GetChild(itemsPresenter, 0), Panel)
+                Dim panel As System.Windows.Controls.Panel = CType(VisualTreeHelper.GetChild(itemsPresenter, 0), System.Windows.Controls.Panel)
                 Dim children As UIElementCollection = panel.Children
                 Dim os As MyVirtualizingStackPanel = TryCast(panel, MyVirtualizingStackPanel)
                 For I As Integer = 0 To container.Items.Count - 1

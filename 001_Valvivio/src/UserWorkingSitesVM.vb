@@ -324,7 +324,7 @@ Friend Class UserWorkingSitesVM
 
         ' GetDefaultView returns the same view as _view, so only options that pass the current
         ' filter are picked.
-        For Each item In CollectionViewSource.GetDefaultView(WorkingSiteOptions)
+        For Each item As Site In CollectionViewSource.GetDefaultView(WorkingSiteOptions)
             If Not TempWorkingSitesSelected.Contains(item) Then
                 TempWorkingSitesSelected.Add(item)
             End If
@@ -332,7 +332,7 @@ Friend Class UserWorkingSitesVM
 
         ' This is _viewSelected, which also carries the filter while the options list is
         ' empty.
-        For Each item In CollectionViewSource.GetDefaultView(WorkingSitesSelected)
+        For Each item As Site In CollectionViewSource.GetDefaultView(WorkingSitesSelected)
             If Not TempWorkingSitesSelected.Contains(item) Then
                 TempWorkingSitesSelected.Add(item)
             End If
@@ -349,7 +349,7 @@ Friend Class UserWorkingSitesVM
     Public Sub UnselectAll()
 
         ' Only options that pass the current filter are unpicked.
-        For Each item In CollectionViewSource.GetDefaultView(WorkingSiteOptions)
+        For Each item As Site In CollectionViewSource.GetDefaultView(WorkingSiteOptions)
             If TempWorkingSitesSelected.Contains(item) Then
                 TempWorkingSitesSelected.Remove(item)
             End If
@@ -358,10 +358,10 @@ Friend Class UserWorkingSitesVM
         ' Copied to a list first, because removing items from the collection while enumerating
         ' its view would break the enumeration.
         Dim tempCollection As New List(Of Site)
-        For Each item In CollectionViewSource.GetDefaultView(TempWorkingSitesSelected)
+        For Each item As Site In CollectionViewSource.GetDefaultView(TempWorkingSitesSelected)
             tempCollection.Add(item)
         Next
-        For Each item In tempCollection
+        For Each item As Site In tempCollection
             TempWorkingSitesSelected.Remove(item)
         Next
 
@@ -382,14 +382,14 @@ Friend Class UserWorkingSitesVM
 
             ' This is the same reconciliation as in SiteFilterText, so the re-sorted lists
             ' reflect the current picks.
-            For Each item In WorkingSitesSelected.ToList
+            For Each item As Site In WorkingSitesSelected.ToList
                 If Not TempWorkingSitesSelected.Contains(item) Then
                     WorkingSitesSelected.Remove(item)
                     WorkingSiteOptions.Add(item)
                 End If
             Next
 
-            For Each item In TempWorkingSitesSelected.ToList
+            For Each item As Site In TempWorkingSitesSelected.ToList
                 If Not WorkingSitesSelected.Contains(item) Then
                     WorkingSitesSelected.Add(item)
                     WorkingSiteOptions.Remove(item)
@@ -433,14 +433,14 @@ Friend Class UserWorkingSitesVM
             ' Reconcile before filtering. Selected sites that are no longer picked move back
             ' to the options, and picks not yet selected move across, so each site sits in one
             ' list only.
-            For Each item In WorkingSitesSelected.ToList
+            For Each item As Site In WorkingSitesSelected.ToList
                 If Not TempWorkingSitesSelected.Contains(item) Then
                     WorkingSitesSelected.Remove(item)
                     WorkingSiteOptions.Add(item)
                 End If
             Next
 
-            For Each item In TempWorkingSitesSelected.ToList
+            For Each item As Site In TempWorkingSitesSelected.ToList
                 If Not WorkingSitesSelected.Contains(item) Then
                     WorkingSitesSelected.Add(item)
                     WorkingSiteOptions.Remove(item)

@@ -21,15 +21,15 @@ Public Class SplitContainer
     <Xml.Serialization.XmlAttribute()> _
     Public Property SerializationTag() As String
 
-    Private _InitialPosition As Docking.DockState
+    Private _InitialPosition As Controls.Docking.DockState
 
     <System.ComponentModel.DefaultValue(0)> _
     <Xml.Serialization.XmlAttribute()> _
-     Public Property InitialPosition() As Docking.DockState
+     Public Property InitialPosition() As Controls.Docking.DockState
         Get
             Return _InitialPosition
         End Get
-        Set(ByVal value As Docking.DockState)
+        Set(ByVal value As Controls.Docking.DockState)
             _InitialPosition = value
         End Set
     End Property
@@ -115,15 +115,15 @@ Public Class SplitContainer
         End Set
     End Property
 
-    Private _Dock As Docking.DockState
+    Private _Dock As Controls.Docking.DockState
 
     <System.ComponentModel.DefaultValue(0)> _
     <Xml.Serialization.XmlAttribute()> _
-    Public Property Dock() As Docking.DockState
+    Public Property Dock() As Controls.Docking.DockState
         Get
             Return _Dock
         End Get
-        Set(ByVal value As Docking.DockState)
+        Set(ByVal value As Controls.Docking.DockState)
             _Dock = value
         End Set
     End Property
