@@ -15,7 +15,6 @@ Partial Public Class BulkUpdatePage
                     AddHandler _person.Credentials.CollectionChanged, AddressOf CredentialsCollectionChanged
 
                     CollectionViewSource.GetDefaultView(_credentials).Filter = AddressOf _page.CredentialFilter
-                    RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs("CredentialsLoaded"))
                 End If
 
                 Return CollectionViewSource.GetDefaultView(_credentials)

@@ -1,4 +1,3 @@
-Imports System.ComponentModel.DataAnnotations
 Imports System.Globalization
 
 ''' <summary>
@@ -22,7 +21,7 @@ Public Class CardNumberValidationRule
         ' The batch, when given, goes before a "-" as the credential expects.
         Dim cardNumber As String = If(String.IsNullOrWhiteSpace(batch), number, String.Format("{0}-{1}", batch, number))
 
-        Dim errors As List(Of ValidationException) = credential.ValidateCardNumber(cardNumber)
+        Dim errors As List(Of System.ComponentModel.DataAnnotations.ValidationException) = credential.ValidateCardNumber(cardNumber)
         If errors.Count > 0 Then Return New ValidationResult(False, errors(0).Message)
         Return ValidationResult.ValidResult
     End Function

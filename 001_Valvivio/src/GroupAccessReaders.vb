@@ -18,7 +18,7 @@ Partial Public Class GroupAccessReaders
 
     Private Sub InitializeComponent()
         SubReportSchedules = New SubReport With {.Name = "SubReportSchedules", .Location = New PointU(Unit.Cm(1), Unit.Cm(0.6)), .Size = New SizeU(Unit.Cm(18), Unit.Cm(0.6))}
-        Dim ReaderHeader = Section(Of PageHeaderSection)("ReaderHeader", 0.6,
+        Dim ReaderHeader = Section(Of ReportHeaderSection)("ReaderHeader", 0.6,
                                                           Text("ReaderNameHeader", "= My.Localize(""Reader"")", 0, 0, 9, "Caption"),
                                                           Text("ScheduleHeader", "= My.Localize(""Schedule"")", 9, 0, 10, "Caption"))
         Detail = Section(Of DetailSection)("Detail", 1.2,

@@ -126,7 +126,7 @@ Partial Public Class ImportPeopleSetup
 
 
     Private Sub CredentialTypeViewSource_Filter(sender As Object, e As System.Windows.Data.FilterEventArgs)
-        Select Case CType(CInt(TryCast(e.Item, [Enum])), CredentialType)
+        Select Case CType(e.Item, CredentialType)
             Case CredentialType.KaBa
                 e.Accepted = ApplicationSettings.AppSettings.KabaIntegratedMode
             Case CredentialType.RSA
@@ -146,7 +146,7 @@ Partial Public Class ImportPeopleSetup
 
     Private Sub BrowseButton_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles BrowseButton.Click
 
-        If Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Add-People") Then
+        If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Add-People") Then
             MessageBox.Show(CStr(String.Format(LocalizationExtension.GetResource("NoPermission", Nothing), Title)), Title, MessageBoxButton.OK, MessageBoxImage.Error)
             Exit Sub
         End If
@@ -363,20 +363,20 @@ Partial Public Class ImportPeopleSetup
     End Sub
 
     Private Sub ImportButton_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles ImportButton.Click
-        If TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") OrElse
-            TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Administrator") Then
-            If TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("CanImport") Then
-                If Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Add-People") Then
+        If TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") OrElse
+            TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Administrator") Then
+            If TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("CanImport") Then
+                If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Add-People") Then
                     MessageBox.Show(CStr(String.Format(LocalizationExtension.GetResource("NoPermission", Nothing), Title)), Title, MessageBoxButton.OK, MessageBoxImage.Error)
                     Exit Sub
                 End If
             End If
         End If
 
-        ImportCredentials = If(TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Add-Credentials"), False, ImportCredentialsCheckBox.IsChecked)
+        ImportCredentials = If(TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Add-Credentials"), False, ImportCredentialsCheckBox.IsChecked)
 
         If ImportCredentials Then
-            If Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Add-Credentials") Then
+            If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Add-Credentials") Then
                 Dim ErrorMessage = CStr(String.Format(LocalizationExtension.GetResource("NoPermission", Nothing), LocalizationExtension.GetResource("AddCredentials", Nothing)))
                 MessageBox.Show(ErrorMessage, Title, MessageBoxButton.OK, MessageBoxImage.Error)
                 Exit Sub

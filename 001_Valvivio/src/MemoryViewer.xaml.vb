@@ -50,7 +50,7 @@ Partial Public Class MemView
             _memoryViewList.Dispose()
             _memoryViewList = Nothing
         End If
-        AddHandler MemoryGrid.Items.CollectionChanged, AddressOf CollectionChangedHandler
+        AddHandler CType(MemoryGrid.Items, Specialized.INotifyCollectionChanged).CollectionChanged, AddressOf CollectionChangedHandler
         _memoryViewList = New MemoryViewList(DirectCast(Thread.CurrentPrincipal, ValvivioPrincipal))
         MemoryGrid.ItemsSource = _memoryViewList
 
@@ -62,7 +62,7 @@ Partial Public Class MemView
         PanelComboBox.SelectedIndex = 0
     End Sub
     Private Sub SitesListing_PreviewKeyDown(sender As Object, e As KeyEventArgs) Handles SitesListing.PreviewKeyDown
-        If e.Key = Input.Key.Space Then
+        If e.Key = Key.Space Then
             DirectCast(sender, ComboBox).IsDropDownOpen = True
             e.Handled = True
         End If
@@ -115,7 +115,7 @@ Partial Public Class MemView
             _memoryViewList.Dispose()
             _memoryViewList = Nothing
         End If
-        RemoveHandler MemoryGrid.Items.CollectionChanged, AddressOf CollectionChangedHandler
+        RemoveHandler CType(MemoryGrid.Items, Specialized.INotifyCollectionChanged).CollectionChanged, AddressOf CollectionChangedHandler
     End Sub
 
     Private Sub MemoryLoc_LostFocus(sender As Object, e As RoutedEventArgs) Handles MemoryLoc.LostFocus

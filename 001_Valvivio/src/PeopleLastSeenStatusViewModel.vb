@@ -19,7 +19,7 @@ Friend Class PeopleLastSeenStatusWidget
         _vm = New PeopleLastSeenStatusViewModel With {.Title = Title}
         Title = _vm
 
-        Me.SetContent(GetType(PeopleLastSeenStatusContent))
+        Me.SetContent(GetType(PeopleLastSeenContent))
 
         DirectCast(Content, UserControl).DataContext = _vm
 
@@ -36,7 +36,7 @@ Friend Class PeopleLastSeenStatusWidget
         Title = _vm
 
 
-        Me.SetContent(GetType(PeopleLastSeenStatusContent))
+        Me.SetContent(GetType(PeopleLastSeenContent))
 
         DirectCast(Content, UserControl).DataContext = _vm
 
@@ -109,7 +109,7 @@ Friend Class PeopleLastSeenStatusViewModel
         Dim newTable As DataTable = Nothing
         ' The window starts at local midnight. With 3 look-back days on the 10th, it reads from
         ' 00:00 on the 7th; the unset default of 0 reads from midnight today.
-        newTable = CreateReport.PeopleInOutStatus(siteIDs, Now.Date.AddDays(-SelectedLookBackDays), FilterCriteria)
+        newTable = DAL.CreateReport.PeopleInOutStatus(siteIDs, Now.Date.AddDays(-SelectedLookBackDays), FilterCriteria)
         _source = newTable
         ' Each new table has its own DefaultView, so bindings must re-read Source.
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Source"))

@@ -193,6 +193,11 @@ Public NotInheritable Class ReportFunctions
         Return EnumText(GetType(Enums.AESKeyLength), field)
     End Function
 
+    <FunctionAttribute(Category:="My Functions", Namespace:="My", Description:="Returns localized anti-passback mode")>
+    Public Shared Function AntiPassbackMode(ByVal field As Object) As String
+        Return EnumText(GetType(Enums.AntiPassbackMode), field)
+    End Function
+
     <FunctionAttribute(Category:="My Functions", Namespace:="My", Description:="Returns localized battery status")>
     Public Shared Function BatteryStatusType(ByVal field As Object) As String
         Return EnumText(GetType(BatteryStatus), field)

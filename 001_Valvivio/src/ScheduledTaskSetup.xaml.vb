@@ -23,6 +23,15 @@ Public Class ScheduledTaskSetup
         ScheduledTaskGridView.ItemsSource = New CollectionViewSource With {.Source = ApplicationSettings.ScheduledTasks}.View
         CType(ScheduledTaskGridView.ItemsSource, ComponentModel.ICollectionView).Filter = Function(task) CType(task, ScheduledTask).Type = Enums.ScheduleType.TransactionReport
         TransactionReportComboBox.ItemsSource = ApplicationSettings.TransactionReports
+
+        ' One box per weekday, in the order of the current culture's week.
+        Dim format = Globalization.CultureInfo.CurrentCulture.DateTimeFormat
+        For offset As Integer = 0 To 6
+            Dim day = CType((CInt(format.FirstDayOfWeek) + offset) Mod 7, DayOfWeek)
+            Dim dayBox As New CheckBox With {.Content = format.GetAbbreviatedDayName(day), .Tag = day, .Margin = New Thickness(0, 0, 8, 0)}
+            AddHandler dayBox.Click, AddressOf RunDay_Click
+            RunDaysPanel.Children.Add(dayBox)
+        Next
     End Sub
 
     ''' <summary>
@@ -51,6 +60,9 @@ Public Class ScheduledTaskSetup
 
     Private Sub ShowDetails(ByVal task As ScheduledTask)
         DetailsGrid.DataContext = task
+        For Each dayBox As CheckBox In RunDaysPanel.Children
+            dayBox.IsChecked = task.RunsOn(CType(dayBox.Tag, DayOfWeek))
+        Next
         SearchPanel.Visibility = Visibility.Collapsed
         DetailsPanel.Visibility = Visibility.Visible
         RaiseEvent DetailsDisplayed()
@@ -62,6 +74,14 @@ Public Class ScheduledTaskSetup
     Private Sub ScheduledTaskGridView_MouseDoubleClick(ByVal sender As Object, ByVal e As MouseButtonEventArgs) Handles ScheduledTaskGridView.MouseDoubleClick
         Dim task = TryCast(ScheduledTaskGridView.SelectedItem, ScheduledTask)
         If task IsNot Nothing Then ShowDetails(task)
+    End Sub
+
+    ''' <summary>
+    ''' A weekday box turns the task's run on that day on or off.
+    ''' </summary>
+    Private Sub RunDay_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        Dim dayBox = CType(sender, CheckBox)
+        SelectedScheduledTask?.SetRunsOn(CType(dayBox.Tag, DayOfWeek), dayBox.IsChecked = True)
     End Sub
 
     Private Sub BackButton_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles BackButton.Click

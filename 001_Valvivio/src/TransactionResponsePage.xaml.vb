@@ -25,7 +25,7 @@ Public Class TransactionResponsePage
         Next 'dcSite
 
         'Subscribe to event when the items in the grid change
-        AddHandler Me.TransactionGridView.Items.CollectionChanged, AddressOf TransactionGridViewItems_CollectionChanged
+        AddHandler CType(Me.TransactionGridView.Items, Specialized.INotifyCollectionChanged).CollectionChanged, AddressOf TransactionGridViewItems_CollectionChanged
         ' Default range is today from 00:00:00 to 23:59:59.
         SetDefaultDates()
     End Sub
