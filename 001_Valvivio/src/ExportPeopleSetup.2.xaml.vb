@@ -71,7 +71,7 @@ Partial Public Class ExportPeopleSetup
         Dim credentialColumns As Integer = values.Count
         If CredentialNumberCheckBox.IsChecked Then add(resource("CredentialNumber"), Function(p, c) If(c Is Nothing, Nothing, c.CardNumber))
         If PINCheckBox.IsChecked Then add(resource("PIN"), Function(p, c) If(c Is Nothing, Nothing, c.PINNumber))
-        If CredentialNameCheckBox.IsChecked Then add(resource("CredentialName"), Function(p, c) If(c Is Nothing, Nothing, c.Name))
+        If CredentialNameCheckBox.IsChecked Then add(resource("CredentialName"), Function(p, c) If(c Is Nothing, Nothing, c.Description))
         If CredentialTypeCheckBox.IsChecked Then add(resource("CredentialType"), Function(p, c) If(c Is Nothing, Nothing, c.Type))
         If CredentialActiveCheckBox.IsChecked Then add(resource("Active"), Function(p, c) If(c Is Nothing, Nothing, c.IsActive))
         If GroupsCheckBox.IsChecked Then add(resource("Groups"), Function(p, c) SiteSetting(c, Function(s) String.Join(";", From g As Group In s.AssignedGroups Select g.Name)))

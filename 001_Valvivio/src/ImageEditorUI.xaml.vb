@@ -265,7 +265,7 @@ Partial Public Class ImageEditorUI
                 ' Queued on the dispatcher so the crop tool starts after the editor has taken the
                 ' image set above.
                 Me.Dispatcher.BeginInvoke(Sub()
-                                              Dim valvivioCrop As New ValvivioCropTool
+                                              Dim valvivioCrop As New CropTool
                                               valvivioCrop.AspectRatio = CropAspectRatio
                                               TelerikImageEditorUI.ImageEditor.ExecuteTool(valvivioCrop)
                                           End Sub)
@@ -445,7 +445,7 @@ Partial Public Class ImageEditorUI
         StopJob()
 
         Me.Dispatcher.BeginInvoke(Sub()
-                                      Dim valvivioCrop As New ValvivioCropTool
+                                      Dim valvivioCrop As New CropTool
                                       valvivioCrop.AspectRatio = CropAspectRatio
                                       TelerikImageEditorUI.ImageEditor.ExecuteTool(valvivioCrop)
                                   End Sub)
