@@ -38,7 +38,7 @@ Partial Public Class AreaStatusContent
             Return
         End If
 
-        For Each area As IntrusionArea In avm.SelectedPanel.Areas
+        For Each area As IntrusionArea In DirectCast(avm.SelectedPanel, ICU).Areas
             area.RefreshStatus()
         Next
     End Sub

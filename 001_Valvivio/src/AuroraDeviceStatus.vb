@@ -20,6 +20,7 @@ Public MustInherit Class AuroraDeviceStatus
 
     Public Sub New()
         AddHandler DataContextChanged, AddressOf DeviceChanged
+        AddHandler Loaded, AddressOf TileLoaded
     End Sub
 
     ''' <summary>
@@ -45,17 +46,56 @@ Public MustInherit Class AuroraDeviceStatus
     End Sub
 
     Private Sub DeviceChanged(ByVal sender As Object, ByVal e As DependencyPropertyChangedEventArgs)
-        If TypeOf e.OldValue Is INotifyPropertyChanged Then
-            RemoveHandler DirectCast(e.OldValue, INotifyPropertyChanged).PropertyChanged, AddressOf PropertyHasChanged
-            RemoveHandler DirectCast(e.OldValue, INotifyPropertyChanged).PropertyChanged, AddressOf DevicePhotoChanged
+        StopListening(e.OldValue)
+        Listen(e.NewValue)
+        FindParts()
+        ShowImage()
+    End Sub
+
+    ''' <summary>
+    ''' The tiles stop listening to their device when unloaded, so a tile loaded again listens anew.
+    ''' </summary>
+    Private Sub TileLoaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        Listen(DataContext)
+    End Sub
+
+    ''' <summary>
+    ''' Any earlier subscription is removed first, so the device never reaches the tile twice.
+    ''' </summary>
+    Private Sub Listen(ByVal device As Object)
+        StopListening(device)
+        If TypeOf device Is INotifyPropertyChanged Then
+            AddHandler DirectCast(device, INotifyPropertyChanged).PropertyChanged, AddressOf PropertyHasChanged
+            AddHandler DirectCast(device, INotifyPropertyChanged).PropertyChanged, AddressOf DevicePhotoChanged
         End If
-        If TypeOf e.NewValue Is INotifyPropertyChanged Then
-            AddHandler DirectCast(e.NewValue, INotifyPropertyChanged).PropertyChanged, AddressOf PropertyHasChanged
-            AddHandler DirectCast(e.NewValue, INotifyPropertyChanged).PropertyChanged, AddressOf DevicePhotoChanged
+    End Sub
+
+    Private Sub StopListening(ByVal device As Object)
+        If TypeOf device Is INotifyPropertyChanged Then
+            RemoveHandler DirectCast(device, INotifyPropertyChanged).PropertyChanged, AddressOf PropertyHasChanged
+            RemoveHandler DirectCast(device, INotifyPropertyChanged).PropertyChanged, AddressOf DevicePhotoChanged
         End If
+    End Sub
+
+    Private Sub FindParts()
         If _rootElement Is Nothing Then _rootElement = TryCast(FindName("RootElement"), FrameworkElement)
         If _deviceImage Is Nothing Then _deviceImage = TryCast(FindName("DeviceImage"), Image)
-        ShowImage()
+    End Sub
+
+    ''' <summary>
+    ''' Called by the map editor when it turns the tile (or the map item holding it) by angle: the
+    ''' tile's content is turned back so its texts stay level, and only the picture keeps the angle.
+    ''' </summary>
+    Public Sub ChangeRotation(ByVal angle As Double)
+        FindParts()
+        If _rootElement IsNot Nothing Then
+            _rootElement.RenderTransformOrigin = New Point(0.5, 0.5)
+            _rootElement.RenderTransform = New RotateTransform(-angle)
+        End If
+        If _deviceImage IsNot Nothing Then
+            _deviceImage.RenderTransformOrigin = New Point(0.5, 0.5)
+            _deviceImage.RenderTransform = New RotateTransform(angle)
+        End If
     End Sub
 
     Private Sub DevicePhotoChanged(ByVal sender As Object, ByVal e As PropertyChangedEventArgs)

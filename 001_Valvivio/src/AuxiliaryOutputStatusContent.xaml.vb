@@ -38,7 +38,7 @@ Partial Public Class AuxiliaryOutputStatusContent
             Return
         End If
 
-        For Each ao As AuxiliaryOutput In avm.SelectedPanel.AuxiliaryOutputs
+        For Each ao As AuxiliaryOutput In DirectCast(avm.SelectedPanel, ACU).AuxiliaryOutputs
             ao.RefreshStatus()
         Next
     End Sub

@@ -23,6 +23,8 @@ Public Class DeviceTransactionTypesConverter
 
     Private Shared Function TransactionEnumType(ByVal value As Object) As Type
         Dim kind As DeviceType
+        ' The entry standing for a panel itself (PanelDevicesConverter) carries the panel in Tag.
+        If TypeOf value Is System.Windows.Controls.ComboBoxItem Then value = DirectCast(value, System.Windows.Controls.ComboBoxItem).Tag
         If TypeOf value Is IOCB Then
             kind = If(DirectCast(value, IOCB).Type = IOCBType.Input, DeviceType.IOCBInput, DeviceType.IOCBOutput)
         ElseIf TypeOf value Is DeviceType Then

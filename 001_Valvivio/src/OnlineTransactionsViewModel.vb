@@ -132,7 +132,8 @@ Friend Class OnlineTransactionsViewModel
             Return False
         End If
 
-        If TypeOf _selectedPanel Is Panel AndAlso Not Object.Equals(trans.Panel, _selectedPanel) Then
+        ' A transaction names its panel.
+        If TypeOf _selectedPanel Is Panel AndAlso Not String.Equals(trans.Panel, DirectCast(_selectedPanel, Panel).Name) Then
             Return False
         End If
 

@@ -33,7 +33,7 @@ Partial Public Class PartitionStatusContent
         Dim vm = TryCast(DataContext, PartitionStatusViewModel)
 
         If vm IsNot Nothing AndAlso vm.SelectedPanel IsNot Nothing Then
-            For Each p As IntrusionPartition In vm.SelectedPanel.Partitions
+            For Each p As IntrusionPartition In DirectCast(vm.SelectedPanel, ICU).Partitions
                 p.RefreshStatus()
             Next
         End If

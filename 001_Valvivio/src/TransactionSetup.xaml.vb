@@ -78,7 +78,11 @@ Public Class TransactionSetup
         ShowSelection()
     End Sub
 
+    ''' <summary>
+    ''' The view filter page lists the priorities, sounds and time zones of the page's site.
+    ''' </summary>
     Private Sub ShowSelection()
+        ViewFilterSetupControl.Site = CurrentSite
         If CurrentSettings Is Nothing Then
             DetailsPanel.Visibility = Visibility.Collapsed
             RaiseEvent SearchDisplayed()

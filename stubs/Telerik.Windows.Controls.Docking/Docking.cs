@@ -250,7 +250,7 @@ namespace Telerik.Windows.Controls
     /// <summary>A pane: a tab in a RadPaneGroup. Header falls back to Title.</summary>
     public class RadPane : TabItem
     {
-        public static readonly DependencyProperty TitleProperty = DependencyProperty.Register(nameof(Title), typeof(object), typeof(RadPane), new PropertyMetadata(null, (d, e) => { var p = (RadPane)d; if (p.Header == null) p.Header = e.NewValue; }));
+        public static readonly DependencyProperty TitleProperty = DependencyProperty.Register(nameof(Title), typeof(object), typeof(RadPane), new PropertyMetadata(null, (d, e) => { var p = (RadPane)d; if (p.Header == null) p.Header = e.NewValue; p.ShowTitleInHeader(); }));
         public static readonly DependencyProperty CanFloatProperty = DependencyProperty.Register(nameof(CanFloat), typeof(bool), typeof(RadPane), new PropertyMetadata(true));
         public static readonly DependencyProperty CanUserCloseProperty = DependencyProperty.Register(nameof(CanUserClose), typeof(bool), typeof(RadPane), new PropertyMetadata(true));
         public static readonly DependencyProperty CanUserPinProperty = DependencyProperty.Register(nameof(CanUserPin), typeof(bool), typeof(RadPane), new PropertyMetadata(true));
@@ -259,6 +259,20 @@ namespace Telerik.Windows.Controls
         public bool CanFloat { get => (bool)GetValue(CanFloatProperty); set => SetValue(CanFloatProperty, value); }
         public bool CanUserClose { get => (bool)GetValue(CanUserCloseProperty); set => SetValue(CanUserCloseProperty, value); }
         public bool CanUserPin { get => (bool)GetValue(CanUserPinProperty); set => SetValue(CanUserPinProperty, value); }
+        public static readonly DependencyProperty TitleTemplateProperty = DependencyProperty.Register(nameof(TitleTemplate), typeof(DataTemplate), typeof(RadPane), new PropertyMetadata(null, (d, e) => ((RadPane)d).ShowTitleInHeader()));
+        public static readonly DependencyProperty ContextMenuTemplateProperty = DependencyProperty.Register(nameof(ContextMenuTemplate), typeof(DataTemplate), typeof(RadPane));
+        public static readonly DependencyProperty IsHiddenProperty = DependencyProperty.Register(nameof(IsHidden), typeof(bool), typeof(RadPane), new PropertyMetadata(false));
+        public DataTemplate TitleTemplate { get => (DataTemplate)GetValue(TitleTemplateProperty); set => SetValue(TitleTemplateProperty, value); }
+        public DataTemplate ContextMenuTemplate { get => (DataTemplate)GetValue(ContextMenuTemplateProperty); set => SetValue(ContextMenuTemplateProperty, value); }
+        public bool IsHidden { get => (bool)GetValue(IsHiddenProperty); set => SetValue(IsHiddenProperty, value); }
+
+        /// <summary>The stand-in has no title bar: a pane with a TitleTemplate shows its Title through that template in its tab header.</summary>
+        private void ShowTitleInHeader()
+        {
+            if (TitleTemplate == null) return;
+            HeaderTemplate = TitleTemplate;
+            Header = Title;
+        }
 
         /// <summary>Takes the pane out of its group.</summary>
         public void RemoveFromParent()

@@ -43,16 +43,18 @@ Namespace LayoutSerializer
             {GetType(CameraStatusPane), GetType(CameraStatusWidget)}}
 
         ''' <summary>
-        ''' The widgets put their view model in Title and the title text in Header; a plain Widget
-        ''' has the text in Title.
+        ''' The widgets put their view model in Title, which keeps the title text as its own Title;
+        ''' a plain Widget has the text in Title.
         ''' </summary>
         Public Shared Function CreateFromRadPane(ByVal existingRadPane As RadPane) As Pane
             Dim paneType = WidgetTypes.FirstOrDefault(Function(p) p.Value Is existingRadPane.GetType).Key
             Dim result As Pane = If(paneType Is Nothing, New Pane, DirectCast(Activator.CreateInstance(paneType), Pane))
 
-            result.Title = CStr(If(existingRadPane.Header, existingRadPane.Title))
-            If paneType IsNot Nothing Then
+            If paneType Is Nothing Then
+                result.Title = CStr(existingRadPane.Title)
+            Else
                 Dim viewModel As Object = existingRadPane.Title
+                result.Title = CStr(viewModel.Title)
                 For Each prop In SavedProperties(paneType)
                     prop.SetValue(result, KeyOf(viewModel.GetType.GetProperty(prop.Name).GetValue(viewModel)))
                 Next
@@ -61,8 +63,8 @@ Namespace LayoutSerializer
         End Function
 
         ''' <summary>
-        ''' Builds the widget again and gives its view model the saved selections. A selection
-        ''' that no longer exists (deleted, or not among the user's sites) is left unset.
+        ''' Builds the widget again and gives its view model the saved selections. A selection not
+        ''' saved, or that no longer exists (deleted, or not among the user's sites), is left unset.
         ''' </summary>
         Public Function GetRadPane() As RadPane
             Dim widgetType As Type = Nothing
@@ -72,6 +74,7 @@ Namespace LayoutSerializer
             Dim viewModel As Object = widget.Title
             For Each prop In SavedProperties(Me.GetType)
                 Dim saved = prop.GetValue(Me)
+                If saved Is Nothing Then Continue For
                 Dim target = viewModel.GetType.GetProperty(prop.Name)
                 If TypeOf saved Is String AndAlso target.PropertyType IsNot GetType(String) Then
                     saved = Lookup(prop.Name, CStr(saved), viewModel)
