@@ -1504,6 +1504,11 @@ GO
 
 CREATE TABLE [TransactionRequest] (
     [TransactionRequestID] int IDENTITY(1,1) NOT NULL,
+    [RequestedBy] uniqueidentifier NULL,
+    [RequestDateTime] datetime NULL,
+    [Value] int NULL,
+    [Amount] int NULL,
+    [FullProgramming] bit NULL,
     CONSTRAINT [PK_TransactionRequest] PRIMARY KEY ([TransactionRequestID])
 )
 GO
