@@ -175,7 +175,7 @@ Namespace DAL
 
         End Sub
 
-        Public Shared Function GetAntiPassbackGroups(antiPassbackID As Guid, site As Site) As IEnumerable(Of Group)
+        Public Shared Function GetAntiPassbackGroups(antiPassbackID As Guid, site As Valvivio.Site) As IEnumerable(Of Valvivio.Group)
             Populate(antiPassbackID)
             ' This query is deferred, so rows are read when the result is enumerated, not when
             ' this returns.

@@ -212,7 +212,7 @@ Friend Class JoinCredentialSiteGroups
     End Sub
 
     Public Delegate Sub CredentialSiteGroupAddedEventHandler(ByVal row As DataRow)
-    Public Shared Function GetCredentialSiteGroups(ByVal credentialID As Guid, ByVal site As Site) As IEnumerable(Of Group)
+    Public Shared Function GetCredentialSiteGroups(ByVal credentialID As Guid, ByVal site As Valvivio.Site) As IEnumerable(Of Valvivio.Group)
         ' Populate returns early when offline, so the result then comes from memory only. Links
         ' whose group is not in site.Groups are dropped by the join.
         Populate(credentialID, site.ID)

@@ -159,9 +159,9 @@ Friend Class JoinEPlexPresent3Groups
 
 #Region "Retrievals and Finds"
 
-    Public Shared Function GetPresent3Groups(ByVal door_ID As Guid, ByVal site As Site) As IEnumerable(Of Group)
+    Public Shared Function GetPresent3Groups(ByVal door_ID As Guid, ByVal site As Valvivio.Site) As IEnumerable(Of Valvivio.Group)
         Dim presentGroups As IEnumerable(Of DataRow)
-        Dim presentGroups_id As IEnumerable(Of Group)
+        Dim presentGroups_id As IEnumerable(Of Valvivio.Group)
         Populate(door_ID)
         presentGroups = From row As DataRow In ds.Tables(tableName).Rows
                     Where CType(row(doorIDColumnName, DataRowVersion.Original), Guid) = door_ID
