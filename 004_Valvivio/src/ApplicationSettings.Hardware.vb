@@ -1,0 +1,34 @@
+''' <summary>
+''' The hardware lists every part of the program shares, each made on first use.
+''' </summary>
+Partial Public Class ApplicationSettings
+
+    Private Shared _communicationServers As CommunicationServerList
+    Private Shared _gateways As GatewayList
+    Private Shared ReadOnly _hardwareListsLock As New Object
+
+    ''' <summary>
+    ''' The communication servers that connect the panels.
+    ''' </summary>
+    Public Shared ReadOnly Property CommunicationServers As CommunicationServerList
+        Get
+            SyncLock _hardwareListsLock
+                If _communicationServers Is Nothing Then _communicationServers = New CommunicationServerList
+            End SyncLock
+            Return _communicationServers
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The E-Plex gateways of the installation.
+    ''' </summary>
+    Public Shared ReadOnly Property Gateways As GatewayList
+        Get
+            SyncLock _hardwareListsLock
+                If _gateways Is Nothing Then _gateways = New GatewayList
+            End SyncLock
+            Return _gateways
+        End Get
+    End Property
+
+End Class
