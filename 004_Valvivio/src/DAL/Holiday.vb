@@ -112,7 +112,7 @@ Namespace DAL
         ''' master list. Otherwise only the holidays linked to that site are loaded. modifiedIDs
         ''' names rows with local edits that must not be silently dropped.
         ''' </summary>
-        Public Shared Sub Populate(ByVal site As Site, Optional ByVal keepChanges As Boolean = False, Optional ByVal modifiedIDs As List(Of Guid) = Nothing)
+        Public Shared Sub Populate(ByVal site As Valvivio.Site, Optional ByVal keepChanges As Boolean = False, Optional ByVal modifiedIDs As List(Of Guid) = Nothing)
             If Not DbExtensions.DatabaseState.CanConnect Then Exit Sub
 
             ' If the schema could not be read at start-up it is retried here. Without columns
