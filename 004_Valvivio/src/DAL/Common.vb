@@ -390,6 +390,16 @@ Friend Module Common
         End SyncLock
     End Sub
 
+    ''' <summary>
+    ''' True when the column's value was changed locally since the row was loaded; every column of
+    ''' a row with no loaded values counts as changed.
+    ''' </summary>
+    Public Function ColumnWasChanged(ByVal row As DataRow, ByVal column As DataColumn) As Boolean
+        If Not row.HasVersion(DataRowVersion.Original) Then Return True
+        If Not row.HasVersion(DataRowVersion.Current) Then Return False
+        Return Not Object.Equals(row(column, DataRowVersion.Original), row(column, DataRowVersion.Current))
+    End Function
+
 #End Region
 
 #Region "Row Versions"
