@@ -2044,6 +2044,20 @@ AS
     SELECT [RowVersion] FROM [Door] WHERE [ID] = @ID
 GO
 
+CREATE PROCEDURE [InsertDoorGroup]
+    @ID uniqueidentifier,
+    @Site_ID uniqueidentifier,
+    @Number int,
+    @Name nvarchar(50),
+    @SecurityLevel int,
+    @LastUpdate datetime,
+    @LastUpdateBy uniqueidentifier,
+    @Deleted bit
+AS
+    INSERT INTO [DoorGroup] ([ID], [Site_ID], [Number], [Name], [SecurityLevel], [LastUpdate], [LastUpdateBy], [Deleted])
+    VALUES (@ID, @Site_ID, @Number, @Name, @SecurityLevel, @LastUpdate, @LastUpdateBy, @Deleted)
+    SELECT [RowVersion] FROM [DoorGroup] WHERE [ID] = @ID
+GO
 CREATE PROCEDURE [InsertDoorGroupSchedule]
     @DoorGroup_ID uniqueidentifier,
     @TimeZone_ID uniqueidentifier,
@@ -3436,6 +3450,29 @@ AS
         SELECT [RowVersion] FROM [Door] WHERE [ID] = @ID
 GO
 
+CREATE PROCEDURE [UpdateDoorGroup]
+    @Site_ID uniqueidentifier,
+    @Number int,
+    @Name nvarchar(50),
+    @SecurityLevel int,
+    @LastUpdate datetime,
+    @LastUpdateBy uniqueidentifier,
+    @Deleted bit,
+    @Original_ID uniqueidentifier,
+    @Original_RowVersion binary(8)
+AS
+    UPDATE [DoorGroup]
+    SET [Site_ID] = @Site_ID,
+        [Number] = @Number,
+        [Name] = @Name,
+        [SecurityLevel] = @SecurityLevel,
+        [LastUpdate] = @LastUpdate,
+        [LastUpdateBy] = @LastUpdateBy,
+        [Deleted] = @Deleted
+    WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
+    IF @@ROWCOUNT > 0
+        SELECT [RowVersion] FROM [DoorGroup] WHERE [ID] = @Original_ID
+GO
 CREATE PROCEDURE [UpdateDoorGroupSchedule]
     @DoorGroup_ID uniqueidentifier,
     @TimeZone_ID uniqueidentifier,
@@ -4973,6 +5010,15 @@ AS
     DELETE FROM Gateway WHERE ID = @gatewayID
 GO
 
+-- A door group is marked deleted; its schedules go, and its doors are marked deleted with it.
+CREATE PROCEDURE [sp_deleteDoorGroup]
+    @doorGroupID uniqueidentifier,
+    @principalID uniqueidentifier
+AS
+    UPDATE DoorGroup SET Deleted = 1, LastUpdate = GETUTCDATE(), LastUpdateBy = @principalID WHERE ID = @doorGroupID
+    UPDATE EPlexDoor SET Deleted = 1, LastUpdate = GETUTCDATE(), LastUpdateBy = @principalID WHERE DoorGroup_ID = @doorGroupID AND Deleted = 0
+    DELETE FROM DoorGroupSchedules WHERE DoorGroup_ID = @doorGroupID
+GO
 CREATE PROCEDURE [sp_deleteGroup]
     @groupID uniqueidentifier,
     @principalID uniqueidentifier

@@ -189,7 +189,7 @@ Friend Class DeviceStatus
     '****************************************************************************************************************
     'This sub marks all the doors of a door group dirty.
     '****************************************************************************************************************
-    Public Shared Sub MarkDoorGroupDoorsDirty(ByVal DG As DoorGroup, ByVal transaction As System.Data.Common.DbTransaction)
+    Public Shared Sub MarkDoorGroupDoorsDirty(ByVal DG As Valvivio.DoorGroup, ByVal transaction As System.Data.Common.DbTransaction)
 
         ' The command runs on the transaction's own connection and is enlisted in it. The
         ' transaction must therefore be open and not Nothing.
@@ -339,7 +339,7 @@ Friend Class DeviceStatus
     End Sub
 
 
-    Public Shared Sub MarkEPlexDoorDirty(ByVal transaction As System.Data.Common.DbTransaction, ByVal grps As List(Of Group), Optional ByVal site As Site = Nothing)
+    Public Shared Sub MarkEPlexDoorDirty(ByVal transaction As System.Data.Common.DbTransaction, ByVal grps As List(Of Valvivio.Group), Optional ByVal site As Site = Nothing)
         ' This early return is required. With no groups, ids stays empty and ids.Remove(-1, 1)
         ' would throw ArgumentOutOfRangeException. The IN () list would also be invalid SQL.
         If grps.Count = 0 Then Exit Sub
@@ -352,7 +352,7 @@ Friend Class DeviceStatus
             "WHERE EGAL.TimeZone_ID != @NA_TimeZone_ID AND grp.IsEPlex = 1 AND EGAL.Group_ID IN ({0}) "
             Dim ids As String = String.Empty
             Dim c As Integer = 0
-            For Each id As Group In grps
+            For Each id As Valvivio.Group In grps
                 c += 1
                 ' Each group gets its own numbered parameter, starting at 1. SQL Server caps one
                 ' request at 2100 parameters, so the list must stay under that limit, including

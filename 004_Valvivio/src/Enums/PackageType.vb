@@ -167,6 +167,12 @@ Public Enum PackageType
     <LocalizedDescription("SystemStatus", GetType(My.Resources.EnumResource))> SystemStatus = 411
 
     <LocalizedDescription("SensorReset", GetType(My.Resources.EnumResource))> SensorReset = 412
+    ''' <summary>
+    ''' Locking or unlocking every door of an E-Plex door group at once; logged, not sent to a
+    ''' panel.
+    ''' </summary>
+    <LocalizedDescription("DoorsGroupLock", GetType(My.Resources.EnumResource))> DoorsGroupLock = 413
+    <LocalizedDescription("DoorsGroupUnlock", GetType(My.Resources.EnumResource))> DoorsGroupUnlock = 414
     ''End Intrusion Enums
 #End Region
 
