@@ -2600,6 +2600,67 @@ AS
     SELECT [RowVersion] FROM [ResponseInstructionContacts] WHERE [ResponseInstruction_ID] = @ResponseInstruction_ID AND [Contact_ID] = @Contact_ID
 GO
 
+CREATE PROCEDURE [InsertReader]
+    @ID uniqueidentifier,
+    @Panel_ID uniqueidentifier,
+    @Number int,
+    @Name nvarchar(50),
+    @Direction int,
+    @TimeZone_ID uniqueidentifier,
+    @Present3_ID uniqueidentifier,
+    @AntiPassback bit,
+    @RTE bit,
+    @TimeZoneOnMode int,
+    @TimeZoneOffMode int,
+    @SecurityLevel int,
+    @LastUpdate datetime,
+    @LastUpdateBy uniqueidentifier,
+    @Deleted bit
+AS
+    INSERT INTO [Reader] ([ID], [Panel_ID], [Number], [Name], [Direction], [TimeZone_ID], [Present3_ID], [AntiPassback], [RTE], [TimeZoneOnMode], [TimeZoneOffMode], [SecurityLevel], [LastUpdate], [LastUpdateBy], [Deleted])
+    VALUES (@ID, @Panel_ID, @Number, @Name, @Direction, @TimeZone_ID, @Present3_ID, @AntiPassback, @RTE, @TimeZoneOnMode, @TimeZoneOffMode, @SecurityLevel, @LastUpdate, @LastUpdateBy, @Deleted)
+    SELECT [RowVersion] FROM [Reader] WHERE [ID] = @ID
+GO
+
+CREATE PROCEDURE [UpdateReader]
+    @ID uniqueidentifier,
+    @Panel_ID uniqueidentifier,
+    @Number int,
+    @Name nvarchar(50),
+    @Direction int,
+    @TimeZone_ID uniqueidentifier,
+    @Present3_ID uniqueidentifier,
+    @AntiPassback bit,
+    @RTE bit,
+    @TimeZoneOnMode int,
+    @TimeZoneOffMode int,
+    @SecurityLevel int,
+    @LastUpdate datetime,
+    @LastUpdateBy uniqueidentifier,
+    @Deleted bit,
+    @Original_ID uniqueidentifier,
+    @Original_RowVersion binary(8)
+AS
+    UPDATE [Reader]
+    SET [Panel_ID] = @Panel_ID,
+        [Number] = @Number,
+        [Name] = @Name,
+        [Direction] = @Direction,
+        [TimeZone_ID] = @TimeZone_ID,
+        [Present3_ID] = @Present3_ID,
+        [AntiPassback] = @AntiPassback,
+        [RTE] = @RTE,
+        [TimeZoneOnMode] = @TimeZoneOnMode,
+        [TimeZoneOffMode] = @TimeZoneOffMode,
+        [SecurityLevel] = @SecurityLevel,
+        [LastUpdate] = @LastUpdate,
+        [LastUpdateBy] = @LastUpdateBy,
+        [Deleted] = @Deleted
+    WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
+    IF @@ROWCOUNT > 0
+        SELECT [RowVersion] FROM [Reader] WHERE [ID] = @Original_ID
+GO
+
 CREATE PROCEDURE [InsertSchedule]
     @ID uniqueidentifier,
     @TimeZone_ID uniqueidentifier,

@@ -174,6 +174,28 @@ Public MustInherit Class Device
 
 #Region "Saving"
 
+    ''' <summary>
+    ''' Prepares the row for saving (see Base.PreSave). The device classes override it to put
+    ''' their row into its table first.
+    ''' </summary>
+    Protected Overridable Shadows Sub PreSave()
+        MyBase.PreSave()
+    End Sub
+
+    ''' <summary>
+    ''' Writes a changed door or E-Plex door, the devices without a Save of their own, with its
+    ''' status row in the transaction; a deleted one is deleted. The others save themselves.
+    ''' </summary>
+    Protected Friend Sub Save(ByVal transaction As DbTransaction)
+        If Not WasModified Then Return
+        If _row.RowState <> DataRowState.Deleted Then PreSave()
+        Select Case Me.GetType
+            Case GetType(Door) : DAL.Door.Save(_row, transaction)
+            Case GetType(EPlexDoor) : DAL.EPlexDoor.Save(_row, transaction)
+        End Select
+        SaveStatusRow(transaction)
+    End Sub
+
     Friend Overrides Sub AcceptChanges()
         MyBase.AcceptChanges()
         If _statusRow IsNot Nothing AndAlso _statusRow.RowState <> DataRowState.Detached Then DAL.DeviceStatus.AcceptChanges(_statusRow)

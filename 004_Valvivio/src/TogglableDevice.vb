@@ -252,7 +252,7 @@ Inherits Device
         End Select
     End Sub
 
-    Protected Overridable Sub PreSave()
+    Protected Overrides Sub PreSave()
         MyBase.PreSave()
     End Sub
 
