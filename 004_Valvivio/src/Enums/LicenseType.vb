@@ -2,8 +2,8 @@ Imports Valvivio.Enums.EnumExtensions
 
 Namespace Enums
     ''' <summary>
-    ''' Values are implicit, from Basic = 0 to the last member at 18, so inserting a member
-    ''' renumbers every later one. Resource keys add a License suffix to most member names.
+    ''' Values are implicit, from Basic = 0 to KONELicense at 18 and from ValvivioXML = 19 on,
+    ''' so inserting a member renumbers every later one. Resource keys add a License suffix to most member names.
     ''' </summary>
     Public Enum LicenseType
         <LocalizedDescription("BasicLicense", GetType(My.Resources.EnumResource))> Basic
@@ -29,5 +29,21 @@ Namespace Enums
         <LocalizedDescription("ReverseFivePackClientLicense", GetType(My.Resources.EnumResource))> ReverseNetworkFivePack
         <LocalizedDescription("ReverseTenPackClientLicense", GetType(My.Resources.EnumResource))> ReverseNetworkTenPack
         <LocalizedDescriptionAttribute("KONELicense", GetType(My.Resources.EnumResource))> KONELicense
+        ''' <summary>
+        ''' The name IsLicensedFor("Scanning") maps to CardScanning, as a second name of its value.
+        ''' </summary>
+        <LocalizedDescription("CardScanningLicense", GetType(My.Resources.EnumResource))> Scanning = CardScanning
+        <LocalizedDescription("ValvivioXMLLicense", GetType(My.Resources.EnumResource))> ValvivioXML = 19
+        <LocalizedDescription("IMLogixAPILicense", GetType(My.Resources.EnumResource))> IMLogixAPI
+        <LocalizedDescription("MDBReplicationLicense", GetType(My.Resources.EnumResource))> MDBReplication
+        <LocalizedDescription("ReverseNetworkLicense", GetType(My.Resources.EnumResource))> ReverseNetwork
+        <LocalizedDescription("PCSCLicense", GetType(My.Resources.EnumResource))> PCSC
+        <LocalizedDescription("OSDPLicense", GetType(My.Resources.EnumResource))> OSDP
+        <LocalizedDescription("LocksetLicense", GetType(My.Resources.EnumResource))> Lockset
+        <LocalizedDescription("ElevatorLicense", GetType(My.Resources.EnumResource))> Elevator
+        <LocalizedDescription("VLoopLicense", GetType(My.Resources.EnumResource))> VLoop
+        <LocalizedDescription("SharedIdentityLicense", GetType(My.Resources.EnumResource))> SharedIdentity
+        <LocalizedDescription("CustomLogoLicense", GetType(My.Resources.EnumResource))> CustomLogo
+        <LocalizedDescription("BaseClassLibraryLicense", GetType(My.Resources.EnumResource))> BaseClassLibrary
     End Enum
 End Namespace

@@ -81,5 +81,8 @@ Public Enum ObjectType
     ''' </summary>
     <LocalizedDescription("ADAgent", GetType(My.Resources.EnumResource))> ADAgent = 62
     <LocalizedDescription("Visit", GetType(My.Resources.EnumResource))> Visit = 63
+    <LocalizedDescription("ScheduledTask", GetType(My.Resources.EnumResource))> ScheduledTask = 64
+    <LocalizedDescription("ReportTask", GetType(My.Resources.EnumResource))> ReportTask = 65
+    <LocalizedDescription("SoftwareConnection", GetType(My.Resources.EnumResource))> SoftwareConnection = 66
 End Enum
 End Namespace
