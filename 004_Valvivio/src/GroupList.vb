@@ -135,6 +135,15 @@ Public Class GroupList
     End Sub
 
     ''' <summary>
+    ''' Makes the groups of a new site, numbered 1 to Site.MaxGroups and named after their
+    ''' number ("Group 12"), inside the site's transaction.
+    ''' </summary>
+    Friend Shared Sub InsertNewGroupsForSite(ByVal site As Site, ByVal transaction As DbTransaction)
+        Dim principal As ValvivioPrincipal = DirectCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
+        DAL.Group.CreateGroups(transaction, site.ID, principal.ID, Utils.GetResource("Group"), Site.MaxGroups)
+    End Sub
+
+    ''' <summary>
     ''' Writes the changed groups of a site, or the changed links of a credential, inside the
     ''' transaction. The changes stay pending until AcceptChanges.
     ''' </summary>
