@@ -49,7 +49,7 @@ Namespace DAL
                     Using dr As DbDataReader = cmd.ExecuteReader
                         If dr.HasRows Then
                             While dr.Read
-                                Dim upcomingDate As DateTime = Holiday.GetUpcomingDate(CType(dr("RecurrenceMode"), HolidayRecurrenceMode), _
+                                Dim upcomingDate As DateTime = Valvivio.Holiday.GetUpcomingDate(CType(dr("RecurrenceMode"), HolidayRecurrenceMode), _
                                                         CType(If(IsDBNull(dr("RecurrenceDay")), -1, dr("RecurrenceDay")), Integer), _
                                                         CType(If(IsDBNull(dr("RecurrenceWeek")), -1, dr("RecurrenceWeek")), Integer), _
                                                         CType(If(IsDBNull(dr("RecurrenceMonth")), -1, dr("RecurrenceMonth")), Integer), _
@@ -64,7 +64,7 @@ Namespace DAL
                                     row("SiteID") = siteID
                                     If upcomingDate <> Nothing Then row("HolidayDate") = upcomingDate
                                     row("Name") = dr("Name")
-                                    row("DayObserved") = Holiday.GetHolidayDescription(CType(dr("RecurrenceMode"), HolidayRecurrenceMode), _
+                                    row("DayObserved") = Valvivio.Holiday.GetHolidayDescription(CType(dr("RecurrenceMode"), HolidayRecurrenceMode), _
                                                         CType(If(IsDBNull(dr("RecurrenceDay")), -1, dr("RecurrenceDay")), Integer), _
                                                         CType(If(IsDBNull(dr("RecurrenceWeek")), -1, dr("RecurrenceWeek")), Integer), _
                                                         CType(If(IsDBNull(dr("RecurrenceMonth")), -1, dr("RecurrenceMonth")), Integer), _
@@ -159,7 +159,7 @@ Namespace DAL
                         ' Two timezone IDs get fixed text and status without a database lookup.
                         ' Every other ID is looked up per holiday and door.
                         Select Case timezoneID
-                            Case TimeZone.NotApplicable.ID
+                            Case Valvivio.TimeZone.NotApplicable.ID
                                 scheduleRow = tableSch.NewRow
                                 scheduleRow(0) = "00:00  00:00 " & GetResource("Off")
                                 scheduleRow(1) = IDHol
@@ -168,7 +168,7 @@ Namespace DAL
                                 scheduleRow(4) = doorID
                                 scheduleRow(5) = ScheduleStatus.IsOff
                                 tableSch.Rows.Add(scheduleRow)
-                            Case TimeZone.AllDay.ID
+                            Case Valvivio.TimeZone.AllDay.ID
                                 scheduleRow = tableSch.NewRow
                                 scheduleRow(0) = "00:00  00:00 " & GetResource("On1")
                                 scheduleRow(1) = IDHol
