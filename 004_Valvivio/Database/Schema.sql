@@ -2970,6 +2970,18 @@ AS
     SELECT [RowVersion] FROM [ValvivioImage] WHERE [ID] = @ID
 GO
 
+CREATE PROCEDURE [InsertVisit]
+    @ID uniqueidentifier,
+    @Arrival datetime,
+    @Departure datetime,
+    @Status int,
+    @Comment nvarchar(max)
+AS
+    INSERT INTO [Visit] ([ID], [Arrival], [Departure], [Status], [Comment])
+    VALUES (@ID, @Arrival, @Departure, @Status, @Comment)
+    SELECT [RowVersion] FROM [Visit] WHERE [ID] = @ID
+GO
+
 CREATE PROCEDURE [InsertValvivioPrincipalPreferences]
     @ValvivioPrincipal_ID uniqueidentifier,
     @PreferencesXML varbinary(max),
@@ -3352,6 +3364,50 @@ AS
     WHERE [ID] = @Original_ID AND [Person_ID] = @Original_Person_ID
     IF @@ROWCOUNT > 0
         SELECT [RowVersion] FROM [Contact] WHERE [ID] = @ID
+GO
+
+-- Setting @Deleted marks the credential deleted and takes it out of its sites and off its person.
+CREATE PROCEDURE [UpdateCredential]
+    @Number nvarchar(50),
+    @HexNumber nvarchar(50),
+    @EPlexHexNumber nvarchar(16),
+    @PIN int,
+    @Type int,
+    @Name nvarchar(16),
+    @RegistrationKey nvarchar(50),
+    @IsActive bit,
+    @SecurityLevel int,
+    @LastUpdate datetime,
+    @LastUpdateBy uniqueidentifier,
+    @Deleted bit,
+    @Original_ID uniqueidentifier,
+    @Original_RowVersion binary(8)
+AS
+    UPDATE [Credential]
+    SET [Number] = @Number,
+        [HexNumber] = @HexNumber,
+        [EPlexHexNumber] = @EPlexHexNumber,
+        [PIN] = @PIN,
+        [Type] = @Type,
+        [Name] = @Name,
+        [RegistrationKey] = @RegistrationKey,
+        [IsActive] = @IsActive,
+        [SecurityLevel] = @SecurityLevel,
+        [LastUpdate] = @LastUpdate,
+        [LastUpdateBy] = @LastUpdateBy,
+        [Deleted] = @Deleted
+    WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
+    IF @@ROWCOUNT > 0
+    BEGIN
+        IF @Deleted = 1
+        BEGIN
+            DELETE FROM CredentialSiteGroups WHERE Credential_ID = @Original_ID
+            DELETE FROM CredentialSettingsBySite WHERE Credential_ID = @Original_ID
+            UPDATE PersonCredentialsHistory SET Removed = GETUTCDATE() WHERE Credential_ID = @Original_ID AND Removed IS NULL
+            DELETE FROM PersonCredentials WHERE Credential_ID = @Original_ID
+        END
+        SELECT [RowVersion] FROM [Credential] WHERE [ID] = @Original_ID
+    END
 GO
 
 CREATE PROCEDURE [UpdateCredentialSettingsBySite]
@@ -4288,6 +4344,78 @@ AS
         SELECT [RowVersion] FROM [Panel] WHERE [ID] = @ID
 GO
 
+CREATE PROCEDURE [UpdatePerson]
+    @GivenName nvarchar(50),
+    @MiddleName nvarchar(50),
+    @Surname nvarchar(50),
+    @PersonType_ID uniqueidentifier,
+    @Accessibility bit,
+    @IsActive bit,
+    @Comment varbinary(max),
+    @Email nvarchar(255),
+    @SID nvarchar(50),
+    @ADLinked bit,
+    @CustomID nvarchar(255),
+    @SecurityLevel int,
+    @LastUpdate datetime,
+    @LastUpdateBy uniqueidentifier,
+    @Original_ID uniqueidentifier,
+    @Original_RowVersion binary(8)
+AS
+    UPDATE [Person]
+    SET [GivenName] = @GivenName,
+        [MiddleName] = @MiddleName,
+        [Surname] = @Surname,
+        [PersonType_ID] = @PersonType_ID,
+        [Accessibility] = @Accessibility,
+        [IsActive] = @IsActive,
+        [Comment] = @Comment,
+        [Email] = @Email,
+        [SID] = @SID,
+        [ADLinked] = @ADLinked,
+        [CustomID] = @CustomID,
+        [SecurityLevel] = @SecurityLevel,
+        [LastUpdate] = @LastUpdate,
+        [LastUpdateBy] = @LastUpdateBy
+    WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
+    IF @@ROWCOUNT > 0
+        SELECT [RowVersion] FROM [Person] WHERE [ID] = @Original_ID
+GO
+
+CREATE PROCEDURE [UpdateValvivioImage]
+    @Contents varbinary(max),
+    @Type int,
+    @Extension int,
+    @Original_ID uniqueidentifier,
+    @Original_RowVersion binary(8)
+AS
+    UPDATE [ValvivioImage]
+    SET [Contents] = @Contents,
+        [Type] = @Type,
+        [Extension] = @Extension
+    WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
+    IF @@ROWCOUNT > 0
+        SELECT [RowVersion] FROM [ValvivioImage] WHERE [ID] = @Original_ID
+GO
+
+CREATE PROCEDURE [UpdateVisit]
+    @Arrival datetime,
+    @Departure datetime,
+    @Status int,
+    @Comment nvarchar(max),
+    @Original_ID uniqueidentifier,
+    @Original_RowVersion binary(8)
+AS
+    UPDATE [Visit]
+    SET [Arrival] = @Arrival,
+        [Departure] = @Departure,
+        [Status] = @Status,
+        [Comment] = @Comment
+    WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
+    IF @@ROWCOUNT > 0
+        SELECT [RowVersion] FROM [Visit] WHERE [ID] = @Original_ID
+GO
+
 CREATE PROCEDURE [UpdatePersonCredentialsHistory]
     @Person_ID uniqueidentifier,
     @Credential_ID uniqueidentifier,
@@ -5095,6 +5223,30 @@ AS
     UPDATE CredentialSettingsBySite SET TemporaryGroup_ID = NULL WHERE TemporaryGroup_ID = @groupID
 GO
 
+-- A person is marked deleted with his credentials; his enrolment, credential links, optional
+-- field values and visits go. @Original_RowVersion NULL skips the concurrency check.
+CREATE PROCEDURE [sp_deletePerson]
+    @Original_ID uniqueidentifier,
+    @Original_RowVersion binary(8),
+    @principalID uniqueidentifier
+AS
+    UPDATE [Person] SET Deleted = 1, LastUpdate = GETUTCDATE(), LastUpdateBy = @principalID
+    WHERE ID = @Original_ID AND (@Original_RowVersion IS NULL OR [RowVersion] = @Original_RowVersion)
+    IF @@ROWCOUNT > 0
+    BEGIN
+        UPDATE C SET Deleted = 1, LastUpdate = GETUTCDATE(), LastUpdateBy = @principalID
+        FROM Credential C JOIN PersonCredentials PC ON PC.Credential_ID = C.ID WHERE PC.Person_ID = @Original_ID
+        DELETE CSG FROM CredentialSiteGroups CSG JOIN PersonCredentials PC ON PC.Credential_ID = CSG.Credential_ID WHERE PC.Person_ID = @Original_ID
+        DELETE CSBS FROM CredentialSettingsBySite CSBS JOIN PersonCredentials PC ON PC.Credential_ID = CSBS.Credential_ID WHERE PC.Person_ID = @Original_ID
+        UPDATE PersonCredentialsHistory SET Removed = GETUTCDATE() WHERE Person_ID = @Original_ID AND Removed IS NULL
+        DELETE FROM PersonCredentials WHERE Person_ID = @Original_ID
+        DELETE FROM PersonSettingsBySite WHERE Person_ID = @Original_ID
+        DELETE FROM PersonOptionalFields WHERE Person_ID = @Original_ID
+        DELETE FROM PeopleByVisit WHERE Person_ID = @Original_ID
+        DELETE FROM EmailActionPeople WHERE Person_ID = @Original_ID
+    END
+GO
+
 CREATE PROCEDURE [sp_deleteHoliday]
     @holidayID uniqueidentifier,
     @principalID uniqueidentifier
@@ -5480,6 +5632,12 @@ GO
 INSERT INTO TimeZone (ID, Name, Type, GlobalMessage, Deleted) VALUES ('846E966E-0000-0000-0000-0000846E966E', N'No Access', 0, 0, 0)
 INSERT INTO TimeZone (ID, Name, Type, GlobalMessage, Deleted) VALUES ('846E966E-2400-2400-2400-2400846E966E', N'24HR', 0, 0, 0)
 INSERT INTO TimeZone (ID, Name, Type, GlobalMessage, Deleted) VALUES ('846E966E-2401-2401-2401-2401846E966E', N'Always', 1, 0, 0)
+GO
+
+-- The built-in person types under the IDs DAL.PersonType gives them: Employee (the default for
+-- new people) and Visitor (the default for visitor users).
+INSERT INTO PersonType (ID, Name, IsVisitor, EPlexPersonType) VALUES ('846E966E-E3E3-0000-0000-0000846E966E', N'Employee', 0, -1)
+INSERT INTO PersonType (ID, Name, IsVisitor, EPlexPersonType) VALUES ('846E966E-715E-0000-0000-0000846E966E', N'Visitor', 1, -1)
 GO
 
 -- The schema's version, for CheckDatabaseVersion and DatabaseMaintenance.DatabaseVersion.

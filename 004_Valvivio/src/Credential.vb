@@ -694,7 +694,7 @@ Public Class Credential
 
       _row.Item("Type") = type
       _row.Item("IsActive") = credential.IsActive
-      _row.Item("SecurityLevel") = credential.SecurityLevel       'Can be reformatted as more properties are added in the future.
+      _row.Item("SecurityLevel") = credential._row.Item("SecurityLevel")       'Can be reformatted as more properties are added in the future.
       _row.Item("Deleted") = False
 
       For Each csbs In credential.SettingsBySite

@@ -3,6 +3,7 @@ Imports System.ComponentModel
 Imports GenericToolbox
 Imports System.ComponentModel.DataAnnotations
 Imports System.Threading
+Imports Valvivio.Enums
 
 <DataContract()> _
 Public Class CredentialSettingsBySite

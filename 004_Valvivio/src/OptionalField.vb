@@ -288,7 +288,7 @@ Imports Valvivio.Enums
         End If
     End Sub
     Public Function IsAssigned() As Boolean
-        Return PersonOptionalFields.IsAssigned(ID)
+        Return DAL.PersonOptionalFields.IsAssigned(ID)
     End Function
 
     ''' <summary>

@@ -187,7 +187,7 @@ Public Class Person
 		End If
 	End Sub
 	Public Function HasSettingsForSite(ByVal site As Site) As Boolean
-		For Each psbs As iValvivioSettingsBySite(Of Person) In Me.LoadedEnrolledSites
+		For Each psbs As PersonSettingsBySite In Me.LoadedEnrolledSites
 			If Object.Equals(site, psbs.Site) Then Return True
 		Next
 		Return False

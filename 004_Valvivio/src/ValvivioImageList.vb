@@ -30,7 +30,7 @@ Public Class ValvivioImageList
             End With
         End If
 
-        For Each item In Items
+        For Each item As ValvivioImage In Items
             AddHandler item.PropertyChanged, AddressOf ChildPropertyChangedHandler
         Next
 

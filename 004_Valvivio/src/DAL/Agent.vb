@@ -937,7 +937,7 @@ Friend Class Agent
 
                                     Dim imageFormat As System.Drawing.Imaging.ImageFormat = System.Drawing.Imaging.ImageFormat.Png
 
-                                    imageFormat = ValvivioImage.GetImageFormat(imgExt)
+                                    imageFormat = Global.Valvivio.ValvivioImage.GetImageFormat(imgExt)
 
                                     ' Without a recognised format the picture falls back to PNG.
                                     ' The file name becomes, for example, "Ann Lee.png".

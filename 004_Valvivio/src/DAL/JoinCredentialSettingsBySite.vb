@@ -289,7 +289,7 @@ Namespace DAL
 
 #Region " Get "
 
-        Friend Shared Function GetSiteSettings(credential As Credential) As IEnumerable(Of CredentialSettingsBySite)
+        Friend Shared Function GetSiteSettings(credential As Global.Valvivio.Credential) As IEnumerable(Of CredentialSettingsBySite)
 
             'Get the settings for each site from the database
             Populate(credential.ID)

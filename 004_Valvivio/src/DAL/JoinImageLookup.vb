@@ -251,11 +251,11 @@ Namespace DAL
 
         End Sub
 
-        Public Shared Function GetImageLookup(ByVal imageObject As Object) As IEnumerable(Of ValvivioImage)
+        Public Shared Function GetImageLookup(ByVal imageObject As Object) As IEnumerable(Of Global.Valvivio.ValvivioImage)
             Dim workingDataSet As DataSet = Nothing
             ' A detached person gets a private data set with empty tables, so its images never go
             ' into the shared Common.ds. The empty tables get their schema filled inside Populate.
-            If TypeOf imageObject Is Person AndAlso CType(imageObject, Person).IsDetached AndAlso workingDataSet Is Nothing Then
+            If TypeOf imageObject Is Global.Valvivio.Person AndAlso CType(imageObject, Global.Valvivio.Person).IsDetached AndAlso workingDataSet Is Nothing Then
                 workingDataSet = New DataSet
                 workingDataSet.Tables.Add("ValvivioImage")
                 workingDataSet.Tables.Add("ImageLookup")
@@ -265,7 +265,7 @@ Namespace DAL
                 ValvivioImage.Populate(imageObject.id, False, Nothing)
                 Populate(imageObject.id, False, False, Nothing)
                 'Check if table exists
-                If table.Columns.Count = 0 OrElse Common.ds.Tables("ValvivioImage").Columns.Count = 0 Then Return Enumerable.Empty(Of ValvivioImage)()
+                If table.Columns.Count = 0 OrElse Common.ds.Tables("ValvivioImage").Columns.Count = 0 Then Return Enumerable.Empty(Of Global.Valvivio.ValvivioImage)()
 
                 ' The query is lazy. It reads the shared tables when it is enumerated, not when it
                 ' is returned.
@@ -273,7 +273,7 @@ Namespace DAL
                        Join imageLookupRow In Common.ds.Tables(tableName) _
                           On imageRow("ID") Equals imageLookupRow("ValvivioImage_ID") _
                        Where Object.Equals(imageLookupRow.Item("ObjectID"), imageObject.id) _
-                       Select New ValvivioImage(imageRow, imageObject)
+                       Select New Global.Valvivio.ValvivioImage(imageRow, imageObject)
 
 
             End If
@@ -281,13 +281,13 @@ Namespace DAL
             ValvivioImage.Populate(imageObject.id, False, workingDataSet)
             Populate(imageObject.id, False, False, workingDataSet.Tables("ImageLookup"))
             'Check if table exists
-            If workingDataSet.Tables("ImageLookup").Columns.Count = 0 OrElse workingDataSet.Tables("ValvivioImage").Columns.Count = 0 Then Return Enumerable.Empty(Of ValvivioImage)()
+            If workingDataSet.Tables("ImageLookup").Columns.Count = 0 OrElse workingDataSet.Tables("ValvivioImage").Columns.Count = 0 Then Return Enumerable.Empty(Of Global.Valvivio.ValvivioImage)()
 
             Return From imageRow In workingDataSet.Tables("ValvivioImage")
                    Join imageLookupRow In workingDataSet.Tables(tableName) _
                       On imageRow("ID") Equals imageLookupRow("ValvivioImage_ID") _
                    Where Object.Equals(imageLookupRow.Item("ObjectID"), imageObject.id) _
-                   Select New ValvivioImage(imageRow, imageObject)
+                   Select New Global.Valvivio.ValvivioImage(imageRow, imageObject)
         End Function
 
         ''' <summary>
@@ -434,7 +434,7 @@ Namespace DAL
         ''' Returns Nothing when the schema is missing, when the object has no links, or when the
         ''' default image row is not in the data set.
         ''' </summary>
-        Public Shared Function GetImage(ByVal ObjectID As Guid, ByVal workingDataSet As DataSet) As ValvivioImage
+        Public Shared Function GetImage(ByVal ObjectID As Guid, ByVal workingDataSet As DataSet) As Global.Valvivio.ValvivioImage
             If workingDataSet Is Nothing Then workingDataSet = Common.ds
             ValvivioImage.Populate(ObjectID, False, workingDataSet)
             Populate(ObjectID, False, False, workingDataSet.Tables(tableName))
@@ -445,7 +445,7 @@ Namespace DAL
             If Not Guid.Equals(defaultID, Guid.Empty) Then
                 Dim defaultImage = From imageRow As DataRow In workingDataSet.Tables("ValvivioImage").Rows
                                       Where Object.Equals(imageRow("ID"), defaultID)
-                If defaultImage.Count > 0 Then Return New ValvivioImage(defaultImage(0))
+                If defaultImage.Count > 0 Then Return New Global.Valvivio.ValvivioImage(defaultImage(0))
             End If
             Return Nothing
         End Function

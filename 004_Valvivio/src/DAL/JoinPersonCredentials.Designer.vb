@@ -117,7 +117,7 @@ Friend Class JoinPersonCredentials
 
    End Sub
 
-   Public Shared Function GetCredentials(ByVal person As Person) As IEnumerable(Of Credential)
+   Public Shared Function GetCredentials(ByVal person As Global.Valvivio.Person) As IEnumerable(Of Global.Valvivio.Credential)
 
       Populate(person.ID)
 
@@ -127,7 +127,7 @@ Friend Class JoinPersonCredentials
                         Join row2 In ds.Tables(tableName) _
                         On row("ID") Equals row2("Credential_ID") _
                         Where (row2("Person_ID").Equals(person.ID)) _
-                        Select New Credential(row, person)
+                        Select New Global.Valvivio.Credential(row, person)
 
       Return returnList
 

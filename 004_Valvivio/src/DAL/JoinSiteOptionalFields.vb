@@ -170,7 +170,7 @@ Namespace DAL
 
         End Sub
 
-        Public Shared Function GetSiteOptionalFields(ByVal site As Site) As IEnumerable(Of OptionalField)
+        Public Shared Function GetSiteOptionalFields(ByVal site As Global.Valvivio.Site) As IEnumerable(Of OptionalField)
             Populate(site.ID)
             ' If the schema is still missing after Populate, there is nothing to join on, so an
             ' empty sequence is returned.

@@ -330,6 +330,23 @@ Friend Class Person
     End Sub
 
     ''' <summary>
+    ''' Deletes the people (sp_deletePerson) in the caller's transaction. The panels get the
+    ''' deletions person by person, or one full upload per site with fullUpload.
+    ''' </summary>
+    Public Shared Sub DeletePeople(ByVal peopleIDs As List(Of Guid), ByVal fullUpload As Boolean, ByVal deletedBy As Guid, ByVal transaction As DbTransaction)
+        If fullUpload Then
+            ServerPackage.PersonBulkUpdateFullUpload(peopleIDs, transaction)
+        Else
+            For Each id As Guid In peopleIDs
+                ServerPackage.UpdateAllPersonCredentialPackages(id, transaction, "D")
+            Next
+        End If
+        For Each id As Guid In peopleIDs
+            BulkDelete(id, deletedBy, transaction)
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Sets one of the person's yes/no columns, IsActive or Accessibility (the property of the
     ''' same name), with the time and user of the change.
     ''' </summary>

@@ -157,7 +157,7 @@ Namespace DAL
         ''' person gets a private copy, so the shared table is left untouched. The query runs only
         ''' when enumerated.
         ''' </summary>
-        Public Shared Function GetOptionalFieldValues(ByVal person As Person) As IEnumerable(Of PersonOptionalField)
+        Public Shared Function GetOptionalFieldValues(ByVal person As Global.Valvivio.Person) As IEnumerable(Of PersonOptionalField)
             'Get common fields that do not have any site value
             If person.IsInCommonTable Then
                 Populate(person.ID, table)
@@ -179,7 +179,7 @@ Namespace DAL
         ''' <summary>
         ''' For a person outside the shared table the row is detached; Save adds it to its table.
         ''' </summary>
-        Public Overloads Shared Function Create(ByVal person As Person, ByVal workingTable As DataTable) As DataRow
+        Public Overloads Shared Function Create(ByVal person As Global.Valvivio.Person, ByVal workingTable As DataTable) As DataRow
             If person.IsInCommonTable Then Return Valvivio.DAL.Common.CreateRow(tableName)
             Dim row As DataRow = workingTable.NewRow
             row.Item("ID") = System.Guid.NewGuid

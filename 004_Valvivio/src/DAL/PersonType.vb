@@ -4,10 +4,10 @@ Imports Valvivio.Enums
 Namespace DAL
 Friend Class PersonType
 #Region "Data Initialization"
-  Private Shared tableName As String
+  Private Shared tableName As String = "PersonType"
 
-  Private Shared table As DataTable
-  Private Shared theAdapter As DbDataAdapter
+  Private Shared table As DataTable = Common.CreateTableAndFillSchema(tableName)
+  Private Shared theAdapter As DbDataAdapter = CreatePersonTypeDataAdapter()
 #End Region
 
 #Region "Data Events"
@@ -233,8 +233,8 @@ Friend Class PersonType
     Common.DeleteRow(row)
   End Sub
 
-  Public Shared VisitorID As Guid
-  Public Shared EmployeeID As Guid
+  Public Shared VisitorID As New Guid("846E966E-715E-0000-0000-0000846E966E")
+  Public Shared EmployeeID As New Guid("846E966E-E3E3-0000-0000-0000846E966E")
 
   ''' <summary>
   ''' Returns Nothing when no row has this ID.

@@ -18,6 +18,7 @@ Namespace Enums
         hdp
         jxr
         wdp
+        MultiPageTiff
     End Enum
 
     Public Enum ImageType
