@@ -43,6 +43,8 @@ Namespace Enums
         <LocalizedDescription("Auto", GetType(EnumResource))> [Auto] = 1
         <LocalizedDescription("FirstAuthorizedPassage", GetType(EnumResource))> [FirstAuthorizedPassage] = 2
         <LocalizedDescription("ManualKeypad", GetType(EnumResource))> [ManualKeypad] = 3
+        <LocalizedDescription("PassageModeOpen", GetType(EnumResource))> [PassageModeOpen] = 4
+        <LocalizedDescription("PassageModeClosed", GetType(EnumResource))> [PassageModeClosed] = 5
     End Enum
 
     ''' <summary>

@@ -156,6 +156,8 @@ Namespace Enums
         Annually
         <LocalizedDescription("AnnuallyBasedOnPattern", GetType(My.Resources.EnumResource))>
         AnnuallyBasedOnPattern
+        <LocalizedDescription("Convergent", GetType(My.Resources.EnumResource))>
+        Convergent = 3
     End Enum
 
     ''' <summary>
