@@ -232,7 +232,7 @@ Namespace DAL
             Return Common.GetMaxRowVersion(tableName, "Panel_ID", panelID)
         End Function
 
-        Public Shared Function GetIORules(ByVal panel As ACU) As ObservableCollection(Of Valvivio.IORule)
+        Public Shared Function GetIORules(ByVal panel As Global.Valvivio.ACU) As ObservableCollection(Of Valvivio.IORule)
 
             ' keepChanges is False here, so rows changed in the database replace the cached
             ' values, pending edits included.

@@ -237,7 +237,7 @@ Namespace DAL
             Return Common.GetMaxRowVersion(tableName, "Panel_ID", panelID)
         End Function
 
-        Public Shared Function GetInputs(panel As ACU) As IEnumerable(Of Valvivio.Input)
+        Public Shared Function GetInputs(panel As Global.Valvivio.ACU) As IEnumerable(Of Valvivio.Input)
 
             ' Get all inputs for this panel
             Populate(panel.ID)

@@ -203,19 +203,19 @@ Namespace DAL
         ''' Reloads the site's links from the database first. Returns an empty collection when the
         ''' site has none.
         ''' </summary>
-        Shared Function GetAlarmWatchReaders(s As Valvivio.Site) As ObservableCollection(Of Reader)
+        Shared Function GetAlarmWatchReaders(s As Valvivio.Site) As ObservableCollection(Of Global.Valvivio.Reader)
             Populate(s.ID)
 
             Dim dtIDs = ds.Tables(tableName).AsEnumerable.Where(Function(dr) dr.RowState <> DataRowState.Deleted AndAlso CType(dr("Site_ID"), Guid) = s.ID).Select(Function(dr) dr)
 
-            Dim collection As New ObservableCollection(Of Reader)
+            Dim collection As New ObservableCollection(Of Global.Valvivio.Reader)
 
             If dtIDs.Count > 0 Then
-                For Each x As Panel In s.Panels
+                For Each x As Global.Valvivio.Panel In s.Panels
                     ' This is an exact type test, so panels of a type derived from ACU are not
                     ' searched.
-                    If x.GetType Is GetType(ACU) Then
-                        Dim readers As ObservableCollection(Of Reader) = DirectCast(x, ACU).Readers
+                    If x.GetType Is GetType(Global.Valvivio.ACU) Then
+                        Dim readers As ObservableCollection(Of Global.Valvivio.Reader) = DirectCast(x, Global.Valvivio.ACU).Readers
 
                         For Each y In (From dr In ds.Tables(tableName)
                                         Join rt In readers On dr.Item("Reader_ID") Equals rt.ID

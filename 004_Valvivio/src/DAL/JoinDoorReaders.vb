@@ -72,7 +72,7 @@ Friend Class JoinDoorReaders
     ''' </summary>
     ''' <param name="assignedDoor">Contains the Door ID for which Readers will be retrieved.</param>
     ''' <remarks></remarks>
-    Public Shared Sub Populate(assignedDoor As Door, Optional keepChanges As Boolean = False, Optional wasModified As Boolean = False)
+    Public Shared Sub Populate(assignedDoor As Global.Valvivio.Door, Optional keepChanges As Boolean = False, Optional wasModified As Boolean = False)
 
         Dim doorID As Guid = assignedDoor.ID
 
@@ -228,7 +228,7 @@ Friend Class JoinDoorReaders
 
     End Sub
 
-    Public Shared Function GetDoorReaders(assignedDoor As Door) As IEnumerable(Of Reader)
+    Public Shared Function GetDoorReaders(assignedDoor As Global.Valvivio.Door) As IEnumerable(Of Global.Valvivio.Reader)
         Populate(assignedDoor)
         ' Deleted rows are skipped because their Current values cannot be read.
         Dim readerIDs = From row As DataRow In Common.ds.Tables(tableName).Rows.Cast(Of Object)() Where row.RowState <> DataRowState.Deleted AndAlso CType(row(doorIDColumnName), Guid) = assignedDoor.ID

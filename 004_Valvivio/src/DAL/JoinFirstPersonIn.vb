@@ -176,23 +176,23 @@ nextRow:
         End Sub
 #End Region
 
-        Public Shared Function GetFirstPersonInReaders(ByVal timeZoneID As Guid, ByVal site As Site) As IEnumerable(Of Reader)
+        Public Shared Function GetFirstPersonInReaders(ByVal timeZoneID As Guid, ByVal site As Global.Valvivio.Site) As IEnumerable(Of Global.Valvivio.Reader)
 
             Populate(timeZoneID)
 
             ' If the schema still could not be loaded there are no rows to join.
             If table.Columns.Count = 0 Then
-                Return Enumerable.Empty(Of Reader)()
+                Return Enumerable.Empty(Of Global.Valvivio.Reader)()
             End If
 
-            Dim acus As IEnumerable(Of ACU) = _
+            Dim acus As IEnumerable(Of Global.Valvivio.ACU) = _
                 From p In site.Panels _
-                Where TypeOf p Is ACU _
-                Select CType(p, ACU)
+                Where TypeOf p Is Global.Valvivio.ACU _
+                Select CType(p, Global.Valvivio.ACU)
 
-            Dim readers As New List(Of Reader)
-            For Each acuPanel As ACU In acus
-                For Each acuReader As Reader In acuPanel.Readers
+            Dim readers As New List(Of Global.Valvivio.Reader)
+            For Each acuPanel As Global.Valvivio.ACU In acus
+                For Each acuReader As Global.Valvivio.Reader In acuPanel.Readers
                     readers.Add(acuReader)
                 Next
             Next
@@ -202,7 +202,7 @@ nextRow:
                 From joinRows In ds.Tables(tableName).AsEnumerable() _
                 Where Not joinRows.RowState = DataRowState.Deleted
 
-            Dim joinTableReaders As IEnumerable(Of Reader) = _
+            Dim joinTableReaders As IEnumerable(Of Global.Valvivio.Reader) = _
                 From reader In readers _
                 Join joinTableRow In joinTableRows _
                 On reader.ID Equals joinTableRow("Reader_ID") _

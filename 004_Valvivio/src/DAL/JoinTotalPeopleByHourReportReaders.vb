@@ -182,7 +182,7 @@ Friend Class JoinTotalPeopleByHourReportReaders
     ''' Refreshes the site's rows, then returns the reader objects from the site's ACU panels whose
     ''' IDs are in the table.
     ''' </summary>
-    Public Shared Function GetReaders(ByVal reportSite As Site) As ObjectModel.ObservableCollection(Of Valvivio.Reader)
+    Public Shared Function GetReaders(ByVal reportSite As Global.Valvivio.Site) As ObjectModel.ObservableCollection(Of Valvivio.Reader)
         Populate(reportSite.ID)
         Dim Readers As Collections.ObjectModel.ObservableCollection(Of Valvivio.Reader) = New Collections.ObjectModel.ObservableCollection(Of Valvivio.Reader)
         Dim readerSourceRows = From dr As DataRow In Common.ds.Tables(tableName)
@@ -193,10 +193,10 @@ Friend Class JoinTotalPeopleByHourReportReaders
         ' When the site has no chosen readers, the panels are not scanned and an empty collection
         ' is returned.
         If readerSourceRows.Count > 0 Then
-            For Each panel As Panel In reportSite.Panels
+            For Each panel As Global.Valvivio.Panel In reportSite.Panels
                 ' Only panels whose exact type is ACU are checked; subclasses do not match.
-                If panel.GetType Is GetType(ACU) Then
-                    With CType(panel, ACU)
+                If panel.GetType Is GetType(Global.Valvivio.ACU) Then
+                    With CType(panel, Global.Valvivio.ACU)
                         'First we filter for panels that are selected
                         Dim filter = From row In Common.ds.Tables(tableName)
                                      Join Reader In .Readers On row("Reader_ID") Equals Reader.ID
@@ -204,7 +204,7 @@ Friend Class JoinTotalPeopleByHourReportReaders
                                      Select Reader
 
                         'now populate the collection reader
-                        For Each reader As Reader In filter
+                        For Each reader As Global.Valvivio.Reader In filter
                             Readers.Add(reader)
                         Next
                     End With

@@ -17,7 +17,11 @@ Public MustInherit Class ChildList(Of T As UniqueBase)
     Protected _parent As Object
     Protected ReadOnly _addedItems As New List(Of T)
     Protected ReadOnly _deletedItems As New List(Of T)
-    Private _isRefreshing As Boolean
+    ''' <summary>
+    ''' Set while the list follows the data layer rather than the user: adds and removes are then
+    ''' not recorded as changes.
+    ''' </summary>
+    Protected _isRefreshing As Boolean
 
     Protected Sub New(ByVal parent As Object)
         MyBase.New()
@@ -53,6 +57,13 @@ Public MustInherit Class ChildList(Of T As UniqueBase)
     ''' A new item over a row the data layer loaded.
     ''' </summary>
     Protected MustOverride Function NewItem(ByVal row As DataRow) As T
+
+    ''' <summary>
+    ''' The rows of a data layer's table whose key column holds the parent's ID.
+    ''' </summary>
+    Protected Shared Function CachedRows(ByVal tableName As String, ByVal keyColumn As String, ByVal key As Guid) As IEnumerable(Of DataRow)
+        Return DAL.Common.ds.Tables(tableName).AsEnumerable().Where(Function(r) r.RowState <> DataRowState.Deleted AndAlso Object.Equals(r(keyColumn), key))
+    End Function
 
 #End Region
 
