@@ -5643,3 +5643,8 @@ GO
 -- The schema's version, for CheckDatabaseVersion and DatabaseMaintenance.DatabaseVersion.
 INSERT INTO DatabaseVersion (Version) VALUES (N'1.0.0.0')
 GO
+
+-- The manual backup's run record under DAL.DatabaseMaintenance.ManualBackupID: the client sets
+-- RunStatus 1 to ask the agent for a backup, which reports 2 (done) or 3 (failed).
+INSERT INTO ScheduledTaskLastRun (ScheduledTask_ID, LastRun, RunStatus) VALUES ('B4C0F1E2-0A11-4D5E-9B1A-000000000001', NULL, 0)
+GO
