@@ -261,9 +261,9 @@ Friend Class Panel
             command.Parameters.Add(CreateParameterWithValue("@DSCPC1864Type", DbDataType.Int, 4, CInt(Enums.PanelType.DSCPC1864)))
             command.Parameters.Add(CreateParameterWithValue("@DSCMaxsysType", DbDataType.Int, 4, CInt(Enums.PanelType.DSCMaxsys)))
             command.Parameters.Add(CreateParameterWithValue("@DMPXR550Type", DbDataType.Int, 4, CInt(Enums.PanelType.DMPXR550)))
-            command.Parameters.Add(CreateParameterWithValue("@lockoutSingle", DbDataType.Int, 4, CInt(Enums.LicenseType.LockoutSingle)))
-            command.Parameters.Add(CreateParameterWithValue("@lockoutFive", DbDataType.Int, 4, CInt(Enums.LicenseType.LockoutFive)))
-            command.Parameters.Add(CreateParameterWithValue("@lockoutTen", DbDataType.Int, 4, CInt(Enums.LicenseType.LockoutTen)))
+            command.Parameters.Add(CreateParameterWithValue("@lockoutSingle", DbDataType.Int, 4, CInt(Enums.LicenseType.EnterpriseSingleClient)))
+            command.Parameters.Add(CreateParameterWithValue("@lockoutFive", DbDataType.Int, 4, CInt(Enums.LicenseType.EnterpriseFivePackClient)))
+            command.Parameters.Add(CreateParameterWithValue("@lockoutTen", DbDataType.Int, 4, CInt(Enums.LicenseType.EnterpriseTenPackClient)))
             ' With SqlClient, a command on a connection with a pending transaction must be
             ' enlisted in it, or ExecuteReader throws.
             command.Transaction = transaction
