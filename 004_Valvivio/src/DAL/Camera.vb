@@ -177,7 +177,7 @@ Friend Class Camera
         End If
     End Sub
 
-    Public Shared Function GetCameras(ByVal videoDevice As VideoDevice) As Generic.IEnumerable(Of Valvivio.Camera)
+    Public Shared Function GetCameras(ByVal videoDevice As Global.Valvivio.VideoDevice) As Generic.IEnumerable(Of Valvivio.Camera)
         If DbExtensions.DatabaseState.CanConnect Then
             Populate(videoDevice.ID)
 

@@ -87,7 +87,7 @@ Namespace DAL
         ''' <summary>
         ''' Returns Nothing when the panel has no ACU row.
         ''' </summary>
-        Public Shared Function GetACURow(panel As Panel) As DataRow
+        Public Shared Function GetACURow(panel As Global.Valvivio.Panel) As DataRow
             Return Common.ds.Tables(tableName).Rows.Find(panel.ID)
         End Function
 
