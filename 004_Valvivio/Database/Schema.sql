@@ -361,6 +361,14 @@ CREATE TABLE [Contact] (
 )
 GO
 
+CREATE TABLE [ContactOptionalFields] (
+    [Contact_ID] uniqueidentifier NOT NULL,
+    [OptionalField_ID] uniqueidentifier NOT NULL,
+    [RowVersion] rowversion NOT NULL,
+    CONSTRAINT [PK_ContactOptionalFields] PRIMARY KEY ([Contact_ID], [OptionalField_ID])
+)
+GO
+
 CREATE TABLE [Credential] (
     [ID] uniqueidentifier NOT NULL,
     [Number] nvarchar(50) NULL,

@@ -213,7 +213,7 @@ Friend Class DeviceStatus
     '****************************************************************************************************************
     'This sub marks one specific EPlexDoors Dirty flag
     '****************************************************************************************************************
-    Public Shared Sub MarkEPlexDoorDirty(ByVal EPD As EPlexDoor, ByVal transaction As System.Data.Common.DbTransaction)
+    Public Shared Sub MarkEPlexDoorDirty(ByVal EPD As Global.Valvivio.EPlexDoor, ByVal transaction As System.Data.Common.DbTransaction)
 
         Using cmd2 As System.Data.Common.DbCommand = transaction.Connection.CreateCommand()
             cmd2.Transaction = transaction
@@ -233,7 +233,7 @@ Friend Class DeviceStatus
     '****************************************************************************************************************
     'This sub marks all the EPLEX's dirty in a specific site.
     '****************************************************************************************************************
-    Public Shared Sub MarkEPlexDoorsDirty(ByVal site As Site, ByVal transaction As System.Data.Common.DbTransaction)
+    Public Shared Sub MarkEPlexDoorsDirty(ByVal site As Global.Valvivio.Site, ByVal transaction As System.Data.Common.DbTransaction)
 
         Using cmd2 As System.Data.Common.DbCommand = transaction.Connection.CreateCommand()
             cmd2.Transaction = transaction
@@ -317,7 +317,7 @@ Friend Class DeviceStatus
     ''' There is no early exit for an empty GroupIDs list. The temp table is simply empty, the join
     ''' matches nothing, and no row is marked.
     ''' </summary>
-    Public Shared Sub MarkEPlexDoorDirty(ByVal transaction As System.Data.Common.DbTransaction, ByVal GroupIDs As List(Of System.Guid), ByVal site As Site)
+    Public Shared Sub MarkEPlexDoorDirty(ByVal transaction As System.Data.Common.DbTransaction, ByVal GroupIDs As List(Of System.Guid), ByVal site As Global.Valvivio.Site)
         Using cmd2 As System.Data.Common.DbCommand = transaction.Connection.CreateCommand()
             cmd2.Transaction = transaction
             Dim sql As String = "CREATE TABLE #groupIDs([ID] [uniqueidentifier] NOT NULL); "
@@ -339,7 +339,7 @@ Friend Class DeviceStatus
     End Sub
 
 
-    Public Shared Sub MarkEPlexDoorDirty(ByVal transaction As System.Data.Common.DbTransaction, ByVal grps As List(Of Valvivio.Group), Optional ByVal site As Site = Nothing)
+    Public Shared Sub MarkEPlexDoorDirty(ByVal transaction As System.Data.Common.DbTransaction, ByVal grps As List(Of Valvivio.Group), Optional ByVal site As Global.Valvivio.Site = Nothing)
         ' This early return is required. With no groups, ids stays empty and ids.Remove(-1, 1)
         ' would throw ArgumentOutOfRangeException. The IN () list would also be invalid SQL.
         If grps.Count = 0 Then Exit Sub
@@ -375,7 +375,7 @@ Friend Class DeviceStatus
         End Using
     End Sub
 
-    Public Shared Sub MarkEPlexDoorsDirty(ByVal transaction As System.Data.Common.DbTransaction, ByVal pTypes As List(Of PersonType))
+    Public Shared Sub MarkEPlexDoorsDirty(ByVal transaction As System.Data.Common.DbTransaction, ByVal pTypes As List(Of Global.Valvivio.PersonType))
         ' This early return is required for the same reason: an empty list would make
         ' ids.Remove(-1, 1) throw.
         If pTypes.Count = 0 Then Exit Sub
@@ -389,7 +389,7 @@ Friend Class DeviceStatus
             "WHERE ED.Deleted = 0 AND PT.ID IN ({0}) GROUP BY ED.ID )"
             Dim ids As String = String.Empty
             Dim c As Integer = 0
-            For Each id As PersonType In pTypes
+            For Each id As Global.Valvivio.PersonType In pTypes
                 c += 1
                 cmd2.Parameters.Add(Common.CreateParameterWithValue(String.Format("@Person_Type{0}", c), Enums.DbDataType.UniqueIdentifier, 16, id.ID))
                 ids &= String.Format(" @Person_Type{0},", c)

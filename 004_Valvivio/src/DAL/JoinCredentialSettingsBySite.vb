@@ -418,7 +418,7 @@ Namespace DAL
 
         End Function
 
-        Friend Shared Function GetCredentialCount(site As Site) As Integer
+        Friend Shared Function GetCredentialCount(site As Global.Valvivio.Site) As Integer
 
             ' Int32.MinValue marks a missing connection, so it cannot be mistaken for a real count
             ' of 0.
@@ -530,7 +530,7 @@ Namespace DAL
         ''' This counts the site's non-deleted credentials that have more than 4 groups at the site
         ''' and whose highest group number there is above 255.
         ''' </summary>
-        Public Shared Function CredentialsAffectedByOldFirmware(s As Site) As Integer
+        Public Shared Function CredentialsAffectedByOldFirmware(s As Global.Valvivio.Site) As Integer
 
             If Not DatabaseState.CanConnect Then Return 0
 

@@ -199,7 +199,7 @@ Friend Class PersonOptionalFieldsSite
         End Select
     End Sub
 
-    Public Shared Function GetOptionalFieldValues(ByVal person As Global.Valvivio.Person, ByVal site As Site) As IEnumerable(Of PersonOptionalField)
+    Public Shared Function GetOptionalFieldValues(ByVal person As Global.Valvivio.Person, ByVal site As Global.Valvivio.Site) As IEnumerable(Of PersonOptionalField)
         ' Rows in the common table are refreshed in place; others load into a private copy.
         If person.IsInCommonTable Then
             Populate(person.ID, table)

@@ -84,5 +84,6 @@ Public Enum ObjectType
     <LocalizedDescription("ScheduledTask", GetType(My.Resources.EnumResource))> ScheduledTask = 64
     <LocalizedDescription("ReportTask", GetType(My.Resources.EnumResource))> ReportTask = 65
     <LocalizedDescription("SoftwareConnection", GetType(My.Resources.EnumResource))> SoftwareConnection = 66
+    <LocalizedDescription("Site", GetType(My.Resources.EnumResource))> Site = 67
 End Enum
 End Namespace

@@ -821,6 +821,12 @@ Namespace My.Resources
             End Get
         End Property
 
+        Public Shared ReadOnly Property LengthOptionalFieldValue() As String
+            Get
+                Return ResourceManager.GetString("LengthOptionalFieldValue", resourceCulture)
+            End Get
+        End Property
+
         Public Shared ReadOnly Property LengthUser() As String
             Get
                 Return ResourceManager.GetString("LengthUser", resourceCulture)
