@@ -626,24 +626,24 @@ Public Class ACU
       If PanelType <> Enums.PanelType.CA100 AndAlso PanelType <> Enums.PanelType.CA200 AndAlso
          PanelType <> Enums.PanelType.CA8WLS AndAlso PanelType <> Enums.PanelType.CA150WLN Then
         If _iocbInputs IsNot Nothing Then
-          For Each item In _iocbInputs
+          For Each item As IOCB In _iocbInputs
             item.Validate(validationErrors)
           Next
         End If
         If _iocbOutputs IsNot Nothing Then
-          For Each item In _iocbOutputs
+          For Each item As IOCB In _iocbOutputs
             item.Validate(validationErrors)
           Next
         End If
         If _iocbRules IsNot Nothing Then
-          For Each item In IOCBRules
+          For Each item As IOCBRule In IOCBRules
             item.Validate(validationErrors)
           Next
         End If
       End If
       If PanelType <> Enums.PanelType.CA100 AndAlso PanelType <> Enums.PanelType.CA8WLS AndAlso PanelType <> Enums.PanelType.CA150WLN AndAlso
          _ioRules IsNot Nothing Then
-        For Each item In IORules
+        For Each item As IORule In IORules
           item.Validate(validationErrors)
         Next
       End If
@@ -1185,42 +1185,42 @@ Public Class ACU
         changedGuids.Item("AntiPassback").Add(_antiPassback.ID)
       End If
       If _auxiliaryOutputs IsNot Nothing And changedGuids("AuxiliaryOutputs").Count = 0 Then
-        For Each item In _auxiliaryOutputs
+        For Each item As AuxiliaryOutput In _auxiliaryOutputs
           changedGuids.Item("AuxiliaryOutputs").Add(item.ID)
         Next
       End If
       If _readers IsNot Nothing And changedGuids("Readers").Count = 0 Then
-        For Each item In _readers
+        For Each item As Reader In _readers
           changedGuids.Item("Readers").Add(item.ID)
         Next
       End If
       If _doors IsNot Nothing And changedGuids("Doors").Count = 0 Then
-        For Each item In _doors
+        For Each item As Door In _doors
           changedGuids.Item("Doors").Add(item.ID)
         Next
       End If
       If _inputs IsNot Nothing And changedGuids("Inputs").Count = 0 Then
-        For Each item In _inputs
+        For Each item As Input In _inputs
           changedGuids.Item("Inputs").Add(item.ID)
         Next
       End If
       If _iocbInputs IsNot Nothing And changedGuids("IOCBInputs").Count = 0 Then
-        For Each item In _iocbInputs
+        For Each item As IOCB In _iocbInputs
           changedGuids.Item("IOCBInputs").Add(item.ID)
         Next
       End If
       If _iocbOutputs IsNot Nothing And changedGuids("IOCBOutputs").Count = 0 Then
-        For Each item In _iocbOutputs
+        For Each item As IOCB In _iocbOutputs
           changedGuids.Item("IOCBOutputs").Add(item.ID)
         Next
       End If
       If _iocbRules IsNot Nothing And changedGuids("IOCBRules").Count = 0 Then
-        For Each item In _iocbRules
+        For Each item As IOCBRule In _iocbRules
           changedGuids.Item("IOCBRules").Add(item.ID)
         Next
       End If
       If _ioRules IsNot Nothing And changedGuids("IORules").Count = 0 Then
-        For Each item In _ioRules
+        For Each item As IORule In _ioRules
           changedGuids.Item("IORules").Add(item.ID)
         Next
       End If

@@ -28,6 +28,7 @@ Namespace Enums
         <LocalizedDescription("DSCMaxsys", GetType(EnumResource))> [DSCMaxsys] = 9
         <LocalizedDescription("DMPXR550", GetType(EnumResource))> [DMPXR550] = 11
         <LocalizedDescription("CA150EVKX", GetType(EnumResource))> [CA150EVKX] = 13
+        <LocalizedDescription("MR52", GetType(EnumResource))> [MR52] = 14
     End Enum
 
     ' ----------------------------------------------------------------

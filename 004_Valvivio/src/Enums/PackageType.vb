@@ -12,6 +12,12 @@ Public Enum PackageType
     <LocalizedDescription("DoorPulse", GetType(My.Resources.EnumResource))> DoorPulse = 2
     <LocalizedDescription("DoorLockAll", GetType(My.Resources.EnumResource))> DoorLockAll = 3
     <LocalizedDescription("DoorUnlockAll", GetType(My.Resources.EnumResource))> DoorUnlockAll = 4
+    ''' <summary>
+    ''' DoorsUnlockAll and DoorsNormalAll name the same codes as DoorUnlockAll (4) and DoorLockAll
+    ''' (3): the all-doors package that unlocks every door or returns every door to normal.
+    ''' </summary>
+    <LocalizedDescription("DoorUnlockAll", GetType(My.Resources.EnumResource))> DoorsUnlockAll = 4
+    <LocalizedDescription("DoorLockAll", GetType(My.Resources.EnumResource))> DoorsNormalAll = 3
     <LocalizedDescription("DoorStatus", GetType(My.Resources.EnumResource))> DoorStatus = 5
     <LocalizedDescription("ClockSync", GetType(My.Resources.EnumResource))> PanelClockSync = 9
     <LocalizedDescription("PanelName", GetType(My.Resources.EnumResource))> PanelName = 10
@@ -54,6 +60,12 @@ Public Enum PackageType
     ''' This is a different code from AntiPassback (126) and SetAntiPassbackResetTime (92).
     ''' </summary>
     <LocalizedDescription("RestAntiPassback", GetType(My.Resources.EnumResource))> RestAntiPassback = 55
+    ''' <summary>
+    ''' AcuResetAntiPassback is the same site-wide reset code as RestAntiPassback; the reset of one
+    ''' credential (its ID in MemoryLocation) takes 54.
+    ''' </summary>
+    <LocalizedDescription("RestAntiPassback", GetType(My.Resources.EnumResource))> AcuResetAntiPassback = 55
+    <LocalizedDescription("AcuCredentialAntipass", GetType(My.Resources.EnumResource))> AcuCredentialAntipass = 54
     <LocalizedDescription("TimeZone", GetType(My.Resources.EnumResource))> TimeZoneAll = 56
     <LocalizedDescription("TimeZone", GetType(My.Resources.EnumResource))> ETimeZoneAll = 57
     <LocalizedDescription("HandicapDoorTimeUnlock", GetType(My.Resources.EnumResource))> HandicapDoorTimeUnlock = 58
