@@ -18,20 +18,34 @@ Public Class VisitList
     Private _isLoading As Boolean
     Private disposedValue As Boolean
 
+    Private _principal As ValvivioPrincipal
+
     Protected Friend Sub New(ByVal person As Person)
         _person = person
         Load()
     End Sub
 
+    ''' <summary>
+    ''' All the visits of the people the user works with (ValvivioPrincipal.Visits).
+    ''' </summary>
+    Protected Friend Sub New(ByVal principal As ValvivioPrincipal)
+        _principal = principal
+        Load()
+    End Sub
+
+    Private Function LoadRows() As IEnumerable(Of DataRow)
+        If _principal IsNot Nothing Then Return DAL.Visit.GetVisits(_principal)
+        If _person.IsNew Then Return Enumerable.Empty(Of DataRow)()
+        Return DAL.Visit.GetVisits(_person.ID)
+    End Function
+
     Private Sub Load()
         _isLoading = True
-        If Not _person.IsNew Then
-            For Each row As DataRow In DAL.Visit.GetVisits(_person.ID)
-                Dim loaded As New Visit(row)
-                MyBase.InsertItem(Count, loaded)
-                Watch(loaded)
-            Next
-        End If
+        For Each row As DataRow In LoadRows()
+            Dim loaded As New Visit(row)
+            MyBase.InsertItem(Count, loaded)
+            Watch(loaded)
+        Next
         _isLoading = False
     End Sub
 
@@ -139,9 +153,9 @@ Public Class VisitList
     ''' </summary>
     Public Sub Refresh(ByVal keepChanges As Boolean)
         If Not keepChanges Then RejectChanges()
-        If _person.IsNew Then Return
+        If _person IsNot Nothing AndAlso _person.IsNew Then Return
         _isLoading = True
-        Dim rows As List(Of DataRow) = DAL.Visit.GetVisits(_person.ID).ToList
+        Dim rows As List(Of DataRow) = LoadRows().ToList
         Dim ids As New HashSet(Of Guid)(rows.Select(Function(r) CType(r("ID"), Guid)))
         For Each item As Visit In Items.ToList
             If Not item.IsNew AndAlso Not ids.Contains(item.ID) Then

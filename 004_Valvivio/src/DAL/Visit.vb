@@ -157,6 +157,19 @@ Friend Class Visit
     End Function
 
     ''' <summary>
+    ''' The visits the principal sees, read from the database into the shared table.
+    ''' </summary>
+    Public Shared Function GetVisits(ByVal principal As ValvivioPrincipal) As IEnumerable(Of DataRow)
+        Populate(principal, False)
+        If table.Columns.Count = 0 Then Return Enumerable.Empty(Of DataRow)()
+        Dim visitIDs As List(Of Guid) = ReadIDs("SELECT DISTINCT PBV.Visit_ID FROM PeopleByVisit PBV JOIN PersonSettingsBySite PSBS ON PSBS.Person_ID = PBV.Person_ID " &
+                                                "JOIN ValvivioPrincipalWorkingSites KPS ON KPS.Site_ID = PSBS.Site_ID WHERE KPS.ValvivioPrincipal_ID = @ID", principal.ID)
+        Return (From row As DataRow In table.Rows
+                Where row.RowState <> DataRowState.Deleted AndAlso Not CBool(row("Deleted")) AndAlso visitIDs.Contains(CType(row("ID"), Guid))
+                Select row).ToList
+    End Function
+
+    ''' <summary>
     ''' The IDs of the people attending the visit, as saved.
     ''' </summary>
     Public Shared Function GetAttendeeIDs(ByVal visitID As Guid) As List(Of Guid)

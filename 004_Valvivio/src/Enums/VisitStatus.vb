@@ -26,13 +26,14 @@ Namespace Enums
         <LocalizedDescription("Cancelled", GetType(My.Resources.EnumResource))>
         Cancelled
 
+        <LocalizedDescription("Preregistered", GetType(My.Resources.EnumResource))>
+        Preregistered = 5
+
         ''' <summary>
         ''' Other names the client's quick status changes and filters use for the same states.
         ''' </summary>
         <LocalizedDescription("Expected", GetType(My.Resources.EnumResource))>
         Scheduled = Expected
-        <LocalizedDescription("Expected", GetType(My.Resources.EnumResource))>
-        Preregistered = Expected
         <LocalizedDescription("Arrived", GetType(My.Resources.EnumResource))>
         HasArrived = Arrived
         <LocalizedDescription("Departed", GetType(My.Resources.EnumResource))>
