@@ -218,7 +218,7 @@ Public Class AuxiliaryOutput
         ' With no database connection the call returns silently. There is no permission check,
         ' no command and no audit record.
         If Not DAL.DbExtensions.DatabaseState.CanConnect Then Return
-        If Me.ArmedStatus = Enums.ArmedStatus.Armed Then
+        If Convert.ToInt32(Me.ArmedStatus) = Enums.ArmedStatus.Armed Then
             If (Not (TypeOf (Thread.CurrentPrincipal) Is ValvivioPrincipal)) OrElse (Not Thread.CurrentPrincipal.IsInRole("CanDisarm")) Then
                 Throw New SecurityException(Utils.GetResource("CanDisarm"))
             End If
@@ -231,7 +231,7 @@ Public Class AuxiliaryOutput
         ' was attempted, in the direction chosen from the status.
         Comms.CreateAuxOutputFlipRelayPackage(Me)
         Dim transaction As SystemTransaction
-        If Me.ArmedStatus = Enums.ArmedStatus.Armed Then
+        If Convert.ToInt32(Me.ArmedStatus) = Enums.ArmedStatus.Armed Then
             'if we are here; then:
             'the aux is armed and the user wants to disarm it.
             transaction = New SystemTransaction(SystemTransactionType.DisArmed, "Flip Relay Attempted", New List(Of Object) From {Me}, CType(Me.Parent.Parent, Site), "", Nothing)
@@ -249,7 +249,7 @@ Public Class AuxiliaryOutput
             Dim transaction As SystemTransaction
             ' With no schedule assigned, the relay is flipped only when ArmedStatus is 2, and
             ' the attempt is audited as Armed.
-            If (Equals(AssignedTimeZone, TimeZone.NotApplicable) And ArmedStatus = 2) Then
+            If (Equals(AssignedTimeZone, TimeZone.NotApplicable) And Convert.ToInt32(ArmedStatus) = 2) Then
                 Comms.CreateAuxOutputFlipRelayPackage(Me)
                 transaction = New SystemTransaction(SystemTransactionType.Armed, "Revert To Assigned Schedule Attempted", New List(Of Object) From {Me}, CType(Me.Parent.Parent, Site), "", Nothing)
                 transaction.Save()
@@ -262,13 +262,13 @@ Public Class AuxiliaryOutput
                     ' schedule calls for. An active schedule expects 1 and is audited as
                     ' DisArmed. An inactive schedule expects 2 and is audited as Armed.
                     If tz.Status Then
-                        If ArmedStatus <> 1 Then
+                        If Convert.ToInt32(ArmedStatus) <> 1 Then
                             Comms.CreateAuxOutputFlipRelayPackage(Me)
                             transaction = New SystemTransaction(SystemTransactionType.DisArmed, "Revert To Assigned Schedule Attempted", New List(Of Object) From {Me}, CType(Me.Parent.Parent, Site), "", Nothing)
                             transaction.Save()
                         End If
                     Else
-                        If ArmedStatus <> 2 Then
+                        If Convert.ToInt32(ArmedStatus) <> 2 Then
                             Comms.CreateAuxOutputFlipRelayPackage(Me)
                             transaction = New SystemTransaction(SystemTransactionType.Armed, "Revert To Assigned Schedule Attempted", New List(Of Object) From {Me}, CType(Me.Parent.Parent, Site), "", Nothing)
                             transaction.Save()

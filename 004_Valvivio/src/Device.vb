@@ -242,7 +242,7 @@ Public MustInherit Class Device
     ''' connection; an empty string when it is not found.
     ''' </summary>
     Public Shared Function GetName(ByVal deviceType As Enums.DeviceType, ByVal deviceID As Guid, ByVal connection As DbConnection) As String
-        Return DAL.Device.GetName(deviceType, deviceID, connection)
+        Return DAL.Devices.GetName(deviceType, deviceID, connection)
     End Function
 
 End Class

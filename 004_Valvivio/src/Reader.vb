@@ -463,11 +463,11 @@ Imports System.ComponentModel.DataAnnotations
                     ' VB applies "=" before "Not", so each test reads "schedule active/inactive
                     ' and the reader is not already in that mode". If the reader already matches,
                     ' nothing is sent or logged.
-                    If tzs.Status And Not CInt(Status) = TimeZoneOnMode Then
+                    If tzs.Status And Not Convert.ToInt32(Status) = TimeZoneOnMode Then
                         Comms.CreateChangeReaderMode(Me, TimeZoneOnMode)
                         Dim sysTrans As New SystemTransaction(SystemTransactionType.ChangeScheduleAttempted, "Revert To Assigned Schedule Attempted", New Generic.List(Of Object)({Me}), Parent.Parent.Parent)
                         sysTrans.Save()
-                    ElseIf Not tzs.Status And Not CInt(Status) = TimeZoneOffMode Then
+                    ElseIf Not tzs.Status And Not Convert.ToInt32(Status) = TimeZoneOffMode Then
                         Comms.CreateChangeReaderMode(Me, TimeZoneOffMode)
                         Dim sysTrans As New SystemTransaction(SystemTransactionType.ChangeScheduleTempAttempted, "Revert To Assigned Schedule Attempted", New Generic.List(Of Object)({Me}), Parent.Parent.Parent)
                         sysTrans.Save()

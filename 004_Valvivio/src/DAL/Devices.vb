@@ -5,7 +5,7 @@ Namespace DAL
 ''' <summary>
 ''' Look-ups common to all kinds of device, which keep their rows in one table per kind.
 ''' </summary>
-Friend Class Device
+Friend Class Devices
 
     ''' <summary>
     ''' The table that holds the rows of a kind of device. Panels of all kinds share Panel, IOCB
