@@ -405,9 +405,9 @@ Public Class DoorGroup
 				For Each door In AssignedDoors
 					' Only doors in the opposite state are toggled, so each one ends in the
 					' requested state. UnlockAll True disarms and False arms.
-					If door.ArmedStatus = ArmedStatus.Armed AndAlso UnlockAll = True Then
+					If Convert.ToInt32(door.ArmedStatus) = ArmedStatus.Armed AndAlso UnlockAll = True Then
 						door.ToggleArmedStatus()
-					ElseIf door.ArmedStatus = ArmedStatus.Disarmed AndAlso UnlockAll = False Then
+					ElseIf Convert.ToInt32(door.ArmedStatus) = ArmedStatus.Disarmed AndAlso UnlockAll = False Then
 						door.ToggleArmedStatus()
 					End If
 				Next

@@ -41,7 +41,7 @@ Friend Class Router
         Return tmpAdapter
     End Function
 
-    Public Shared Sub Populate(g As Gateway, Optional KeepChanges As Boolean = False, Optional modifiedIDs As List(Of Guid) = Nothing)
+    Public Shared Sub Populate(g As Global.Valvivio.Gateway, Optional KeepChanges As Boolean = False, Optional modifiedIDs As List(Of Guid) = Nothing)
         ' get only the data relative to the provided gateway ID
         Dim gateway = g
 
@@ -125,7 +125,7 @@ Friend Class Router
     End Sub
 
 
-    Public Shared Function GetRouters(Gateway As Gateway) As IEnumerable(Of Valvivio.Router)
+    Public Shared Function GetRouters(Gateway As Global.Valvivio.Gateway) As IEnumerable(Of Valvivio.Router)
         ' get the data for that gateway
         Populate(Gateway)
 
