@@ -56,6 +56,10 @@ Public Class Credential
    Protected Shared ReadOnly PINEventArgs As New PropertyChangedEventArgs("PINNumber")
    Protected Shared ReadOnly NameEventArgs As New PropertyChangedEventArgs("Description")
    Protected Shared ReadOnly IsActiveEventArgs As New PropertyChangedEventArgs("IsActive")
+   ''' <summary>
+   ''' The IsActive property, named by the bulk update settings.
+   ''' </summary>
+   Public Shared ReadOnly IsActiveProperty As Reflection.PropertyInfo = GetType(Credential).GetProperty("IsActive")
    Protected Shared ReadOnly RegistrationKeyEventArgs As New PropertyChangedEventArgs("RegistrationKey")
 
 #Region "Events"

@@ -675,7 +675,7 @@ Public Class Person
 	''' When the row version is unchanged nothing is reloaded; without keepChanges and with a new
 	''' version, local history and change flags are dropped.
 	''' </summary>
-	Public Sub Refresh(ByVal keepChanges As Boolean)
+	Public Sub Refresh(Optional ByVal keepChanges As Boolean = False)
 		If DAL.DatabaseState.CanConnect Then
 			Dim oldMaxRowVersion As Int64 = Me._currentRowVersion
 			Me.IsRefreshing = True
@@ -1077,6 +1077,10 @@ Public Class Person
 		End Set
 	End Property
 	Protected Shared Shadows ReadOnly IsActiveEventArgs As New System.ComponentModel.PropertyChangedEventArgs("IsActive")
+	''' <summary>
+	''' The IsActive property, named by the bulk update settings.
+	''' </summary>
+	Public Shared ReadOnly IsActiveProperty As Reflection.PropertyInfo = GetType(Person).GetProperty("IsActive")
 	Private IsActiveValidationContext As New System.ComponentModel.DataAnnotations.ValidationContext(Me, Nothing, Nothing) With {.MemberName = "IsActive"}
 	<System.ComponentModel.DataAnnotations.RequiredAttribute(ErrorMessageResourceName:="RequiredPersonIsActive", ErrorMessageResourceType:=GetType(My.Resources.DataValidation)), System.Runtime.Serialization.DataMember(Name:="IsActive", Order:=5)>
 	Public Property IsActive() As Boolean

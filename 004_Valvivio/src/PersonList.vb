@@ -170,6 +170,14 @@ Public Class PersonList
     End Function
 
     ''' <summary>
+    ''' The people of the list that the criteria find.
+    ''' </summary>
+    Public Function GetPeople(ByVal criteria As PersonSearchCriteria) As List(Of Person)
+        Dim found As DataTable = criteria.GetFilteredPeopleTable()
+        Return Items.Where(Function(p) found.Rows.Find(p.ID) IsNot Nothing).ToList
+    End Function
+
+    ''' <summary>
     ''' True when the attendees differ from the saved ones.
     ''' </summary>
     Public ReadOnly Property WasModified As Boolean

@@ -42,14 +42,18 @@ Public Class PersonSearchCriteria
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
 #Region "Constructors"
+    ''' <summary>
+    ''' Starts from the criteria the user kept as his default.
+    ''' </summary>
     Public Sub New()
+        Me.New(False)
     End Sub
 
     ''' <summary>
-    ''' With useDefaults, starts from the criteria the user kept as his default.
+    ''' With ignoreUserDefaults, starts empty; otherwise from the user's default criteria.
     ''' </summary>
-    Public Sub New(ByVal useDefaults As Boolean)
-        If useDefaults Then SetToDefaultCriteria()
+    Public Sub New(ByVal ignoreUserDefaults As Boolean)
+        If Not ignoreUserDefaults Then SetToDefaultCriteria()
     End Sub
 #End Region
 
