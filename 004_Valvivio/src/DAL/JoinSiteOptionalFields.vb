@@ -66,7 +66,7 @@ Namespace DAL
         ''' </summary>
         Shared Sub New()
             table = Common.CreateTableAndFillSchema(tableName)
-            AddHandler Valvivio.SiteOptionalField.SiteOptionalFieldDeleted, AddressOf SiteOptionalFieldDeleted
+            AddHandler SiteOptionalField.SiteOptionalFieldDeleted, AddressOf SiteOptionalFieldDeleted
         End Sub
 
 
