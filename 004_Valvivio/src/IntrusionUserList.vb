@@ -1,0 +1,52 @@
+Imports System.Data.Common
+Imports Valvivio.HelperClasses
+
+''' <summary>
+''' The users (code holders) of an intrusion panel, by number.
+''' </summary>
+Public Class IntrusionUserList
+    Inherits ChildList(Of IntrusionUser)
+
+    Protected Friend Sub New(ByVal parent As ICU)
+        MyBase.New(parent, If(parent.IsNew, Enumerable.Empty(Of IntrusionUser), DAL.IntrusionUser.GetIntrusionUsers(parent).ToList))
+    End Sub
+
+    Private Sub New(ByVal parent As ICU, ByVal items As IEnumerable(Of IntrusionUser))
+        MyBase.New(parent, items)
+    End Sub
+
+    ''' <summary>
+    ''' The items of a new panel, numbered 1 to count.
+    ''' </summary>
+    Friend Shared Function Create(ByVal parent As ICU, ByVal count As Integer) As IntrusionUserList
+        Dim list As New IntrusionUserList(parent, Enumerable.Empty(Of IntrusionUser))
+        For number As Integer = 1 To count
+            list.Add(New IntrusionUser(parent, number))
+        Next
+        Return list
+    End Function
+
+    ''' <summary>
+    ''' Marks every item deleted with its deleted panel.
+    ''' </summary>
+    Friend Sub Delete()
+        DeleteAllItems()
+    End Sub
+
+    Protected Overrides Sub SaveItem(ByVal item As IntrusionUser, ByVal transaction As DbTransaction)
+        item.Save(transaction)
+    End Sub
+
+    Protected Overrides Sub PopulateItems(ByVal keepChanges As Boolean, ByVal modifiedIDs As List(Of Guid))
+        DAL.IntrusionUser.Populate(CType(_parent, ICU).ID, keepChanges, modifiedIDs)
+    End Sub
+
+    Protected Overrides Function CurrentRows() As IEnumerable(Of DataRow)
+        Return CachedRows("IntrusionUser", "Panel_ID", CType(_parent, ICU).ID)
+    End Function
+
+    Protected Overrides Function NewItem(ByVal row As DataRow) As IntrusionUser
+        Return New IntrusionUser(row, CType(_parent, ICU))
+    End Function
+
+End Class
