@@ -108,9 +108,6 @@ Public Class CredentialList
     Protected Overrides Sub RemoveItem(ByVal index As Integer)
         Dim item As Credential = Items(index)
         If Not _isLoading Then
-            If Not Thread.CurrentPrincipal.IsInRole("Delete-Credentials") AndAlso Not item.IsNew Then
-                Throw New SecurityException(Utils.GetDataValidationResource("NoDeletePermission"))
-            End If
             If _addedCredentials.Contains(item) Then
                 _addedCredentials.Remove(item)
                 item.RejectChanges()

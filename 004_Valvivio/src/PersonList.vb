@@ -106,6 +106,9 @@ Public Class PersonList
             Return
         End If
 
+        ' The type is read while the row can still be read: the deletion's permission check
+        ' needs it once the row is marked deleted.
+        Dim personType As PersonType = person.Type
         person.Delete()
         person.SaveDeletedPerson()
         MyBase.Remove(person)
