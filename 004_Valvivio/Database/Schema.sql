@@ -551,6 +551,15 @@ CREATE TABLE [DoorReaders] (
 )
 GO
 
+CREATE TABLE [DualCustodyGroups] (
+    [Door_ID] uniqueidentifier NOT NULL,
+    [Group_ID] uniqueidentifier NOT NULL,
+    [Type] int NOT NULL,
+    [RowVersion] rowversion NOT NULL,
+    CONSTRAINT [PK_DualCustodyGroups] PRIMARY KEY ([Door_ID], [Group_ID], [Type])
+)
+GO
+
 CREATE TABLE [ECU] (
     [Panel_ID] uniqueidentifier NOT NULL,
     [Bank_ID] uniqueidentifier NULL,
@@ -2606,6 +2615,27 @@ AS
     INSERT INTO [ResponseInstructionContacts] ([ResponseInstruction_ID], [Contact_ID])
     VALUES (@ResponseInstruction_ID, @Contact_ID)
     SELECT [RowVersion] FROM [ResponseInstructionContacts] WHERE [ResponseInstruction_ID] = @ResponseInstruction_ID AND [Contact_ID] = @Contact_ID
+GO
+
+CREATE PROCEDURE [InsertPresent3]
+    @ID uniqueidentifier,
+    @Mode int
+AS
+    INSERT INTO [Present3] ([ID], [Mode])
+    VALUES (@ID, @Mode)
+    SELECT [RowVersion] FROM [Present3] WHERE [ID] = @ID
+GO
+
+CREATE PROCEDURE [UpdatePresent3]
+    @Mode int,
+    @Original_ID uniqueidentifier,
+    @Original_RowVersion binary(8)
+AS
+    UPDATE [Present3]
+    SET [Mode] = @Mode
+    WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
+    IF @@ROWCOUNT > 0
+        SELECT [RowVersion] FROM [Present3] WHERE [ID] = @Original_ID
 GO
 
 CREATE PROCEDURE [InsertReader]

@@ -4,9 +4,10 @@ Imports System.Data.Common
 
 ''' <summary>
 ''' A run of consecutive groups of a site, from BeginningGroup to EndingGroup by group number: the
-''' executive groups of an anti-passback setting, or the Present3 groups of an E-Plex door. The
-''' range is stored as one link row per group (AntiPassbackGroups or EPlexPresent3Groups), and
-''' loaded back as the lowest and highest linked group.
+''' executive groups of an anti-passback setting, the Present3 groups of an E-Plex door, the
+''' groups A and B of a reader's Present3 or a door's dual custody ranges. The range is stored as
+''' one link row per group (AntiPassbackGroups, EPlexPresent3Groups, or with its type
+''' Present3Groups and DualCustodyGroups), and loaded back as the lowest and highest linked group.
 ''' </summary>
 Public Class GroupRange
     Implements INotifyPropertyChanged
@@ -20,6 +21,7 @@ Public Class GroupRange
     Friend _propertyHistory As New PropertyHistoryList
 
     Private ReadOnly _parent As Base
+    Private ReadOnly _rangeType As Integer
     Private _beginningGroup As Group
     Private _endingGroup As Group
     Private _originalBeginningGroup As Group
@@ -42,6 +44,16 @@ Public Class GroupRange
     ''' </summary>
     Protected Friend Sub New(ByVal parent As Base)
         _parent = parent
+        LoadRange()
+    End Sub
+
+    ''' <summary>
+    ''' One of the typed ranges of a Present3 (groups A and B) or of a door's dual custody, loaded
+    ''' from the owner's links of that type.
+    ''' </summary>
+    Protected Friend Sub New(ByVal parent As Base, ByVal rangeType As Integer)
+        _parent = parent
+        _rangeType = rangeType
         LoadRange()
     End Sub
 
@@ -260,6 +272,8 @@ Public Class GroupRange
                 linked.AddRange(DAL.JoinAntiPassbackGroups.GetAntiPassbackGroups(_parent.ID, site))
             ElseIf TypeOf _parent Is EPlexDoor Then
                 linked.AddRange(DAL.JoinEPlexPresent3Groups.GetPresent3Groups(_parent.ID, site))
+            ElseIf TypeOf _parent Is Present3 OrElse TypeOf _parent Is DualCustody Then
+                linked.AddRange(DAL.JoinRangeGroups.GetGroups(_parent, _rangeType, site))
             End If
         End If
 
@@ -280,17 +294,22 @@ Public Class GroupRange
             For Each g As Group In AllSiteGroups()
                 DAL.JoinEPlexPresent3Groups.RemoveRowFromMemory(_parent.ID, g.ID)
             Next
+        ElseIf TypeOf _parent Is Present3 OrElse TypeOf _parent Is DualCustody Then
+            DAL.JoinRangeGroups.ClearOldRangeFromDatabase(_parent, _rangeType, transaction)
         End If
     End Sub
 
     Private Function CreateLink(ByVal groupID As Guid) As DataRow
         If TypeOf _parent Is AntiPassback Then Return DAL.JoinAntiPassbackGroups.Create(_parent.ID, groupID)
+        If TypeOf _parent Is Present3 OrElse TypeOf _parent Is DualCustody Then Return DAL.JoinRangeGroups.Create(_parent, groupID, _rangeType)
         Return DAL.JoinEPlexPresent3Groups.Create(_parent.ID, groupID)
     End Function
 
     Private Sub SaveLinks(ByVal rows() As DataRow, ByVal transaction As DbTransaction)
         If TypeOf _parent Is AntiPassback Then
             DAL.JoinAntiPassbackGroups.Save(rows, transaction)
+        ElseIf TypeOf _parent Is Present3 OrElse TypeOf _parent Is DualCustody Then
+            DAL.JoinRangeGroups.Save(rows, transaction)
         Else
             DAL.JoinEPlexPresent3Groups.Save(rows, transaction)
         End If

@@ -82,7 +82,7 @@ Namespace DAL
         ''' <summary>
         ''' Returns an IEnumerable list of Valvivio.TimeZone 
         ''' </summary>
-        Public Shared Function GetPresent3TimeZones(ByVal present3 As Present3) As IEnumerable(Of Valvivio.TimeZone)
+        Public Shared Function GetPresent3TimeZones(ByVal present3 As Global.Valvivio.Present3) As IEnumerable(Of Valvivio.TimeZone)
             Populate(present3.ID)
             ' No columns means Populate could not connect or could not load the schema.
             If table.Columns.Count = 0 Then
