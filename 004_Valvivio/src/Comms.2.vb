@@ -1,7 +1,7 @@
 Imports Valvivio.DAL
 
 Partial Class Comms
-    Public Shared Sub CreateReaderPackage(ByVal p As Panel)
+    Public Shared Sub CreateReaderPackage(ByVal p As ACU)
         Dim sReaders As String = Nothing
         Dim sDoors As String = Nothing
         Dim iModel As Integer

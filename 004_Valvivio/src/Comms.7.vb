@@ -13,7 +13,7 @@ Partial Class Comms
             ' writes stays 0.
             Dim Package As String = New String(ChrW(CInt("000")), 64)
             Dim caw As IOCB = Nothing
-            For Each io In panel.IOCBInputs
+            For Each io As IOCB In panel.IOCBInputs
                 Select Case io.AssignedTimeZone
                     Case TimeZone.AllDay
                         ' Mid counts from 1 and never changes the string length, so io.Number
@@ -41,7 +41,7 @@ Partial Class Comms
             DAL.ServerPackage.NewPackage(panel.Parent.id, panel.ID, Nothing, Nothing, Package, 24, CStr(9488), Nothing, 64, Nothing, Valvivio.Enums.PackagePriority.Normal)
             ' Strings are immutable, so these Mid edits rebind Package and leave the input string
             ' already queued above unchanged.
-            For Each io In panel.IOCBOutputs
+            For Each io As IOCB In panel.IOCBOutputs
                 Select Case io.AssignedTimeZone
                     Case TimeZone.AllDay
                         Mid(Package, io.Number, 1) = "ÿ"
@@ -73,7 +73,7 @@ Partial Class Comms
         If (panel.PanelType <> Valvivio.Enums.PanelType.CA100) AndAlso (panel.PanelType <> Valvivio.Enums.PanelType.CA200) AndAlso (panel.PanelType <> Valvivio.Enums.PanelType.CA8WLS) AndAlso panel.PanelType <> Valvivio.Enums.PanelType.CA150WLN Then
             Dim Package As String = New String(ChrW(CInt("000")), 64)
             Dim caw As IOCB = Nothing
-            For Each io In panel.IOCBInputs
+            For Each io As IOCB In panel.IOCBInputs
                 Select Case io.AssignedTimeZone
                     Case TimeZone.AllDay
                         Mid(Package, io.Number, 1) = "ÿ"
@@ -89,7 +89,7 @@ Partial Class Comms
 
             Next
             Rows.Add(DAL.ServerPackage.NewPackageRow(panel.Parent.id, panel.ID, Nothing, Nothing, Package, 24, CStr(9488), Nothing, 64, Nothing, Valvivio.Enums.PackagePriority.Normal))
-            For Each io In panel.IOCBOutputs
+            For Each io As IOCB In panel.IOCBOutputs
                 Select Case io.AssignedTimeZone
                     Case TimeZone.AllDay
                         Mid(Package, io.Number, 1) = "ÿ"

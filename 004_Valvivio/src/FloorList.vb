@@ -243,7 +243,7 @@ Public Class FloorList
             ' Skips floors already listed, so a floor added through this list is not duplicated
             ' when its row is raised.
             If Me.Items.FirstOrDefault(Function(x) x.ID = floorID) Is Nothing Then
-                Dim f As New Floor(floorRow, parent)
+                Dim f As New Floor(floorRow, CType(parent, Bank))
                 AddHandler f.FloorRejectedEvent, AddressOf FloorRejectedEventHandler
                 MyBase.Add(f)
             End If

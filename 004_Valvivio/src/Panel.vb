@@ -235,6 +235,15 @@ Public MustInherit Class Panel
         End Get
     End Property
 
+    ''' <summary>
+    ''' True for an ACU with a reader that checks anti-passback.
+    ''' </summary>
+    Public ReadOnly Property AntiPassBackEnabled() As Boolean
+        Get
+            Return TypeOf Me Is ACU AndAlso CType(Me, ACU).Readers IsNot Nothing AndAlso CType(Me, ACU).Readers.Any(Function(r) r.AntiPassback)
+        End Get
+    End Property
+
     Public ReadOnly Property ExtendedMemory() As Boolean
         Get
             Return CBool(_row("ExtendedMemory"))

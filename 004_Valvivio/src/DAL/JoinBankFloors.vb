@@ -271,7 +271,7 @@ Namespace DAL
             End If
         End Sub
 
-        Public Shared Function GetBankFloors(ByVal bank As Bank) As IEnumerable(Of Floor)
+        Public Shared Function GetBankFloors(ByVal bank As Global.Valvivio.Bank) As IEnumerable(Of Global.Valvivio.Floor)
             ' Floors are loaded first so the join below finds a Floor row for each Floor_ID;
             ' wasModified False means local column edits are not copied onto fresh rows.
             Floor.Populate(bank.ID, False, Nothing)
@@ -285,7 +285,7 @@ Namespace DAL
                             Function(bankFloorRow) bankFloorRow("Floor_ID"), _
                             Function(floorRow, bankFloorRow) New With {.floorRow = floorRow, .bankFloorRow = bankFloorRow})
                     Where Object.Equals(floors.bankFloorRow("Bank_ID"), bank.ID) _
-                    Select New Floor(floors.floorRow, bank)
+                    Select New Global.Valvivio.Floor(floors.floorRow, bank)
         End Function
 
         Public Shared Function Create(ByVal bankID As Guid, ByVal floorID As Guid) As DataRow

@@ -517,7 +517,7 @@ Namespace DAL
         ''' Returns False both when nothing with Status 1 is pending and when the database cannot be
         ''' reached, so the two cases look the same to the caller.
         ''' </summary>
-        Public Shared Function IsAlreadyPending(p As Panel, Action As Integer) As Boolean
+        Public Shared Function IsAlreadyPending(p As Global.Valvivio.Panel, Action As Integer) As Boolean
             Dim toReturn As Boolean = False
             If Not DatabaseState.CanConnect Then Exit Function
             Using conn = GetNewConnection()
