@@ -991,6 +991,7 @@ CREATE TABLE [MemoryViewer] (
     [ID] uniqueidentifier NOT NULL,
     [Principal_ID] uniqueidentifier NULL,
     [MemLoc] int NULL,
+    [Answer] varbinary(16) NULL,
     [RowVersion] rowversion NOT NULL,
     CONSTRAINT [PK_MemoryViewer] PRIMARY KEY ([ID])
 )

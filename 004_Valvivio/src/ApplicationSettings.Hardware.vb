@@ -5,6 +5,7 @@ Partial Public Class ApplicationSettings
 
     Private Shared _communicationServers As CommunicationServerList
     Private Shared _gateways As GatewayList
+    Private Shared _defaultDeviceImages As DefaultDeviceImageList
     Private Shared ReadOnly _hardwareListsLock As New Object
 
     ''' <summary>
@@ -28,6 +29,18 @@ Partial Public Class ApplicationSettings
                 If _gateways Is Nothing Then _gateways = New GatewayList
             End SyncLock
             Return _gateways
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The default images of the device types.
+    ''' </summary>
+    Public Shared ReadOnly Property DefaultDeviceImages As DefaultDeviceImageList
+        Get
+            SyncLock _hardwareListsLock
+                If _defaultDeviceImages Is Nothing Then _defaultDeviceImages = New DefaultDeviceImageList
+            End SyncLock
+            Return _defaultDeviceImages
         End Get
     End Property
 
