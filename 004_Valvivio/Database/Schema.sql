@@ -987,6 +987,27 @@ CREATE TABLE [MapAction] (
 )
 GO
 
+CREATE TABLE [KONEGlobalMask] (
+    [ID] uniqueidentifier NOT NULL,
+    [Site_ID] uniqueidentifier NOT NULL,
+    [Type] int NOT NULL,
+    [FloorNumber] int NOT NULL,
+    [State] int NOT NULL,
+    [RowVersion] rowversion NOT NULL,
+    CONSTRAINT [PK_KONEGlobalMask] PRIMARY KEY ([ID])
+)
+GO
+
+CREATE TABLE [KONEMask] (
+    [ID] uniqueidentifier NOT NULL,
+    [Panel_ID] uniqueidentifier NOT NULL,
+    [FloorNumber] int NOT NULL,
+    [State] int NOT NULL,
+    [RowVersion] rowversion NOT NULL,
+    CONSTRAINT [PK_KONEMask] PRIMARY KEY ([ID])
+)
+GO
+
 CREATE TABLE [MemoryViewer] (
     [ID] uniqueidentifier NOT NULL,
     [Principal_ID] uniqueidentifier NULL,
