@@ -25,6 +25,15 @@ Public Class TimeZoneStatus
             Return _tz
         End Get
     End Property
+    ''' <summary>
+    ''' The site's number of the schedule, as the panel knows it; 0 when the site has no setting
+    ''' for it.
+    ''' </summary>
+    Public ReadOnly Property TimeZoneNumber() As Integer
+        Get
+            Return If(TimeZoneSetting Is Nothing, 0, TimeZoneSetting.Number)
+        End Get
+    End Property
     Public Overridable ReadOnly Property Status() As Boolean
         Get
             Return _row("Status")
