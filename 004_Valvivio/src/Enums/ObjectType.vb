@@ -85,5 +85,7 @@ Public Enum ObjectType
     <LocalizedDescription("ReportTask", GetType(My.Resources.EnumResource))> ReportTask = 65
     <LocalizedDescription("SoftwareConnection", GetType(My.Resources.EnumResource))> SoftwareConnection = 66
     <LocalizedDescription("Site", GetType(My.Resources.EnumResource))> Site = 67
+    <LocalizedDescription("ADUser", GetType(My.Resources.EnumResource))> ADUser = 68
+    <LocalizedDescription("ADPeople", GetType(My.Resources.EnumResource))> ADPeople = 69
 End Enum
 End Namespace
