@@ -1289,6 +1289,28 @@ CREATE TABLE [Schedule] (
 )
 GO
 
+CREATE TABLE [ScheduledTask] (
+    [ID] uniqueidentifier NOT NULL,
+    [Name] nvarchar(50) NULL,
+    [Type] int NULL,
+    [RunTime] int NULL,
+    [RunDays] int NULL,
+    [Email] nvarchar(max) NULL,
+    [TransactionReport_ID] uniqueidentifier NULL,
+    [ReportFormat] int NULL,
+    [DeleteDays] int NULL,
+    [PurgeEventsDays] int NULL,
+    [PurgeLogsDays] int NULL,
+    [PurgeVisitsDays] int NULL,
+    [CompressDatabase] bit NULL DEFAULT 0,
+    [SecurityLevel] int NULL,
+    [LastUpdate] datetime NULL,
+    [LastUpdateBy] uniqueidentifier NULL,
+    [RowVersion] rowversion NOT NULL,
+    CONSTRAINT [PK_ScheduledTask] PRIMARY KEY ([ID])
+)
+GO
+
 CREATE TABLE [ScheduledTaskLastRun] (
     [ScheduledTask_ID] uniqueidentifier NOT NULL,
     [LastRun] datetime NULL,
@@ -2750,6 +2772,28 @@ AS
     INSERT INTO [Schedule] ([ID], [TimeZone_ID], [MondayStart], [MondayStop], [TuesdayStart], [TuesdayStop], [WednesdayStart], [WednesdayStop], [ThursdayStart], [ThursdayStop], [FridayStart], [FridayStop], [SaturdayStart], [SaturdayStop], [SundayStart], [SundayStop], [Holiday1Start], [Holiday1Stop], [Holiday2Start], [Holiday2Stop], [Holiday3Start], [Holiday3Stop], [IsDefaultOffSchedule], [Deleted])
     VALUES (@ID, @TimeZone_ID, @MondayStart, @MondayStop, @TuesdayStart, @TuesdayStop, @WednesdayStart, @WednesdayStop, @ThursdayStart, @ThursdayStop, @FridayStart, @FridayStop, @SaturdayStart, @SaturdayStop, @SundayStart, @SundayStop, @Holiday1Start, @Holiday1Stop, @Holiday2Start, @Holiday2Stop, @Holiday3Start, @Holiday3Stop, @IsDefaultOffSchedule, @Deleted)
     SELECT [RowVersion] FROM [Schedule] WHERE [ID] = @ID
+GO
+
+CREATE PROCEDURE [InsertScheduledTask]
+    @ID uniqueidentifier,
+    @Name nvarchar(50),
+    @Type int,
+    @RunTime int,
+    @RunDays int,
+    @Email nvarchar(max),
+    @TransactionReport_ID uniqueidentifier,
+    @ReportFormat int,
+    @DeleteDays int,
+    @PurgeEventsDays int,
+    @PurgeLogsDays int,
+    @PurgeVisitsDays int,
+    @CompressDatabase bit,
+    @LastUpdate datetime,
+    @LastUpdateBy uniqueidentifier
+AS
+    INSERT INTO [ScheduledTask] ([ID], [Name], [Type], [RunTime], [RunDays], [Email], [TransactionReport_ID], [ReportFormat], [DeleteDays], [PurgeEventsDays], [PurgeLogsDays], [PurgeVisitsDays], [CompressDatabase], [LastUpdate], [LastUpdateBy])
+    VALUES (@ID, @Name, @Type, @RunTime, @RunDays, @Email, @TransactionReport_ID, @ReportFormat, @DeleteDays, @PurgeEventsDays, @PurgeLogsDays, @PurgeVisitsDays, @CompressDatabase, @LastUpdate, @LastUpdateBy)
+    SELECT [RowVersion] FROM [ScheduledTask] WHERE [ID] = @ID
 GO
 
 CREATE PROCEDURE [InsertServerPackage]
@@ -4440,6 +4484,44 @@ AS
     WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
     IF @@ROWCOUNT > 0
         SELECT [RowVersion] FROM [Person] WHERE [ID] = @Original_ID
+GO
+
+CREATE PROCEDURE [UpdateScheduledTask]
+    @Name nvarchar(50),
+    @Type int,
+    @RunTime int,
+    @RunDays int,
+    @Email nvarchar(max),
+    @TransactionReport_ID uniqueidentifier,
+    @ReportFormat int,
+    @DeleteDays int,
+    @PurgeEventsDays int,
+    @PurgeLogsDays int,
+    @PurgeVisitsDays int,
+    @CompressDatabase bit,
+    @LastUpdate datetime,
+    @LastUpdateBy uniqueidentifier,
+    @Original_ID uniqueidentifier,
+    @Original_RowVersion binary(8)
+AS
+    UPDATE [ScheduledTask]
+    SET [Name] = @Name,
+        [Type] = @Type,
+        [RunTime] = @RunTime,
+        [RunDays] = @RunDays,
+        [Email] = @Email,
+        [TransactionReport_ID] = @TransactionReport_ID,
+        [ReportFormat] = @ReportFormat,
+        [DeleteDays] = @DeleteDays,
+        [PurgeEventsDays] = @PurgeEventsDays,
+        [PurgeLogsDays] = @PurgeLogsDays,
+        [PurgeVisitsDays] = @PurgeVisitsDays,
+        [CompressDatabase] = @CompressDatabase,
+        [LastUpdate] = @LastUpdate,
+        [LastUpdateBy] = @LastUpdateBy
+    WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
+    IF @@ROWCOUNT > 0
+        SELECT [RowVersion] FROM [ScheduledTask] WHERE [ID] = @Original_ID
 GO
 
 CREATE PROCEDURE [UpdateValvivioImage]
