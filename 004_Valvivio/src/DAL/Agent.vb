@@ -1417,7 +1417,7 @@ Friend Class Agent
 
         Try
             Dim instanceReportSource As New Telerik.Reporting.InstanceReportSource()
-            Dim rep As New Reports.AlarmWatch.AlarmWatchReportGenerator
+            Dim rep As New Global.Valvivio.AlarmWatchReportGenerator
 
             Dim ds As New DataSet
             Dim reportSettingsString As String = String.Empty
@@ -1963,7 +1963,7 @@ Friend Class Agent
     Public Shared Sub MakeTotalPeopleByHourReport(ByVal siteID As Guid, ByVal email As String)
         Try
             Dim instanceReportSource As New Telerik.Reporting.InstanceReportSource()
-            Dim rep As New Reports.TotalPeopleByHour.TotalPeopleByHourReportGenerator
+            Dim rep As New Global.Valvivio.TotalPeopleByHourReportGenerator
 
             Dim endDate As DateTime
             Dim ds As New DataSet
