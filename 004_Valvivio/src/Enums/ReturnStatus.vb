@@ -14,6 +14,10 @@ Namespace Enums
         No
         Yes
         NoDatabaseConnection
+        ''' <summary>
+        ''' The name the client's maintenance page gives NoDatabaseConnection.
+        ''' </summary>
+        NotConnected = NoDatabaseConnection
     End Enum
 
 
