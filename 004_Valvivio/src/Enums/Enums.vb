@@ -10,6 +10,13 @@ Public Enum TransactionStatus
     <LocalizedDescription("Hold", GetType(My.Resources.EnumResource))> Hold = 1
     <LocalizedDescription("Completed", GetType(My.Resources.EnumResource))> Completed = 2
     <LocalizedDescription("RecordOnly", GetType(My.Resources.EnumResource))> RecordOnly = 3
+    ''' <summary>
+    ''' Complete and OnHold are the names the client uses for Completed and Hold, with the same
+    ''' values. Errors is the state of an event whose stored status letter is none of N, H, C, R.
+    ''' </summary>
+    <LocalizedDescription("Completed", GetType(My.Resources.EnumResource))> Complete = 2
+    <LocalizedDescription("Hold", GetType(My.Resources.EnumResource))> OnHold = 1
+    <LocalizedDescription("Errors", GetType(My.Resources.EnumResource))> Errors = 4
 End Enum
 #End Region
 

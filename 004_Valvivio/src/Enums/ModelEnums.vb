@@ -174,6 +174,17 @@ Namespace Enums
         MapAction
         <LocalizedDescription("VideoAction", GetType(My.Resources.EnumResource))>
         VideoAction
+        ''' <summary>
+        ''' The short names the client uses, with the values of the members above.
+        ''' </summary>
+        <LocalizedDescription("CommandAction", GetType(My.Resources.EnumResource))>
+        Command = CommandAction
+        <LocalizedDescription("EmailAction", GetType(My.Resources.EnumResource))>
+        Email = EmailAction
+        <LocalizedDescription("MapAction", GetType(My.Resources.EnumResource))>
+        Map = MapAction
+        <LocalizedDescription("VideoAction", GetType(My.Resources.EnumResource))>
+        Video = VideoAction
     End Enum
 
     ''' <summary>
