@@ -1,4 +1,4 @@
-Class AlarmWatchReportGenerator
+Public Class AlarmWatchReportGenerator
     Inherits Telerik.Reporting.Report
     Public Sub New()
         Me.InitializeComponent()

@@ -1431,7 +1431,7 @@ Friend Class Agent
                                                      Nothing,
                                                      direction,
                                                      activePeopleOnly,
-                                                     MiddleNameEnabled, includeReportSettings, reportSettingsString)
+                                                     AppSettings.MiddleNameEnabled, includeReportSettings, reportSettingsString)
 
             ' The settings section and its header are shown only when requested. Otherwise both
             ' are hidden.

@@ -1,0 +1,368 @@
+Imports System.Data.Common
+Imports Valvivio.Enums
+
+Namespace DAL
+
+    Partial Class CreateReport
+
+        ''' <summary>
+        ''' Whether a schedule holds its doors open (on) or shut (off) at a moment; Unknown when
+        ''' there is nothing to tell it from.
+        ''' </summary>
+        Friend Enum ScheduleStatus
+            IsOff = 0
+            IsOn = 1
+            Unknown = 2
+        End Enum
+
+        ''' <summary>
+        ''' The transaction types that grant access.
+        ''' </summary>
+        Private Shared ReadOnly GrantedTransactionTypes As TransactionType() = {TransactionType.AccessGranted, TransactionType.AccessGrantedwithAntipassbackViolation,
+                                                                                 TransactionType.AccessGrantedDualCustody, TransactionType.AccessGrantedDualCustodyWaiting}
+
+        ''' <summary>
+        ''' Adds one parameter per value (prefix0, prefix1, ...) and returns their names for an IN
+        ''' list.
+        ''' </summary>
+        Private Shared Function AddInList(ByVal cmd As DbCommand, ByVal prefix As String, ByVal type As DbDataType, ByVal values As IEnumerable(Of Object)) As String
+            Dim names As New List(Of String)
+            For Each value As Object In values
+                Dim name As String = prefix & names.Count.ToString
+                cmd.Parameters.Add(CreateParameterCheckValue(name, type, value))
+                names.Add(name)
+            Next
+            Return String.Join(",", names)
+        End Function
+
+#Region "Alarm Watch"
+
+        ''' <summary>
+        ''' The people in/out list the alarm watch of a site mails when its input goes into alarm:
+        ''' every person with a credential at the site, with the door, time (UTC) and direction
+        ''' they were last seen at today (firstDate is today's midnight, lastDate now). Only people
+        ''' last seen going the given direction at one of the readers are listed; with
+        ''' notUsedReader, also those last seen elsewhere or not today. Without readers the site's
+        ''' alarm watch readers are used. With includeReportSettings, reportSettings receives the
+        ''' settings text. Columns: PersonName, IsActive, LastSeen, Direction, DoorName, SiteName.
+        ''' Returns Nothing when the database can't be reached.
+        ''' </summary>
+        Friend Shared Function AlarmWatch(ByVal siteID As Guid, ByVal panelID As Guid, ByVal inputID As Guid, ByVal readerIDs As List(Of Guid),
+                                          ByVal notUsedReader As Boolean, ByRef firstDate As Date, ByRef lastDate As Date,
+                                          ByVal direction As Integer, ByVal activeOnly As Boolean, ByVal printMiddleName As Boolean,
+                                          ByVal includeReportSettings As Boolean, ByRef reportSettings As String) As DataTable
+            If Not DatabaseState.CanConnect Then Return Nothing
+
+            lastDate = Now
+            firstDate = lastDate.Date
+
+            Dim dt As New DataTable
+            Using conn As DbConnection = GetNewConnection()
+                Try
+                    conn.Open()
+                Catch e As Exception
+                    ErrorManagement.LogError(e.ToString)
+                    DatabaseState.CanConnect = False
+                    Return Nothing
+                End Try
+
+                If readerIDs Is Nothing OrElse readerIDs.Count = 0 Then
+                    readerIDs = New List(Of Guid)
+                    Using cmd As DbCommand = GetNewCommand("SELECT Reader_ID FROM AlarmWatchReaders WHERE Site_ID = @Site_ID", conn, 90)
+                        cmd.Parameters.Add(CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, siteID))
+                        Using dr As DbDataReader = cmd.ExecuteReader
+                            While dr.Read
+                                readerIDs.Add(CType(dr("Reader_ID"), Guid))
+                            End While
+                        End Using
+                    End Using
+                End If
+
+                Using cmd As DbCommand = GetNewCommand(90)
+                    cmd.Connection = conn
+                    Dim readerList As String = If(readerIDs.Count = 0, "NULL", AddInList(cmd, "@Reader", DbDataType.UniqueIdentifier, readerIDs.Cast(Of Object)))
+
+                    ' Last seen at a selected reader in the direction asked for; with notUsedReader
+                    ' also anyone not last seen at a selected reader today.
+                    Dim listed As String = "(PersonLastSeen.Reader_ID IN (" & readerList & ") AND Reader.Direction = @Direction)"
+                    If notUsedReader Then listed = "(" & listed & " OR PersonLastSeen.Reader_ID IS NULL OR PersonLastSeen.Reader_ID NOT IN (" & readerList & "))"
+
+                    cmd.CommandText = String.Format("SELECT DISTINCT Person.ID AS PersonID, Person.Surname, Person.MiddleName, Person.GivenName, {0} AS PersonName, Person.IsActive, " &
+                                                    "PersonLastSeen.LastSeen, Reader.Direction, " &
+                                                    "(SELECT Door.Name FROM Door INNER JOIN DoorReaders ON DoorReaders.Door_ID = Door.ID WHERE DoorReaders.Reader_ID = PersonLastSeen.Reader_ID) AS DoorName, " &
+                                                    "[Site].Name AS SiteName " &
+                                                    "FROM PersonCredentials " &
+                                                    "INNER JOIN Person ON Person.ID = PersonCredentials.Person_ID " &
+                                                    "INNER JOIN CredentialSettingsBySite ON CredentialSettingsBySite.Credential_ID = PersonCredentials.Credential_ID " &
+                                                    "INNER JOIN [Site] ON [Site].ID = CredentialSettingsBySite.Site_ID " &
+                                                    "LEFT OUTER JOIN PersonLastSeen ON PersonLastSeen.Person_ID = Person.ID AND PersonLastSeen.Site_ID = @Site_ID " &
+                                                    "    AND PersonLastSeen.LastSeen BETWEEN @StartDate AND @EndDate " &
+                                                    "LEFT OUTER JOIN Reader ON Reader.ID = PersonLastSeen.Reader_ID " &
+                                                    "WHERE Person.Deleted = 0 AND CredentialSettingsBySite.Site_ID = @Site_ID AND {1} {2}" &
+                                                    "ORDER BY Person.Surname, Person.GivenName, Person.MiddleName",
+                                                    GetPersonName(printMiddleName), listed, If(activeOnly, "AND Person.IsActive = 1 ", String.Empty))
+                    cmd.Parameters.Add(CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, siteID))
+                    cmd.Parameters.Add(CreateParameterWithValue("@Direction", DbDataType.Int, 4, direction))
+                    cmd.Parameters.Add(CreateParameterWithValue("@StartDate", DbDataType.DateTime, Utils.ConvertDateToUTCDate(firstDate)))
+                    cmd.Parameters.Add(CreateParameterWithValue("@EndDate", DbDataType.DateTime, Utils.ConvertDateToUTCDate(lastDate)))
+                    Using da As DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
+                        da.Fill(dt)
+                    End Using
+                End Using
+
+                If includeReportSettings Then
+                    reportSettings = AlarmWatchSettings(conn, siteID, inputID, readerIDs, notUsedReader, firstDate, lastDate, direction, activeOnly)
+                End If
+            End Using
+            Return dt
+        End Function
+
+        ''' <summary>
+        ''' The settings block of an alarm watch report: site, input, period, direction, options
+        ''' and readers.
+        ''' </summary>
+        Private Shared Function AlarmWatchSettings(ByVal conn As DbConnection, ByVal siteID As Guid, ByVal inputID As Guid, ByVal readerIDs As List(Of Guid),
+                                                   ByVal notUsedReader As Boolean, ByVal firstDate As Date, ByVal lastDate As Date,
+                                                   ByVal direction As Integer, ByVal activeOnly As Boolean) As String
+            Dim names As New List(Of String)
+            Dim siteName As String = String.Empty
+            Dim inputName As String = String.Empty
+            Using cmd As DbCommand = GetNewCommand(90)
+                cmd.Connection = conn
+                Dim readerList As String = If(readerIDs.Count = 0, "NULL", AddInList(cmd, "@Reader", DbDataType.UniqueIdentifier, readerIDs.Cast(Of Object)))
+                cmd.CommandText = "SELECT 0 AS Kind, Name FROM [Site] WHERE ID = @Site_ID " &
+                                  "UNION ALL SELECT 1, Name FROM Input WHERE ID = @Input_ID " &
+                                  "UNION ALL SELECT 2, Name FROM Reader WHERE ID IN (" & readerList & ")"
+                cmd.Parameters.Add(CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, siteID))
+                cmd.Parameters.Add(CreateParameterWithValue("@Input_ID", DbDataType.UniqueIdentifier, inputID))
+                Using dr As DbDataReader = cmd.ExecuteReader
+                    While dr.Read
+                        Dim name As String = If(IsDBNull(dr("Name")), String.Empty, CStr(dr("Name")))
+                        Select Case CInt(dr("Kind"))
+                            Case 0 : siteName = name
+                            Case 1 : inputName = name
+                            Case Else : names.Add(name)
+                        End Select
+                    End While
+                End Using
+            End Using
+
+            Dim settings As New Text.StringBuilder
+            settings.AppendLine(String.Format("{0}: {1}", GetResource("Site"), siteName))
+            settings.AppendLine(String.Format("{0}: {1}", GetResource("Input"), inputName))
+            settings.AppendLine(String.Format("{0}: {1} {2} {3}", GetResource("DateRange"), firstDate, GetResource("To1").ToLower, lastDate))
+            settings.AppendLine(String.Format("{0}: {1}", GetResource("Direction"), GetEnumResource(CType(direction, Direction))))
+            settings.AppendLine(String.Format("{0}: {1}", GetResource("ActivePeopleOnly"), GetResource(If(activeOnly, "Selected", "NotSelected"))))
+            settings.AppendLine(String.Format("{0}: {1}", GetResource("NotSelectedReader"), GetResource(If(notUsedReader, "Selected", "NotSelected"))))
+            settings.AppendLine(String.Format("{0}: {1}", GetResource("SelectedReaders"), String.Join(", ", names)))
+            Return settings.ToString
+        End Function
+
+#End Region
+
+#Region "Total People by Hour"
+
+        ''' <summary>
+        ''' How many different people were granted access at the readers in each of the 24 hours up
+        ''' to now (startDate and endDate receive the period). Without readers the site's report
+        ''' readers are used, and the site's name is read when none is given. reportSettings
+        ''' receives the period text. Columns: SiteName, GrantedHour, GrantedCounter. Returns
+        ''' Nothing when the database can't be reached.
+        ''' </summary>
+        Friend Shared Function TotalPeopleByHour(ByVal siteID As Guid, ByVal siteName As String, ByVal readerIDs As List(Of Guid),
+                                                 ByRef startDate As Date, ByRef endDate As Date, ByVal fromAgent As Boolean,
+                                                 ByRef reportSettings As String) As DataTable
+            If Not DatabaseState.CanConnect Then Return Nothing
+
+            endDate = Now
+            startDate = New Date(endDate.Year, endDate.Month, endDate.Day, endDate.Hour, 0, 0).AddHours(-23)
+
+            Dim granted As New DataTable
+            Using conn As DbConnection = GetNewConnection()
+                Try
+                    conn.Open()
+                Catch e As Exception
+                    ErrorManagement.LogError(e.ToString)
+                    DatabaseState.CanConnect = False
+                    Return Nothing
+                End Try
+
+                If readerIDs Is Nothing OrElse readerIDs.Count = 0 Then
+                    readerIDs = New List(Of Guid)
+                    Using cmd As DbCommand = GetNewCommand("SELECT Reader_ID FROM TotalPeopleByHourReportReaders WHERE Site_ID = @Site_ID", conn, 90)
+                        cmd.Parameters.Add(CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, siteID))
+                        Using dr As DbDataReader = cmd.ExecuteReader
+                            While dr.Read
+                                readerIDs.Add(CType(dr("Reader_ID"), Guid))
+                            End While
+                        End Using
+                    End Using
+                End If
+
+                If String.IsNullOrEmpty(siteName) Then
+                    Using cmd As DbCommand = GetNewCommand("SELECT Name FROM [Site] WHERE ID = @Site_ID", conn, 90)
+                        cmd.Parameters.Add(CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, siteID))
+                        Dim name As Object = cmd.ExecuteScalar
+                        siteName = If(name Is Nothing OrElse IsDBNull(name), String.Empty, CStr(name))
+                    End Using
+                End If
+
+                If readerIDs.Count > 0 Then
+                    Using cmd As DbCommand = GetNewCommand(90)
+                        cmd.Connection = conn
+                        cmd.CommandText = "SELECT Person_ID, [DateTime] FROM Alarm " &
+                                          "WHERE AccessType_ID IN (" & AddInList(cmd, "@Reader", DbDataType.UniqueIdentifier, readerIDs.Cast(Of Object)) & ") " &
+                                          "AND TransType IN (" & AddInList(cmd, "@Type", DbDataType.Int, GrantedTransactionTypes.Select(Function(t) CObj(CInt(t)))) & ") " &
+                                          "AND Person_ID IS NOT NULL AND [DateTime] >= @StartDate AND [DateTime] <= @EndDate"
+                        cmd.Parameters.Add(CreateParameterWithValue("@StartDate", DbDataType.DateTime, Utils.ConvertDateToUTCDate(startDate)))
+                        cmd.Parameters.Add(CreateParameterWithValue("@EndDate", DbDataType.DateTime, Utils.ConvertDateToUTCDate(endDate)))
+                        Using da As DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
+                            da.Fill(granted)
+                        End Using
+                    End Using
+                End If
+            End Using
+
+            reportSettings = String.Format("{0}: {1} {2} {3}", GetResource("DateRange"), startDate, GetResource("To1").ToLower, endDate)
+            Return PeopleByHour(granted, startDate, siteName)
+        End Function
+
+        ''' <summary>
+        ''' One row per hour from startDate (24 in all): the hour as "HH:00" and the number of
+        ''' different people among the granted transactions (columns Person_ID and DateTime in
+        ''' UTC) in that hour of local time.
+        ''' </summary>
+        Friend Shared Function PeopleByHour(ByVal granted As DataTable, ByVal startDate As Date, ByVal siteName As String) As DataTable
+            Dim result As New DataTable
+            result.Columns.Add("SiteName", GetType(String))
+            result.Columns.Add("GrantedHour", GetType(String))
+            result.Columns.Add("GrantedCounter", GetType(Integer))
+
+            Dim people(23) As HashSet(Of Guid)
+            For hour As Integer = 0 To 23
+                people(hour) = New HashSet(Of Guid)
+            Next
+            For Each row As DataRow In granted.Rows
+                Dim index As Integer = CInt(Math.Floor((Utils.ConvertDateFromUTCDate(CDate(row("DateTime"))) - startDate).TotalHours))
+                If index >= 0 AndAlso index <= 23 Then people(index).Add(CType(row("Person_ID"), Guid))
+            Next
+
+            For hour As Integer = 0 To 23
+                result.Rows.Add(siteName, startDate.AddHours(hour).ToString("HH:00"), people(hour).Count)
+            Next
+            Return result
+        End Function
+
+#End Region
+
+#Region "Holiday schedules"
+
+        ''' <summary>
+        ''' The time zone's schedules that are not deleted.
+        ''' </summary>
+        Private Shared Function GetTimeZoneSchedules(ByVal cn As DbConnection, ByVal timezoneID As Guid) As DataTable
+            Dim schedules As New DataTable
+            Using cmd As DbCommand = GetNewCommand("SELECT * FROM Schedule WHERE TimeZone_ID = @TimeZone_ID AND Deleted = 0", cn, 90)
+                cmd.Parameters.Add(CreateParameterWithValue("@TimeZone_ID", DbDataType.UniqueIdentifier, timezoneID))
+                Using da As DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
+                    da.Fill(schedules)
+                End Using
+            End Using
+            Return schedules
+        End Function
+
+        ''' <summary>
+        ''' The switching times of one day column pair (for example Monday, or Holiday1) over the
+        ''' schedules: each start turns the schedule on and each stop off; a start equal to its
+        ''' stop is no period. Sorted by time of day.
+        ''' </summary>
+        Private Shared Function DayEvents(ByVal schedules As DataTable, ByVal dayName As String) As List(Of KeyValuePair(Of TimeSpan, ScheduleStatus))
+            Dim events As New List(Of KeyValuePair(Of TimeSpan, ScheduleStatus))
+            For Each row As DataRow In schedules.Rows
+                Dim start As Object = row(dayName & "Start")
+                Dim [stop] As Object = row(dayName & "Stop")
+                If Not IsDBNull(start) AndAlso Not IsDBNull([stop]) AndAlso CDate(start).TimeOfDay = CDate([stop]).TimeOfDay Then Continue For
+                If Not IsDBNull(start) Then events.Add(New KeyValuePair(Of TimeSpan, ScheduleStatus)(CDate(start).TimeOfDay, ScheduleStatus.IsOn))
+                If Not IsDBNull([stop]) Then events.Add(New KeyValuePair(Of TimeSpan, ScheduleStatus)(CDate([stop]).TimeOfDay, ScheduleStatus.IsOff))
+            Next
+            Return events.OrderBy(Function(e) e.Key).ToList
+        End Function
+
+        ''' <summary>
+        ''' The day column pair that applies on a date: the holiday's (Holiday1 to Holiday3, by the
+        ''' HolidayType of the Holidays table, which counts from 1) when the date is one, otherwise
+        ''' the weekday's.
+        ''' </summary>
+        Private Shared Function DayName(ByVal holidays As DataTable, ByVal day As Date) As String
+            If holidays IsNot Nothing Then
+                For Each holiday As DataRow In holidays.Rows
+                    If Not IsDBNull(holiday("HolidayDate")) AndAlso CDate(holiday("HolidayDate")).Date = day.Date Then
+                        Return "Holiday" & CInt(holiday("HolidayType")).ToString
+                    End If
+                Next
+            End If
+            Return day.DayOfWeek.ToString
+        End Function
+
+        ''' <summary>
+        ''' Whether the time zone is on or off as the holiday begins: the state its schedules leave
+        ''' at the end of the nearest day before it, within a week, that switches at all (that
+        ''' day's own holiday times when it is a holiday). Unknown without a date or schedules.
+        ''' </summary>
+        Friend Shared Function GetPreviousScheduleStatus(ByVal cn As DbConnection, ByVal siteID As Guid, ByVal timezoneID As Guid,
+                                                         ByVal holidays As DataTable, ByVal holidayDate As Date) As ScheduleStatus
+            If holidayDate = Nothing Then Return ScheduleStatus.Unknown
+
+            Dim schedules As DataTable = GetTimeZoneSchedules(cn, timezoneID)
+            If schedules.Rows.Count = 0 Then Return ScheduleStatus.Unknown
+
+            For daysBack As Integer = 1 To 7
+                Dim events = DayEvents(schedules, DayName(holidays, holidayDate.AddDays(-daysBack)))
+                If events.Count > 0 Then Return events.Last.Value
+            Next
+            Return ScheduleStatus.IsOff
+        End Function
+
+        ''' <summary>
+        ''' The holiday's day in on and off stretches for the report, starting in the given state at
+        ''' 00:00: times receives "08:00  17:00 On" style texts and stats their states. holidayType
+        ''' is the stored type (0 for Holiday1).
+        ''' </summary>
+        Friend Shared Sub GetSchedules(ByVal cn As DbConnection, ByVal timezoneID As Guid, ByVal holidayType As Integer, ByVal previousStatus As ScheduleStatus,
+                                       ByRef times As List(Of String), ByRef stats As List(Of ScheduleStatus))
+            times = New List(Of String)
+            stats = New List(Of ScheduleStatus)
+
+            Dim events = DayEvents(GetTimeZoneSchedules(cn, timezoneID), "Holiday" & (holidayType + 1).ToString)
+            Dim status As ScheduleStatus = previousStatus
+            Dim from As TimeSpan = TimeSpan.Zero
+
+            For Each e In events
+                If e.Key > from Then
+                    AddStretch(times, stats, from, e.Key, status)
+                    from = e.Key
+                End If
+                status = e.Value
+            Next
+            AddStretch(times, stats, from, TimeSpan.FromDays(1), status)
+        End Sub
+
+        ''' <summary>
+        ''' Adds a stretch, or lengthens the last one when it has the same state.
+        ''' </summary>
+        Private Shared Sub AddStretch(ByVal times As List(Of String), ByVal stats As List(Of ScheduleStatus), ByVal from As TimeSpan, ByVal [to] As TimeSpan, ByVal status As ScheduleStatus)
+            Dim text As String = If(status = ScheduleStatus.IsOn, GetResource("On1"), GetResource("Off"))
+            Dim toText As String = New Date(TimeSpan.FromMinutes([to].TotalMinutes Mod (24 * 60)).Ticks).ToString("HH:mm")
+            If stats.Count > 0 AndAlso stats.Last = status Then
+                times(times.Count - 1) = times.Last.Substring(0, 5) & "  " & toText & " " & text
+            Else
+                times.Add(New Date(from.Ticks).ToString("HH:mm") & "  " & toText & " " & text)
+                stats.Add(status)
+            End If
+        End Sub
+
+#End Region
+
+    End Class
+
+End Namespace
