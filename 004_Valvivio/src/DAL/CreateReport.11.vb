@@ -255,6 +255,205 @@ Namespace DAL
 
 #End Region
 
+#Region "People and readers for the report pages"
+
+        ''' <summary>
+        ''' The people the current user sees that the criteria find.
+        ''' </summary>
+        Friend Shared Function GetPeople(ByVal criteria As PersonSearchCriteria) As List(Of Valvivio.Person)
+            Dim principal As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
+            If principal Is Nothing Then Return New List(Of Valvivio.Person)
+            Return principal.People.GetPeople(criteria)
+        End Function
+
+        ''' <summary>
+        ''' The people a report may cover: those the criteria find among the people the current user
+        ''' sees.
+        ''' </summary>
+        Friend Shared Function GetReportPeople(ByVal criteria As PersonSearchCriteria) As List(Of Valvivio.Person)
+            Return GetPeople(criteria)
+        End Function
+
+        ''' <summary>
+        ''' The deleted people whose name contains the criteria's name and, with SelectedDates, who
+        ''' were deleted between its start and end dates; surname first.
+        ''' </summary>
+        Friend Shared Function GetDeletedPeople(ByVal criteria As PersonSearchCriteria) As List(Of Valvivio.Person)
+            Dim people As New List(Of Valvivio.Person)
+            If Not DatabaseState.CanConnect Then Return people
+
+            Dim ids As New List(Of Guid)
+            Using conn As DbConnection = GetNewConnection()
+                Try
+                    conn.Open()
+                Catch e As Exception
+                    ErrorManagement.LogError(e.ToString)
+                    DatabaseState.CanConnect = False
+                    Return people
+                End Try
+                Using cmd As DbCommand = GetNewCommand(90)
+                    cmd.Connection = conn
+                    Dim query As String = "SELECT ID FROM Person WHERE Deleted = 1 "
+                    If Not String.IsNullOrWhiteSpace(criteria.Name) Then
+                        query &= "AND (GivenName LIKE @PName OR MiddleName LIKE @PName OR Surname LIKE @PName OR (GivenName + ' ' + Surname) LIKE @PName) "
+                        cmd.Parameters.Add(CreateParameterWithValue("@PName", DbDataType.NVarChar, 152, "%" & criteria.Name.Trim & "%"))
+                    End If
+                    If criteria.SelectedDates Then
+                        query &= "AND LastUpdate BETWEEN @StartDate AND @EndDate "
+                        cmd.Parameters.Add(CreateParameterWithValue("@StartDate", DbDataType.DateTime, Utils.ConvertDateToUTCDate(criteria.StartDate)))
+                        cmd.Parameters.Add(CreateParameterWithValue("@EndDate", DbDataType.DateTime, Utils.ConvertDateToUTCDate(criteria.EndDate)))
+                    End If
+                    cmd.CommandText = query & "ORDER BY Surname, GivenName"
+                    Using dr As DbDataReader = cmd.ExecuteReader
+                        While dr.Read
+                            ids.Add(CType(dr("ID"), Guid))
+                        End While
+                    End Using
+                End Using
+            End Using
+
+            For Each id As Guid In ids
+                people.Add(New Valvivio.Person(id))
+            Next
+            Return people
+        End Function
+
+        ''' <summary>
+        ''' The readers of the sites that are not deleted: ID, Name, Direction, PanelName and
+        ''' SiteName. For the in/out reports (CumulativeHoursReport) only readers with a direction
+        ''' are listed. Returns Nothing when the database can't be reached.
+        ''' </summary>
+        Friend Shared Function GetReaders(ByVal reportName As String, ByVal siteIDs As List(Of Guid)) As DataTable
+            If Not DatabaseState.CanConnect Then Return Nothing
+
+            Dim dt As New DataTable
+            If siteIDs Is Nothing OrElse siteIDs.Count = 0 Then Return dt
+            Using conn As DbConnection = GetNewConnection()
+                Try
+                    conn.Open()
+                Catch e As Exception
+                    ErrorManagement.LogError(e.ToString)
+                    DatabaseState.CanConnect = False
+                    Return Nothing
+                End Try
+                Using cmd As DbCommand = GetNewCommand(90)
+                    cmd.Connection = conn
+                    cmd.CommandText = "SELECT Reader.ID, Reader.Name, Reader.Direction, Panel.Name AS PanelName, [Site].Name AS SiteName " &
+                                      "FROM Reader INNER JOIN Panel ON Panel.ID = Reader.Panel_ID INNER JOIN [Site] ON [Site].ID = Panel.Site_ID " &
+                                      "WHERE Reader.Deleted = 0 AND Panel.Deleted = 0 AND Panel.Site_ID IN (" & AddInList(cmd, "@Site", DbDataType.UniqueIdentifier, siteIDs.Cast(Of Object)) & ") " &
+                                      If(reportName = "CumulativeHoursReport", "AND Reader.Direction IS NOT NULL ", String.Empty) &
+                                      "ORDER BY SiteName, PanelName, Reader.Name"
+                    Using da As DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
+                        da.Fill(dt)
+                    End Using
+                End Using
+            End Using
+            Return dt
+        End Function
+
+#End Region
+
+#Region "Cumulative Hours"
+
+        ''' <summary>
+        ''' The time the people spent between the in and out readers from fromDate to toDate (local
+        ''' times), from their granted transactions at those readers; see CumulativeHoursFrom for
+        ''' the tables. Returns Nothing when the database can't be reached.
+        ''' </summary>
+        Friend Shared Function CumulativeHours(ByVal siteIDs As List(Of Guid), ByVal peopleIDs As List(Of Guid), ByVal readerIDs As List(Of Guid),
+                                               ByVal fromDate As Date, ByVal toDate As Date) As DataSet
+            If Not DatabaseState.CanConnect Then Return Nothing
+
+            Dim transactions As New DataTable
+            Using conn As DbConnection = GetNewConnection()
+                Try
+                    conn.Open()
+                Catch e As Exception
+                    ErrorManagement.LogError(e.ToString)
+                    DatabaseState.CanConnect = False
+                    Return Nothing
+                End Try
+                If peopleIDs.Count > 0 AndAlso readerIDs.Count > 0 AndAlso siteIDs.Count > 0 Then
+                    Using cmd As DbCommand = GetNewCommand(90)
+                        cmd.Connection = conn
+                        cmd.CommandText = "SELECT Alarm.Person_ID, Person.GivenName + ' ' + Person.Surname AS PersonName, Alarm.[DateTime], Reader.Direction " &
+                                          "FROM Alarm INNER JOIN Reader ON Reader.ID = Alarm.AccessType_ID INNER JOIN Person ON Person.ID = Alarm.Person_ID " &
+                                          "WHERE Alarm.Site_ID IN (" & AddInList(cmd, "@Site", DbDataType.UniqueIdentifier, siteIDs.Cast(Of Object)) & ") " &
+                                          "AND Alarm.Person_ID IN (" & AddInList(cmd, "@Person", DbDataType.UniqueIdentifier, peopleIDs.Cast(Of Object)) & ") " &
+                                          "AND Alarm.AccessType_ID IN (" & AddInList(cmd, "@Reader", DbDataType.UniqueIdentifier, readerIDs.Cast(Of Object)) & ") " &
+                                          "AND Alarm.TransType IN (" & AddInList(cmd, "@Type", DbDataType.Int, GrantedTransactionTypes.Select(Function(t) CObj(CInt(t)))) & ") " &
+                                          "AND Alarm.[DateTime] BETWEEN @StartDate AND @EndDate " &
+                                          "ORDER BY Person.Surname, Person.GivenName, Alarm.Person_ID, Alarm.[DateTime]"
+                        cmd.Parameters.Add(CreateParameterWithValue("@StartDate", DbDataType.DateTime, Utils.ConvertDateToUTCDate(fromDate)))
+                        cmd.Parameters.Add(CreateParameterWithValue("@EndDate", DbDataType.DateTime, Utils.ConvertDateToUTCDate(toDate)))
+                        Using da As DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
+                            da.Fill(transactions)
+                        End Using
+                    End Using
+                End If
+            End Using
+            Return CumulativeHoursFrom(transactions)
+        End Function
+
+        ''' <summary>
+        ''' Pairs each person's in transaction with the next out transaction (columns Person_ID,
+        ''' PersonName, DateTime in UTC and Direction). An in with no out after it, or an out with
+        ''' no in before it, stands alone and counts no time. The tables: Person (PersonID,
+        ''' PersonName), DayDetails (PersonID, CurrentDate, InTime, OutTime, TotalTime), DayTotals
+        ''' (PersonID, CurrentDate, TotalTime) and Totals (PersonID, TotalTime). PersonID is the ID
+        ''' as text, as the subreports filter on it; times are local, and a stay counts to the day
+        ''' it began.
+        ''' </summary>
+        Friend Shared Function CumulativeHoursFrom(ByVal transactions As DataTable) As DataSet
+            Dim ds As New DataSet
+            Dim people As DataTable = ds.Tables.Add("Person")
+            people.Columns.Add("PersonID", GetType(String))
+            people.Columns.Add("PersonName", GetType(String))
+            Dim details As DataTable = ds.Tables.Add("DayDetails")
+            details.Columns.Add("PersonID", GetType(String))
+            details.Columns.Add("CurrentDate", GetType(Date))
+            details.Columns.Add("InTime", GetType(Date))
+            details.Columns.Add("OutTime", GetType(Date))
+            details.Columns.Add("TotalTime", GetType(TimeSpan))
+            Dim days As DataTable = ds.Tables.Add("DayTotals")
+            days.Columns.Add("PersonID", GetType(String))
+            days.Columns.Add("CurrentDate", GetType(Date))
+            days.Columns.Add("TotalTime", GetType(TimeSpan))
+            Dim totals As DataTable = ds.Tables.Add("Totals")
+            totals.Columns.Add("PersonID", GetType(String))
+            totals.Columns.Add("TotalTime", GetType(TimeSpan))
+
+            For Each person In transactions.Rows.Cast(Of DataRow).GroupBy(Function(r) CType(r("Person_ID"), Guid))
+                Dim personID As String = person.Key.ToString
+                people.Rows.Add(personID, person.First()("PersonName"))
+
+                Dim openIn As Date? = Nothing
+                For Each row As DataRow In person.OrderBy(Function(r) CDate(r("DateTime")))
+                    Dim time As Date = Utils.ConvertDateFromUTCDate(CDate(row("DateTime")))
+                    Dim isIn As Boolean = Not IsDBNull(row("Direction")) AndAlso CInt(row("Direction")) = Direction.In
+                    If isIn Then
+                        If openIn.HasValue Then details.Rows.Add(personID, openIn.Value.Date, openIn.Value, DBNull.Value, TimeSpan.Zero)
+                        openIn = time
+                    ElseIf openIn.HasValue Then
+                        details.Rows.Add(personID, openIn.Value.Date, openIn.Value, time, time - openIn.Value)
+                        openIn = Nothing
+                    Else
+                        details.Rows.Add(personID, time.Date, DBNull.Value, time, TimeSpan.Zero)
+                    End If
+                Next
+                If openIn.HasValue Then details.Rows.Add(personID, openIn.Value.Date, openIn.Value, DBNull.Value, TimeSpan.Zero)
+
+                Dim personDetails = details.Rows.Cast(Of DataRow).Where(Function(r) CStr(r("PersonID")) = personID).ToList
+                For Each dayRows In personDetails.GroupBy(Function(r) CDate(r("CurrentDate")))
+                    days.Rows.Add(personID, dayRows.Key, New TimeSpan(dayRows.Sum(Function(r) CType(r("TotalTime"), TimeSpan).Ticks)))
+                Next
+                totals.Rows.Add(personID, New TimeSpan(personDetails.Sum(Function(r) CType(r("TotalTime"), TimeSpan).Ticks)))
+            Next
+            Return ds
+        End Function
+
+#End Region
+
 #Region "Holiday schedules"
 
         ''' <summary>
