@@ -1179,6 +1179,17 @@ CREATE TABLE [PersonType] (
 )
 GO
 
+-- A site's priorities and sounds, which its view filters give to the events they show.
+CREATE TABLE [Priority] (
+    [ID] uniqueidentifier NOT NULL,
+    [Site_ID] uniqueidentifier NULL,
+    [Name] nvarchar(50) NULL,
+    [Number] int NULL,
+    [RowVersion] rowversion NOT NULL,
+    CONSTRAINT [PK_Priority] PRIMARY KEY ([ID])
+)
+GO
+
 CREATE TABLE [Present3] (
     [ID] uniqueidentifier NOT NULL,
     [Mode] int NULL,
@@ -1246,6 +1257,8 @@ GO
 CREATE TABLE [ResponseInstruction] (
     [ID] uniqueidentifier NOT NULL,
     [TransactionSettings_ID] uniqueidentifier NULL,
+    [Instruction] nvarchar(max) NULL,
+    [Location] nvarchar(255) NULL,
     [RowVersion] rowversion NOT NULL,
     CONSTRAINT [PK_ResponseInstruction] PRIMARY KEY ([ID])
 )
@@ -1437,6 +1450,16 @@ CREATE TABLE [SMTP] (
     [LastUpdateBy] uniqueidentifier NULL,
     [RowVersion] rowversion NOT NULL,
     CONSTRAINT [PK_SMTP] PRIMARY KEY ([ID])
+)
+GO
+
+CREATE TABLE [Sound] (
+    [ID] uniqueidentifier NOT NULL,
+    [Site_ID] uniqueidentifier NULL,
+    [Name] nvarchar(50) NULL,
+    [Contents] varbinary(max) NULL,
+    [RowVersion] rowversion NOT NULL,
+    CONSTRAINT [PK_Sound] PRIMARY KEY ([ID])
 )
 GO
 
