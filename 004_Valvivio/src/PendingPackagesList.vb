@@ -83,7 +83,7 @@ Public Class PendingPackagesList
 
         ' Items are re-checked and LastRefresh updated only when the reload reports True.
         If DAL.ServerPackage.PanelPackagesPopulate(_parent.ID, keepChanges) Then
-            For Each item In Me.Items
+            For Each item As PendingPackage In Me.Items
                 item.CheckStatusChange()
             Next
             LastRefresh = DateTime.Now

@@ -386,7 +386,7 @@ Friend Class DeviceTransaction
             Where
                 deleted.RowState <> DataRowState.Deleted AndAlso
                 Object.Equals(device.ID, deleted("Device_ID")) AndAlso
-                CInt(transactionType) = deleted("TransactionType")
+                Convert.ToInt32(transactionType) = deleted("TransactionType")
             Select deleted
 
         ' A pending local delete counts as no link, and the database is not asked.
@@ -399,7 +399,7 @@ Friend Class DeviceTransaction
             Where
                 transactionRow.RowState <> DataRowState.Deleted AndAlso
                 Object.Equals(transactionRow("Device_ID"), device.ID) AndAlso
-                CInt(transactionType) = transactionRow("TransactionType")
+                Convert.ToInt32(transactionType) = transactionRow("TransactionType")
 
         If recentlyAdded.Count > 0 Then
             ' The first buffered match, from any settings ID, is kept when the database returns no
@@ -477,7 +477,7 @@ Friend Class DeviceTransaction
             From deleted As DataRow In deletedTransactionDevices
             Where deleted.RowState <> DataRowState.Deleted AndAlso
                   Object.Equals(deviceTransaction.Device.ID, deleted("Device_ID")) AndAlso
-                  CInt(transaction) = deleted("TransactionType")
+                  Convert.ToInt32(transaction) = deleted("TransactionType")
             Select deleted
 
         If deviceTransactionQ.Count > 0 Then
@@ -488,7 +488,7 @@ Friend Class DeviceTransaction
             From row As DataRow In ds.Tables(tableName).Rows
                 Where row.RowState <> DataRowState.Deleted AndAlso
                       Object.Equals(row("Device_ID"), deviceTransaction.Device.ID) AndAlso
-                      CInt(transaction) = row("TransactionType")
+                      Convert.ToInt32(transaction) = row("TransactionType")
 
         If dr.Count > 0 Then
             deviceTransactionCreatedBeforeSaving = dr(0)("TransactionSettings_ID")

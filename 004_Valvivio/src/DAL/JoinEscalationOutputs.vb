@@ -130,18 +130,18 @@ Friend Class JoinEscalationOutputs
     ''' Reloads the escalation first. Only outputs on ACU panels of the given site are returned,
     ''' grouped by panel, and links to other outputs are left out.
     ''' </summary>
-    Public Shared Function GetEscalationOutputs(ByVal escalationID As Guid, ByVal site As Site) As ObservableCollection(Of AuxiliaryOutput)
+    Public Shared Function GetEscalationOutputs(ByVal escalationID As Guid, ByVal site As Global.Valvivio.Site) As ObservableCollection(Of Global.Valvivio.AuxiliaryOutput)
         Populate(escalationID)
 
-        Dim allACUs = From sitePanel As Panel In site.Panels Where TypeOf sitePanel Is ACU Select DirectCast(sitePanel, ACU)
+        Dim allACUs = From sitePanel As Global.Valvivio.Panel In site.Panels Where TypeOf sitePanel Is Global.Valvivio.ACU Select DirectCast(sitePanel, Global.Valvivio.ACU)
         Dim escalationOutputs = From row As DataRow In Common.ds.Tables(tableName).Rows
                                 Where row("Escalation_ID") = escalationID
 
-        Dim list As New ObservableCollection(Of AuxiliaryOutput)
+        Dim list As New ObservableCollection(Of Global.Valvivio.AuxiliaryOutput)
         If allACUs IsNot Nothing AndAlso escalationOutputs IsNot Nothing Then
-            For Each acuItem As ACU In allACUs
+            For Each acuItem As Global.Valvivio.ACU In allACUs
                 If acuItem.AuxiliaryOutputs IsNot Nothing Then
-                    For Each output As AuxiliaryOutput In (From acuOutput As AuxiliaryOutput In acuItem.AuxiliaryOutputs
+                    For Each output As Global.Valvivio.AuxiliaryOutput In (From acuOutput As Global.Valvivio.AuxiliaryOutput In acuItem.AuxiliaryOutputs
                                                        Join escalationOutput As DataRow In escalationOutputs On acuOutput.ID Equals escalationOutput("AuxiliaryOutput_ID")
                                                        Select acuOutput)
                         list.Add(output)

@@ -137,26 +137,26 @@ Namespace DAL
         End Sub
 
 
-        Public Shared Function GetTransactionSettingsEscalations(ByVal transactionSettings As TransactionSettings) As IEnumerable(Of Escalation)
+        Public Shared Function GetTransactionSettingsEscalations(ByVal transactionSettings As Global.Valvivio.TransactionSettings) As IEnumerable(Of Global.Valvivio.Escalation)
 
             'Attempt retrieval from server.
             If Not DbExtensions.DatabaseState.CanConnect Then
                 ' When offline, no cached rows are returned.
-                Return Enumerable.Empty(Of Escalation)
+                Return Enumerable.Empty(Of Global.Valvivio.Escalation)
             End If
 
             Populate(transactionSettings.ID)
             Escalation.Populate(transactionSettings.ID, False, Nothing)
             ' If either schema failed to load, the join would have no columns to match, so an
             ' empty result is returned.
-            If table.Columns.Count = 0 OrElse Common.ds.Tables("Escalation").Columns.Count = 0 Then Return Enumerable.Empty(Of Escalation)
+            If table.Columns.Count = 0 OrElse Common.ds.Tables("Escalation").Columns.Count = 0 Then Return Enumerable.Empty(Of Global.Valvivio.Escalation)
             ' The join runs when the result is enumerated, so it reflects the cache at that
             ' moment.
             Return From escalationRow In Common.ds.Tables("Escalation")
                    Join tseRow In Common.ds.Tables(tableName)
                    On escalationRow("ID") Equals tseRow("Escalation_ID")
                    Where Equals(tseRow("TransactionSettings_ID"), transactionSettings.ID)
-                   Select New Escalation(escalationRow, transactionSettings)
+                   Select New Global.Valvivio.Escalation(escalationRow, transactionSettings)
 
         End Function
 

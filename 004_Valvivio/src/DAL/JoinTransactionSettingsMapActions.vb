@@ -123,7 +123,7 @@ Namespace DAL
                 ' Matching on MapAction_ID alone is enough because additionalRows is already
                 ' limited to this TransactionSettings_ID. Database rows with no in-memory match
                 ' are reported as added and merged.
-                newRows = New List(Of System.Data.DataRow)(From row As DataRow In dbTable.Rows Where additionalRows.FirstOrDefault(Function(x) Equals(x("MapAction_ID"), row("MapAction_ID"))) Is Nothing Select row)
+                newRows = New List(Of System.Data.DataRow)(From row As DataRow In dbTable.AsEnumerable() Where additionalRows.FirstOrDefault(Function(x) Equals(x("MapAction_ID"), row("MapAction_ID"))) Is Nothing Select row)
 
                 For Each row As System.Data.DataRow In newRows
                     RaiseEvent RowAddedEvent(CType(row("TransactionSettings_ID"), System.Guid), CType(row("MapAction_ID"), System.Guid))
@@ -206,7 +206,7 @@ Namespace DAL
         End Function
 
         Public Shared Function Find(ByVal transactionSettingsID As System.Guid) As IEnumerable(Of System.Data.DataRow)
-            Return From row As DataRow In ds.Tables(tableName).Rows Where CType(row("TransactionSettings_ID"), Guid) = transactionSettingsID
+            Return From row As DataRow In ds.Tables(tableName).AsEnumerable() Where CType(row("TransactionSettings_ID"), Guid) = transactionSettingsID
         End Function
 
         Public Shared Sub RemoveRowFromMemory(ByVal transactionSettingsID As Guid, ByVal mapActionID As Guid)

@@ -164,13 +164,13 @@ Namespace DAL
 		End Sub
 #End Region
 
-		Public Shared Function GetTransactionSettingsViewFilters(ByVal transactionSettings As TransactionSettings) As IEnumerable(Of ViewFilter)
-			If Not DatabaseState.CanConnect Then Return Enumerable.Empty(Of ViewFilter)
+		Public Shared Function GetTransactionSettingsViewFilters(ByVal transactionSettings As Global.Valvivio.TransactionSettings) As IEnumerable(Of Global.Valvivio.ViewFilter)
+			If Not DatabaseState.CanConnect Then Return Enumerable.Empty(Of Global.Valvivio.ViewFilter)
 
 
 			Populate(transactionSettings.ID)
 			' A column count of zero means the schema could not be loaded.
-			If table.Columns.Count = 0 OrElse ds.Tables("ViewFilter").Columns.Count = 0 Then Return Enumerable.Empty(Of ViewFilter)
+			If table.Columns.Count = 0 OrElse ds.Tables("ViewFilter").Columns.Count = 0 Then Return Enumerable.Empty(Of Global.Valvivio.ViewFilter)
 
 			' Deferred, so each enumeration rejoins current memory and builds new ViewFilter
 			' objects.
@@ -178,7 +178,7 @@ Namespace DAL
 							Join transactionSettingsViewFiltersRow As DataRow In ds.Tables(tableName)
 								  On viewfilterRow("ID") Equals transactionSettingsViewFiltersRow("ViewFilter_ID")
 								  Where Object.Equals(transactionSettingsViewFiltersRow("TransactionSettings_ID"), transactionSettings.ID)
-								  Select New ViewFilter(viewfilterRow, transactionSettings)
+								  Select New Global.Valvivio.ViewFilter(viewfilterRow, transactionSettings)
 
 			Return query
 		End Function

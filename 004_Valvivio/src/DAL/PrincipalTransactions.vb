@@ -334,7 +334,7 @@ Namespace DAL
             End SyncLock
         End Sub
 
-        Public Shared Function GetAntiPassbackAlarms(ByVal site As Site) As IEnumerable(Of Transaction)
+        Public Shared Function GetAntiPassbackAlarms(ByVal site As Global.Valvivio.Site) As IEnumerable(Of Transaction)
             theAdapter.SelectCommand.Parameters("@DateTime").Value = Format(Date.UtcNow.AddMinutes(-3), "yyyy-MM-dd HH:mm:ss")
             AntiPassbackPopulate(site.ID)
             ' If the schema could not be loaded, an empty sequence is returned instead of rows

@@ -348,7 +348,7 @@ Friend Class SiteTransactions
     ''' The first call for a site fills its table and creates its timer. The timer is created
     ''' disabled and only runs after ResumeRefresh.
     ''' </summary>
-    Public Shared Function GetSiteTransactions(ByVal site As Site) As IEnumerable(Of Transaction)
+    Public Shared Function GetSiteTransactions(ByVal site As Global.Valvivio.Site) As IEnumerable(Of Transaction)
         If Not SiteTables.ContainsKey(site.ID) Then SiteTransPopulate(site.ID)
 
         If Not SiteTimers.ContainsKey(site.ID) Then

@@ -16,7 +16,7 @@ Friend Class TransactionSettingsEventActions
 	''' Actions come back in a fixed order: all command actions, then map, email and video. The
 	''' result is an empty collection, never Nothing, when no rows match.
 	''' </summary>
-	Public Shared Function GetTransactionSettingsEventActions(ByVal transactionSettings As TransactionSettings) As ObjectModel.ObservableCollection(Of EventAction)
+	Public Shared Function GetTransactionSettingsEventActions(ByVal transactionSettings As Global.Valvivio.TransactionSettings) As ObjectModel.ObservableCollection(Of EventAction)
 		
 		'call the Populate method to fill all the necessary dataTables        
         TransactionSettingsEventActions.Populate(transactionSettings.ID)
@@ -29,11 +29,11 @@ Friend Class TransactionSettingsEventActions
             ' The Where clause is needed because the shared dataset tables can hold link rows for
             ' other transaction settings. Object.Equals lets a DBNull settings ID count as no
             ' match.
-            For Each commandAction As CommandAction In From commandRow In Common.ds.Tables("CommandAction")
+            For Each commandAction As Global.Valvivio.CommandAction In From commandRow In Common.ds.Tables("CommandAction")
                                                   Join tsCommandRow In Common.ds.Tables("TransactionSettingsCommandActions")
                                                     On commandRow("ID") Equals tsCommandRow("CommandAction_ID")
                                                   Where Object.Equals(tsCommandRow("TransactionSettings_ID"), transactionSettings.ID)
-                                                  Select New CommandAction(commandRow, transactionSettings)
+                                                  Select New Global.Valvivio.CommandAction(commandRow, transactionSettings)
 
                 transactionEventActions.Add(commandAction)
             Next
@@ -42,11 +42,11 @@ Friend Class TransactionSettingsEventActions
 		'MapActions
 		If Common.ds.Tables("MapAction").Columns.Count <> 0 AndAlso Common.ds.Tables("TransactionSettingsMapActions").Columns.Count <> 0 Then
 			
-			For Each mapAction As MapAction In From mapRow In Common.ds.Tables("MapAction")
+			For Each mapAction As Global.Valvivio.MapAction In From mapRow In Common.ds.Tables("MapAction")
 			                                    Join tsMapRow In Common.ds.Tables("TransactionSettingsMapActions")
 			                                    	On mapRow("ID") Equals tsMapRow("MapAction_ID")
 			                                    Where Object.Equals(tsMapRow("TransactionSettings_ID"), transactionSettings.ID)
-			                                    Select New MapAction(mapRow, transactionSettings)
+			                                    Select New Global.Valvivio.MapAction(mapRow, transactionSettings)
 				
 				transactionEventActions.Add(mapAction)
 			Next
@@ -55,11 +55,11 @@ Friend Class TransactionSettingsEventActions
         'EmailActions
         If Common.ds.Tables("EmailAction").Columns.Count <> 0 AndAlso Common.ds.Tables("TransactionSettingsEmailActions").Columns.Count <> 0 Then
 
-            For Each emailAction As EmailAction In From emailRow In Common.ds.Tables("EmailAction")
+            For Each emailAction As Global.Valvivio.EmailAction In From emailRow In Common.ds.Tables("EmailAction")
                                                    Join tsEmailRow In Common.ds.Tables("TransactionSettingsEmailActions")
                                                      On emailRow("ID") Equals tsEmailRow("EmailAction_ID")
                                                    Where Object.Equals(tsEmailRow("TransactionSettings_ID"), transactionSettings.ID)
-                                                   Select New EmailAction(emailRow, transactionSettings)
+                                                   Select New Global.Valvivio.EmailAction(emailRow, transactionSettings)
 
                 transactionEventActions.Add(emailAction)
             Next
@@ -68,11 +68,11 @@ Friend Class TransactionSettingsEventActions
         'VideoActions
         If Common.ds.Tables("VideoAction").Columns.Count <> 0 AndAlso Common.ds.Tables("TransactionSettingsVideoActions").Columns.Count <> 0 Then
 
-        	For Each videoAction As VideoAction In From videoRow In Common.ds.Tables("VideoAction")
+        	For Each videoAction As Global.Valvivio.VideoAction In From videoRow In Common.ds.Tables("VideoAction")
 				                                    Join tsVideoRow In Common.ds.Tables("TransactionSettingsVideoActions")
 				                                    	On videoRow("ID") Equals tsVideoRow("VideoAction_ID")
 				                                    Where Object.Equals(tsVideoRow("TransactionSettings_ID"), transactionSettings.ID)
-				                                    Select New VideoAction(videoRow, transactionSettings)
+				                                    Select New Global.Valvivio.VideoAction(videoRow, transactionSettings)
 				
             	transactionEventActions.Add(videoAction)
         	Next

@@ -1,0 +1,107 @@
+Imports System.Data.Common
+Imports Valvivio.Enums
+
+Namespace DAL
+
+''' <summary>
+''' Shared cache of the CommandAction rows: a command run on the event, during or outside a time zone.
+''' </summary>
+Friend Class CommandAction
+
+    Private Shared tableName As String = "CommandAction"
+    Private Shared table As DataTable
+    Private Shared theAdapter As DbDataAdapter = CreateDataAdapter()
+
+    Shared Sub New()
+        table = CreateTableAndFillSchema(tableName)
+    End Sub
+
+    Private Shared Function CreateDataAdapter() As DbDataAdapter
+        Dim adapter As DbDataAdapter = GetNewDataAdapter()
+
+        Dim selectCommand As DbCommand = GetNewCommand(CommandTimeoutValue.Select)
+        selectCommand.CommandText = "SELECT [CommandAction].* FROM [CommandAction] INNER JOIN TransactionSettingsCommandActions ON [CommandAction].ID = TransactionSettingsCommandActions.CommandAction_ID WHERE TransactionSettingsCommandActions.TransactionSettings_ID = @TransactionSettings_ID"
+        selectCommand.Connection = GetNewConnection()
+        selectCommand.Parameters.Add(CreateParameter("@TransactionSettings_ID", DbDataType.UniqueIdentifier, 16, "TransactionSettings_ID", DataRowVersion.Current, False, ParameterDirection.Input))
+        adapter.SelectCommand = selectCommand
+
+        ' The inserted and updated rows read their new RowVersion back.
+        Dim insertCommand As DbCommand = GetNewCommand(CommandTimeoutValue.Insert)
+        insertCommand.CommandText = "INSERT INTO [CommandAction] ([ID], [TimeZone_ID], [DuringTimeZone], [Command]) VALUES (@ID, @TimeZone_ID, @DuringTimeZone, @Command); SELECT [RowVersion] FROM [CommandAction] WHERE ID = @ID"
+        insertCommand.Parameters.Add(CreateParameter("@ID", DbDataType.UniqueIdentifier, 16, "ID", DataRowVersion.Current, False, ParameterDirection.Input))
+        insertCommand.Parameters.Add(CreateParameter("@TimeZone_ID", DbDataType.UniqueIdentifier, 16, "TimeZone_ID", DataRowVersion.Current, True, ParameterDirection.Input))
+        insertCommand.Parameters.Add(CreateParameter("@DuringTimeZone", DbDataType.Bit, 1, "DuringTimeZone", DataRowVersion.Current, True, ParameterDirection.Input))
+        insertCommand.Parameters.Add(CreateParameter("@Command", DbDataType.NVarChar, 255, "Command", DataRowVersion.Current, True, ParameterDirection.Input))
+        adapter.InsertCommand = insertCommand
+
+        Dim updateCommand As DbCommand = GetNewCommand(CommandTimeoutValue.Insert)
+        updateCommand.CommandText = "UPDATE [CommandAction] SET [TimeZone_ID] = @TimeZone_ID, [DuringTimeZone] = @DuringTimeZone, [Command] = @Command WHERE ID = @Original_ID AND [RowVersion] = @Original_RowVersion; SELECT [RowVersion] FROM [CommandAction] WHERE ID = @Original_ID"
+        updateCommand.Parameters.Add(CreateParameter("@TimeZone_ID", DbDataType.UniqueIdentifier, 16, "TimeZone_ID", DataRowVersion.Current, True, ParameterDirection.Input))
+        updateCommand.Parameters.Add(CreateParameter("@DuringTimeZone", DbDataType.Bit, 1, "DuringTimeZone", DataRowVersion.Current, True, ParameterDirection.Input))
+        updateCommand.Parameters.Add(CreateParameter("@Command", DbDataType.NVarChar, 255, "Command", DataRowVersion.Current, True, ParameterDirection.Input))
+        updateCommand.Parameters.Add(CreateParameter("@Original_ID", DbDataType.UniqueIdentifier, 16, "ID", DataRowVersion.Original, False, ParameterDirection.Input))
+        updateCommand.Parameters.Add(CreateParameter("@Original_RowVersion", DbDataType.Image, 8, "RowVersion", DataRowVersion.Original, False, ParameterDirection.Input))
+        adapter.UpdateCommand = updateCommand
+
+        Dim deleteCommand As DbCommand = GetNewCommand(CommandTimeoutValue.Delete)
+        deleteCommand.CommandText = "DELETE FROM [CommandAction] WHERE ID = @Original_ID AND [RowVersion] = @Original_RowVersion"
+        deleteCommand.Parameters.Add(CreateParameter("@Original_ID", DbDataType.UniqueIdentifier, 16, "ID", DataRowVersion.Original, False, ParameterDirection.Input))
+        deleteCommand.Parameters.Add(CreateParameter("@Original_RowVersion", DbDataType.Image, 8, "RowVersion", DataRowVersion.Original, False, ParameterDirection.Input))
+        adapter.DeleteCommand = deleteCommand
+
+        Return adapter
+    End Function
+
+    ''' <summary>
+    ''' Reloads the command actions of one event setting; JoinTransactionSettingsCommandActions.Populate calls
+    ''' it after reloading the links.
+    ''' </summary>
+    Public Shared Sub Populate(ByVal transactionSettingsID As Guid, Optional ByVal keepChanges As Boolean = False, Optional ByVal modifiedIDs As List(Of Guid) = Nothing)
+        Reload(tableName, theAdapter, "@TransactionSettings_ID", transactionSettingsID, Function() SettingsRows(transactionSettingsID), keepChanges, modifiedIDs)
+    End Sub
+
+    ''' <summary>
+    ''' The cached rows linked to the setting through TransactionSettingsCommandActions.
+    ''' </summary>
+    Public Shared Function SettingsRows(ByVal transactionSettingsID As Guid) As IEnumerable(Of DataRow)
+        If table.Columns.Count = 0 OrElse ds.Tables("TransactionSettingsCommandActions").Columns.Count = 0 Then Return Enumerable.Empty(Of DataRow)()
+
+        Return From link As DataRow In ds.Tables("TransactionSettingsCommandActions")
+               Where link.RowState <> DataRowState.Deleted AndAlso Object.Equals(link("TransactionSettings_ID"), transactionSettingsID)
+               From row As DataRow In ds.Tables(tableName)
+               Where row.RowState <> DataRowState.Deleted AndAlso Object.Equals(row("ID"), link("CommandAction_ID"))
+               Select row
+    End Function
+
+    ''' <summary>
+    ''' A new row, already in the shared table (Added), or Nothing when the schema cannot be read.
+    ''' </summary>
+    Public Shared Function Create() As DataRow
+        Dim row As DataRow = CreateRow(tableName)
+        If row IsNot Nothing Then AddRow(row, tableName)
+        Return row
+    End Function
+
+    Public Shared Sub Add(ByVal row As DataRow)
+        AddRow(row, tableName)
+    End Sub
+
+    Public Shared Sub Delete(ByVal row As DataRow)
+        DeleteRow(row)
+    End Sub
+
+    Public Shared Sub Save(ByVal row As DataRow, ByVal transaction As DbTransaction)
+        SaveRow(tableName, row, theAdapter, transaction)
+    End Sub
+
+    Public Shared Sub AcceptChanges(ByVal row As DataRow)
+        Common.AcceptChanges(row)
+    End Sub
+
+    Public Shared Function Find(ByVal id As Guid) As DataRow
+        Return ds.Tables(tableName).Rows.Find(id)
+    End Function
+
+End Class
+
+End Namespace

@@ -1,0 +1,261 @@
+Imports System.ComponentModel
+Imports System.Data.Common
+
+''' <summary>
+''' An event the panels reported (a row of the Alarm table) as the operators see and answer it. The
+''' status is stored as one letter: N new, H on hold, C completed, R recorded only.
+''' </summary>
+Public Class Transaction
+    Inherits UniqueBase
+
+    Protected Shared ReadOnly StatusEventArgs As New PropertyChangedEventArgs("Status")
+
+    Protected Friend Sub New(ByVal row As DataRow)
+        MyBase.New(row)
+    End Sub
+
+#Region "Properties"
+
+    Public ReadOnly Property TransNumber() As Long
+        Get
+            Return CLng(_row("TransNumber"))
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' When the event happened, in local time (stored in UTC).
+    ''' </summary>
+    Public ReadOnly Property [Date]() As DateTime
+        Get
+            If IsDBNull(_row("DateTime")) Then Return Nothing
+            Return Utils.ConvertDateFromUTCDate(CDate(_row("DateTime")))
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The event type number, read with the enum of the device type.
+    ''' </summary>
+    Public ReadOnly Property TransactionType() As Integer
+        Get
+            Return If(IsDBNull(_row("TransType")), 0, CInt(_row("TransType")))
+        End Get
+    End Property
+
+    Public ReadOnly Property DeviceType() As Enums.DeviceType
+        Get
+            Return If(IsDBNull(_row("DeviceType")), CType(0, Enums.DeviceType), CType(CInt(_row("DeviceType")), Enums.DeviceType))
+        End Get
+    End Property
+
+    Public ReadOnly Property Location() As String
+        Get
+            Return If(IsDBNull(_row("Location")), String.Empty, _row("Location").ToString)
+        End Get
+    End Property
+
+    Public ReadOnly Property Site_ID() As Guid
+        Get
+            Return If(IsDBNull(_row("Site_ID")), Guid.Empty, CType(_row("Site_ID"), Guid))
+        End Get
+    End Property
+
+    Public ReadOnly Property Panel_ID() As Guid
+        Get
+            Return If(IsDBNull(_row("Panel_ID")), Guid.Empty, CType(_row("Panel_ID"), Guid))
+        End Get
+    End Property
+
+    Public ReadOnly Property Person_ID() As Guid
+        Get
+            Return If(IsDBNull(_row("Person_ID")), Guid.Empty, CType(_row("Person_ID"), Guid))
+        End Get
+    End Property
+
+    Public ReadOnly Property Credential_ID() As Guid
+        Get
+            Return If(IsDBNull(_row("Credential_ID")), Guid.Empty, CType(_row("Credential_ID"), Guid))
+        End Get
+    End Property
+
+    Public ReadOnly Property Credential_Number() As String
+        Get
+            Return If(IsDBNull(_row("Credential_Number")), String.Empty, _row("Credential_Number").ToString)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The number of the credential used, as the reports show it.
+    ''' </summary>
+    Public ReadOnly Property Credential() As String
+        Get
+            Return Credential_Number
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The name of the person, as stored with the event.
+    ''' </summary>
+    Public ReadOnly Property Person() As String
+        Get
+            Return String.Format("{0} {1}", _row("GivenName"), _row("Surname")).Trim()
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The name of the event's site among the sites of the installation; empty when it is not
+    ''' loaded.
+    ''' </summary>
+    Public ReadOnly Property Site() As String
+        Get
+            Dim eventSite As Site = ApplicationSettings.Sites.FirstOrDefault(Function(x) x.ID.Equals(Site_ID))
+            Return If(eventSite Is Nothing, String.Empty, eventSite.Name)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The name of the panel that reported the event; empty when its site is not loaded.
+    ''' </summary>
+    Public ReadOnly Property Panel() As String
+        Get
+            Dim eventSite As Site = ApplicationSettings.Sites.FirstOrDefault(Function(x) x.ID.Equals(Site_ID))
+            If eventSite Is Nothing Then Return String.Empty
+            Dim eventPanel As Panel = eventSite.Panels.FirstOrDefault(Function(x) x.ID.Equals(Panel_ID))
+            Return If(eventPanel Is Nothing, String.Empty, eventPanel.Name)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The device, by the location stored with the event.
+    ''' </summary>
+    Public ReadOnly Property Device() As String
+        Get
+            Return Location
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The event type as the operator reads it.
+    ''' </summary>
+    Public ReadOnly Property Type() As String
+        Get
+            Return GetDescription(TransactionType.ToString)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The operator who completed the event, and when (local time).
+    ''' </summary>
+    Public ReadOnly Property OperatorDone() As String
+        Get
+            Return If(IsDBNull(_row("OperatorDone")), String.Empty, _row("OperatorDone").ToString)
+        End Get
+    End Property
+
+    Public ReadOnly Property DateTimeDone() As DateTime?
+        Get
+            If IsDBNull(_row("DateTimeDone")) Then Return Nothing
+            Return Utils.ConvertDateFromUTCDate(CDate(_row("DateTimeDone")))
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' An unknown status letter reads as Errors. Setting a status records the signed-in operator
+    ''' and the time; the change is written by Save.
+    ''' </summary>
+    Public Property Status() As Enums.TransactionStatus
+        Get
+            Select Case If(IsDBNull(_row("Status")), String.Empty, _row("Status").ToString)
+                Case "N"
+                    Return Enums.TransactionStatus.New
+                Case "H"
+                    Return Enums.TransactionStatus.Hold
+                Case "C"
+                    Return Enums.TransactionStatus.Completed
+                Case "R"
+                    Return Enums.TransactionStatus.RecordOnly
+                Case Else
+                    Return Enums.TransactionStatus.Errors
+            End Select
+        End Get
+        Set(ByVal value As Enums.TransactionStatus)
+            Dim letter As String
+            Select Case value
+                Case Enums.TransactionStatus.New
+                    letter = "N"
+                Case Enums.TransactionStatus.Hold
+                    letter = "H"
+                Case Enums.TransactionStatus.Completed
+                    letter = "C"
+                Case Enums.TransactionStatus.RecordOnly
+                    letter = "R"
+                Case Else
+                    Throw New ArgumentOutOfRangeException("value")
+            End Select
+
+            _row("Status") = letter
+            Dim principal As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
+            If principal IsNot Nothing Then _row("OperatorDone") = principal.Identity.Name
+            _row("DateTimeDone") = DateTime.UtcNow
+            OnPropertyChanged(StatusEventArgs)
+        End Set
+    End Property
+
+#End Region
+
+#Region "Methods"
+
+    ''' <summary>
+    ''' Writes the status change; a change made elsewhere meanwhile is reported as a
+    ''' ValvivioConcurrencyException and the local change is dropped.
+    ''' </summary>
+    Public Sub Save()
+        If _row.RowState = DataRowState.Unchanged Then Return
+        If Not DAL.DbExtensions.DatabaseState.CanConnect Then Return
+
+        Using connection As DbConnection = DAL.Common.GetNewConnection()
+            If Not DAL.Common.OpenConnection(connection) Then Return
+            Using transaction As DbTransaction = connection.BeginTransaction()
+                Try
+                    DAL.SiteTransactions.Save(_row, transaction)
+                    transaction.Commit()
+                Catch ex As DBConcurrencyException
+                    transaction.Rollback()
+                    DAL.SiteTransactions.RejectChanges(_row)
+                    Throw New ValvivioConcurrencyException()
+                End Try
+            End Using
+        End Using
+
+        DAL.SiteTransactions.AcceptChanges(_row)
+    End Sub
+
+    ''' <summary>
+    ''' The localized name of an event type code (TransType); the code itself when it names no
+    ''' event type.
+    ''' </summary>
+    Public Shared Function GetDescription(ByVal transactionType As String) As String
+        Dim code As Integer
+        If Not Integer.TryParse(transactionType, code) OrElse Not [Enum].IsDefined(GetType(Enums.TransactionType), code) Then Return transactionType
+        Return Utils.GetEnumResource(CType(code, Enums.TransactionType))
+    End Function
+
+    ''' <summary>
+    ''' Called when a reload brought a new status for the event.
+    ''' </summary>
+    Friend Sub StatusChanged()
+        OnPropertyChanged(StatusEventArgs)
+    End Sub
+
+    ''' <summary>
+    ''' True when the row is this event's row, or another row of the same event.
+    ''' </summary>
+    Public Overloads Function Equals(ByVal row As DataRow) As Boolean
+        If row Is Nothing Then Return False
+        If row Is _row Then Return True
+        Dim version As DataRowVersion = If(row.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Default)
+        Return Object.Equals(row("ID", version), ID)
+    End Function
+
+#End Region
+
+End Class
