@@ -454,6 +454,90 @@ Namespace DAL
 
 #End Region
 
+#Region "Person Reader Access"
+
+        ''' <summary>
+        ''' The readers one person may use, by site and credential, through the door groups of the
+        ''' credentials' groups. Tables: Sites (SiteID, SiteName), Credentials (Site_ID, SiteID as text,
+        ''' CredentialID, Number, IsActive), CYVORIALs (SiteID, CredentialID, ReaderID, ReaderName,
+        ''' Direction, GroupName, TimeZoneID, TimeZoneName) and, with includeSchedule, Schedules
+        ''' (the schedules of those time zones, with TimeZoneID). Returns Nothing when the database
+        ''' can't be reached.
+        ''' </summary>
+        Friend Shared Function PersonReaderAccess(ByVal personID As Guid, ByVal siteIDs As List(Of Guid), ByVal includeSchedule As Boolean) As DataSet
+            If Not DatabaseState.CanConnect Then Return Nothing
+
+            Dim ds As New DataSet
+            Using conn As DbConnection = GetNewConnection()
+                Try
+                    conn.Open()
+                Catch e As Exception
+                    ErrorManagement.LogError(e.ToString)
+                    DatabaseState.CanConnect = False
+                    Return Nothing
+                End Try
+
+                Using cmd As DbCommand = GetNewCommand(90)
+                    cmd.Connection = conn
+                    Dim siteList As String = If(siteIDs Is Nothing OrElse siteIDs.Count = 0, "NULL", AddInList(cmd, "@Site", DbDataType.UniqueIdentifier, siteIDs.Cast(Of Object)))
+                    cmd.Parameters.Add(CreateParameterWithValue("@Person_ID", DbDataType.UniqueIdentifier, personID))
+
+                    cmd.CommandText = "SELECT ID AS SiteID, Name AS SiteName FROM [Site] WHERE ID IN (" & siteList & ") ORDER BY Name"
+                    Using da As DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
+                        da.Fill(ds, "Sites")
+                    End Using
+
+                    cmd.CommandText = "SELECT CSBS.Site_ID, [Credential].ID AS CredentialID, [Credential].Number, [Credential].IsActive " &
+                                      "FROM PersonCredentials INNER JOIN [Credential] ON [Credential].ID = PersonCredentials.Credential_ID " &
+                                      "INNER JOIN CredentialSettingsBySite CSBS ON CSBS.Credential_ID = [Credential].ID " &
+                                      "WHERE PersonCredentials.Person_ID = @Person_ID AND [Credential].Deleted = 0 AND CSBS.Site_ID IN (" & siteList & ") " &
+                                      "ORDER BY [Credential].Number"
+                    Using da As DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
+                        da.Fill(ds, "Credentials")
+                    End Using
+                    ' The credentials subreport compares SiteID with the site's ID as CStr gives it.
+                    Dim credentials As DataTable = ds.Tables("Credentials")
+                    credentials.Columns.Add("SiteID", GetType(String))
+                    For Each row As DataRow In credentials.Rows
+                        row("SiteID") = CType(row("Site_ID"), Guid).ToString
+                    Next
+
+                    cmd.CommandText = "SELECT DISTINCT CSG.Site_ID AS SiteID, CSG.Credential_ID AS CredentialID, Reader.ID AS ReaderID, " &
+                                      "(SELECT Door.Name FROM Door INNER JOIN DoorReaders ON DoorReaders.Door_ID = Door.ID WHERE DoorReaders.Reader_ID = Reader.ID) AS ReaderName, " &
+                                      "Reader.Direction, [Group].Name AS GroupName, [TimeZone].ID AS TimeZoneID, [TimeZone].Name AS TimeZoneName " &
+                                      "FROM PersonCredentials INNER JOIN CredentialSiteGroups CSG ON CSG.Credential_ID = PersonCredentials.Credential_ID " &
+                                      "INNER JOIN [Group] ON [Group].ID = CSG.Group_ID " &
+                                      "INNER JOIN DoorGroupAccessLevel DGAL ON DGAL.Group_ID = CSG.Group_ID AND DGAL.Site_ID = CSG.Site_ID " &
+                                      "INNER JOIN Reader ON Reader.ID = DGAL.Reader_ID " &
+                                      "INNER JOIN [TimeZone] ON [TimeZone].ID = DGAL.TimeZone_ID " &
+                                      "WHERE PersonCredentials.Person_ID = @Person_ID AND CSG.Site_ID IN (" & siteList & ") AND [Group].Deleted = 0 AND Reader.Deleted = 0 " &
+                                      "ORDER BY ReaderName"
+                    Using da As DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
+                        da.Fill(ds, "CYVORIALs")
+                    End Using
+                End Using
+
+                If includeSchedule Then
+                    Dim timeZoneIDs As List(Of Object) = ds.Tables("CYVORIALs").Rows.Cast(Of DataRow).Select(Function(r) r("TimeZoneID")).Distinct.ToList
+                    Dim schedules As New DataTable("Schedules")
+                    If timeZoneIDs.Count > 0 Then
+                        Using cmd As DbCommand = GetNewCommand(90)
+                            cmd.Connection = conn
+                            cmd.CommandText = "SELECT Schedule.*, TimeZone_ID AS TimeZoneID FROM Schedule WHERE Deleted = 0 AND TimeZone_ID IN (" &
+                                              AddInList(cmd, "@TimeZone", DbDataType.UniqueIdentifier, timeZoneIDs) & ")"
+                            Using da As DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
+                                da.Fill(schedules)
+                            End Using
+                        End Using
+                    End If
+                    ds.Tables.Add(schedules)
+                End If
+            End Using
+            Return ds
+        End Function
+
+#End Region
+
 #Region "Holiday schedules"
 
         ''' <summary>
