@@ -538,6 +538,84 @@ Namespace DAL
 
 #End Region
 
+#Region "People Information"
+
+        ''' <summary>
+        ''' The detailed people report. Tables: Person (PersonID, PersonName, PersonType, IsActive,
+        ''' Accessibility, Comment and, with includePictures, Contents: the default photo),
+        ''' OptionalFields with includeOptionalFields (PersonID, Name, Value), Credentials (PersonID,
+        ''' SiteID, SiteName, CredentialID, CredentialNumber, CredentialName, CredentialType,
+        ''' IsActive, IsTemporary, ValidFrom, ValidTo, LimitedUses, OriginalLimitedUses) and Groups
+        ''' (PersonID, SiteID, CredentialID, GroupName). Unless noSite, credentials, groups and
+        ''' site fields are those of siteID. Returns Nothing when the database can't be reached.
+        ''' </summary>
+        Friend Shared Function PeopleInformation(ByVal peopleIDs As List(Of Guid), ByVal noSite As Boolean, ByVal siteID As Guid,
+                                                 ByVal includeOptionalFields As Boolean, ByVal includePictures As Boolean) As DataSet
+            If Not DatabaseState.CanConnect Then Return Nothing
+
+            Dim ds As New DataSet
+            Using conn As DbConnection = GetNewConnection()
+                Try
+                    conn.Open()
+                Catch e As Exception
+                    ErrorManagement.LogError(e.ToString)
+                    DatabaseState.CanConnect = False
+                    Return Nothing
+                End Try
+
+                Using cmd As DbCommand = GetNewCommand(90)
+                    cmd.Connection = conn
+                    Dim peopleList As String = If(peopleIDs Is Nothing OrElse peopleIDs.Count = 0, "NULL", AddInList(cmd, "@Person", DbDataType.UniqueIdentifier, peopleIDs.Cast(Of Object)))
+                    cmd.Parameters.Add(CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, siteID))
+                    Dim siteFilter As String = If(noSite, String.Empty, " AND {0} = @Site_ID")
+
+                    cmd.CommandText = String.Format("SELECT Person.ID AS PersonID, {0} AS PersonName, PersonType.Name AS PersonType, Person.IsActive, Person.Accessibility, Person.Comment{1} " &
+                                                    "FROM Person LEFT JOIN PersonType ON PersonType.ID = Person.PersonType_ID " &
+                                                    "WHERE Person.ID IN ({2}) ORDER BY Person.Surname, Person.GivenName",
+                                                    GetPersonName(ApplicationSettings.AppSettings.MiddleNameEnabled),
+                                                    If(includePictures, ", (SELECT TOP 1 ValvivioImage.Contents FROM ValvivioImage INNER JOIN ImageLookup ON ImageLookup.ValvivioImage_ID = ValvivioImage.ID " &
+                                                                        "WHERE ImageLookup.ObjectID = Person.ID AND ImageLookup.[Default] = 1) AS Contents", String.Empty),
+                                                    peopleList)
+                    Using da As DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
+                        da.Fill(ds, "Person")
+                    End Using
+
+                    If includeOptionalFields Then
+                        cmd.CommandText = "SELECT POF.Person_ID AS PersonID, OptionalField.Name, POF.Value " &
+                                          "FROM PersonOptionalFields POF INNER JOIN OptionalField ON OptionalField.ID = POF.OptionalField_ID " &
+                                          "WHERE POF.Person_ID IN (" & peopleList & ")" & String.Format(siteFilter, "ISNULL(POF.Site_ID, @Site_ID)") &
+                                          " ORDER BY OptionalField.Name"
+                        Using da As DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
+                            da.Fill(ds, "OptionalFields")
+                        End Using
+                    End If
+
+                    cmd.CommandText = "SELECT PersonCredentials.Person_ID AS PersonID, CSBS.Site_ID AS SiteID, [Site].Name AS SiteName, [Credential].ID AS CredentialID, " &
+                                      "[Credential].Number AS CredentialNumber, [Credential].Name AS CredentialName, [Credential].Type AS CredentialType, [Credential].IsActive, " &
+                                      "CSBS.IsTemporary, CSBS.ValidFrom, CSBS.ValidTo, CSBS.LimitedUses, CSBS.OriginalLimitedUses " &
+                                      "FROM PersonCredentials INNER JOIN [Credential] ON [Credential].ID = PersonCredentials.Credential_ID " &
+                                      "INNER JOIN CredentialSettingsBySite CSBS ON CSBS.Credential_ID = [Credential].ID INNER JOIN [Site] ON [Site].ID = CSBS.Site_ID " &
+                                      "WHERE [Credential].Deleted = 0 AND PersonCredentials.Person_ID IN (" & peopleList & ")" & String.Format(siteFilter, "CSBS.Site_ID") &
+                                      " ORDER BY [Site].Name, [Credential].Number"
+                    Using da As DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
+                        da.Fill(ds, "Credentials")
+                    End Using
+
+                    cmd.CommandText = "SELECT PersonCredentials.Person_ID AS PersonID, CSG.Site_ID AS SiteID, CSG.Credential_ID AS CredentialID, [Group].Name AS GroupName " &
+                                      "FROM PersonCredentials INNER JOIN CredentialSiteGroups CSG ON CSG.Credential_ID = PersonCredentials.Credential_ID " &
+                                      "INNER JOIN [Group] ON [Group].ID = CSG.Group_ID " &
+                                      "WHERE [Group].Deleted = 0 AND PersonCredentials.Person_ID IN (" & peopleList & ")" & String.Format(siteFilter, "CSG.Site_ID") &
+                                      " ORDER BY [Group].Name"
+                    Using da As DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
+                        da.Fill(ds, "Groups")
+                    End Using
+                End Using
+            End Using
+            Return ds
+        End Function
+
+#End Region
+
 #Region "Holiday schedules"
 
         ''' <summary>
