@@ -616,6 +616,57 @@ Namespace DAL
 
 #End Region
 
+#Region "Gateway Information"
+
+        ''' <summary>
+        ''' The gateway report. Tables: Gateway (the gateways), Router (the routers under them:
+        ''' gateway rows whose ParentNumber is the gateway's Number, with the gateway's ID as
+        ''' GatewayID) and EPlexDoor (the doors that are not deleted on the gateways or their
+        ''' routers, with the gateway's ID as GatewayID). Returns Nothing when the database can't be
+        ''' reached.
+        ''' </summary>
+        Friend Shared Function GatewayReport(ByVal gatewayIDs As List(Of Guid)) As DataSet
+            If Not DatabaseState.CanConnect Then Return Nothing
+
+            Dim ds As New DataSet
+            Using conn As DbConnection = GetNewConnection()
+                Try
+                    conn.Open()
+                Catch e As Exception
+                    ErrorManagement.LogError(e.ToString)
+                    DatabaseState.CanConnect = False
+                    Return Nothing
+                End Try
+
+                Using cmd As DbCommand = GetNewCommand(90)
+                    cmd.Connection = conn
+                    Dim gatewayList As String = If(gatewayIDs Is Nothing OrElse gatewayIDs.Count = 0, "NULL", AddInList(cmd, "@Gateway", DbDataType.UniqueIdentifier, gatewayIDs.Cast(Of Object)))
+
+                    cmd.CommandText = "SELECT * FROM Gateway WHERE ID IN (" & gatewayList & ") ORDER BY Name"
+                    Using da As DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
+                        da.Fill(ds, "Gateway")
+                    End Using
+
+                    cmd.CommandText = "SELECT Router.*, Parent.ID AS GatewayID FROM Gateway Router INNER JOIN Gateway Parent ON Parent.Number = Router.ParentNumber " &
+                                      "WHERE Parent.ID IN (" & gatewayList & ") AND Router.IsGateway = 0 ORDER BY Router.Name"
+                    Using da As DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
+                        da.Fill(ds, "Router")
+                    End Using
+
+                    cmd.CommandText = "SELECT EPlexDoor.*, Parent.ID AS GatewayID FROM EPlexDoor " &
+                                      "INNER JOIN Gateway Holder ON Holder.ID = EPlexDoor.Gateway_ID " &
+                                      "INNER JOIN Gateway Parent ON Parent.ID = Holder.ID OR (Holder.IsGateway = 0 AND Parent.Number = Holder.ParentNumber) " &
+                                      "WHERE Parent.ID IN (" & gatewayList & ") AND EPlexDoor.Deleted = 0 ORDER BY EPlexDoor.Name"
+                    Using da As DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
+                        da.Fill(ds, "EPlexDoor")
+                    End Using
+                End Using
+            End Using
+            Return ds
+        End Function
+
+#End Region
+
 #Region "Holiday schedules"
 
         ''' <summary>
