@@ -246,6 +246,7 @@ CREATE TABLE [ApplicationSettings] (
     [KabaIntegratedMode] bit NULL DEFAULT 0,
     [KONEVisible] bit NULL DEFAULT 0,
     [EPlexVisible] bit NULL DEFAULT 0,
+    [CustomLogo] varbinary(max) NULL,
     [SecurityLevel] int NULL,
     [LastUpdate] datetime NULL,
     [LastUpdateBy] uniqueidentifier NULL,
