@@ -1573,6 +1573,25 @@ CREATE TABLE [TransactionDevice] (
 )
 GO
 
+-- A stored transaction report: its period and layout options; its filters are the
+-- TransactionReportFilter rows.
+CREATE TABLE [TransactionReport] (
+    [ID] uniqueidentifier NOT NULL,
+    [Name] nvarchar(50) NULL,
+    [FromDate] datetime NULL,
+    [ToDate] datetime NULL,
+    [IncludeGraph] bit NULL DEFAULT 0,
+    [IncludeReportSettings] bit NULL DEFAULT 0,
+    [PrintMiddleName] bit NULL DEFAULT 0,
+    [IncludeCategory] bit NULL DEFAULT 0,
+    [SelectedTimeOnly] bit NULL DEFAULT 0,
+    [LastUpdate] datetime NULL,
+    [LastUpdateBy] uniqueidentifier NULL,
+    [RowVersion] rowversion NOT NULL,
+    CONSTRAINT [PK_TransactionReport] PRIMARY KEY ([ID])
+)
+GO
+
 CREATE TABLE [TransactionReportFilter] (
     [ID] uniqueidentifier NOT NULL,
     [TransactionReport_ID] uniqueidentifier NULL,
