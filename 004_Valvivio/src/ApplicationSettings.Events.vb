@@ -4,6 +4,7 @@
 Partial Public Class ApplicationSettings
 
     Private Shared _smtp As SMTP
+    Private Shared _transactionReports As TransactionReportList
     Private Shared ReadOnly _eventsLock As New Object
 
     ''' <summary>
@@ -26,6 +27,18 @@ Partial Public Class ApplicationSettings
                 End If
             End SyncLock
             Return _smtp
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The stored transaction reports, read on first use.
+    ''' </summary>
+    Public Shared ReadOnly Property TransactionReports As TransactionReportList
+        Get
+            SyncLock _eventsLock
+                If _transactionReports Is Nothing Then _transactionReports = New TransactionReportList
+            End SyncLock
+            Return _transactionReports
         End Get
     End Property
 

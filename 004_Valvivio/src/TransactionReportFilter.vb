@@ -33,7 +33,7 @@ Public Class TransactionReportFilter
     ''' <summary>
     ''' The filtered site, person, device...; Nothing for a transaction type filter.
     ''' </summary>
-    Public ReadOnly Property FilterID() As Guid?
+    Public ReadOnly Property Filter_ID() As Guid?
         Get
             If IsDBNull(_row("Filter_ID")) Then Return Nothing
             Return CType(_row("Filter_ID"), Guid)
