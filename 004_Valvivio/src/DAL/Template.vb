@@ -195,7 +195,7 @@ Friend Class Template
         Return Common.GetMaxRowVersion((ds.Tables(tableName).AsEnumerable.Where(Function(row) row.HasVersion(DataRowVersion.Original) AndAlso (Not IsDBNull(row("RowVersion", DataRowVersion.Original))) AndAlso (Not IsDBNull(row("Site_ID"))) AndAlso Equals(row("Site_ID"), siteID))).Select(Function(row) row("RowVersion", DataRowVersion.Original)))
     End Function
 
-    Public Shared Function GetMaps(site As Site) As IEnumerable(Of Map)
+    Public Shared Function GetMaps(site As Global.Valvivio.Site) As IEnumerable(Of Map)
         Populate(site.ID, GetType(Map))
 
         ' No columns means the schema never loaded.
