@@ -35,6 +35,44 @@ Namespace DAL
             Return String.Join(",", names)
         End Function
 
+#Region "Query helpers"
+
+        ''' <summary>
+        ''' The IDs as quoted literals for an IN list, for example 'a1b2...','c3d4...'.
+        ''' </summary>
+        Private Shared Function GetQueryStringFromArray(ByVal ids As Guid()) As String
+            Return String.Join(",", ids.Select(Function(id) "'" & id.ToString & "'"))
+        End Function
+
+        ''' <summary>
+        ''' Parameter names made from IDs, one per ID, so a list of IDs gives an IN list of
+        ''' parameters: bcp and bcr for sites, bcq for people, bct for readers.
+        ''' </summary>
+        Private Shared Function bcp(ByVal id As Guid) As String
+            Return "@Site" & id.ToString("N")
+        End Function
+
+        Private Shared Function bcq(ByVal id As Guid) As String
+            Return "@Person" & id.ToString("N")
+        End Function
+
+        Private Shared Function bcr(ByVal id As Guid) As String
+            Return "@SiteID" & id.ToString("N")
+        End Function
+
+        Private Shared Function bct(ByVal id As Guid) As String
+            Return "@Reader" & id.ToString("N")
+        End Function
+
+        ''' <summary>
+        ''' A credential over a row read by a report query.
+        ''' </summary>
+        Private Shared Function CredentialFromRow(ByVal row As DataRow) As Valvivio.Credential
+            Return New Valvivio.Credential(row)
+        End Function
+
+#End Region
+
 #Region "Alarm Watch"
 
         ''' <summary>

@@ -75,7 +75,7 @@ Public Module DbExtensions
         End If
     End Sub
 
-    Friend Sub FillTable(ByVal command As DbCommand, ByVal table As DataTable)
+    <System.Runtime.CompilerServices.Extension()> Friend Sub FillTable(ByVal command As DbCommand, ByVal table As DataTable)
         ' While CanConnect is False, the table is left unchanged and nothing is queried.
         If DatabaseState.CanConnect Then
             Using conn As DbConnection = Common.GetNewConnection()
