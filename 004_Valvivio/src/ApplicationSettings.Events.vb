@@ -5,6 +5,7 @@ Partial Public Class ApplicationSettings
 
     Private Shared _smtp As SMTP
     Private Shared _transactionReports As TransactionReportList
+    Private Shared _customTransactionNames As CustomTransactionNameList
     Private Shared ReadOnly _eventsLock As New Object
 
     ''' <summary>
@@ -39,6 +40,18 @@ Partial Public Class ApplicationSettings
                 If _transactionReports Is Nothing Then _transactionReports = New TransactionReportList
             End SyncLock
             Return _transactionReports
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The names the installation gives to event types, read on first use.
+    ''' </summary>
+    Public Shared ReadOnly Property CustomTransactionNames As CustomTransactionNameList
+        Get
+            SyncLock _eventsLock
+                If _customTransactionNames Is Nothing Then _customTransactionNames = New CustomTransactionNameList
+            End SyncLock
+            Return _customTransactionNames
         End Get
     End Property
 
