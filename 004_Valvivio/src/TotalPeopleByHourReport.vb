@@ -386,8 +386,8 @@ Public Class TotalPeopleByHourReport
         'Active , Email
         Dim emailError As String = Me.Item("Email")
         If Not String.IsNullOrEmpty(emailError) Then
-            validationErrors.Add(New ValvivioValidationError(sender:=Me, propertyNames:=New String() {"Email"}, _
-                brokenRules:=emailError, displayName:=GetResource("Email")))
+            validationErrors.Add(New ValvivioValidationError(instance:=Me, propertyNames:=New String() {"Email"}, _
+                errorMessage:=emailError, instanceName:=GetResource("Email")))
 
         End If
 

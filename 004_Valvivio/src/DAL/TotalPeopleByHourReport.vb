@@ -177,7 +177,7 @@ Namespace DAL
 
         End Sub
 
-        Public Shared Function GetTotalPeopleByHourReport(ByVal reportSite As Site) As Valvivio.TotalPeopleByHourReport
+        Public Shared Function GetTotalPeopleByHourReport(ByVal reportSite As Global.Valvivio.Site) As Valvivio.TotalPeopleByHourReport
             ' The table is refreshed before reading. Nothing is returned if the schema could not
             ' be loaded.
             Populate(reportSite.ID)
