@@ -134,6 +134,42 @@ Public Class Transaction
     End Property
 
     ''' <summary>
+    ''' The active event setting of the device and event type; Nothing when none applies or the
+    ''' event's site is not loaded.
+    ''' </summary>
+    Public ReadOnly Property TransactionSettings() As TransactionSettings
+        Get
+            If IsDBNull(_row("AccessType_ID")) Then Return Nothing
+            Dim eventSite As Site = ApplicationSettings.Sites.FirstOrDefault(Function(x) x.ID.Equals(Site_ID))
+            If eventSite Is Nothing Then Return Nothing
+
+            Dim settingsID As Guid = DAL.DeviceTransaction.GetTransactionSettings(CType(_row("AccessType_ID"), Guid), TransactionType, CInt(DeviceType))
+            If settingsID = Guid.Empty Then Return Nothing
+            Return eventSite.TransactionSettings.FirstOrDefault(Function(x) x.ID.Equals(settingsID))
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' What the operator is told to do about the event; Nothing when no event setting applies.
+    ''' </summary>
+    Public ReadOnly Property ResponseInstruction() As ResponseInstruction
+        Get
+            Dim settings As TransactionSettings = TransactionSettings
+            Return If(settings Is Nothing, Nothing, settings.ResponseInstruction)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The video actions of the event's setting; Nothing when no event setting applies.
+    ''' </summary>
+    Public ReadOnly Property VideoAction() As List(Of VideoAction)
+        Get
+            Dim settings As TransactionSettings = TransactionSettings
+            Return If(settings Is Nothing, Nothing, settings.Actions.OfType(Of VideoAction)().ToList())
+        End Get
+    End Property
+
+    ''' <summary>
     ''' The event type as the operator reads it.
     ''' </summary>
     Public ReadOnly Property Type() As String
