@@ -9,5 +9,15 @@ Namespace Enums
         Site = 1
         <LocalizedDescription("Visit", GetType(My.Resources.EnumResource))>
         Visit = 2
+        ''' <summary>
+        ''' The client's names of the three layers: the card layout is the global one, the reader
+        ''' (site) layout carries site fields and credential dates, the visitor layout the visit.
+        ''' </summary>
+        <LocalizedDescription("Global", GetType(My.Resources.EnumResource))>
+        CardLayout = [Global]
+        <LocalizedDescription("Site", GetType(My.Resources.EnumResource))>
+        ReaderLayout = Site
+        <LocalizedDescription("Visit", GetType(My.Resources.EnumResource))>
+        VisitorCardLayout = Visit
     End Enum
 End Namespace

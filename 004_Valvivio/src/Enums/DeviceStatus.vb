@@ -14,5 +14,12 @@ Namespace Enums
         Warning
         <LocalizedDescription("Normal", GetType(My.Resources.EnumResource))>
         Normal
+        ''' <summary>
+        ''' AlarmActive is the client's name of Alarm; FormC is an E-Plex door's Form C alarm.
+        ''' </summary>
+        <LocalizedDescription("Alarm", GetType(My.Resources.EnumResource))>
+        AlarmActive = Alarm
+        <LocalizedDescription("FormC", GetType(My.Resources.EnumResource))>
+        FormC = 5
     End Enum
 End Namespace

@@ -59,5 +59,30 @@ Namespace Enums
         BatteryLow = 21
         <LocalizedDescription("Dead", GetType(My.Resources.EnumResource))>
         BatteryDead = 22
+        ''' <summary>
+        ''' The client's names of 12 to 22, with an underscore after the group.
+        ''' </summary>
+        <LocalizedDescription("CardOrKeypad", GetType(My.Resources.EnumResource))>
+        Card_Or_Keypad = CardOrKeypad
+        <LocalizedDescription("CardOnly", GetType(My.Resources.EnumResource))>
+        Card_Only = CardOnly
+        <LocalizedDescription("CardAndKeypad", GetType(My.Resources.EnumResource))>
+        Card_and_Keypad = CardAndKeypad
+        <LocalizedDescription("Excellent", GetType(My.Resources.EnumResource))>
+        Signal_Excellent = SignalExcellent
+        <LocalizedDescription("VeryGood", GetType(My.Resources.EnumResource))>
+        Signal_VeryGood = SignalVeryGood
+        <LocalizedDescription("Good", GetType(My.Resources.EnumResource))>
+        Signal_Good = SignalGood
+        <LocalizedDescription("Fair", GetType(My.Resources.EnumResource))>
+        Signal_Fair = SignalFair
+        <LocalizedDescription("Weak", GetType(My.Resources.EnumResource))>
+        Signal_Weak = SignalWeak
+        <LocalizedDescription("Normal", GetType(My.Resources.EnumResource))>
+        Battery_Normal = BatteryNormal
+        <LocalizedDescription("Low", GetType(My.Resources.EnumResource))>
+        Battery_Low = BatteryLow
+        <LocalizedDescription("Dead", GetType(My.Resources.EnumResource))>
+        Battery_Dead = BatteryDead
     End Enum
 End Namespace

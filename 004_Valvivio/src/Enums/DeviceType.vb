@@ -47,6 +47,34 @@ Namespace Enums
         Gateway = 18
         <LocalizedDescription("Router", GetType(My.Resources.EnumResource))>
         Router = 19
+        ''' <summary>
+        ''' The client's names of the members above; then, from 20, the sources of a transaction
+        ''' that are not devices of a site here.
+        ''' </summary>
+        <LocalizedDescription("AuxiliaryOutput", GetType(My.Resources.EnumResource))>
+        Output = AuxiliaryOutput
+        <LocalizedDescription("Input", GetType(My.Resources.EnumResource))>
+        Alarm_Input_Device = Input
+        <LocalizedDescription("IntrusionPartition", GetType(My.Resources.EnumResource))>
+        Partition = IntrusionPartition
+        <LocalizedDescription("IntrusionZone", GetType(My.Resources.EnumResource))>
+        Zone = IntrusionZone
+        <LocalizedDescription("IntrusionArea", GetType(My.Resources.EnumResource))>
+        Area = IntrusionArea
+        <LocalizedDescription("IntrusionArea", GetType(My.Resources.EnumResource))>
+        TogglableArea = IntrusionArea
+        <LocalizedDescription("EPlexDoor", GetType(My.Resources.EnumResource))>
+        eDoor = EPlexDoor
+        <LocalizedDescription("Gateway", GetType(My.Resources.EnumResource))>
+        GatewayV3 = Gateway
+        <LocalizedDescription("DualReader", GetType(My.Resources.EnumResource))>
+        DualReader = 20
+        <LocalizedDescription("IntellitrolMaster", GetType(My.Resources.EnumResource))>
+        IntellitrolMaster = 21
+        <LocalizedDescription("PC", GetType(My.Resources.EnumResource))>
+        PC = 22
+        <LocalizedDescription("System", GetType(My.Resources.EnumResource))>
+        [System] = 23
 
     End Enum
 End Namespace

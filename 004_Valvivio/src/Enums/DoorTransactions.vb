@@ -78,5 +78,11 @@ Namespace Enums
 		''' </summary>
 		<LocalizedDescription("AccessDeniedCardInactive", GetType(My.Resources.EnumResource))>
 		AccessDeniedCardInactive = 158
+        ''' <summary>
+        ''' A denial while the door is locked out after failed access attempts; 84 follows the
+        ''' dual-custody codes and is no TransactionType code.
+        ''' </summary>
+        <LocalizedDescription("AccessDeniedLockoutFailedAccessAttempts", GetType(My.Resources.EnumResource))>
+        AccessDeniedLockoutFailedAccessAttempts = 84
     End Enum
 End Namespace

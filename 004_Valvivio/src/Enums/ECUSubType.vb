@@ -9,5 +9,10 @@ Namespace Enums
         DOP = 1
         <LocalizedDescription("KONECOP", GetType(My.Resources.EnumResource))>
         COP = 2
+        ''' <summary>
+        ''' The client's name of NotUsed.
+        ''' </summary>
+        <LocalizedDescription("NotUsed", GetType(My.Resources.EnumResource))>
+        None = NotUsed
     End Enum
 End Namespace

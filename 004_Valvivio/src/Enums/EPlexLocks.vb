@@ -18,5 +18,17 @@ Namespace Enums
         EPlex3600 = 7
         <LocalizedDescription("EPlex7900", GetType(My.Resources.EnumResource))>
         EPlex7900 = 24
+        ''' <summary>
+        ''' Lock models the client names (PB1 is its default model); the wireless ones
+        ''' (ePlex8500WiFi, WRX, PBLE) take the relay functions.
+        ''' </summary>
+        <LocalizedDescription("PB1", GetType(My.Resources.EnumResource))>
+        PB1 = 25
+        <LocalizedDescription("PBLE", GetType(My.Resources.EnumResource))>
+        PBLE = 26
+        <LocalizedDescription("WRX", GetType(My.Resources.EnumResource))>
+        WRX = 27
+        <LocalizedDescription("ePlex8500WiFi", GetType(My.Resources.EnumResource))>
+        ePlex8500WiFi = 28
     End Enum
 End Namespace

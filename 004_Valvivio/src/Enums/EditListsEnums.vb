@@ -30,6 +30,23 @@ Namespace Enums
         <LocalizedDescription("Disarmed", GetType(My.Resources.EnumResource))> _
         Disarmed
 
+        ''' <summary>
+        ''' DisarmedUnlocked is the client's name of Disarmed (a door unlocked). The client's other
+        ''' states follow: Both (armed and disarmed parts at once), Pending (a command not yet
+        ''' settled) and Warming (a device not ready to arm).
+        ''' </summary>
+        <LocalizedDescription("Disarmed", GetType(My.Resources.EnumResource))> _
+        DisarmedUnlocked = Disarmed
+
+        <LocalizedDescription("Both", GetType(My.Resources.EnumResource))> _
+        Both = 3
+
+        <LocalizedDescription("Pending", GetType(My.Resources.EnumResource))> _
+        Pending = 4
+
+        <LocalizedDescription("Warming", GetType(My.Resources.EnumResource))> _
+        Warming = 5
+
     End Enum
 
     Public Enum ArmedStatusReason

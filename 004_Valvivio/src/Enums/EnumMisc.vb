@@ -29,6 +29,30 @@ Namespace Enums
         <LocalizedDescription("DMPXR550", GetType(EnumResource))> [DMPXR550] = 11
         <LocalizedDescription("CA150EVKX", GetType(EnumResource))> [CA150EVKX] = 13
         <LocalizedDescription("MR52", GetType(EnumResource))> [MR52] = 14
+        ''' <summary>
+        ''' The client's names of panel models: Koneio is the KONE elevator panel, Keyio the
+        ''' 40-floor elevator controller. The others, from 15, are models the client tells apart
+        ''' (no panel class here takes them).
+        ''' </summary>
+        <LocalizedDescription("CA150EVKX", GetType(EnumResource))> [Koneio] = CA150EVKX
+        <LocalizedDescription("EC1000", GetType(EnumResource))> [Keyio] = EC1000
+        <LocalizedDescription("Aurora_AFM", GetType(EnumResource))> [Aurora_AFM] = 15
+        <LocalizedDescription("Aurora_AFM_SSL", GetType(EnumResource))> [Aurora_AFM_SSL] = 16
+        <LocalizedDescription("LCM2", GetType(EnumResource))> [LCM2] = 17
+        <LocalizedDescription("Unknown", GetType(EnumResource))> [Unknown] = 18
+        <LocalizedDescription("DGP_SNIB3", GetType(EnumResource))> [DGP_SNIB3] = 19
+        <LocalizedDescription("EdgeEVO", GetType(EnumResource))> [EdgeEVO] = 20
+        <LocalizedDescription("EPlex", GetType(EnumResource))> [EPlex] = 21
+        <LocalizedDescription("ACU4500", GetType(EnumResource))> [ACU4500] = 22
+        <LocalizedDescription("ACUR2", GetType(EnumResource))> [ACUR2] = 23
+        <LocalizedDescription("ACUR3", GetType(EnumResource))> [ACUR3] = 24
+        <LocalizedDescription("ACUXR2", GetType(EnumResource))> [ACUXR2] = 25
+        <LocalizedDescription("ECU", GetType(EnumResource))> [ECU] = 26
+        <LocalizedDescription("ECU2", GetType(EnumResource))> [ECU2] = 27
+        <LocalizedDescription("ICU", GetType(EnumResource))> [ICU] = 28
+        <LocalizedDescription("ICU6", GetType(EnumResource))> [ICU6] = 29
+        <LocalizedDescription("ICU16", GetType(EnumResource))> [ICU16] = 30
+        <LocalizedDescription("Simulation", GetType(EnumResource))> [Simulation] = 31
     End Enum
 
     ' ----------------------------------------------------------------
@@ -103,6 +127,11 @@ Namespace Enums
         [TimeZoneWithCardLockoutAndExitDelay] = 4
         <LocalizedDescription("TimeZoneWithCardLockoutAndExitAndEntryDelay", GetType(EnumResource))>
         [TimeZoneWithCardLockoutAndExitAndEntryDelay] = 5
+        ''' <summary>
+        ''' The client's name of NotUsed.
+        ''' </summary>
+        <LocalizedDescription("NotUsed", GetType(EnumResource))>
+        [NotSet] = NotUsed
     End Enum
 
     ' ----------------------------------------------------------------
@@ -239,6 +268,7 @@ Namespace Enums
         <LocalizedDescription("Person", GetType(EnumResource))> [Person] = 7
         <LocalizedDescription("Credential", GetType(EnumResource))> [Credential] = 8
         <LocalizedDescription("Date1", GetType(EnumResource))> [TransactionDate] = 9
+        <LocalizedDescription("Door", GetType(EnumResource))> [Door] = 10
     End Enum
 
     ''' <summary>

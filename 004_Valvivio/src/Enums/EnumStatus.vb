@@ -16,6 +16,12 @@ Namespace Enums
         ModuleLicense = 1
         AdditionalLicense = 2
         ModuleAndAdditionalLicense = 3
+        ''' <summary>
+        ''' The client's names of the two results in which module licences (the Basic licence
+        ''' among them) were registered.
+        ''' </summary>
+        SoftwareIsBasic = ModuleLicense
+        SoftwareIsRegistered = ModuleAndAdditionalLicense
     End Enum
 
     ' ----------------------------------------------------------------
@@ -62,5 +68,10 @@ Namespace Enums
         ''' </summary>
         Connected
         Disconnected
+        ''' <summary>
+        ''' The client's names for a KONE floor mask's state.
+        ''' </summary>
+        Enabled = Connected
+        Disabled = Disconnected
     End Enum
 End Namespace

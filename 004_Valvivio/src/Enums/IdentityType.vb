@@ -50,5 +50,19 @@ Namespace Enums
         MSAM
         <LocalizedDescription("ADDS", GetType(My.Resources.EnumResource))>
         ADDS
+        ''' <summary>
+        ''' ValvivioIdentity is the client's name of Valvivio. The client's other identities follow
+        ''' from 3; like MSAM and ADDS, each logs on by its SID.
+        ''' </summary>
+        <LocalizedDescription("Valvivio", GetType(My.Resources.EnumResource))>
+        ValvivioIdentity = Valvivio
+        <LocalizedDescription("User", GetType(My.Resources.EnumResource))>
+        User = 3
+        <LocalizedDescription("SmartcardIdentity", GetType(My.Resources.EnumResource))>
+        SmartcardIdentity = 4
+        <LocalizedDescription("GoogleIdentity", GetType(My.Resources.EnumResource))>
+        GoogleIdentity = 5
+        <LocalizedDescription("YahooIdentity", GetType(My.Resources.EnumResource))>
+        YahooIdentity = 6
     End Enum
 End Namespace

@@ -8,5 +8,8 @@ Namespace Enums
         <LocalizedDescription("Inches", GetType(My.Resources.EnumResource))> Inches
         <LocalizedDescription("Millimeters", GetType(My.Resources.EnumResource))> Millimeters
         <LocalizedDescription("Centimeters", GetType(My.Resources.EnumResource))> Centimeters
+        <LocalizedDescription("Pixels", GetType(My.Resources.EnumResource))> Pixels
+        <LocalizedDescription("ThousandthInches", GetType(My.Resources.EnumResource))> ThousandthInches
+        <LocalizedDescription("AThous", GetType(My.Resources.EnumResource))> AThous
     End Enum
 End Namespace

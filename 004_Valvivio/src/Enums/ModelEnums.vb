@@ -203,6 +203,13 @@ Namespace Enums
         DeadlatchLock = 3
         <LocalizedDescription("SwingboltLock", GetType(My.Resources.EnumResource))>
         SwingboltLock = 4
+        ''' <summary>
+        ''' The relay functions of the wireless lock models (EPlexLocks ePlex8500WiFi, WRX, PBLE).
+        ''' </summary>
+        <LocalizedDescription("ApartmentRelay", GetType(My.Resources.EnumResource))>
+        ApartmentRelay = 5
+        <LocalizedDescription("CornerRelay", GetType(My.Resources.EnumResource))>
+        CornerRelay = 6
     End Enum
 
     ''' <summary>

@@ -87,5 +87,6 @@ Public Enum ObjectType
     <LocalizedDescription("Site", GetType(My.Resources.EnumResource))> Site = 67
     <LocalizedDescription("ADUser", GetType(My.Resources.EnumResource))> ADUser = 68
     <LocalizedDescription("ADPeople", GetType(My.Resources.EnumResource))> ADPeople = 69
+    <LocalizedDescription("ArchivedEvents", GetType(My.Resources.EnumResource))> ArchivedEvents = 70
 End Enum
 End Namespace

@@ -131,6 +131,36 @@ Namespace Enums
         FireTroubleAlarm = 842
         <LocalizedDescription("FireTroubleAlarmRestored", GetType(My.Resources.EnumResource))>
         FireTroubleAlarmRestored = 843
+        ''' <summary>
+        ''' Entry is the client's name of EntryDelay. The kinds of partition alarm the client tells
+        ''' apart follow from 900.
+        ''' </summary>
+        <LocalizedDescription("EntryDelay", GetType(My.Resources.EnumResource))>
+        Entry = EntryDelay
+        <LocalizedDescription("AlarmForce", GetType(My.Resources.EnumResource))>
+        AlarmForce = 900
+        <LocalizedDescription("AlarmExitError", GetType(My.Resources.EnumResource))>
+        AlarmExitError = 901
+        <LocalizedDescription("AlarmTwoKey", GetType(My.Resources.EnumResource))>
+        AlarmTwoKey = 902
+        <LocalizedDescription("AlarmExit", GetType(My.Resources.EnumResource))>
+        AlarmExit = 903
+        <LocalizedDescription("AlarmCrossZone", GetType(My.Resources.EnumResource))>
+        AlarmCrossZone = 904
+        <LocalizedDescription("AlarmManualFire", GetType(My.Resources.EnumResource))>
+        AlarmManualFire = 905
+        <LocalizedDescription("AlarmManualPanic", GetType(My.Resources.EnumResource))>
+        AlarmManualPanic = 906
+        <LocalizedDescription("AlarmAuxiliary", GetType(My.Resources.EnumResource))>
+        AlarmAuxiliary = 907
+        <LocalizedDescription("AlarmTamper", GetType(My.Resources.EnumResource))>
+        AlarmTamper = 908
+        <LocalizedDescription("AlarmProgramAndTwo", GetType(My.Resources.EnumResource))>
+        AlarmProgramAndTwo = 909
+        <LocalizedDescription("AlarmDuringProgram", GetType(My.Resources.EnumResource))>
+        AlarmDuringProgram = 910
+        <LocalizedDescription("AlarmVerified", GetType(My.Resources.EnumResource))>
+        AlarmVerified = 911
     End Enum
 
     ''' <summary>
@@ -296,6 +326,15 @@ Namespace Enums
         ''' </summary>
         <LocalizedDescription("ZoneSecureOrRestored", GetType(My.Resources.EnumResource))>
         ZoneSecureOrRestored = 610
+        ''' <summary>
+        ''' The zone alarm states the client tells apart, from 900.
+        ''' </summary>
+        <LocalizedDescription("Trouble_Alarm", GetType(My.Resources.EnumResource))>
+        Trouble_Alarm = 900
+        <LocalizedDescription("Alarm_InProcess", GetType(My.Resources.EnumResource))>
+        Alarm_InProcess = 901
+        <LocalizedDescription("Alarm_Ready", GetType(My.Resources.EnumResource))>
+        Alarm_Ready = 902
     End Enum
 
     ''' <summary>
@@ -374,6 +413,13 @@ Namespace Enums
         LockedDown = 2
         <LocalizedDescription("NotLockedDown", GetType(My.Resources.EnumResource))>
         NotLockedDown = 3
+        ''' <summary>
+        ''' The client's names of LockedDown and NotLockedDown.
+        ''' </summary>
+        <LocalizedDescription("LockedDown", GetType(My.Resources.EnumResource))>
+        Locked = LockedDown
+        <LocalizedDescription("NotLockedDown", GetType(My.Resources.EnumResource))>
+        Unlocked = NotLockedDown
     End Enum
 
     ''' <summary>

@@ -35,6 +35,12 @@ Namespace Enums
         <LocalizedDescription("SensorReset", GetType(My.Resources.EnumResource))>
         SensorReset = 6
 
+        ''' <summary>
+        ''' The client's name of AllCredentialsUpload.
+        ''' </summary>
+        <LocalizedDescription("AllCredentialsUpload", GetType(My.Resources.EnumResource))>
+        OnlyCredentials = AllCredentialsUpload
+
     End Enum
 
 End Namespace

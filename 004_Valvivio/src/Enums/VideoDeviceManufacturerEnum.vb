@@ -46,6 +46,46 @@ Namespace Enums
         <LocalizedDescription("Hikvision", GetType(My.Resources.EnumResource))>
         Hikvision = 113
 
+        ''' <summary>
+        ''' The client's names of makers above (Valvivio_DVR opens the ValvivioSpec viewer), then
+        ''' from 114 the recorders it opens in the OpenEye viewer.
+        ''' </summary>
+        <LocalizedDescription("Exacq", GetType(My.Resources.EnumResource))>
+        eXacqVision = Exacq
+
+        <LocalizedDescription("i3International", GetType(My.Resources.EnumResource))>
+        i3_International = i3International
+
+        <LocalizedDescription("ValvivioSpec", GetType(My.Resources.EnumResource))>
+        Valvivio_Spec = ValvivioSpec
+
+        <LocalizedDescription("ValvivioSpec", GetType(My.Resources.EnumResource))>
+        Valvivio_DVR = ValvivioSpec
+
+        <LocalizedDescription("Salient", GetType(My.Resources.EnumResource))>
+        Salient_SalientSys = Salient
+
+        <LocalizedDescription("OpenEyeRecorder", GetType(My.Resources.EnumResource))>
+        OpenEyeRecorder = 114
+
+        <LocalizedDescription("OpenEyeCloud", GetType(My.Resources.EnumResource))>
+        OpenEyeCloud = 115
+
+        <LocalizedDescription("OpenEyeNVR", GetType(My.Resources.EnumResource))>
+        OpenEyeNVR = 116
+
+        <LocalizedDescription("American_Dynamics_Victor_CC5000", GetType(My.Resources.EnumResource))>
+        American_Dynamics_Victor_CC5000 = 117
+
+        <LocalizedDescription("American_Dynamics_VideoEdge_Network_Recorder", GetType(My.Resources.EnumResource))>
+        American_Dynamics_VideoEdge_Network_Recorder = 118
+
+        <LocalizedDescription("American_Dynamics_VideoEdge_NVR_6_x", GetType(My.Resources.EnumResource))>
+        American_Dynamics_VideoEdge_NVR_6_x = 119
+
+        <LocalizedDescription("American_Dynamics_VideoEdge_VE6000Client", GetType(My.Resources.EnumResource))>
+        American_Dynamics_VideoEdge_VE6000Client = 120
+
     End Enum
 
 End Namespace
