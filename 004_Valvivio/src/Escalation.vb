@@ -109,8 +109,11 @@ Public Class Escalation
     Public ReadOnly Property AuxiliaryOutputs() As ObservableCollection(Of AuxiliaryOutput)
         Get
             If _auxiliaryOutputs Is Nothing Then
-                Dim site As Site = DirectCast(DirectCast(Parent, TransactionSettings).Parent, Site)
-                _auxiliaryOutputs = If(IsNew, New ObservableCollection(Of AuxiliaryOutput), DAL.JoinEscalationOutputs.GetEscalationOutputs(ID, site))
+                If IsNew Then
+                    _auxiliaryOutputs = New ObservableCollection(Of AuxiliaryOutput)
+                Else
+                    _auxiliaryOutputs = DAL.JoinEscalationOutputs.GetEscalationOutputs(ID, DirectCast(DirectCast(Parent, TransactionSettings).Parent, Site))
+                End If
                 AddHandler _auxiliaryOutputs.CollectionChanged, AddressOf AuxiliaryOutputsChanged
             End If
             Return _auxiliaryOutputs
