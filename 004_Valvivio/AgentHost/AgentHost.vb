@@ -4,7 +4,7 @@ Imports Valvivio.Enums
 
 ''' <summary>
 ''' Runs the agent's background jobs: it logs the agent in (one agent per installation) and then,
-''' until Ctrl+C, runs each job on the interval its code implies. Every tick is 10 seconds.
+''' until Ctrl+C, runs each job on the interval its code implies. Every tick is 5 seconds.
 ''' </summary>
 Module AgentHost
 
@@ -26,10 +26,10 @@ Module AgentHost
 
         Do
             ' A failed connection stops every job until this is set again; they retry each minute.
-            If tick Mod 6 = 0 Then DAL.DbExtensions.DatabaseState.CanConnect = True
+            If tick Mod 12 = 0 Then DAL.DbExtensions.DatabaseState.CanConnect = True
 
             If Not loggedIn Then
-                If tick Mod 6 = 0 Then
+                If tick Mod 12 = 0 Then
                     Select Case Run(Function() Agent.UpdateConnectionStatus(True, True))
                         Case ReturnStatus.Yes
                             Console.Error.WriteLine("An agent is already running on another machine.")
@@ -43,19 +43,20 @@ Module AgentHost
                     End Select
                 End If
             Else
-                ' The client asks for a manual backup and polls its status every 10 seconds; new
-                ' transactions drive command and e-mail actions as they come.
+                ' The client asks for a manual backup and polls its status every 10 seconds, and a
+                ' poll that finds the request still pending clears it, so the agent looks twice as
+                ' often. New transactions drive command and e-mail actions as they come.
                 Run(AddressOf Agent.HasManualBackup)
                 Run(Sub() RunCommands(Agent.HasNewTransactions(maxTransactionNumber)))
 
                 ' Connection rows older than 20 minutes are purged; the client beats every 30 s.
-                If tick Mod 3 = 0 Then
+                If tick Mod 6 = 0 Then
                     Run(AddressOf Agent.Heartbeat)
                     Run(AddressOf Agent.WatchDog)
                 End If
 
                 ' Task times, escalation intervals and alarm watch steps are counted in minutes.
-                If tick Mod 6 = 0 Then
+                If tick Mod 12 = 0 Then
                     Run(AddressOf Agent.HasScheduledTasks)
                     Run(AddressOf Agent.HasNewEscalations)
                     Run(AddressOf Agent.HasAlarmWatchReportToRun)
@@ -74,7 +75,7 @@ Module AgentHost
             End If
 
             tick += 1
-        Loop Until Stopping.WaitOne(TimeSpan.FromSeconds(10))
+        Loop Until Stopping.WaitOne(TimeSpan.FromSeconds(5))
 
         If loggedIn Then Run(Function() Agent.UpdateConnectionStatus(False, True))
         Return 0
