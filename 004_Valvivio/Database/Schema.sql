@@ -1260,6 +1260,7 @@ CREATE TABLE [ResponseInstruction] (
     [TransactionSettings_ID] uniqueidentifier NULL,
     [Instruction] nvarchar(max) NULL,
     [Location] nvarchar(255) NULL,
+    [Map_ID] uniqueidentifier NULL,
     [RowVersion] rowversion NOT NULL,
     CONSTRAINT [PK_ResponseInstruction] PRIMARY KEY ([ID])
 )

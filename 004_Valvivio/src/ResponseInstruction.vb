@@ -9,6 +9,7 @@ Public Class ResponseInstruction
 
     Protected Shared ReadOnly InstructionsEventArgs As New PropertyChangedEventArgs("Instructions")
     Protected Shared ReadOnly LocationEventArgs As New PropertyChangedEventArgs("Location")
+    Protected Shared ReadOnly MapEventArgs As New PropertyChangedEventArgs("Map")
 
     ''' <summary>
     ''' Raised when the instruction is edited.
@@ -57,6 +58,22 @@ Public Class ResponseInstruction
         End Set
     End Property
 
+    ''' <summary>
+    ''' The map of the setting's site shown with the instruction; Nothing when none is chosen.
+    ''' </summary>
+    Public Property Map() As Map
+        Get
+            If IsDBNull(_row("Map_ID")) Then Return Nothing
+            Return DirectCast(DirectCast(Parent, TransactionSettings).Parent, Site).Maps.FirstOrDefault(Function(x) Object.Equals(x.ID, _row("Map_ID")))
+        End Get
+        Set(ByVal value As Map)
+            _propertyHistory.Add("Map", Map, Me, False, "", True, Nothing)
+            _row("Map_ID") = If(value Is Nothing, CObj(DBNull.Value), value.ID)
+            OnPropertyChanged(MapEventArgs)
+            RaiseEvent ItemChanged(Me)
+        End Set
+    End Property
+
     Friend Sub Save(ByVal transaction As Common.DbTransaction)
         PreSave()
         DAL.ResponseInstruction.Save(_row, transaction)
@@ -80,6 +97,7 @@ Public Class ResponseInstruction
         MyBase.RaisePropertyChangedEvents()
         OnPropertyChanged(InstructionsEventArgs)
         OnPropertyChanged(LocationEventArgs)
+        OnPropertyChanged(MapEventArgs)
     End Sub
 
 End Class

@@ -27,18 +27,20 @@ Friend Class ResponseInstruction
 
         ' The inserted and updated rows read their new RowVersion back.
         Dim insertCommand As DbCommand = GetNewCommand(CommandTimeoutValue.Insert)
-        insertCommand.CommandText = "INSERT INTO [ResponseInstruction] ([ID], [TransactionSettings_ID], [Instruction], [Location]) VALUES (@ID, @TransactionSettings_ID, @Instruction, @Location); SELECT [RowVersion] FROM [ResponseInstruction] WHERE ID = @ID"
+        insertCommand.CommandText = "INSERT INTO [ResponseInstruction] ([ID], [TransactionSettings_ID], [Instruction], [Location], [Map_ID]) VALUES (@ID, @TransactionSettings_ID, @Instruction, @Location, @Map_ID); SELECT [RowVersion] FROM [ResponseInstruction] WHERE ID = @ID"
         insertCommand.Parameters.Add(CreateParameter("@ID", DbDataType.UniqueIdentifier, 16, "ID", DataRowVersion.Current, False, ParameterDirection.Input))
         insertCommand.Parameters.Add(CreateParameter("@TransactionSettings_ID", DbDataType.UniqueIdentifier, 16, "TransactionSettings_ID", DataRowVersion.Current, True, ParameterDirection.Input))
         insertCommand.Parameters.Add(CreateParameter("@Instruction", DbDataType.NVarChar, -1, "Instruction", DataRowVersion.Current, True, ParameterDirection.Input))
         insertCommand.Parameters.Add(CreateParameter("@Location", DbDataType.NVarChar, 255, "Location", DataRowVersion.Current, True, ParameterDirection.Input))
+        insertCommand.Parameters.Add(CreateParameter("@Map_ID", DbDataType.UniqueIdentifier, 16, "Map_ID", DataRowVersion.Current, True, ParameterDirection.Input))
         adapter.InsertCommand = insertCommand
 
         Dim updateCommand As DbCommand = GetNewCommand(CommandTimeoutValue.Insert)
-        updateCommand.CommandText = "UPDATE [ResponseInstruction] SET [TransactionSettings_ID] = @TransactionSettings_ID, [Instruction] = @Instruction, [Location] = @Location WHERE ID = @Original_ID AND [RowVersion] = @Original_RowVersion; SELECT [RowVersion] FROM [ResponseInstruction] WHERE ID = @Original_ID"
+        updateCommand.CommandText = "UPDATE [ResponseInstruction] SET [TransactionSettings_ID] = @TransactionSettings_ID, [Instruction] = @Instruction, [Location] = @Location, [Map_ID] = @Map_ID WHERE ID = @Original_ID AND [RowVersion] = @Original_RowVersion; SELECT [RowVersion] FROM [ResponseInstruction] WHERE ID = @Original_ID"
         updateCommand.Parameters.Add(CreateParameter("@TransactionSettings_ID", DbDataType.UniqueIdentifier, 16, "TransactionSettings_ID", DataRowVersion.Current, True, ParameterDirection.Input))
         updateCommand.Parameters.Add(CreateParameter("@Instruction", DbDataType.NVarChar, -1, "Instruction", DataRowVersion.Current, True, ParameterDirection.Input))
         updateCommand.Parameters.Add(CreateParameter("@Location", DbDataType.NVarChar, 255, "Location", DataRowVersion.Current, True, ParameterDirection.Input))
+        updateCommand.Parameters.Add(CreateParameter("@Map_ID", DbDataType.UniqueIdentifier, 16, "Map_ID", DataRowVersion.Current, True, ParameterDirection.Input))
         updateCommand.Parameters.Add(CreateParameter("@Original_ID", DbDataType.UniqueIdentifier, 16, "ID", DataRowVersion.Original, False, ParameterDirection.Input))
         updateCommand.Parameters.Add(CreateParameter("@Original_RowVersion", DbDataType.Image, 8, "RowVersion", DataRowVersion.Original, False, ParameterDirection.Input))
         adapter.UpdateCommand = updateCommand
