@@ -576,6 +576,21 @@ Namespace DAL
 
 #End Region
 
+#Region "People List"
+
+        ''' <summary>
+        ''' The people list report of the given people (tables People and Credentials; see
+        ''' PeopleList1000), for the current user's session and the middle-name setting. Returns
+        ''' Nothing when the database can't be reached or no user is logged in.
+        ''' </summary>
+        Friend Shared Function PeopleList(ByVal peopleIDs As List(Of Guid), ByVal noSite As Boolean, ByVal siteID As Guid) As DataSet
+            Dim principal As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
+            If principal Is Nothing Then Return Nothing
+            Return PeopleList1000(peopleIDs, noSite, siteID, principal.ID, principal.SessionID, ApplicationSettings.AppSettings.MiddleNameEnabled)
+        End Function
+
+#End Region
+
 #Region "People Information"
 
         ''' <summary>
