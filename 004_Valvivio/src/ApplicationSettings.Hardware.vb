@@ -44,4 +44,11 @@ Partial Public Class ApplicationSettings
         End Get
     End Property
 
+    ''' <summary>
+    ''' Reloads the E-Plex doors no gateway serves yet, in the sites the logged-in user works in.
+    ''' </summary>
+    Public Shared Sub RefreshUnassignedEPlexDoors()
+        DAL.EPlexDoor.PopulateUnassignedEPlexDoors(DirectCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal))
+    End Sub
+
 End Class

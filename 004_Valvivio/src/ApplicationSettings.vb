@@ -265,6 +265,16 @@ Public Class DatabaseSettings
     Public Function RSAKeyExists() As Boolean
         Return Not String.IsNullOrEmpty(Text("RSAKey"))
     End Function
+
+    ''' <summary>
+    ''' The installation's RSA key, in the XML form an RSA provider reads, that opens mobile
+    ''' credential files; empty while none is stored.
+    ''' </summary>
+    Public ReadOnly Property RSAKey As String
+        Get
+            Return Text("RSAKey")
+        End Get
+    End Property
 #End Region
 
 #Region "Logins"

@@ -428,6 +428,16 @@ Public Class Credential
       End Get
    End Property
 
+   ''' <summary>
+   ''' The credential as lists and messages show it (see ToString): the card number, with the
+   ''' description when there is one.
+   ''' </summary>
+   Public ReadOnly Property DisplayName() As String
+      Get
+         Return ToString()
+      End Get
+   End Property
+
    <StringLength(50, ErrorMessageResourceName:="LengthCredentialDescription", ErrorMessageResourceType:=GetType(My.Resources.DataValidation)), DataMember(Name:="Description", EmitDefaultValue:=False, Order:=3)> _
    Public Overloads Property Description() As String
       Get

@@ -91,9 +91,9 @@ Public Class IntrusionPartition
 
     ''' <summary>
     ''' Arms the partition; withMasterCode arms it with the master user's code where the panel
-    ''' takes one. Needs CanArm.
+    ''' takes one (not when left out, as for the package). Needs CanArm.
     ''' </summary>
-    Public Sub Arm(ByVal withMasterCode As Boolean)
+    Public Sub Arm(Optional ByVal withMasterCode As Boolean = False)
         If Not DAL.DatabaseState.CanConnect Then Exit Sub
         If Not (TypeOf Threading.Thread.CurrentPrincipal Is ValvivioPrincipal AndAlso Threading.Thread.CurrentPrincipal.IsInRole("CanArm")) Then
             Throw New Security.SecurityException(Utils.GetResource("CanArm"))

@@ -188,6 +188,37 @@ Public Class SoftwareRegistration
         End Get
     End Property
 
+    ''' <summary>
+    ''' The customer's contact, read once from the database (Nothing while none is stored); an edit
+    ''' of it marks the registration as modified.
+    ''' </summary>
+    Public Shared ReadOnly Property CustomerContact() As CustomerContact
+        Get
+            If _customerContact Is Nothing Then
+                _customerContact = DAL.ApplicationContact.GetCustomerContact()
+                If _customerContact IsNot Nothing Then AddHandler _customerContact.PropertyChanged, AddressOf ItemWasChanged
+            End If
+
+            Return _customerContact
+
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The dealer's contact, read like CustomerContact.
+    ''' </summary>
+    Public Shared ReadOnly Property DealerContact() As DealerContact
+        Get
+            If _dealerContact Is Nothing Then
+                _dealerContact = DAL.ApplicationContact.GetDealerContact()
+                If _dealerContact IsNot Nothing Then AddHandler _dealerContact.PropertyChanged, AddressOf ItemWasChanged
+            End If
+
+            Return _dealerContact
+
+        End Get
+    End Property
+
     Public Shared ReadOnly Property TrialTimeLeft() As Integer
         Get
 
