@@ -576,6 +576,61 @@ Namespace DAL
 
 #End Region
 
+#Region "The forms the client calls"
+
+        ' The client leaves out whether names print with the middle name; it is the installation's
+        ' MiddleNameEnabled setting.
+
+        Friend Shared Function PeopleInOut(ByVal siteIDs As List(Of Guid), ByVal peopleIDs As List(Of Guid), ByVal startDate As Date, ByVal endDate As Date, ByVal direction As Integer) As DataTable
+            Return PeopleInOut(siteIDs, peopleIDs, startDate, endDate, ApplicationSettings.AppSettings.MiddleNameEnabled, direction)
+        End Function
+
+        Friend Shared Function DeletedPeople(ByVal peopleIDs As List(Of Guid)) As DataSet
+            Return DeletedPeople(peopleIDs, ApplicationSettings.AppSettings.MiddleNameEnabled)
+        End Function
+
+        Friend Shared Function CredentialActiveOrExpired(ByVal siteIDs As List(Of Guid), ByVal reportPeriod As Integer) As DataTable
+            Return CredentialActiveOrExpired(siteIDs, reportPeriod, ApplicationSettings.AppSettings.MiddleNameEnabled)
+        End Function
+
+        Friend Shared Function CredentialUnusedSince(ByVal siteIDs As List(Of Guid), ByVal reportPeriod As Integer, ByVal includePictures As Boolean) As DataTable
+            Return CredentialUnusedSince(siteIDs, reportPeriod, includePictures, ApplicationSettings.AppSettings.MiddleNameEnabled)
+        End Function
+
+        Friend Shared Function VisitorInformation(ByVal peopleIDs As List(Of Guid), ByVal includeCredentials As Boolean, ByVal includeOptionalFields As Boolean,
+                                                  ByVal includeVisits As Boolean, ByVal includeHistory As Boolean, ByVal includePictures As Boolean) As DataSet
+            Return VisitorInformation(peopleIDs, includeCredentials, includeOptionalFields, includeVisits, includeHistory, includePictures, ApplicationSettings.AppSettings.MiddleNameEnabled)
+        End Function
+
+        Friend Shared Function VisitorList(ByVal peopleIDs As List(Of Guid)) As DataTable
+            Return VisitorList(peopleIDs, ApplicationSettings.AppSettings.MiddleNameEnabled)
+        End Function
+
+        Friend Shared Function VisitInformation(ByVal reportType As Integer, ByVal visitStatus As Integer, ByVal startDate As DateTime, ByVal endDate As DateTime,
+                                                ByVal givenName As String, ByVal surname As String, ByVal reportOptionalField As OptionalField) As DataTable
+            Return VisitInformation(reportType, visitStatus, startDate, endDate, givenName, surname, ApplicationSettings.AppSettings.MiddleNameEnabled, reportOptionalField)
+        End Function
+
+        Friend Shared Function ReaderAccess(ByVal siteID As Guid, ByVal readerIDs As List(Of Guid), ByVal allReadersSelected As Boolean, ByVal includeSchedule As Boolean,
+                                            ByVal includePeople As Boolean, ByVal sortBySurname As Boolean, ByVal includeActiveGroups As Boolean) As DataSet
+            Return ReaderAccess(siteID, readerIDs, allReadersSelected, includeSchedule, includePeople, sortBySurname, includeActiveGroups, ApplicationSettings.AppSettings.MiddleNameEnabled)
+        End Function
+
+        Friend Shared Function GroupAccess(ByVal siteID As Guid, ByVal groupIDs As List(Of Guid), ByVal allGroupsSelected As Boolean, ByVal includeReaders As Boolean,
+                                           ByVal includeSchedule As Boolean, ByVal includeOptionalField As Boolean, ByVal optionalFieldID As Guid,
+                                           ByVal sortBySurname As Boolean, ByVal isExport As Boolean) As DataSet
+            Return GroupAccess(siteID, groupIDs, allGroupsSelected, includeReaders, includeSchedule, includeOptionalField, optionalFieldID, sortBySurname, isExport, ApplicationSettings.AppSettings.MiddleNameEnabled)
+        End Function
+
+        ''' <summary>
+        ''' The assignment report of the schedule, by its ID and kind.
+        ''' </summary>
+        Friend Shared Function TimeZoneAssignment(ByVal siteID As Guid, ByVal timeZone As Global.Valvivio.TimeZone) As DataView
+            Return TimeZoneAssignment(siteID, timeZone.ID, timeZone.Type)
+        End Function
+
+#End Region
+
 #Region "People List"
 
         ''' <summary>
