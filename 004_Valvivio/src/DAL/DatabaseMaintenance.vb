@@ -30,7 +30,8 @@ Friend Class DatabaseMaintenance
 
     ''' <summary>
     ''' True for SQL Server Express. Uses the connection without the edition check, which itself
-    ''' asks this. False, with CanConnect cleared, when the server cannot be reached.
+    ''' asks this. False when the server cannot be reached (CanConnect is then cleared) or does
+    ''' not tell its edition, so an unknown server counts as a full one.
     ''' </summary>
     Public Shared Function IsSQLServerExpress() As Boolean
         Dim edition As Object = ExecuteScalar("SELECT CAST(SERVERPROPERTY('EngineEdition') AS int)")
@@ -578,13 +579,19 @@ Friend Class DatabaseMaintenance
     End Sub
 
     ''' <summary>
-    ''' The first value of the query, or Nothing when the database cannot be reached.
+    ''' The first value of the query, or Nothing when the database cannot be reached or the server
+    ''' cannot answer it (the error is logged).
     ''' </summary>
     Private Shared Function ExecuteScalar(ByVal query As String) As Object
         Using connection As DbConnection = GetNewConnectionNoSQLServerCheck()
             If Not OpenConnection(connection) Then Return Nothing
             Using command As DbCommand = GetNewCommand(query, connection, 90)
-                Return command.ExecuteScalar()
+                Try
+                    Return command.ExecuteScalar()
+                Catch ex As SqlClient.SqlException
+                    ErrorManagement.LogError(ex.ToString)
+                    Return Nothing
+                End Try
             End Using
         End Using
     End Function
