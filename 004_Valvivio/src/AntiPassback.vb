@@ -223,7 +223,7 @@ Public Class AntiPassback
       If Not _executiveGroups Is Nothing Then _executiveGroups.Save(transaction)
       ' Parent is cast to both Panel and ACU here, so it must convert to both or the cast
       ' throws. A disabled panel gets no packages.
-      If Not CType(Parent, Panel).Status = PanelStatus.Disabled Then
+      If Not Convert.ToInt32(CType(Parent, Panel).Status) = PanelStatus.Disabled Then
         If _getCommsPackages = True Then
           ' The package rows are kept so AcceptChanges or RejectChanges can finish or roll them
           ' back once the transaction outcome is known.

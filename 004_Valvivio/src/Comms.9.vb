@@ -38,9 +38,9 @@ Partial Class Comms
             ElseIf d.DualCustody.DualCustodyTimeZone Is TimeZone.AllDay Then
                 Mid$(z, d.Number, 1) = ChrW(255)
             Else
-                ' The site is two parents above the door. Only the first entry whose Type matches
-                ' is used.
-                Dim timeZoneSettingsBySite As TimeZoneSettingsBySite = CType(d.Parent.Parent, Site).TimeZones.FirstOrDefault(Function(s) s.Type Is d.DualCustody.DualCustodyTimeZone)
+                ' The site is two parents above the door. Only the first entry whose schedule
+                ' matches is used.
+                Dim timeZoneSettingsBySite As TimeZoneSettingsBySite = CType(d.Parent.Parent, Site).TimeZones.FirstOrDefault(Function(s) s.TimeZone Is d.DualCustody.DualCustodyTimeZone)
                 Mid$(z, d.Number, 1) = ChrW(timeZoneSettingsBySite.Number)
             End If
 

@@ -131,4 +131,14 @@ Friend NotInheritable Class EPlexIntegration
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Writes the ZAC of each of the site's E-Plex doors to a text file named after the site in
+    ''' the user's documents folder, one line per door: its door group, its name and its ZAC.
+    ''' </summary>
+    Public Shared Sub WriteZACFile(ByVal site As Site)
+        Dim fileName As String = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), site.Name & " ZAC.txt")
+        System.IO.File.WriteAllLines(fileName, From dg In site.DoorGroups From d In dg.AssignedDoors
+                                               Select String.Join(ControlChars.Tab, dg.Name, d.Name, d.ZAC))
+    End Sub
+
 End Class

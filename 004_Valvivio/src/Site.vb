@@ -4,6 +4,7 @@ Imports System.Text.RegularExpressions
 Imports System.ServiceProcess
 Imports System.Security
 Imports System.Data.Common
+Imports Valvivio.ApplicationSettings
 
 
 ''' <summary>
@@ -1595,13 +1596,13 @@ Public Class Site
 
 	Public Sub ResetAntipassback()
 		' Nothing resets anti-passback for the whole site.
-		CreateResetAntiPassbackPackage(Me, Nothing)
+		Comms.CreateResetAntiPassbackPackage(Me, Nothing)
 		Dim s As New SystemTransaction(Enums.SystemTransactionType.Updated, "Site Wide Reset Anti-Pass back Attempted", New List(Of Object)({Me}), Me, "", Nothing)
 		s.Save()
 	End Sub
 
 	Public Sub ResetAntipassback(ByVal transactionsToReset As List(Of Transaction))
-		CreateResetAntiPassbackPackage(Me, transactionsToReset)
+		Comms.CreateResetAntiPassbackPackage(Me, transactionsToReset)
 		Dim activityDescription As String = String.Format("Reset Anti-Pass back Attempted{0}{0}", Environment.NewLine)
 		' Writes one line per credential and panel pair, using the first transaction of each
 		' group, ordered by panel. For example, three transactions for the same credential on one
@@ -1734,7 +1735,7 @@ Public Class Site
 #Region "EPlex Synchronization"
 
 	Public Sub CreateZACFile()
-		WriteZACFile(Me)
+		EPlexIntegration.WriteZACFile(Me)
 	End Sub
 
 	Public Function SetEPlexMasterCredentialNumber(Number As String, Type As Enums.CredentialType) As List(Of ValidationException)

@@ -147,6 +147,15 @@ Public Class TimeZone
         End Set
     End Property
 
+    ''' <summary>
+    ''' The schedule as it is described to the panels: its name.
+    ''' </summary>
+    Public ReadOnly Property Description() As String
+        Get
+            Return Name
+        End Get
+    End Property
+
     <Required(ErrorMessageResourceName:="RequiredGlobalMessage", ErrorMessageResourceType:=GetType(My.Resources.DataValidation))> _
     Public Property GlobalMessage() As Boolean
         Get

@@ -98,6 +98,15 @@ Public Class TimeZoneSettingsBySite
         End Set
     End Property
 
+    ''' <summary>
+    ''' The description of the site's schedule; Nothing while the schedule cannot be found.
+    ''' </summary>
+    Public ReadOnly Property Description() As String
+        Get
+            Return If(TimeZone Is Nothing, Nothing, TimeZone.Description)
+        End Get
+    End Property
+
     Public ReadOnly Property References() As ObservableCollection(Of String)
         Get
             If _references Is Nothing OrElse _references.Count = 0 Then
