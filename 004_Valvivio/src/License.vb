@@ -34,6 +34,24 @@ Public Class License
         End Get
     End Property
 
+    ''' <summary>
+    ''' The first of the installation's licences as loaded; Nothing while none is stored.
+    ''' </summary>
+    Public Shared ReadOnly Property LoadedInstance() As License
+        Get
+            Return SoftwareRegistration.Licenses.FirstOrDefault
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The licences of the installation this licence belongs to.
+    ''' </summary>
+    Public ReadOnly Property Licensing() As LicenseList
+        Get
+            Return SoftwareRegistration.Licenses
+        End Get
+    End Property
+
     Private Shared _licensePrefixes As Dictionary(Of Enums.LicenseType, String)
 
     Private ReadOnly Property LicensePrefixes() As Dictionary(Of Enums.LicenseType, String)

@@ -4,8 +4,8 @@
 ''' </summary>
 Public Class ValvivioValidationError
 
-    Private ReadOnly _instance As Object
-    Private ReadOnly _propertyNames As String()
+    Private _instance As Object
+    Private _propertyNames As IList(Of String)
     Private ReadOnly _errorMessage As String
     Private ReadOnly _instanceName As String
 
@@ -16,16 +16,28 @@ Public Class ValvivioValidationError
         _instanceName = If(instanceName, If(instance Is Nothing, String.Empty, instance.ToString))
     End Sub
 
-    Public ReadOnly Property Instance() As Object
+    ''' <summary>
+    ''' The object in error; a page may set the parent it shows in its place.
+    ''' </summary>
+    Public Property Instance() As Object
         Get
             Return _instance
         End Get
+        Set(ByVal value As Object)
+            _instance = value
+        End Set
     End Property
 
-    Public ReadOnly Property PropertyNames() As String()
+    ''' <summary>
+    ''' The properties in error; a page may set them in the form its controls are bound by.
+    ''' </summary>
+    Public Property PropertyNames() As IList(Of String)
         Get
             Return _propertyNames
         End Get
+        Set(ByVal value As IList(Of String))
+            _propertyNames = value
+        End Set
     End Property
 
     Public ReadOnly Property ErrorMessage() As String

@@ -390,4 +390,12 @@ Namespace Enums
         [Variant] = 23
         [Xml] = 25
     End Enum
+    ''' <summary>
+    ''' The kind of a column of the people export; the optional field columns keep the ID of
+    ''' their field.
+    ''' </summary>
+    Public Enum HeaderType
+        CommonOptionalFields = 2
+        SiteOptionalFields = 3
+    End Enum
 End Namespace
