@@ -103,13 +103,20 @@ Partial Public Class ValvivioPrincipal
         End Set
     End Property
 
+    Protected Shared ReadOnly NameEventArgs As New PropertyChangedEventArgs("Name")
     ''' <summary>
-    ''' The user's full name, as the log and the lists show it.
+    ''' The user's full name, as the log and the lists show it. Setting it names the Windows
+    ''' account the user signs in with (its SID, or Nothing to remove it), as the account search
+    ''' does.
     ''' </summary>
-    Public ReadOnly Property Name As String
+    Public Property Name As String
         Get
             Return String.Format("{0} {1}", GivenName, Surname).Trim
         End Get
+        Set(ByVal value As String)
+            IdentitySID = value
+            OnPropertyChanged(NameEventArgs)
+        End Set
     End Property
 
     Protected Shared ReadOnly TypeEventArgs As New PropertyChangedEventArgs("Type")
@@ -165,17 +172,36 @@ Partial Public Class ValvivioPrincipal
     End Property
 
     Protected Shared ReadOnly PhotoEventArgs As New PropertyChangedEventArgs("Photo")
-    Public Property Photo As Byte()
+    ''' <summary>
+    ''' The user's picture, kept with his row; Nothing when he has none.
+    ''' </summary>
+    Public Property Photo As ValvivioImage
         Get
-            Return If(IsDBNull(_row("Photo")), Nothing, DirectCast(_row("Photo"), Byte()))
+            If _photo Is Nothing AndAlso Not IsDBNull(_row("Photo")) Then
+                Dim contents As Byte() = DirectCast(_row("Photo"), Byte())
+                _photo = New ValvivioImage(Me, contents, Enums.ImageType.Normal, ExtensionOf(contents))
+            End If
+            Return _photo
         End Get
-        Set(ByVal value As Byte())
+        Set(ByVal value As ValvivioImage)
             CheckEditPermission()
             _propertyHistory.Add("Photo", Nothing, Me)
-            _row("Photo") = If(value Is Nothing, DBNull.Value, CType(value, Object))
+            _row("Photo") = If(value Is Nothing, DBNull.Value, CType(value.Image, Object))
+            _photo = value
             OnPropertyChanged(PhotoEventArgs)
         End Set
     End Property
+    Private _photo As ValvivioImage
+
+    ''' <summary>
+    ''' The extension of the picture's format as stored.
+    ''' </summary>
+    Private Shared Function ExtensionOf(ByVal contents As Byte()) As Enums.ImageExtension
+        Using stream As New IO.MemoryStream(contents), picture As Drawing.Image = Drawing.Image.FromStream(stream)
+            Return (From extension As Enums.ImageExtension In [Enum].GetValues(GetType(Enums.ImageExtension))
+                    Where picture.RawFormat.Equals(ValvivioImage.GetImageFormat(extension))).FirstOrDefault
+        End Using
+    End Function
 
     Protected Shared ReadOnly IsActiveEventArgs As New PropertyChangedEventArgs("IsActive")
     ''' <summary>
@@ -573,6 +599,7 @@ Partial Public Class ValvivioPrincipal
         _addedRoles.Clear()
         _removedRoles.Clear()
         _roles = Nothing
+        _photo = Nothing
         RejectSiteAssignments()
         If _savedSystemTransaction IsNot Nothing Then
             _savedSystemTransaction.RejectChanges()
@@ -594,6 +621,17 @@ Partial Public Class ValvivioPrincipal
         DAL.ValvivioPrincipalRoles.Populate(ID, True)
         _roles = Nothing
         RaisePropertyChangedEvents()
+    End Sub
+
+    ''' <summary>
+    ''' Reloads the users from the database, keeping this user's unsaved edits when keepChanges is
+    ''' True, then his roles.
+    ''' </summary>
+    Public Sub Refresh(ByVal keepChanges As Boolean)
+        If IsNew Then Exit Sub
+        DAL.ValvivioPrincipals.Populate(CType(Thread.CurrentPrincipal, ValvivioPrincipal).ID, keepChanges)
+        _photo = Nothing
+        Refresh()
     End Sub
 #End Region
 

@@ -390,6 +390,7 @@ Namespace Enums
         [Variant] = 23
         [Xml] = 25
     End Enum
+
     ''' <summary>
     ''' The kind of a column of the people export; the optional field columns keep the ID of
     ''' their field.
