@@ -11,7 +11,8 @@ Module AgentHost
     Private ReadOnly Stopping As New ManualResetEvent(False)
 
     ''' <summary>
-    ''' Returns 1 when an agent is already running on another machine, 0 after Ctrl+C.
+    ''' Returns 1 when an agent is already running on another machine, 2 when the database server
+    ''' needs a licence that is not registered, 0 after Ctrl+C.
     ''' </summary>
     Function Main() As Integer
         AddHandler Console.CancelKeyPress, Sub(sender, e)
@@ -35,8 +36,15 @@ Module AgentHost
                             Console.Error.WriteLine("An agent is already running on another machine.")
                             Return 1
                         Case ReturnStatus.No
+                            Try
+                                maxTransactionNumber = Agent.MaxTransactionNumber()
+                            Catch ex As NoLicensesAvailableException
+                                ' A full SQL Server without its licence: the agent may not run.
+                                Console.Error.WriteLine(ex.Message)
+                                Run(Function() Agent.UpdateConnectionStatus(False, True))
+                                Return 2
+                            End Try
                             loggedIn = True
-                            maxTransactionNumber = Agent.MaxTransactionNumber()
                             Console.WriteLine("Agent started; Ctrl+C stops it.")
                         Case Else
                             Console.Error.WriteLine("Waiting for the database.")
