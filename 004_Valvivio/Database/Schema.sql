@@ -1626,6 +1626,17 @@ CREATE TABLE [TRANSACTIONS] (
 )
 GO
 
+CREATE TABLE [TransactionResponse] (
+    [ID] uniqueidentifier NOT NULL,
+    [Alarm_ID] uniqueidentifier NOT NULL,
+    [Comment] nvarchar(max) NULL,
+    [LastUpdate] datetime NULL,
+    [LastUpdateBy] uniqueidentifier NULL,
+    [RowVersion] rowversion NOT NULL,
+    CONSTRAINT [PK_TransactionResponse] PRIMARY KEY ([ID])
+)
+GO
+
 CREATE TABLE [TransactionSettings] (
     [ID] uniqueidentifier NOT NULL,
     [Site_ID] uniqueidentifier NULL,
