@@ -246,6 +246,7 @@ CREATE TABLE [ApplicationSettings] (
     [KabaIntegratedMode] bit NULL DEFAULT 0,
     [KONEVisible] bit NULL DEFAULT 0,
     [EPlexVisible] bit NULL DEFAULT 0,
+    [CustomLogo] varbinary(max) NULL,
     [SecurityLevel] int NULL,
     [LastUpdate] datetime NULL,
     [LastUpdateBy] uniqueidentifier NULL,
@@ -358,6 +359,14 @@ CREATE TABLE [Contact] (
     [Person_ID] uniqueidentifier NULL,
     [RowVersion] rowversion NOT NULL,
     CONSTRAINT [PK_Contact] PRIMARY KEY ([ID])
+)
+GO
+
+CREATE TABLE [ContactOptionalFields] (
+    [Contact_ID] uniqueidentifier NOT NULL,
+    [OptionalField_ID] uniqueidentifier NOT NULL,
+    [RowVersion] rowversion NOT NULL,
+    CONSTRAINT [PK_ContactOptionalFields] PRIMARY KEY ([Contact_ID], [OptionalField_ID])
 )
 GO
 
@@ -540,6 +549,15 @@ CREATE TABLE [DoorReaders] (
     [Reader_ID] uniqueidentifier NOT NULL,
     [RowVersion] rowversion NOT NULL,
     CONSTRAINT [PK_DoorReaders] PRIMARY KEY ([Door_ID], [Reader_ID])
+)
+GO
+
+CREATE TABLE [DualCustodyGroups] (
+    [Door_ID] uniqueidentifier NOT NULL,
+    [Group_ID] uniqueidentifier NOT NULL,
+    [Type] int NOT NULL,
+    [RowVersion] rowversion NOT NULL,
+    CONSTRAINT [PK_DualCustodyGroups] PRIMARY KEY ([Door_ID], [Group_ID], [Type])
 )
 GO
 
@@ -970,10 +988,32 @@ CREATE TABLE [MapAction] (
 )
 GO
 
+CREATE TABLE [KONEGlobalMask] (
+    [ID] uniqueidentifier NOT NULL,
+    [Site_ID] uniqueidentifier NOT NULL,
+    [Type] int NOT NULL,
+    [FloorNumber] int NOT NULL,
+    [State] int NOT NULL,
+    [RowVersion] rowversion NOT NULL,
+    CONSTRAINT [PK_KONEGlobalMask] PRIMARY KEY ([ID])
+)
+GO
+
+CREATE TABLE [KONEMask] (
+    [ID] uniqueidentifier NOT NULL,
+    [Panel_ID] uniqueidentifier NOT NULL,
+    [FloorNumber] int NOT NULL,
+    [State] int NOT NULL,
+    [RowVersion] rowversion NOT NULL,
+    CONSTRAINT [PK_KONEMask] PRIMARY KEY ([ID])
+)
+GO
+
 CREATE TABLE [MemoryViewer] (
     [ID] uniqueidentifier NOT NULL,
     [Principal_ID] uniqueidentifier NULL,
     [MemLoc] int NULL,
+    [Answer] varbinary(16) NULL,
     [RowVersion] rowversion NOT NULL,
     CONSTRAINT [PK_MemoryViewer] PRIMARY KEY ([ID])
 )
@@ -1140,6 +1180,17 @@ CREATE TABLE [PersonType] (
 )
 GO
 
+-- A site's priorities and sounds, which its view filters give to the events they show.
+CREATE TABLE [Priority] (
+    [ID] uniqueidentifier NOT NULL,
+    [Site_ID] uniqueidentifier NULL,
+    [Name] nvarchar(50) NULL,
+    [Number] int NULL,
+    [RowVersion] rowversion NOT NULL,
+    CONSTRAINT [PK_Priority] PRIMARY KEY ([ID])
+)
+GO
+
 CREATE TABLE [Present3] (
     [ID] uniqueidentifier NOT NULL,
     [Mode] int NULL,
@@ -1207,6 +1258,9 @@ GO
 CREATE TABLE [ResponseInstruction] (
     [ID] uniqueidentifier NOT NULL,
     [TransactionSettings_ID] uniqueidentifier NULL,
+    [Instruction] nvarchar(max) NULL,
+    [Location] nvarchar(255) NULL,
+    [Map_ID] uniqueidentifier NULL,
     [RowVersion] rowversion NOT NULL,
     CONSTRAINT [PK_ResponseInstruction] PRIMARY KEY ([ID])
 )
@@ -1247,6 +1301,28 @@ CREATE TABLE [Schedule] (
     [Deleted] bit NOT NULL DEFAULT 0,
     [RowVersion] rowversion NOT NULL,
     CONSTRAINT [PK_Schedule] PRIMARY KEY ([ID])
+)
+GO
+
+CREATE TABLE [ScheduledTask] (
+    [ID] uniqueidentifier NOT NULL,
+    [Name] nvarchar(50) NULL,
+    [Type] int NULL,
+    [RunTime] int NULL,
+    [RunDays] int NULL,
+    [Email] nvarchar(max) NULL,
+    [TransactionReport_ID] uniqueidentifier NULL,
+    [ReportFormat] int NULL,
+    [DeleteDays] int NULL,
+    [PurgeEventsDays] int NULL,
+    [PurgeLogsDays] int NULL,
+    [PurgeVisitsDays] int NULL,
+    [CompressDatabase] bit NULL DEFAULT 0,
+    [SecurityLevel] int NULL,
+    [LastUpdate] datetime NULL,
+    [LastUpdateBy] uniqueidentifier NULL,
+    [RowVersion] rowversion NOT NULL,
+    CONSTRAINT [PK_ScheduledTask] PRIMARY KEY ([ID])
 )
 GO
 
@@ -1379,6 +1455,16 @@ CREATE TABLE [SMTP] (
 )
 GO
 
+CREATE TABLE [Sound] (
+    [ID] uniqueidentifier NOT NULL,
+    [Site_ID] uniqueidentifier NULL,
+    [Name] nvarchar(50) NULL,
+    [Contents] varbinary(max) NULL,
+    [RowVersion] rowversion NOT NULL,
+    CONSTRAINT [PK_Sound] PRIMARY KEY ([ID])
+)
+GO
+
 CREATE TABLE [SoftwareConnections] (
     [PrincipalID] uniqueidentifier NOT NULL,
     [MachineName] nvarchar(50) NOT NULL,
@@ -1488,6 +1574,25 @@ CREATE TABLE [TransactionDevice] (
 )
 GO
 
+-- A stored transaction report: its period and layout options; its filters are the
+-- TransactionReportFilter rows.
+CREATE TABLE [TransactionReport] (
+    [ID] uniqueidentifier NOT NULL,
+    [Name] nvarchar(50) NULL,
+    [FromDate] datetime NULL,
+    [ToDate] datetime NULL,
+    [IncludeGraph] bit NULL DEFAULT 0,
+    [IncludeReportSettings] bit NULL DEFAULT 0,
+    [PrintMiddleName] bit NULL DEFAULT 0,
+    [IncludeCategory] bit NULL DEFAULT 0,
+    [SelectedTimeOnly] bit NULL DEFAULT 0,
+    [LastUpdate] datetime NULL,
+    [LastUpdateBy] uniqueidentifier NULL,
+    [RowVersion] rowversion NOT NULL,
+    CONSTRAINT [PK_TransactionReport] PRIMARY KEY ([ID])
+)
+GO
+
 CREATE TABLE [TransactionReportFilter] (
     [ID] uniqueidentifier NOT NULL,
     [TransactionReport_ID] uniqueidentifier NULL,
@@ -1504,6 +1609,11 @@ GO
 
 CREATE TABLE [TransactionRequest] (
     [TransactionRequestID] int IDENTITY(1,1) NOT NULL,
+    [RequestedBy] uniqueidentifier NULL,
+    [RequestDateTime] datetime NULL,
+    [Value] int NULL,
+    [Amount] int NULL,
+    [FullProgramming] bit NULL,
     CONSTRAINT [PK_TransactionRequest] PRIMARY KEY ([TransactionRequestID])
 )
 GO
@@ -1513,6 +1623,17 @@ CREATE TABLE [TRANSACTIONS] (
     [OPERATIONID] int NOT NULL,
     [RowVersion] rowversion NOT NULL,
     CONSTRAINT [PK_TRANSACTIONS] PRIMARY KEY ([TransactionRequestID], [OPERATIONID])
+)
+GO
+
+CREATE TABLE [TransactionResponse] (
+    [ID] uniqueidentifier NOT NULL,
+    [Alarm_ID] uniqueidentifier NOT NULL,
+    [Comment] nvarchar(max) NULL,
+    [LastUpdate] datetime NULL,
+    [LastUpdateBy] uniqueidentifier NULL,
+    [RowVersion] rowversion NOT NULL,
+    CONSTRAINT [PK_TransactionResponse] PRIMARY KEY ([ID])
 )
 GO
 
@@ -2039,6 +2160,20 @@ AS
     SELECT [RowVersion] FROM [Door] WHERE [ID] = @ID
 GO
 
+CREATE PROCEDURE [InsertDoorGroup]
+    @ID uniqueidentifier,
+    @Site_ID uniqueidentifier,
+    @Number int,
+    @Name nvarchar(50),
+    @SecurityLevel int,
+    @LastUpdate datetime,
+    @LastUpdateBy uniqueidentifier,
+    @Deleted bit
+AS
+    INSERT INTO [DoorGroup] ([ID], [Site_ID], [Number], [Name], [SecurityLevel], [LastUpdate], [LastUpdateBy], [Deleted])
+    VALUES (@ID, @Site_ID, @Number, @Name, @SecurityLevel, @LastUpdate, @LastUpdateBy, @Deleted)
+    SELECT [RowVersion] FROM [DoorGroup] WHERE [ID] = @ID
+GO
 CREATE PROCEDURE [InsertDoorGroupSchedule]
     @DoorGroup_ID uniqueidentifier,
     @TimeZone_ID uniqueidentifier,
@@ -2581,6 +2716,88 @@ AS
     SELECT [RowVersion] FROM [ResponseInstructionContacts] WHERE [ResponseInstruction_ID] = @ResponseInstruction_ID AND [Contact_ID] = @Contact_ID
 GO
 
+CREATE PROCEDURE [InsertPresent3]
+    @ID uniqueidentifier,
+    @Mode int
+AS
+    INSERT INTO [Present3] ([ID], [Mode])
+    VALUES (@ID, @Mode)
+    SELECT [RowVersion] FROM [Present3] WHERE [ID] = @ID
+GO
+
+CREATE PROCEDURE [UpdatePresent3]
+    @Mode int,
+    @Original_ID uniqueidentifier,
+    @Original_RowVersion binary(8)
+AS
+    UPDATE [Present3]
+    SET [Mode] = @Mode
+    WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
+    IF @@ROWCOUNT > 0
+        SELECT [RowVersion] FROM [Present3] WHERE [ID] = @Original_ID
+GO
+
+CREATE PROCEDURE [InsertReader]
+    @ID uniqueidentifier,
+    @Panel_ID uniqueidentifier,
+    @Number int,
+    @Name nvarchar(50),
+    @Direction int,
+    @TimeZone_ID uniqueidentifier,
+    @Present3_ID uniqueidentifier,
+    @AntiPassback bit,
+    @RTE bit,
+    @TimeZoneOnMode int,
+    @TimeZoneOffMode int,
+    @SecurityLevel int,
+    @LastUpdate datetime,
+    @LastUpdateBy uniqueidentifier,
+    @Deleted bit
+AS
+    INSERT INTO [Reader] ([ID], [Panel_ID], [Number], [Name], [Direction], [TimeZone_ID], [Present3_ID], [AntiPassback], [RTE], [TimeZoneOnMode], [TimeZoneOffMode], [SecurityLevel], [LastUpdate], [LastUpdateBy], [Deleted])
+    VALUES (@ID, @Panel_ID, @Number, @Name, @Direction, @TimeZone_ID, @Present3_ID, @AntiPassback, @RTE, @TimeZoneOnMode, @TimeZoneOffMode, @SecurityLevel, @LastUpdate, @LastUpdateBy, @Deleted)
+    SELECT [RowVersion] FROM [Reader] WHERE [ID] = @ID
+GO
+
+CREATE PROCEDURE [UpdateReader]
+    @ID uniqueidentifier,
+    @Panel_ID uniqueidentifier,
+    @Number int,
+    @Name nvarchar(50),
+    @Direction int,
+    @TimeZone_ID uniqueidentifier,
+    @Present3_ID uniqueidentifier,
+    @AntiPassback bit,
+    @RTE bit,
+    @TimeZoneOnMode int,
+    @TimeZoneOffMode int,
+    @SecurityLevel int,
+    @LastUpdate datetime,
+    @LastUpdateBy uniqueidentifier,
+    @Deleted bit,
+    @Original_ID uniqueidentifier,
+    @Original_RowVersion binary(8)
+AS
+    UPDATE [Reader]
+    SET [Panel_ID] = @Panel_ID,
+        [Number] = @Number,
+        [Name] = @Name,
+        [Direction] = @Direction,
+        [TimeZone_ID] = @TimeZone_ID,
+        [Present3_ID] = @Present3_ID,
+        [AntiPassback] = @AntiPassback,
+        [RTE] = @RTE,
+        [TimeZoneOnMode] = @TimeZoneOnMode,
+        [TimeZoneOffMode] = @TimeZoneOffMode,
+        [SecurityLevel] = @SecurityLevel,
+        [LastUpdate] = @LastUpdate,
+        [LastUpdateBy] = @LastUpdateBy,
+        [Deleted] = @Deleted
+    WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
+    IF @@ROWCOUNT > 0
+        SELECT [RowVersion] FROM [Reader] WHERE [ID] = @Original_ID
+GO
+
 CREATE PROCEDURE [InsertSchedule]
     @ID uniqueidentifier,
     @TimeZone_ID uniqueidentifier,
@@ -2610,6 +2827,28 @@ AS
     INSERT INTO [Schedule] ([ID], [TimeZone_ID], [MondayStart], [MondayStop], [TuesdayStart], [TuesdayStop], [WednesdayStart], [WednesdayStop], [ThursdayStart], [ThursdayStop], [FridayStart], [FridayStop], [SaturdayStart], [SaturdayStop], [SundayStart], [SundayStop], [Holiday1Start], [Holiday1Stop], [Holiday2Start], [Holiday2Stop], [Holiday3Start], [Holiday3Stop], [IsDefaultOffSchedule], [Deleted])
     VALUES (@ID, @TimeZone_ID, @MondayStart, @MondayStop, @TuesdayStart, @TuesdayStop, @WednesdayStart, @WednesdayStop, @ThursdayStart, @ThursdayStop, @FridayStart, @FridayStop, @SaturdayStart, @SaturdayStop, @SundayStart, @SundayStop, @Holiday1Start, @Holiday1Stop, @Holiday2Start, @Holiday2Stop, @Holiday3Start, @Holiday3Stop, @IsDefaultOffSchedule, @Deleted)
     SELECT [RowVersion] FROM [Schedule] WHERE [ID] = @ID
+GO
+
+CREATE PROCEDURE [InsertScheduledTask]
+    @ID uniqueidentifier,
+    @Name nvarchar(50),
+    @Type int,
+    @RunTime int,
+    @RunDays int,
+    @Email nvarchar(max),
+    @TransactionReport_ID uniqueidentifier,
+    @ReportFormat int,
+    @DeleteDays int,
+    @PurgeEventsDays int,
+    @PurgeLogsDays int,
+    @PurgeVisitsDays int,
+    @CompressDatabase bit,
+    @LastUpdate datetime,
+    @LastUpdateBy uniqueidentifier
+AS
+    INSERT INTO [ScheduledTask] ([ID], [Name], [Type], [RunTime], [RunDays], [Email], [TransactionReport_ID], [ReportFormat], [DeleteDays], [PurgeEventsDays], [PurgeLogsDays], [PurgeVisitsDays], [CompressDatabase], [LastUpdate], [LastUpdateBy])
+    VALUES (@ID, @Name, @Type, @RunTime, @RunDays, @Email, @TransactionReport_ID, @ReportFormat, @DeleteDays, @PurgeEventsDays, @PurgeLogsDays, @PurgeVisitsDays, @CompressDatabase, @LastUpdate, @LastUpdateBy)
+    SELECT [RowVersion] FROM [ScheduledTask] WHERE [ID] = @ID
 GO
 
 CREATE PROCEDURE [InsertServerPackage]
@@ -2888,6 +3127,18 @@ AS
     INSERT INTO [ValvivioImage] ([ID], [Contents], [Type], [Extension])
     VALUES (@ID, @Contents, @Type, @Extension)
     SELECT [RowVersion] FROM [ValvivioImage] WHERE [ID] = @ID
+GO
+
+CREATE PROCEDURE [InsertVisit]
+    @ID uniqueidentifier,
+    @Arrival datetime,
+    @Departure datetime,
+    @Status int,
+    @Comment nvarchar(max)
+AS
+    INSERT INTO [Visit] ([ID], [Arrival], [Departure], [Status], [Comment])
+    VALUES (@ID, @Arrival, @Departure, @Status, @Comment)
+    SELECT [RowVersion] FROM [Visit] WHERE [ID] = @ID
 GO
 
 CREATE PROCEDURE [InsertValvivioPrincipalPreferences]
@@ -3274,6 +3525,50 @@ AS
         SELECT [RowVersion] FROM [Contact] WHERE [ID] = @ID
 GO
 
+-- Setting @Deleted marks the credential deleted and takes it out of its sites and off its person.
+CREATE PROCEDURE [UpdateCredential]
+    @Number nvarchar(50),
+    @HexNumber nvarchar(50),
+    @EPlexHexNumber nvarchar(16),
+    @PIN int,
+    @Type int,
+    @Name nvarchar(16),
+    @RegistrationKey nvarchar(50),
+    @IsActive bit,
+    @SecurityLevel int,
+    @LastUpdate datetime,
+    @LastUpdateBy uniqueidentifier,
+    @Deleted bit,
+    @Original_ID uniqueidentifier,
+    @Original_RowVersion binary(8)
+AS
+    UPDATE [Credential]
+    SET [Number] = @Number,
+        [HexNumber] = @HexNumber,
+        [EPlexHexNumber] = @EPlexHexNumber,
+        [PIN] = @PIN,
+        [Type] = @Type,
+        [Name] = @Name,
+        [RegistrationKey] = @RegistrationKey,
+        [IsActive] = @IsActive,
+        [SecurityLevel] = @SecurityLevel,
+        [LastUpdate] = @LastUpdate,
+        [LastUpdateBy] = @LastUpdateBy,
+        [Deleted] = @Deleted
+    WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
+    IF @@ROWCOUNT > 0
+    BEGIN
+        IF @Deleted = 1
+        BEGIN
+            DELETE FROM CredentialSiteGroups WHERE Credential_ID = @Original_ID
+            DELETE FROM CredentialSettingsBySite WHERE Credential_ID = @Original_ID
+            UPDATE PersonCredentialsHistory SET Removed = GETUTCDATE() WHERE Credential_ID = @Original_ID AND Removed IS NULL
+            DELETE FROM PersonCredentials WHERE Credential_ID = @Original_ID
+        END
+        SELECT [RowVersion] FROM [Credential] WHERE [ID] = @Original_ID
+    END
+GO
+
 CREATE PROCEDURE [UpdateCredentialSettingsBySite]
     @IsTemporary bit,
     @LimitedUses int,
@@ -3431,6 +3726,29 @@ AS
         SELECT [RowVersion] FROM [Door] WHERE [ID] = @ID
 GO
 
+CREATE PROCEDURE [UpdateDoorGroup]
+    @Site_ID uniqueidentifier,
+    @Number int,
+    @Name nvarchar(50),
+    @SecurityLevel int,
+    @LastUpdate datetime,
+    @LastUpdateBy uniqueidentifier,
+    @Deleted bit,
+    @Original_ID uniqueidentifier,
+    @Original_RowVersion binary(8)
+AS
+    UPDATE [DoorGroup]
+    SET [Site_ID] = @Site_ID,
+        [Number] = @Number,
+        [Name] = @Name,
+        [SecurityLevel] = @SecurityLevel,
+        [LastUpdate] = @LastUpdate,
+        [LastUpdateBy] = @LastUpdateBy,
+        [Deleted] = @Deleted
+    WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
+    IF @@ROWCOUNT > 0
+        SELECT [RowVersion] FROM [DoorGroup] WHERE [ID] = @Original_ID
+GO
 CREATE PROCEDURE [UpdateDoorGroupSchedule]
     @DoorGroup_ID uniqueidentifier,
     @TimeZone_ID uniqueidentifier,
@@ -4183,6 +4501,116 @@ AS
     WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
     IF @@ROWCOUNT > 0
         SELECT [RowVersion] FROM [Panel] WHERE [ID] = @ID
+GO
+
+CREATE PROCEDURE [UpdatePerson]
+    @GivenName nvarchar(50),
+    @MiddleName nvarchar(50),
+    @Surname nvarchar(50),
+    @PersonType_ID uniqueidentifier,
+    @Accessibility bit,
+    @IsActive bit,
+    @Comment varbinary(max),
+    @Email nvarchar(255),
+    @SID nvarchar(50),
+    @ADLinked bit,
+    @CustomID nvarchar(255),
+    @SecurityLevel int,
+    @LastUpdate datetime,
+    @LastUpdateBy uniqueidentifier,
+    @Original_ID uniqueidentifier,
+    @Original_RowVersion binary(8)
+AS
+    UPDATE [Person]
+    SET [GivenName] = @GivenName,
+        [MiddleName] = @MiddleName,
+        [Surname] = @Surname,
+        [PersonType_ID] = @PersonType_ID,
+        [Accessibility] = @Accessibility,
+        [IsActive] = @IsActive,
+        [Comment] = @Comment,
+        [Email] = @Email,
+        [SID] = @SID,
+        [ADLinked] = @ADLinked,
+        [CustomID] = @CustomID,
+        [SecurityLevel] = @SecurityLevel,
+        [LastUpdate] = @LastUpdate,
+        [LastUpdateBy] = @LastUpdateBy
+    WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
+    IF @@ROWCOUNT > 0
+        SELECT [RowVersion] FROM [Person] WHERE [ID] = @Original_ID
+GO
+
+CREATE PROCEDURE [UpdateScheduledTask]
+    @Name nvarchar(50),
+    @Type int,
+    @RunTime int,
+    @RunDays int,
+    @Email nvarchar(max),
+    @TransactionReport_ID uniqueidentifier,
+    @ReportFormat int,
+    @DeleteDays int,
+    @PurgeEventsDays int,
+    @PurgeLogsDays int,
+    @PurgeVisitsDays int,
+    @CompressDatabase bit,
+    @LastUpdate datetime,
+    @LastUpdateBy uniqueidentifier,
+    @Original_ID uniqueidentifier,
+    @Original_RowVersion binary(8)
+AS
+    UPDATE [ScheduledTask]
+    SET [Name] = @Name,
+        [Type] = @Type,
+        [RunTime] = @RunTime,
+        [RunDays] = @RunDays,
+        [Email] = @Email,
+        [TransactionReport_ID] = @TransactionReport_ID,
+        [ReportFormat] = @ReportFormat,
+        [DeleteDays] = @DeleteDays,
+        [PurgeEventsDays] = @PurgeEventsDays,
+        [PurgeLogsDays] = @PurgeLogsDays,
+        [PurgeVisitsDays] = @PurgeVisitsDays,
+        [CompressDatabase] = @CompressDatabase,
+        [LastUpdate] = @LastUpdate,
+        [LastUpdateBy] = @LastUpdateBy
+    WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
+    IF @@ROWCOUNT > 0
+        SELECT [RowVersion] FROM [ScheduledTask] WHERE [ID] = @Original_ID
+GO
+
+CREATE PROCEDURE [UpdateValvivioImage]
+    @Contents varbinary(max),
+    @Type int,
+    @Extension int,
+    @Original_ID uniqueidentifier,
+    @Original_RowVersion binary(8)
+AS
+    UPDATE [ValvivioImage]
+    SET [Contents] = @Contents,
+        [Type] = @Type,
+        [Extension] = @Extension
+    WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
+    IF @@ROWCOUNT > 0
+        SELECT [RowVersion] FROM [ValvivioImage] WHERE [ID] = @Original_ID
+GO
+
+CREATE PROCEDURE [UpdateVisit]
+    @Arrival datetime,
+    @Departure datetime,
+    @Status int,
+    @Comment nvarchar(max),
+    @Original_ID uniqueidentifier,
+    @Original_RowVersion binary(8)
+AS
+    UPDATE [Visit]
+    SET [Arrival] = @Arrival,
+        [Departure] = @Departure,
+        [Status] = @Status,
+        [Comment] = @Comment
+    WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
+    IF @@ROWCOUNT > 0
+        SELECT [RowVersion] FROM [Visit] WHERE [ID] = @Original_ID
 GO
 
 CREATE PROCEDURE [UpdatePersonCredentialsHistory]
@@ -4968,6 +5396,15 @@ AS
     DELETE FROM Gateway WHERE ID = @gatewayID
 GO
 
+-- A door group is marked deleted; its schedules go, and its doors are marked deleted with it.
+CREATE PROCEDURE [sp_deleteDoorGroup]
+    @doorGroupID uniqueidentifier,
+    @principalID uniqueidentifier
+AS
+    UPDATE DoorGroup SET Deleted = 1, LastUpdate = GETUTCDATE(), LastUpdateBy = @principalID WHERE ID = @doorGroupID
+    UPDATE EPlexDoor SET Deleted = 1, LastUpdate = GETUTCDATE(), LastUpdateBy = @principalID WHERE DoorGroup_ID = @doorGroupID AND Deleted = 0
+    DELETE FROM DoorGroupSchedules WHERE DoorGroup_ID = @doorGroupID
+GO
 CREATE PROCEDURE [sp_deleteGroup]
     @groupID uniqueidentifier,
     @principalID uniqueidentifier
@@ -4981,6 +5418,30 @@ AS
     DELETE FROM Present3Groups WHERE Group_ID = @groupID
     DELETE FROM EPlexPresent3Groups WHERE Group_ID = @groupID
     UPDATE CredentialSettingsBySite SET TemporaryGroup_ID = NULL WHERE TemporaryGroup_ID = @groupID
+GO
+
+-- A person is marked deleted with his credentials; his enrolment, credential links, optional
+-- field values and visits go. @Original_RowVersion NULL skips the concurrency check.
+CREATE PROCEDURE [sp_deletePerson]
+    @Original_ID uniqueidentifier,
+    @Original_RowVersion binary(8),
+    @principalID uniqueidentifier
+AS
+    UPDATE [Person] SET Deleted = 1, LastUpdate = GETUTCDATE(), LastUpdateBy = @principalID
+    WHERE ID = @Original_ID AND (@Original_RowVersion IS NULL OR [RowVersion] = @Original_RowVersion)
+    IF @@ROWCOUNT > 0
+    BEGIN
+        UPDATE C SET Deleted = 1, LastUpdate = GETUTCDATE(), LastUpdateBy = @principalID
+        FROM Credential C JOIN PersonCredentials PC ON PC.Credential_ID = C.ID WHERE PC.Person_ID = @Original_ID
+        DELETE CSG FROM CredentialSiteGroups CSG JOIN PersonCredentials PC ON PC.Credential_ID = CSG.Credential_ID WHERE PC.Person_ID = @Original_ID
+        DELETE CSBS FROM CredentialSettingsBySite CSBS JOIN PersonCredentials PC ON PC.Credential_ID = CSBS.Credential_ID WHERE PC.Person_ID = @Original_ID
+        UPDATE PersonCredentialsHistory SET Removed = GETUTCDATE() WHERE Person_ID = @Original_ID AND Removed IS NULL
+        DELETE FROM PersonCredentials WHERE Person_ID = @Original_ID
+        DELETE FROM PersonSettingsBySite WHERE Person_ID = @Original_ID
+        DELETE FROM PersonOptionalFields WHERE Person_ID = @Original_ID
+        DELETE FROM PeopleByVisit WHERE Person_ID = @Original_ID
+        DELETE FROM EmailActionPeople WHERE Person_ID = @Original_ID
+    END
 GO
 
 CREATE PROCEDURE [sp_deleteHoliday]
@@ -5370,6 +5831,17 @@ INSERT INTO TimeZone (ID, Name, Type, GlobalMessage, Deleted) VALUES ('846E966E-
 INSERT INTO TimeZone (ID, Name, Type, GlobalMessage, Deleted) VALUES ('846E966E-2401-2401-2401-2401846E966E', N'Always', 1, 0, 0)
 GO
 
+-- The built-in person types under the IDs DAL.PersonType gives them: Employee (the default for
+-- new people) and Visitor (the default for visitor users).
+INSERT INTO PersonType (ID, Name, IsVisitor, EPlexPersonType) VALUES ('846E966E-E3E3-0000-0000-0000846E966E', N'Employee', 0, -1)
+INSERT INTO PersonType (ID, Name, IsVisitor, EPlexPersonType) VALUES ('846E966E-715E-0000-0000-0000846E966E', N'Visitor', 1, -1)
+GO
+
 -- The schema's version, for CheckDatabaseVersion and DatabaseMaintenance.DatabaseVersion.
 INSERT INTO DatabaseVersion (Version) VALUES (N'1.0.0.0')
+GO
+
+-- The manual backup's run record under DAL.DatabaseMaintenance.ManualBackupID: the client sets
+-- RunStatus 1 to ask the agent for a backup, which reports 2 (done) or 3 (failed).
+INSERT INTO ScheduledTaskLastRun (ScheduledTask_ID, LastRun, RunStatus) VALUES ('B4C0F1E2-0A11-4D5E-9B1A-000000000001', NULL, 0)
 GO

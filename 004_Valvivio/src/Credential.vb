@@ -56,6 +56,10 @@ Public Class Credential
    Protected Shared ReadOnly PINEventArgs As New PropertyChangedEventArgs("PINNumber")
    Protected Shared ReadOnly NameEventArgs As New PropertyChangedEventArgs("Description")
    Protected Shared ReadOnly IsActiveEventArgs As New PropertyChangedEventArgs("IsActive")
+   ''' <summary>
+   ''' The IsActive property, named by the bulk update settings.
+   ''' </summary>
+   Public Shared ReadOnly IsActiveProperty As Reflection.PropertyInfo = GetType(Credential).GetProperty("IsActive")
    Protected Shared ReadOnly RegistrationKeyEventArgs As New PropertyChangedEventArgs("RegistrationKey")
 
 #Region "Events"
@@ -424,6 +428,16 @@ Public Class Credential
       End Get
    End Property
 
+   ''' <summary>
+   ''' The credential as lists and messages show it (see ToString): the card number, with the
+   ''' description when there is one.
+   ''' </summary>
+   Public ReadOnly Property DisplayName() As String
+      Get
+         Return ToString()
+      End Get
+   End Property
+
    <StringLength(50, ErrorMessageResourceName:="LengthCredentialDescription", ErrorMessageResourceType:=GetType(My.Resources.DataValidation)), DataMember(Name:="Description", EmitDefaultValue:=False, Order:=3)> _
    Public Overloads Property Description() As String
       Get
@@ -694,7 +708,7 @@ Public Class Credential
 
       _row.Item("Type") = type
       _row.Item("IsActive") = credential.IsActive
-      _row.Item("SecurityLevel") = credential.SecurityLevel       'Can be reformatted as more properties are added in the future.
+      _row.Item("SecurityLevel") = credential._row.Item("SecurityLevel")       'Can be reformatted as more properties are added in the future.
       _row.Item("Deleted") = False
 
       For Each csbs In credential.SettingsBySite

@@ -106,6 +106,9 @@ Public Class PersonList
             Return
         End If
 
+        ' The type is read while the row can still be read: the deletion's permission check
+        ' needs it once the row is marked deleted.
+        Dim personType As PersonType = person.Type
         person.Delete()
         person.SaveDeletedPerson()
         MyBase.Remove(person)
@@ -167,6 +170,14 @@ Public Class PersonList
     ''' </summary>
     Public Function GetFilteredPeopleTable(ByVal criteria As PersonSearchCriteria) As DataTable
         Return criteria.GetFilteredPeopleTable()
+    End Function
+
+    ''' <summary>
+    ''' The people of the list that the criteria find.
+    ''' </summary>
+    Public Function GetPeople(ByVal criteria As PersonSearchCriteria) As List(Of Person)
+        Dim found As DataTable = criteria.GetFilteredPeopleTable()
+        Return Items.Where(Function(p) found.Rows.Find(p.ID) IsNot Nothing).ToList
     End Function
 
     ''' <summary>

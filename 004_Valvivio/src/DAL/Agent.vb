@@ -937,7 +937,7 @@ Friend Class Agent
 
                                     Dim imageFormat As System.Drawing.Imaging.ImageFormat = System.Drawing.Imaging.ImageFormat.Png
 
-                                    imageFormat = ValvivioImage.GetImageFormat(imgExt)
+                                    imageFormat = Global.Valvivio.ValvivioImage.GetImageFormat(imgExt)
 
                                     ' Without a recognised format the picture falls back to PNG.
                                     ' The file name becomes, for example, "Ann Lee.png".
@@ -1417,7 +1417,7 @@ Friend Class Agent
 
         Try
             Dim instanceReportSource As New Telerik.Reporting.InstanceReportSource()
-            Dim rep As New Reports.AlarmWatch.AlarmWatchReportGenerator
+            Dim rep As New Global.Valvivio.AlarmWatchReportGenerator
 
             Dim ds As New DataSet
             Dim reportSettingsString As String = String.Empty
@@ -1431,7 +1431,7 @@ Friend Class Agent
                                                      Nothing,
                                                      direction,
                                                      activePeopleOnly,
-                                                     MiddleNameEnabled, includeReportSettings, reportSettingsString)
+                                                     AppSettings.MiddleNameEnabled, includeReportSettings, reportSettingsString)
 
             ' The settings section and its header are shown only when requested. Otherwise both
             ' are hidden.
@@ -1963,7 +1963,7 @@ Friend Class Agent
     Public Shared Sub MakeTotalPeopleByHourReport(ByVal siteID As Guid, ByVal email As String)
         Try
             Dim instanceReportSource As New Telerik.Reporting.InstanceReportSource()
-            Dim rep As New Reports.TotalPeopleByHour.TotalPeopleByHourReportGenerator
+            Dim rep As New Global.Valvivio.TotalPeopleByHourReportGenerator
 
             Dim endDate As DateTime
             Dim ds As New DataSet

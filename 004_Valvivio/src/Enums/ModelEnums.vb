@@ -156,6 +156,8 @@ Namespace Enums
         Annually
         <LocalizedDescription("AnnuallyBasedOnPattern", GetType(My.Resources.EnumResource))>
         AnnuallyBasedOnPattern
+        <LocalizedDescription("Convergent", GetType(My.Resources.EnumResource))>
+        Convergent = 3
     End Enum
 
     ''' <summary>
@@ -172,6 +174,17 @@ Namespace Enums
         MapAction
         <LocalizedDescription("VideoAction", GetType(My.Resources.EnumResource))>
         VideoAction
+        ''' <summary>
+        ''' The short names the client uses, with the values of the members above.
+        ''' </summary>
+        <LocalizedDescription("CommandAction", GetType(My.Resources.EnumResource))>
+        Command = CommandAction
+        <LocalizedDescription("EmailAction", GetType(My.Resources.EnumResource))>
+        Email = EmailAction
+        <LocalizedDescription("MapAction", GetType(My.Resources.EnumResource))>
+        Map = MapAction
+        <LocalizedDescription("VideoAction", GetType(My.Resources.EnumResource))>
+        Video = VideoAction
     End Enum
 
     ''' <summary>
@@ -190,6 +203,13 @@ Namespace Enums
         DeadlatchLock = 3
         <LocalizedDescription("SwingboltLock", GetType(My.Resources.EnumResource))>
         SwingboltLock = 4
+        ''' <summary>
+        ''' The relay functions of the wireless lock models (EPlexLocks ePlex8500WiFi, WRX, PBLE).
+        ''' </summary>
+        <LocalizedDescription("ApartmentRelay", GetType(My.Resources.EnumResource))>
+        ApartmentRelay = 5
+        <LocalizedDescription("CornerRelay", GetType(My.Resources.EnumResource))>
+        CornerRelay = 6
     End Enum
 
     ''' <summary>

@@ -81,5 +81,12 @@ Public Enum ObjectType
     ''' </summary>
     <LocalizedDescription("ADAgent", GetType(My.Resources.EnumResource))> ADAgent = 62
     <LocalizedDescription("Visit", GetType(My.Resources.EnumResource))> Visit = 63
+    <LocalizedDescription("ScheduledTask", GetType(My.Resources.EnumResource))> ScheduledTask = 64
+    <LocalizedDescription("ReportTask", GetType(My.Resources.EnumResource))> ReportTask = 65
+    <LocalizedDescription("SoftwareConnection", GetType(My.Resources.EnumResource))> SoftwareConnection = 66
+    <LocalizedDescription("Site", GetType(My.Resources.EnumResource))> Site = 67
+    <LocalizedDescription("ADUser", GetType(My.Resources.EnumResource))> ADUser = 68
+    <LocalizedDescription("ADPeople", GetType(My.Resources.EnumResource))> ADPeople = 69
+    <LocalizedDescription("ArchivedEvents", GetType(My.Resources.EnumResource))> ArchivedEvents = 70
 End Enum
 End Namespace
