@@ -34,6 +34,15 @@ static class Functions
         c.CreateFunction("GETDATE", () => DateText(DateTime.Now));
         c.CreateFunction("GETUTCDATE", () => DateText(DateTime.UtcNow));
         c.CreateFunction("NEWID", () => Guid.NewGuid().ToString("D").ToUpperInvariant());
+        // A small local engine: it answers as the Express edition (engine edition 4) on this machine.
+        c.CreateFunction("SERVERPROPERTY", (string name) => (name ?? "").ToUpperInvariant() switch
+        {
+            "ENGINEEDITION" => (object)4L,
+            "EDITION" => "Express Edition",
+            "MACHINENAME" or "SERVERNAME" => Environment.MachineName,
+            "PRODUCTVERSION" => "11.0.6000.0",
+            _ => DBNull.Value
+        });
         c.CreateFunction("RVNEXT", () => { var b = BitConverter.GetBytes(Interlocked.Increment(ref _rowVersion)); Array.Reverse(b); return b; });
         c.CreateFunction("TADD", (object a, object b) => Add(a, b));
         c.CreateFunction("TDIV", (object a, object b) => Divide(a, b));
