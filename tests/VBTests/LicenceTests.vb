@@ -1,0 +1,23 @@
+Imports System.Data.SqlClient
+Imports Valvivio
+
+<Collection("Database")>
+Public Class LicenceTests
+
+    <Fact>
+    Public Sub TrialDaysLeftCountFromTheBasicLicenceCreationDate()
+        Using connection As New SqlConnection(ApplicationSettings.ConnectionString)
+            connection.Open()
+            Using command As New SqlCommand("DELETE FROM License; INSERT INTO License (ID, LicenseValue, IsRegistered, LicenseType, DateCreated) VALUES (@ID, N'AUR150-', 0, @Type, @Created)", connection)
+                command.Parameters.AddWithValue("@ID", Guid.NewGuid)
+                command.Parameters.AddWithValue("@Type", CInt(Enums.LicenseType.Basic))
+                command.Parameters.AddWithValue("@Created", Date.UtcNow.AddDays(-10).AddHours(-1))
+                command.ExecuteNonQuery()
+            End Using
+        End Using
+
+        Assert.Equal(20, SoftwareRegistration.TrialTimeLeft)
+        Assert.False(SoftwareRegistration.TrialPeriodExpired)
+    End Sub
+
+End Class
