@@ -9,6 +9,9 @@ Public Class Transaction
     Inherits UniqueBase
 
     Protected Shared ReadOnly StatusEventArgs As New PropertyChangedEventArgs("Status")
+    Protected Shared ReadOnly ResponseEventArgs As New PropertyChangedEventArgs("Response")
+
+    Private _response As TransactionResponse
 
     Protected Friend Sub New(ByVal row As DataRow)
         MyBase.New(row)
@@ -236,23 +239,57 @@ Public Class Transaction
         End Set
     End Property
 
+    ''' <summary>
+    ''' The operator's response to the event, read on first use; Nothing while it has none. A new
+    ''' one (CreateTransactionResponse) is set here and saved with the event.
+    ''' </summary>
+    Public Property Response() As TransactionResponse
+        Get
+            If _response Is Nothing Then
+                Dim row As DataRow = DAL.TransactionResponse.GetResponseRow(ID)
+                If row IsNot Nothing Then _response = New TransactionResponse(row, Me)
+            End If
+            Return _response
+        End Get
+        Set(ByVal value As TransactionResponse)
+            _response = value
+            OnPropertyChanged(ResponseEventArgs)
+        End Set
+    End Property
+
 #End Region
 
 #Region "Methods"
+
+    ''' <summary>
+    ''' A new response to the event with the comment; set it as the event's Response to save it
+    ''' with the event.
+    ''' </summary>
+    Public Function CreateTransactionResponse(ByVal comment As String) As TransactionResponse
+        Return New TransactionResponse(DAL.TransactionResponse.Create(ID, comment), Me)
+    End Function
+
+    ''' <summary>
+    ''' The number of the credential used, in the form a credential of the type is entered in.
+    ''' </summary>
+    Public Function GetFormattedCredentialNumber(ByVal type As Enums.CredentialType) As String
+        Return Global.Valvivio.Credential.ConstructCardNumber(type, String.Empty, Credential_Number)
+    End Function
 
     ''' <summary>
     ''' Writes the status change; a change made elsewhere meanwhile is reported as a
     ''' ValvivioConcurrencyException and the local change is dropped.
     ''' </summary>
     Public Sub Save()
-        If _row.RowState = DataRowState.Unchanged Then Return
+        If _row.RowState = DataRowState.Unchanged AndAlso (_response Is Nothing OrElse Not _response.WasModified) Then Return
         If Not DAL.DbExtensions.DatabaseState.CanConnect Then Return
 
         Using connection As DbConnection = DAL.Common.GetNewConnection()
             If Not DAL.Common.OpenConnection(connection) Then Return
             Using transaction As DbTransaction = connection.BeginTransaction()
                 Try
-                    DAL.SiteTransactions.Save(_row, transaction)
+                    If _row.RowState <> DataRowState.Unchanged Then DAL.SiteTransactions.Save(_row, transaction)
+                    If _response IsNot Nothing Then _response.Save(transaction)
                     transaction.Commit()
                 Catch ex As DBConcurrencyException
                     transaction.Rollback()
@@ -263,6 +300,35 @@ Public Class Transaction
         End Using
 
         DAL.SiteTransactions.AcceptChanges(_row)
+        If _response IsNot Nothing Then _response.AcceptChanges()
+    End Sub
+
+    ''' <summary>
+    ''' Reads the event and its response again; with keepChanges the unsaved changes stay over the
+    ''' values read.
+    ''' </summary>
+    Public Sub Refresh(ByVal keepChanges As Boolean)
+        DAL.SiteTransactions.Refresh(_row, keepChanges)
+        If _response Is Nothing OrElse Not _response.IsNew Then
+            Dim row As DataRow = DAL.TransactionResponse.GetResponseRow(ID, keepChanges)
+            _response = If(row Is Nothing, Nothing, New TransactionResponse(row, Me))
+        End If
+        OnPropertyChanged(StatusEventArgs)
+        OnPropertyChanged(ResponseEventArgs)
+    End Sub
+
+    ''' <summary>
+    ''' Drops the unsaved status and response; a response never saved is dropped with it.
+    ''' </summary>
+    Public Overrides Sub RejectChanges()
+        MyBase.RejectChanges()
+        If _response IsNot Nothing Then
+            Dim wasNew As Boolean = _response.IsNew
+            _response.RejectChanges()
+            If wasNew Then _response = Nothing
+        End If
+        OnPropertyChanged(StatusEventArgs)
+        OnPropertyChanged(ResponseEventArgs)
     End Sub
 
     ''' <summary>

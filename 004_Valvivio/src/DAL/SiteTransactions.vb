@@ -449,6 +449,30 @@ Friend Class SiteTransactions
         row.RejectChanges()
     End Sub
 
+    ''' <summary>
+    ''' Reads the event's row again from the database; with keepChanges its unsaved edits stay over
+    ''' the values read.
+    ''' </summary>
+    Public Shared Sub Refresh(ByVal row As DataRow, ByVal keepChanges As Boolean)
+        If Not DatabaseState.CanConnect Then Exit Sub
+
+        ' Rows read by the searches may come without a key, which the merge needs.
+        If row.Table.PrimaryKey.Length = 0 Then row.Table.PrimaryKey = {row.Table.Columns("ID")}
+        Dim source As DataTable = row.Table.Clone()
+
+        Using cnt As DbConnection = GetNewConnection()
+            If Not OpenConnection(cnt) Then Exit Sub
+            Using adp As DbDataAdapter = GetNewDataAdapter("SELECT * FROM Alarm WHERE ID = @ID", cnt, 90)
+                adp.SelectCommand.Parameters.Add(CreateParameterWithValue("@ID", UniqueIdentifier, row("ID")))
+                adp.Fill(source)
+            End Using
+        End Using
+
+        SyncLock row.Table
+            row.Table.Merge(source, keepChanges)
+        End SyncLock
+    End Sub
+
     Public Shared Sub PauseRefresh(ByVal siteID As Guid)
         ' GetSiteTransactions must have run for this site first, or this dictionary lookup throws.
         SiteTimers(siteID).PauseRefresh()
