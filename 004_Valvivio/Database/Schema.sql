@@ -1768,6 +1768,8 @@ GO
 CREATE TABLE [VideoAction] (
     [ID] uniqueidentifier NOT NULL,
     [TimeZone_ID] uniqueidentifier NULL,
+    [VideoDevice_ID] uniqueidentifier NULL,
+    [Camera_ID] uniqueidentifier NULL,
     [RowVersion] rowversion NOT NULL,
     CONSTRAINT [PK_VideoAction] PRIMARY KEY ([ID])
 )
