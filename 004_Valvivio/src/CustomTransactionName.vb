@@ -70,6 +70,15 @@ Public Class CustomTransactionName
         End Set
     End Property
 
+    ''' <summary>
+    ''' The installation's name for the event type of the device type; empty when it gives none.
+    ''' </summary>
+    Public Shared Function CustomNameExists(ByVal deviceType As [Enum], ByVal transactionType As [Enum]) As String
+        Dim custom As CustomTransactionName = ApplicationSettings.CustomTransactionNames.FirstOrDefault(
+            Function(x) CInt(x.DeviceType) = Convert.ToInt32(deviceType) AndAlso Convert.ToInt32(x.TransactionType) = Convert.ToInt32(transactionType))
+        Return If(custom Is Nothing, String.Empty, custom.Name)
+    End Function
+
     Friend Sub Save(ByVal transaction As Common.DbTransaction)
         DAL.CustomTransactionName.Save(_row, transaction)
     End Sub
