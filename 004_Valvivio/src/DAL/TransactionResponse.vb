@@ -144,8 +144,7 @@ Friend Class TransactionResponse
                 command.CommandText = query.ToString
 
                 Dim rows As New DataTable("Alarm")
-                Using adapter As DbDataAdapter = GetNewDataAdapter(command)
-                    adapter.MissingSchemaAction = MissingSchemaAction.AddWithKey
+                Using adapter As DbDataAdapter = GetNewDataAdapter(command, CommandTimeoutValue.Select)
                     adapter.Fill(rows)
                 End Using
 
