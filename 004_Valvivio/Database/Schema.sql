@@ -1722,6 +1722,10 @@ CREATE TABLE [ValvivioPrincipal] (
     [Identity_Name] nvarchar(50) NULL,
     [GivenName] nvarchar(50) NULL,
     [Surname] nvarchar(50) NULL,
+    [Type] int NULL,
+    [IdentityType] int NULL DEFAULT 0,
+    [IdentitySID] nvarchar(255) NULL,
+    [Photo] varbinary(max) NULL,
     [IsActive] bit NULL DEFAULT 0,
     [SecurityLevel] int NULL,
     [LastUpdate] datetime NULL,
@@ -3141,6 +3145,25 @@ AS
     INSERT INTO [Visit] ([ID], [Arrival], [Departure], [Status], [Comment])
     VALUES (@ID, @Arrival, @Departure, @Status, @Comment)
     SELECT [RowVersion] FROM [Visit] WHERE [ID] = @ID
+GO
+
+CREATE PROCEDURE [InsertValvivioPrincipal]
+    @ID uniqueidentifier,
+    @Identity_Name nvarchar(50),
+    @GivenName nvarchar(50),
+    @Surname nvarchar(50),
+    @Type int,
+    @IdentityType int,
+    @IdentitySID nvarchar(255),
+    @Photo varbinary(max),
+    @IsActive bit,
+    @Deleted bit,
+    @LastUpdate datetime,
+    @LastUpdateBy uniqueidentifier
+AS
+    INSERT INTO [ValvivioPrincipal] ([ID], [Identity_Name], [GivenName], [Surname], [Type], [IdentityType], [IdentitySID], [Photo], [IsActive], [Deleted], [LastUpdate], [LastUpdateBy])
+    VALUES (@ID, @Identity_Name, @GivenName, @Surname, @Type, @IdentityType, @IdentitySID, @Photo, @IsActive, @Deleted, @LastUpdate, @LastUpdateBy)
+    SELECT [RowVersion] FROM [ValvivioPrincipal] WHERE [ID] = @ID
 GO
 
 CREATE PROCEDURE [InsertValvivioPrincipalPreferences]
@@ -5157,6 +5180,38 @@ AS
     WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
     IF @@ROWCOUNT > 0
         SELECT [RowVersion] FROM [ValvivioIdentity] WHERE [ID] = @Original_ID
+GO
+
+CREATE PROCEDURE [UpdateValvivioPrincipal]
+    @Identity_Name nvarchar(50),
+    @GivenName nvarchar(50),
+    @Surname nvarchar(50),
+    @Type int,
+    @IdentityType int,
+    @IdentitySID nvarchar(255),
+    @Photo varbinary(max),
+    @IsActive bit,
+    @Deleted bit,
+    @LastUpdate datetime,
+    @LastUpdateBy uniqueidentifier,
+    @Original_ID uniqueidentifier,
+    @Original_RowVersion binary(8)
+AS
+    UPDATE [ValvivioPrincipal]
+    SET [Identity_Name] = @Identity_Name,
+        [GivenName] = @GivenName,
+        [Surname] = @Surname,
+        [Type] = @Type,
+        [IdentityType] = @IdentityType,
+        [IdentitySID] = @IdentitySID,
+        [Photo] = @Photo,
+        [IsActive] = @IsActive,
+        [Deleted] = @Deleted,
+        [LastUpdate] = @LastUpdate,
+        [LastUpdateBy] = @LastUpdateBy
+    WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
+    IF @@ROWCOUNT > 0
+        SELECT [RowVersion] FROM [ValvivioPrincipal] WHERE [ID] = @Original_ID
 GO
 
 CREATE PROCEDURE [UpdateValvivioPrincipalPreferences]
