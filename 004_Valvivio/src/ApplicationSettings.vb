@@ -138,19 +138,20 @@ End Class
 
 ''' <summary>
 ''' The settings row of the ApplicationSettings table, as ApplicationSettings.AppSettings gives
-''' it. Read-only here; the settings are edited in the database. (Named apart from the AppSettings
-''' property, so files that import ApplicationSettings reach the property by that name.)
+''' it. The options of the Application Utilities page are edited here and written by Save. (Named
+''' apart from the AppSettings property, so files that import ApplicationSettings reach the
+''' property by that name.)
 ''' </summary>
 Public Class DatabaseSettings
+    Inherits UniqueBase
 
-    Private _row As DataRow
     Private _customSiteIdentifier As CustomUniqueIdentifier
     Private _customPersonIdentifier As CustomUniqueIdentifier
     Private _ePlexVisible As Boolean
     Private _koneVisible As Boolean
 
     Protected Friend Sub New(ByVal row As DataRow)
-        _row = row
+        MyBase.New(row)
         _customSiteIdentifier = New CustomUniqueIdentifier(row, "CustomSiteIdentifier")
         _customPersonIdentifier = New CustomUniqueIdentifier(row, "CustomPersonIdentifier")
         CheckEplexVisibility()
@@ -168,6 +169,16 @@ Public Class DatabaseSettings
     Private Function Text(ByVal column As String) As String
         Return If(IsDBNull(_row(column)), String.Empty, CStr(_row(column)))
     End Function
+
+    ''' <summary>
+    ''' Records the change for the system log, sets the column and announces the property of the
+    ''' same name.
+    ''' </summary>
+    Private Sub SetValue(ByVal column As String, ByVal value As Object)
+        _propertyHistory.Add(column, _row(column), Me, False, "", True, Nothing)
+        _row(column) = value
+        OnPropertyChanged(New ComponentModel.PropertyChangedEventArgs(column))
+    End Sub
 
 #Region "Features"
     Public ReadOnly Property CMACFeaturesEnabled As Boolean
@@ -194,28 +205,40 @@ Public Class DatabaseSettings
         End Get
     End Property
 
-    Public ReadOnly Property ForcedWorkingSites As Boolean
+    Public Property ForcedWorkingSites As Boolean
         Get
             Return Flag("ForcedWorkingSites")
         End Get
+        Set(ByVal value As Boolean)
+            SetValue("ForcedWorkingSites", value)
+        End Set
     End Property
 
-    Public ReadOnly Property SiteNotesEnabled As Boolean
+    Public Property SiteNotesEnabled As Boolean
         Get
             Return Flag("SiteNotesEnabled")
         End Get
+        Set(ByVal value As Boolean)
+            SetValue("SiteNotesEnabled", value)
+        End Set
     End Property
 
-    Public ReadOnly Property MiddleNameEnabled As Boolean
+    Public Property MiddleNameEnabled As Boolean
         Get
             Return Flag("MiddleNameEnabled")
         End Get
+        Set(ByVal value As Boolean)
+            SetValue("MiddleNameEnabled", value)
+        End Set
     End Property
 
-    Public ReadOnly Property EnforcePeopleSiteEnrollment As Boolean
+    Public Property EnforcePeopleSiteEnrollment As Boolean
         Get
             Return Flag("EnforcePeopleSiteEnrollment")
         End Get
+        Set(ByVal value As Boolean)
+            SetValue("EnforcePeopleSiteEnrollment", value)
+        End Set
     End Property
 
     Public ReadOnly Property LoggingLevel As Enums.LoggingLevel
@@ -226,16 +249,22 @@ Public Class DatabaseSettings
 #End Region
 
 #Region "Credentials"
-    Public ReadOnly Property DuplicatePINSEnabled As Boolean
+    Public Property DuplicatePINSEnabled As Boolean
         Get
             Return Flag("DuplicatePINSEnabled")
         End Get
+        Set(ByVal value As Boolean)
+            SetValue("DuplicatePINSEnabled", value)
+        End Set
     End Property
 
-    Public ReadOnly Property AutoGeneratePIN As Boolean
+    Public Property AutoGeneratePIN As Boolean
         Get
             Return Flag("AutoGeneratePIN")
         End Get
+        Set(ByVal value As Boolean)
+            SetValue("AutoGeneratePIN", value)
+        End Set
     End Property
 
     Public ReadOnly Property LargeCardMode As Boolean
@@ -281,19 +310,25 @@ Public Class DatabaseSettings
     ''' <summary>
     ''' Days a password stays valid; 0 or less never expires.
     ''' </summary>
-    Public ReadOnly Property PasswordExpiration As Integer
+    Public Property PasswordExpiration As Integer
         Get
             Return Number("PasswordExpiration")
         End Get
+        Set(ByVal value As Integer)
+            SetValue("PasswordExpiration", value)
+        End Set
     End Property
 
     ''' <summary>
     ''' Failed logins after which a user is locked out.
     ''' </summary>
-    Public ReadOnly Property AllowedLoginAttempts As Integer
+    Public Property AllowedLoginAttempts As Integer
         Get
             Return Number("AllowedLoginAttempts")
         End Get
+        Set(ByVal value As Integer)
+            SetValue("AllowedLoginAttempts", value)
+        End Set
     End Property
 #End Region
 
@@ -301,19 +336,25 @@ Public Class DatabaseSettings
     ''' <summary>
     ''' Photos over this size, in units of 256 KB, are reduced.
     ''' </summary>
-    Public ReadOnly Property ReducePhotosOverSize As Integer
+    Public Property ReducePhotosOverSize As Integer
         Get
             Return Number("ReducePhotosOverSize")
         End Get
+        Set(ByVal value As Integer)
+            SetValue("ReducePhotosOverSize", value)
+        End Set
     End Property
 
     ''' <summary>
     ''' The size, in units of 256 KB, that large photos are reduced to.
     ''' </summary>
-    Public ReadOnly Property ReducePhotosToSize As Integer
+    Public Property ReducePhotosToSize As Integer
         Get
             Return Number("ReducePhotosToSize")
         End Get
+        Set(ByVal value As Integer)
+            SetValue("ReducePhotosToSize", value)
+        End Set
     End Property
 #End Region
 
@@ -362,6 +403,34 @@ Public Class DatabaseSettings
     ''' </summary>
     Public Sub CheckKONEVisibility()
         _koneVisible = DAL.Settings.KONEControllersExist
+    End Sub
+#End Region
+
+#Region "Saving"
+    ''' <summary>
+    ''' Writes the edited settings. A row changed by another client since it was read raises
+    ''' ValvivioConcurrencyException.
+    ''' </summary>
+    Public Sub Save()
+        Dim validationErrors As New List(Of ValvivioValidationError)
+        If Not Validate(validationErrors) Then Throw New ValvivioValidationException(validationErrors)
+        If Not DAL.DbExtensions.DatabaseState.CanConnect Then Return
+
+        PreSave()
+        Using connection As Common.DbConnection = DAL.Common.GetNewConnection()
+            If Not DAL.Common.OpenConnection(connection) Then Return
+            Using transaction As Common.DbTransaction = connection.BeginTransaction()
+                Try
+                    DAL.Settings.Save(_row, transaction)
+                    transaction.Commit()
+                Catch ex As DBConcurrencyException
+                    transaction.Rollback()
+                    Throw New ValvivioConcurrencyException()
+                End Try
+            End Using
+        End Using
+
+        AcceptChanges()
     End Sub
 #End Region
 

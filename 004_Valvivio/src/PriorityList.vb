@@ -22,6 +22,12 @@ Public Class PriorityList
         Return (From row As DataRow In DAL.Priority.SiteRows(site.ID) Select New Priority(row, site)).ToList()
     End Function
 
+    Public ReadOnly Property WasModified() As Boolean
+        Get
+            Return _deletedItems.Count > 0 OrElse Me.Items.Any(Function(x) x.WasModified)
+        End Get
+    End Property
+
     ''' <summary>
     ''' A new priority of the site, added to the list.
     ''' </summary>

@@ -22,6 +22,12 @@ Public Class SoundList
         Return (From row As DataRow In DAL.Sound.SiteRows(site.ID) Select New Sound(row, site)).ToList()
     End Function
 
+    Public ReadOnly Property WasModified() As Boolean
+        Get
+            Return _deletedItems.Count > 0 OrElse Me.Items.Any(Function(x) x.WasModified)
+        End Get
+    End Property
+
     ''' <summary>
     ''' A new sound of the site, added to the list.
     ''' </summary>

@@ -391,10 +391,10 @@ Partial Friend Class CreateReport
     ''' <summary>
     ''' Get a list of credentials that are active or inactive on the current site
     ''' </summary>
-    Friend Shared Function TransactionsGetCredentials(ByVal siteID As Guid, principalID As Guid, sessionID As Guid, ByVal activeOnly As Boolean, ByVal includeDeleted As Boolean, Optional ByVal credentialFilter As String = Nothing, Optional ByVal groupFilter As String = Nothing) As IEnumerable(Of Credential)
+    Friend Shared Function TransactionsGetCredentials(ByVal siteID As Guid, principalID As Guid, sessionID As Guid, ByVal activeOnly As Boolean, ByVal includeDeleted As Boolean, Optional ByVal credentialFilter As String = Nothing, Optional ByVal groupFilter As String = Nothing) As IEnumerable(Of Valvivio.Credential)
 
         ' Returns an empty list, not Nothing, when the database is marked unreachable.
-        If Not DatabaseState.CanConnect Then Return Enumerable.Empty(Of Credential)
+        If Not DatabaseState.CanConnect Then Return Enumerable.Empty(Of Valvivio.Credential)
         Dim ds As New DataSet
 
         Using MCOMM = GetNewCommand(90)
@@ -478,7 +478,7 @@ Partial Friend Class CreateReport
                     ' After this, later calls return an empty list at the first check in this
                     ' method.
                     DatabaseState.CanConnect = False
-                    Return Enumerable.Empty(Of Credential)
+                    Return Enumerable.Empty(Of Valvivio.Credential)
                 End Try
 
                 Using MADAP = GetNewDataAdapter(MCOMM, ReportTimeout)

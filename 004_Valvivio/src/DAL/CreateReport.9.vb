@@ -176,7 +176,7 @@ Partial Class CreateReport
 
     End Function
 
-    Friend Shared Function GetVisitors(ByVal siteIDs As List(Of Guid), ByVal noSite As Boolean, ByVal visitStatus As Enums.VisitStatus, ByVal useDates As Boolean, ByVal startDate As Date, ByVal endDate As Date) As DataTable
+    Friend Shared Function GetVisitors(ByVal siteIDs As List(Of Guid), ByVal noSite As Boolean, ByVal visitStatus As Enums.VisitStatus, ByVal useDates As Boolean, ByVal startDate As Date, ByVal endDate As Date) As List(Of Valvivio.Person)
 
         If Not DbExtensions.DatabaseState.CanConnect Then Return Nothing
 
@@ -194,9 +194,9 @@ Partial Class CreateReport
         Dim sqlNoSite As String = "UNION SELECT DISTINCT Person.* FROM Person LEFT JOIN PersonSettingsBySite ON Person.ID = PersonSettingsBySite.Person_ID LEFT JOIN PeopleByVisit ON Person.ID = PeopleByVisit.Person_ID LEFT JOIN Visit ON PeopleByVisit.Visit_ID = Visit.ID WHERE Person.Deleted = 0 AND PersonSettingsBySite.Person_ID IS NULL "
 
         Using conn As DbConnection = Common.GetNewConnection
-            ' Gives an empty table here, unlike the Nothing returned when the database cannot be
+            ' Gives an empty list here, unlike the Nothing returned when the database cannot be
             ' reached.
-            If Not Common.OpenConnection(conn) Then Return dt
+            If Not Common.OpenConnection(conn) Then Return New List(Of Valvivio.Person)
 
             Using cmd As DbCommand = Common.GetNewCommand(90)
                 If useDates Then
@@ -231,7 +231,7 @@ Partial Class CreateReport
 
         End Using
 
-        Return dt
+        Return dt.AsEnumerable.Select(Function(row) New Valvivio.Person(row)).ToList
 
     End Function
 
