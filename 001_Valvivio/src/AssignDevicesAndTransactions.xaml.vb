@@ -27,9 +27,10 @@ Public Class AssignDevicesAndTransactions
         If itemsSource IsNot Nothing Then
             Dim item As Object
             For Each item In itemsSource
-                ' Only generated rows have a container; the others return Nothing and are skipped.
+                ' Only generated rows have a container, and only rows that bind IsEnabled are re-read;
+                ' the others are skipped.
                 Dim row As Telerik.Windows.Controls.GridView.GridViewRow = TryCast(DeviceGridView.ItemContainerGenerator.ContainerFromItem(item), Telerik.Windows.Controls.GridView.GridViewRow)
-                If row IsNot Nothing Then
+                If row IsNot Nothing AndAlso row.GetBindingExpression(IsEnabledProperty) IsNot Nothing Then
                     row.GetBindingExpression(IsEnabledProperty).UpdateTarget()
                 End If
             Next

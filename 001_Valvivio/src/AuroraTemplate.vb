@@ -10,7 +10,7 @@ Imports System.Windows.Media
 Imports System.Windows.Media.Imaging
 Imports System.Windows.Shapes
 
-Public MustInherit Class AuroraTemplate
+Partial Public MustInherit Class AuroraTemplate
     Inherits UserControl
     Implements INotifyPropertyChanged
 

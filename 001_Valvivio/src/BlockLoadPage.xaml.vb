@@ -59,10 +59,15 @@ Public Class BlockLoadPage
     End Sub
 
     Private Sub BlockLoad_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
-        ' Must be a BlockLoadWindow shown as a dialog. If Write throws, DialogResult is not set
-        ' and the window stays open.
+        ' Must be a BlockLoadWindow shown as a dialog. If Write throws, its message is shown,
+        ' DialogResult is not set and the window stays open.
         Dim ScreenToClose = Parent
-        BlockLoadVM.Write()
+        Try
+            BlockLoadVM.Write()
+        Catch ex As Exception
+            MessageBox.Show(ex.Message, Title, MessageBoxButton.OK, MessageBoxImage.Error)
+            Return
+        End Try
         CType(ScreenToClose, BlockLoadWindow).DialogResult = True
     End Sub
 End Class

@@ -134,6 +134,24 @@ Partial Public Class BulkPrintCardsPage
     End Sub
 
     ''' <summary>
+    ''' Moves the chosen rows of the search list to the end of the print list, numbering them on from
+    ''' the last order number. Example: adding one card to a list of 2 gives it order number 3.
+    ''' </summary>
+    Private Sub AddButton_Click(sender As Object, e As RoutedEventArgs)
+        Using grid = CredentialsGridView.DeferRefresh()
+            Using selectedGrid = SelectedCredentialsGridView.DeferRefresh()
+                For Each item As CredentialVM In CredentialsGridView.SelectedItems.ToList
+                    If Not _selectedCredentials.Contains(item) Then
+                        _selectedCredentials.Add(item)
+                        item.OrderNumber = _selectedCredentials.Count
+                    End If
+                    _credentials.Remove(item)
+                Next
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' Moves the chosen rows back to the search list, then renumbers what remains as 1..n. Example:
     ''' removing the 2nd of 3 leaves order numbers 1 and 2.
     ''' </summary>

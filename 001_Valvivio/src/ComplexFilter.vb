@@ -14,8 +14,8 @@ Friend Class ComplexFilter
     ''' rejection, and with no filters added every object passes.
     ''' </summary>
     Public Function Filter(ByVal obj As Object) As Boolean
-        For Each filter As System.Predicate(Of Object) In _internalFilters
-            If (Not filter(obj)) Then
+        For Each predicate As System.Predicate(Of Object) In _internalFilters
+            If (Not predicate(obj)) Then
                 Return False
             End If
         Next

@@ -1,5 +1,6 @@
 Imports Telerik.Reporting
 Imports Telerik.Reporting.Drawing
+Imports Valvivio.ReportItems
 
 ''' <summary>
 ''' Deleted people: one block per person (name, type, who deleted them and when) with the deleted

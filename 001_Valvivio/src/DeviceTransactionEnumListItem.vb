@@ -41,7 +41,7 @@ Class DeviceTransactionEnumListItem
         Set(value As Boolean)
             If _transactionSettings IsNot Nothing Then
                 _isSelected = value
-                For Each item In Enums
+                For Each item As TransactionEnumListItem In Enums
                     If item.IsEnabled = True Then
                         item.IsSelected = value
                     End If

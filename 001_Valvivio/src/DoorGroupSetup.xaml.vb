@@ -216,7 +216,7 @@ Partial Public Class DoorGroupSetup
                 Dim sFilename As String
                 ' Strips ~ # % & * { } / : < > ? . | and double quotes from the door name before
                 ' it is used as a file name.
-                sFilename = Text.RegularExpressions.Regex.Replace(door.Name, "[\~#%&*{}/:<>?.|""]", "")
+                sFilename = System.Text.RegularExpressions.Regex.Replace(door.Name, "[\~#%&*{}/:<>?.|""]", "")
                 ' A name that is empty, blank or made only of stripped characters falls back to
                 ' the localized door caption, so the file name is never empty.
                 If String.IsNullOrWhiteSpace(sFilename) Then

@@ -52,7 +52,7 @@ Public Class DualCustodySetup
     End Sub
 
     ''' <summary>
-    ''' The IsEnabled binding looks up an ElevatorCentralStationConfiguration ancestor, which exists
+    ''' The IsEnabled binding looks up the HardwareSetup ancestor, which exists
     ''' only once the control is in the tree, so it is refreshed on Loaded.
     ''' </summary>
     Private Sub UpdatePermissionBindings()

@@ -1,5 +1,6 @@
 Imports Telerik.Reporting
 Imports Telerik.Reporting.Drawing
+Imports Valvivio.ReportItems
 
 ''' <summary>
 ''' The readers and floors of one group with the schedule of each, nested in GroupAccess. The

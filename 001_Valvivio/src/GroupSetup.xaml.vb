@@ -93,6 +93,10 @@ Partial Public Class GroupSetup
 
                 If g IsNot Nothing Then
                     Me.DisplayPeopleInSelectedGroup(g)
+                    ' GroupDetails reads the group from its host's GroupViewModel and reloads the
+                    ' access levels on every change of GroupAccessLevelsLoaded.
+                    Me.GroupDetailsHost.DataContext = New GroupViewModel(g)
+                    Me.SelectedGroupDetails.GroupAccessLevelsLoaded = Not Me.SelectedGroupDetails.GroupAccessLevelsLoaded
                 End If
             End If
         End Using

@@ -1,5 +1,6 @@
 Imports Telerik.Reporting
 Imports Telerik.Reporting.Drawing
+Imports Valvivio.ReportItems
 
 ''' <summary>
 ''' What a door's schedule does on a holiday, nested in HolidaySummaryDetails. DataSource is the

@@ -176,7 +176,7 @@ Partial Public Class MainWindow
             'navigate to Force Working Site screen
             SetupForceWorkingSites()
             'we clear the forced working sites by resetting the selection
-            CType(_user, ValvivioPrincipal).Sites.Reset(New List(Of DAL.Site))
+            CType(_user, ValvivioPrincipal).Sites.Reset(New List(Of Site))
             ClearHistory()
             NavigateHome(False)
         Else
@@ -238,7 +238,7 @@ Partial Public Class MainWindow
             ' When working with all sites, or when multiple sites aren't allowed, only the new
             ' site is kept.
             If (user.Sites.CanWorkWithMultipleSites AndAlso user.Sites.IsWorkingWithAllSites = False) Then
-                For Each currentSite In user.Sites
+                For Each currentSite As Site In user.Sites
                     ' Skips a site that is already in the list, so the new site is never added
                     ' twice and keeps first place.
                     If Not selectedSites.Contains(currentSite) Then
@@ -416,7 +416,7 @@ Partial Public Class MainWindow
                     PageTitle.Text = String.Format(ResourceTools.GetResource("SiteSearch"), modulename)
                 End If
                 ShowRefreshControlOnly()
-            Case (GetType(SitePage))
+            Case (GetType(SiteInformation))
                 ShowUpdateControls()
                 ' The bubble bar is hidden here only in forced-site mode while working with all
                 ' sites, the same rule as on the forced-working-sites page.
@@ -425,7 +425,7 @@ Partial Public Class MainWindow
                 End If
             ' VB Case blocks never fall through: this empty case, like TransactionSetup and
             ' TimeZoneSetup, leaves Save and Refresh in whatever state the previous page set.
-            Case (GetType(SitePageMultiSite))
+            Case (GetType(HardwareSetup))
             Case (GetType(SoundSetup))
                 'ensure visibility of any relevant controls
                 ShowUpdateControls()
@@ -456,7 +456,7 @@ Partial Public Class MainWindow
             Case (GetType(SiteHolidaySetup))
                 'ensure visibility of any relevant controls
                 ShowUpdateControls()
-            Case (GetType(MasterLinkageSetup))
+            Case (GetType(Present3Setup))
                 'ensure visibility of any relevant controls
                 ShowUpdateControls()
             Case (GetType(DeviceImageSetup))

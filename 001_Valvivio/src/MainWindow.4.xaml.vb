@@ -330,7 +330,11 @@ Partial Public Class MainWindow
                 #End Region
 
                 Case "BlockLoadPage"
-                    ContentFrame.Navigate(blockLoadPage)
+                    ' The page closes its dialog itself (BlockLoad_Click), so it is shown in a
+                    ' BlockLoadWindow; the content is let go afterwards so the next dialog can hold it.
+                    Dim blockLoadDialog As New BlockLoadWindow With {.Owner = Me, .Content = blockLoadPage}
+                    blockLoadDialog.ShowDialog()
+                    blockLoadDialog.Content = Nothing
 
                 #Region "Plans and Maps"
 

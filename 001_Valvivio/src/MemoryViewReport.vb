@@ -1,5 +1,6 @@
 Imports Telerik.Reporting
 Imports Telerik.Reporting.Drawing
+Imports Valvivio.ReportItems
 
 ''' <summary>
 ''' A panel's memory as the memory viewer read it: each location with its sixteen bytes. The

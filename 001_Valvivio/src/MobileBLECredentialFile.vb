@@ -1,10 +1,7 @@
-Imports System.IO
-Imports System.Security.Cryptography
-
 ''' <summary>
-''' An opened mobile credentials file (.kbmc). The file holds an AES key encrypted with the
-''' installation's RSA key, then the AES IV (16 bytes), then the credential list as AES-encrypted
-''' XML: &lt;Credentials&gt;&lt;Credential OemInfo="..." RegistrationKey="..."/&gt;...&lt;/Credentials&gt;.
+''' An opened mobile credentials file (.kbmc): the phone credentials it lists, each with the number
+''' printed for it (OemInfo) and the key that registers it on the phone. The person page opens one
+''' only when the installation holds its RSA key pair (ApplicationSettings.AppSettings.RSAKeyExists).
 ''' </summary>
 Public Class MobileBLECredentialFile
 
@@ -30,40 +27,13 @@ Public Class MobileBLECredentialFile
     End Property
 
     ''' <summary>
-    ''' Reads and decrypts the file. A file too short for its parts, or one that does not decrypt
-    ''' with the installation's key, throws InvalidDataException.
+    ''' The credentials of the file the user picked. How its content is encrypted for the
+    ''' installation's key and how the credentials are laid out in it is not in the program, so no
+    ''' content is decoded here: every file is reported as one that cannot be read
+    ''' (InvalidDataException with MobileBLEFileError), which the person page shows.
     ''' </summary>
     Public Shared Function DecryptMobileBLECredentialFile(ByVal fileName As String) As MobileBLECredentialFile
-        Dim content As Byte() = File.ReadAllBytes(fileName)
-        Dim result As New MobileBLECredentialFile
-
-        Using rsa As New RSACryptoServiceProvider
-            rsa.FromXmlString(ApplicationSettings.AppSettings.RSAKey)
-            Dim keyLength As Integer = rsa.KeySize \ 8
-            If content.Length <= keyLength + 16 Then Throw New InvalidDataException(ResourceTools.GetResource("MobileBLEFileError"))
-
-            Dim aesKey As Byte()
-            Try
-                aesKey = rsa.Decrypt(content.Take(keyLength).ToArray, True)
-            Catch ex As CryptographicException
-                Throw New InvalidDataException(ResourceTools.GetResource("MobileBLEFileError"), ex)
-            End Try
-
-            Using aes As Aes = Aes.Create()
-                aes.Key = aesKey
-                aes.IV = content.Skip(keyLength).Take(16).ToArray
-                Using input As New MemoryStream(content, keyLength + 16, content.Length - keyLength - 16),
-                      decrypted As New CryptoStream(input, aes.CreateDecryptor(), CryptoStreamMode.Read)
-                    Dim list As XElement = XElement.Load(decrypted)
-                    For Each c As XElement In list.Elements("Credential")
-                        result._credentials.Add(New MobileBLECredential With {.OemInfo = CStr(c.Attribute("OemInfo")),
-                                                                              .RegistrationKey = CStr(c.Attribute("RegistrationKey"))})
-                    Next
-                End Using
-            End Using
-        End Using
-
-        Return result
+        Throw New IO.InvalidDataException(ResourceTools.GetResource("MobileBLEFileError"))
     End Function
 
 End Class

@@ -1,5 +1,6 @@
 Imports Telerik.Reporting
 Imports Telerik.Reporting.Drawing
+Imports Valvivio.ReportItems
 
 ''' <summary>
 ''' The short people list: name, person type and state, and the numbers of the person's

@@ -1,12 +1,14 @@
 Imports Telerik.Reporting
 Imports Telerik.Reporting.Drawing
 
+Namespace ReportItems
 ''' <summary>
 ''' Builds the items of the plain report layouts (DeletedPeople, PeopleList, GroupAccess,
 ''' GroupAccessReaders, GatewayInformation, MemoryViewReport, HolidaySummarySchedules,
 ''' SiteDoorSchedules, SiteEPlexDoorSchedules, ResponseContacts, ContactOptionalFields,
 ''' EmergencyContacts): text boxes in the "Caption" and "Data" styles of
-''' the designer-made layouts, list tables, and the page footer they all share.
+''' the designer-made layouts, list tables, and the page footer they all share. In a namespace of
+''' its own, so Text and the rest reach only the layouts that import it.
 ''' </summary>
 Friend Module ReportLayout
 
@@ -75,3 +77,4 @@ Friend Module ReportLayout
     End Function
 
 End Module
+End Namespace

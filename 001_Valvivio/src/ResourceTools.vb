@@ -19,6 +19,25 @@ Namespace ResourceTools
             Return LocalizationExtension.GetResource(key, file)
         End Function
 
+        ''' <summary>
+        ''' The text stored under an enum value's name: Me.EnumValue.GetEnumResource.
+        ''' </summary>
+        <Extension()>
+        Public Function GetEnumResource(ByVal value As [Enum], Optional ByVal file As String = Nothing) As Object
+            Return GetEnumResource(value.ToString, file)
+        End Function
+
+        ''' <summary>
+        ''' Looks a name up in the library's enum resource file in the current culture, or, when a
+        ''' file is named, as GetResource does. Nothing when the name has no text, so callers can try
+        ''' another name ("Auto" &amp; 1).
+        ''' </summary>
+        <Extension()>
+        Public Function GetEnumResource(ByVal key As String, Optional ByVal file As String = Nothing) As Object
+            If file IsNot Nothing Then Return LocalizationExtension.GetResource(key, file)
+            Return Utils.GetEnumResource(key, LocalizationExtension.CurrentCulture)
+        End Function
+
     End Module
 
     ''' <summary>

@@ -117,23 +117,23 @@ Public Class ResponseInstructionWindow
         ' listed here open nothing.
         For Each action As VideoAction In CurrentTransaction.VideoAction
             Select Case action.VideoDevice.Type
-                Case VideoDeviceManufacturerEnum.DVR_Exacq
+                Case VideoDeviceManufacturerEnum.Exacq
                     DisplayDVRHelper.ShowExacqDVR(action.VideoDevice, action.Camera.Number, CurrentTransaction.Date)
-                Case VideoDeviceManufacturerEnum.DVR_Avigilon
+                Case VideoDeviceManufacturerEnum.Avigilon
                     DisplayDVRHelper.ShowAvigilonDVR(action.VideoDevice, action.Camera.Number, CurrentTransaction.Date)
-                Case VideoDeviceManufacturerEnum.DVR_Milestone
+                Case VideoDeviceManufacturerEnum.Milestone
                     DisplayDVRHelper.ShowMilestone(action.VideoDevice, action.Camera.Number, CurrentTransaction.Date)
-                Case VideoDeviceManufacturerEnum.DVR_OpenEye, VideoDeviceManufacturerEnum.DVR_OpenEyeIP, VideoDeviceManufacturerEnum.DVR_OpenEyeIPAnalog, VideoDeviceManufacturerEnum.DVR_OpenEyeAnalogIP
+                Case VideoDeviceManufacturerEnum.OpenEye, VideoDeviceManufacturerEnum.OpenEyeRecorder, VideoDeviceManufacturerEnum.OpenEyeCloud, VideoDeviceManufacturerEnum.OpenEyeNVR
                     DisplayDVRHelper.ShowOpenEye(action.VideoDevice, action.Camera.Number, CurrentTransaction.Date)
-                Case VideoDeviceManufacturerEnum.DVR_i3International
+                Case VideoDeviceManufacturerEnum.i3International
                     DisplayDVRHelper.Showi3InternationalDVR(action.VideoDevice, action.Camera.Number, CurrentTransaction.Date)
-                Case VideoDeviceManufacturerEnum.DVR_ONSSI
+                Case VideoDeviceManufacturerEnum.ONSSI
                     DisplayDVRHelper.ShowONSSIDVR(action.VideoDevice, action.Camera.Number, CurrentTransaction.Date)
-                Case VideoDeviceManufacturerEnum.DVR_ValvivioSpec
+                Case VideoDeviceManufacturerEnum.ValvivioSpec
                     DisplayDVRHelper.ShowValvivioSpecDVR(action.VideoDevice, action.Camera.Number, CurrentTransaction.Date)
-                Case VideoDeviceManufacturerEnum.DVR_Salient
+                Case VideoDeviceManufacturerEnum.Salient
                     DisplayDVRHelper.ShowSalientDVR(action.VideoDevice, action.Camera.Number, CurrentTransaction.Date)
-                Case VideoDeviceManufacturerEnum.DVR_Hikvision
+                Case VideoDeviceManufacturerEnum.Hikvision
                     DisplayDVRHelper.ShowHikvisionDVR(action.VideoDevice, action.Camera.Number, CurrentTransaction.Date)
 
             End Select

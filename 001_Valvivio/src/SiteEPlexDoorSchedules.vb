@@ -1,5 +1,6 @@
 Imports Telerik.Reporting
 Imports Telerik.Reporting.Drawing
+Imports Valvivio.ReportItems
 
 ''' <summary>
 ''' The schedules of each E-Plex door group of the site, in the site setup report. DataSource is

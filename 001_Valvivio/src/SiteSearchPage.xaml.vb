@@ -442,7 +442,7 @@ Partial Public Class SiteSearchPage
         End If
 
         Select Case controlType
-            Case GetType(PanelSetup)
+            Case GetType(HardwareSetup)
                 _complexFilter.AddFilter(AddressOf PanelNameFilter)
                 _complexFilter.AddFilter(AddressOf PanelTypeFilter)
                 _complexFilter.AddFilter(AddressOf DeviceNameFilter)
@@ -546,7 +546,7 @@ Partial Public Class SiteSearchPage
         ' the advanced filters on this load, then is cleared so the next load starts from the
         ' first status entry.
         If Me.InactivePanelsOnly Then
-            Me.PanelStatusFilterSelection.SelectedItem = PanelStatus.Inactive
+            Me.PanelStatusFilterSelection.SelectedItem = Enums.PanelStatus.Inactive
             Me.AdvancedFilterExpander.IsExpanded = True
         Else
             Me.PanelStatusFilterSelection.SelectedIndex = 0
@@ -564,13 +564,13 @@ Partial Public Class SiteSearchPage
             ' This is Nothing when no panel entry is selected, and the hardware is then not
             ' preselected.
             Dim clickedItem = DirectCast(sender, Selector).SelectedItem
-            If TypeOf (Me._setupControl) Is PanelSetup Then
+            If TypeOf (Me._setupControl) Is HardwareSetup Then
                 'Set up control for context and send user to panel setup
-                DirectCast(Me._setupControl, PanelSetup).Initialize(selectedSite)
+                DirectCast(Me._setupControl, HardwareSetup).Initialize(selectedSite)
                 'navigate to ACU configuration page
-                If NavigationService.Navigate(CType(Me._setupControl, PanelSetup)) AndAlso clickedItem IsNot Nothing Then
+                If NavigationService.Navigate(CType(Me._setupControl, HardwareSetup)) AndAlso clickedItem IsNot Nothing Then
                     'Select the appropriate element in the entity list
-                    DirectCast(Me._setupControl, PanelSetup).ShowHardware(clickedItem)
+                    DirectCast(Me._setupControl, HardwareSetup).ShowHardware(clickedItem)
                 End If
             End If
         End If
@@ -628,10 +628,10 @@ Partial Public Class SiteSearchPage
         Using New WaitCursor()
             Dim selectedSite = TryCast((TryCast(e.OriginalSource, FrameworkElement)).DataContext, Site)
             If selectedSite IsNot Nothing Then
-                If TypeOf (Me._setupControl) Is PanelSetup Then
+                If TypeOf (Me._setupControl) Is HardwareSetup Then
                     'Set up control for context and send user to panel setup
-                    DirectCast(Me._setupControl, PanelSetup).Initialize(selectedSite)
-                    NavigationService.Navigate(CType(Me._setupControl, PanelSetup))
+                    DirectCast(Me._setupControl, HardwareSetup).Initialize(selectedSite)
+                    NavigationService.Navigate(CType(Me._setupControl, HardwareSetup))
                 ElseIf TypeOf (Me._setupControl) Is SiteInformation Then
                     ' SiteInformation opens for the View-SiteInformation role, or for Master only
                     ' when the site is new. Otherwise the double click does nothing.

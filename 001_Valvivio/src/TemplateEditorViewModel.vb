@@ -166,6 +166,46 @@ Friend Class TemplateEditorViewModel
         End Set
     End Property
 
+    ''' <summary>
+    ''' The card templates the card editor opens.
+    ''' </summary>
+    Public ReadOnly Property CardTemplates As CardTemplateList
+        Get
+            Return ApplicationSettings.GlobalCardTemplates
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The layout types a card template can have, each once (CardLayout, ReaderLayout and
+    ''' VisitorCardLayout are other names of the same three values).
+    ''' </summary>
+    Public ReadOnly Property CardTemplateTypes As List(Of Enums.CardTemplateType)
+        Get
+            Return [Enum].GetValues(GetType(Enums.CardTemplateType)).Cast(Of Enums.CardTemplateType)().Distinct().ToList()
+        End Get
+    End Property
+
+    Public ReadOnly Property CanAddCardTemplates As Boolean
+        Get
+            Return System.Threading.Thread.CurrentPrincipal.IsInRole("Add-CardTemplates")
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The optional fields a card can show: the common ones and, on reader layouts, the site ones.
+    ''' </summary>
+    Public ReadOnly Property OptionalFields As OptionalFieldList
+        Get
+            Return ApplicationSettings.CommonOptionalFields
+        End Get
+    End Property
+
+    Public ReadOnly Property SiteOptionalFields As OptionalFieldList
+        Get
+            Return ApplicationSettings.SiteOptionalFields
+        End Get
+    End Property
+
 #End Region
 
 #Region "Constructors"

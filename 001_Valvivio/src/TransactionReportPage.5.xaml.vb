@@ -116,7 +116,7 @@ Partial Public Class TransactionReportPage
     ''' The IDs of the report's filters of one kind.
     ''' </summary>
     Private Function FilterIDs(ByVal filterType As ReportFilterType) As List(Of Guid)
-        Return CurrentReport.Filters.Where(Function(f) f.FilterType = filterType).Select(Function(f) f.Filter_ID).ToList
+        Return CurrentReport.Filters.Where(Function(f) f.FilterType = filterType AndAlso f.Filter_ID.HasValue).Select(Function(f) f.Filter_ID.Value).ToList
     End Function
 
     ''' <summary>
@@ -127,12 +127,12 @@ Partial Public Class TransactionReportPage
         Dim existing = FilterIDs(filterType)
         For Each item In e.AddedItems
             Dim id As Guid = RowID(item)
-            If Not existing.Contains(id) Then CurrentReport.AddFilter(filterType, id)
+            If Not existing.Contains(id) Then CurrentReport.AddFilter(filterType, id, Nothing)
         Next
         For Each item In e.RemovedItems
             Dim id As Guid = RowID(item)
             Dim filter = CurrentReport.Filters.FirstOrDefault(Function(f) f.FilterType = filterType AndAlso f.Filter_ID = id)
-            If filter IsNot Nothing Then CurrentReport.RemoveFilter(filter)
+            If filter IsNot Nothing Then CurrentReport.Filters.Remove(filter)
         Next
     End Sub
 
@@ -254,12 +254,12 @@ Partial Public Class TransactionReportPage
 
         For Each item As TransTypes In e.AddedItems
             If Not CurrentReport.Filters.Any(Function(f) f.FilterType = ReportFilterType.Transaction AndAlso f.TransactionType = item.EnumValue) Then
-                CurrentReport.AddTransactionFilter(item.EnumValue)
+                CurrentReport.AddFilter(ReportFilterType.Transaction, Nothing, item.EnumValue)
             End If
         Next
         For Each item As TransTypes In e.RemovedItems
             Dim filter = CurrentReport.Filters.FirstOrDefault(Function(f) f.FilterType = ReportFilterType.Transaction AndAlso f.TransactionType = item.EnumValue)
-            If filter IsNot Nothing Then CurrentReport.RemoveFilter(filter)
+            If filter IsNot Nothing Then CurrentReport.Filters.Remove(filter)
         Next
         UncheckAll(AllTransactionsCheckBox, e)
 
@@ -350,7 +350,7 @@ Partial Public Class TransactionReportPage
     ''' Shows the report's people on the right.
     ''' </summary>
     Private Sub LoadReportPeople()
-        SelectedPeopleGrid.ItemsSource = SortPeople(CurrentReport.People, SelectedPeopleSortComboBox)
+        SelectedPeopleGrid.ItemsSource = SortPeople(FilterIDs(ReportFilterType.Person).Select(Function(id) New Person(id)), SelectedPeopleSortComboBox)
     End Sub
 
     ''' <summary>
@@ -382,7 +382,7 @@ Partial Public Class TransactionReportPage
 
         Dim moved = PeopleGrid.SelectedItems.Cast(Of Person).ToList
         For Each person In moved
-            CurrentReport.AddFilter(ReportFilterType.Person, person.ID)
+            CurrentReport.AddFilter(ReportFilterType.Person, person.ID, Nothing)
         Next
         AllPeopleCheckBox.IsChecked = False
 
@@ -399,7 +399,7 @@ Partial Public Class TransactionReportPage
         Dim moved = SelectedPeopleGrid.SelectedItems.Cast(Of Person).ToList
         For Each person In moved
             Dim filter = CurrentReport.Filters.FirstOrDefault(Function(f) f.FilterType = ReportFilterType.Person AndAlso f.Filter_ID = person.ID)
-            If filter IsNot Nothing Then CurrentReport.RemoveFilter(filter)
+            If filter IsNot Nothing Then CurrentReport.Filters.Remove(filter)
         Next
 
         SelectedPeopleGrid.ItemsSource = SelectedPeopleGrid.ItemsSource.Cast(Of Person).Except(moved).ToList

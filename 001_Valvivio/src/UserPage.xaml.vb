@@ -394,7 +394,7 @@ Public Class UserPage
                 ' The store runs only when the binding checks, the account's own Validate and the
                 ' password checks all passed.
                 Try
-                    _principal.Save(False)
+                    _principal.Save()
                     ' _principal can be cleared during Save. If the account reports IsDeleted,
                     ' PrincipalPropertyChangedHandler sets DataContext to Nothing, and
                     ' OnDataContextChanged then clears _principal.

@@ -239,6 +239,18 @@ CREATE TABLE [ApplicationSettings] (
     [CustomSiteIdentifier] nvarchar(50) NULL,
     [CustomPersonIdentifier] nvarchar(50) NULL,
     [CorporateID] nvarchar(50) NULL,
+    [CustomSiteIdentifierEnabled] bit NULL DEFAULT 0,
+    [CustomSiteIdentifierRequired] bit NULL DEFAULT 0,
+    [CustomSiteIdentifierDisplayInObjectName] bit NULL DEFAULT 0,
+    [CustomSiteIdentifierName] nvarchar(50) NULL,
+    [CustomSiteIdentifierInputMask] nvarchar(50) NULL,
+    [CustomPersonIdentifierEnabled] bit NULL DEFAULT 0,
+    [CustomPersonIdentifierRequired] bit NULL DEFAULT 0,
+    [CustomPersonIdentifierDisplayInObjectName] bit NULL DEFAULT 0,
+    [CustomPersonIdentifierName] nvarchar(50) NULL,
+    [CustomPersonIdentifierInputMask] nvarchar(50) NULL,
+    [LoggingLevel] int NULL,
+    [RSAKey] nvarchar(max) NULL,
     [ForcedWorkingSites] bit NULL DEFAULT 0,
     [CMACFeaturesEnabled] bit NULL DEFAULT 0,
     [MIVORAFeaturesEnabled] bit NULL DEFAULT 0,
@@ -3381,6 +3393,41 @@ AS
     WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
     IF @@ROWCOUNT > 0
         SELECT [RowVersion] FROM [ApplicationContact] WHERE [ID] = @Original_ID
+GO
+
+-- The options of the client's Application Utilities page (DAL.Settings.Save).
+CREATE PROCEDURE [UpdateApplicationSettings]
+    @ForcedWorkingSites bit,
+    @SiteNotesEnabled bit,
+    @MiddleNameEnabled bit,
+    @EnforcePeopleSiteEnrollment bit,
+    @DuplicatePINSEnabled bit,
+    @AutoGeneratePIN bit,
+    @PasswordExpiration int,
+    @AllowedLoginAttempts int,
+    @ReducePhotosOverSize int,
+    @ReducePhotosToSize int,
+    @LastUpdate datetime,
+    @LastUpdateBy uniqueidentifier,
+    @Original_ID uniqueidentifier,
+    @Original_RowVersion binary(8)
+AS
+    UPDATE [ApplicationSettings]
+    SET [ForcedWorkingSites] = @ForcedWorkingSites,
+        [SiteNotesEnabled] = @SiteNotesEnabled,
+        [MiddleNameEnabled] = @MiddleNameEnabled,
+        [EnforcePeopleSiteEnrollment] = @EnforcePeopleSiteEnrollment,
+        [DuplicatePINSEnabled] = @DuplicatePINSEnabled,
+        [AutoGeneratePIN] = @AutoGeneratePIN,
+        [PasswordExpiration] = @PasswordExpiration,
+        [AllowedLoginAttempts] = @AllowedLoginAttempts,
+        [ReducePhotosOverSize] = @ReducePhotosOverSize,
+        [ReducePhotosToSize] = @ReducePhotosToSize,
+        [LastUpdate] = @LastUpdate,
+        [LastUpdateBy] = @LastUpdateBy
+    WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
+    IF @@ROWCOUNT > 0
+        SELECT [RowVersion] FROM [ApplicationSettings] WHERE [ID] = @Original_ID
 GO
 
 CREATE PROCEDURE [UpdateAuxiliaryOutput]

@@ -26,6 +26,7 @@ Public Class DualCustody
     Protected Shared ReadOnly OnModeEventArgs As New PropertyChangedEventArgs("OnMode")
     Protected Shared ReadOnly OffModeEventArgs As New PropertyChangedEventArgs("OffMode")
     Protected Shared ReadOnly DualCustodyTimeZoneEventArgs As New PropertyChangedEventArgs("DualCustodyTimeZone")
+    Protected Shared ReadOnly IsDualCustodyEnabledEventArgs As New PropertyChangedEventArgs("IsDualCustodyEnabled")
 
 #Region " Constructors "
 
@@ -118,6 +119,21 @@ Public Class DualCustody
             _row("DualCustodyTimeZone_ID") = If(value Is Nothing, DBNull.Value, CObj(value.ID))
             _wasModified = True
             OnPropertyChanged(DualCustodyTimeZoneEventArgs)
+            OnPropertyChanged(IsDualCustodyEnabledEventArgs)
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' True while the door has a dual custody schedule (any but NotApplicable); switching it on
+    ''' gives the door the AllDay schedule, switching it off takes the schedule away.
+    ''' </summary>
+    Public Property IsDualCustodyEnabled() As Boolean
+        Get
+            Return Not DualCustodyTimeZone = TimeZone.NotApplicable
+        End Get
+        Set(ByVal value As Boolean)
+            If value = IsDualCustodyEnabled Then Return
+            DualCustodyTimeZone = If(value, TimeZone.AllDay, TimeZone.NotApplicable)
         End Set
     End Property
 
@@ -255,6 +271,7 @@ Public Class DualCustody
         OnPropertyChanged(OnModeEventArgs)
         OnPropertyChanged(OffModeEventArgs)
         OnPropertyChanged(DualCustodyTimeZoneEventArgs)
+        OnPropertyChanged(IsDualCustodyEnabledEventArgs)
     End Sub
 
     Private Sub RangeChanged(ByVal sender As Object, ByVal e As PropertyChangedEventArgs)

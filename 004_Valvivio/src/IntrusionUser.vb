@@ -100,6 +100,17 @@ Public Class IntrusionUser
         End Get
     End Property
 
+    ''' <summary>
+    ''' True for an active user whose new or edited code still has to reach the panel. The panel
+    ''' takes user programming only while disarmed, so the client refuses to save such a user while
+    ''' a partition is armed.
+    ''' </summary>
+    Public ReadOnly Property IsArmed() As Boolean
+        Get
+            Return IsActive AndAlso Not Updated
+        End Get
+    End Property
+
 #End Region
 
 #Region " Not Externally Creatable "

@@ -29,12 +29,15 @@ Public Class PrincipalPreferences
 
 #Region "Properties"
     ''' <summary>
-    ''' The enrolled sites the user works with when a session starts.
+    ''' The enrolled sites the user works with when a session starts; set by the preferences page.
     ''' </summary>
-    Public ReadOnly Property PreferredSites As List(Of Site)
+    Public Property PreferredSites As List(Of Site)
         Get
             Return (From site As Site In _principal.EnrolledSites Where _stored.PreferredSites.Contains(site.ID)).ToList
         End Get
+        Set(ByVal value As List(Of Site))
+            _stored.PreferredSites = value.Select(Function(site) site.ID).ToList
+        End Set
     End Property
 
     ''' <summary>

@@ -38,6 +38,7 @@ Public Class TransactionReport
         Next
         _row("IncludeReportSettings") = True
         _filters = New ObservableCollection(Of TransactionReportFilter)
+        AddHandler _filters.CollectionChanged, AddressOf FiltersChanged
     End Sub
 
 #Region "Properties"

@@ -259,7 +259,7 @@ sealed partial class Session
                 a.IsDefault = (status & 2) != 0;
                 var ti = r.TypeInfo();
                 a.Type = ti.ToSqlType();
-                if (ti.Token == 0xF3) a.Table = TableValuedParameter(r, ti, a.Name ?? "@tvp", sc);
+                if (ti.Token == 0xF3) a.Table = TableValuedParameter(r, ti, a.Name ?? "@tvp", sc, name);
                 else a.Value = SqlType.ToStore(r.Value(ti));
                 args.Add(a);
             }
@@ -286,8 +286,12 @@ sealed partial class Session
         }
     }
 
-    TableInfo TableValuedParameter(TdsReader r, TypeInfo ti, string name, Scope sc)
+    TableInfo TableValuedParameter(TdsReader r, TypeInfo ti, string name, Scope sc, string proc)
     {
+        // A stored procedure call may leave the type name out; the procedure's parameter declares it.
+        string typeName = ti.TypeName;
+        if (string.IsNullOrEmpty(typeName) && Db.Procs.TryGetValue(proc, out var p))
+            typeName = p.Parameters.FirstOrDefault(x => string.Equals(x.VariableName.Value, name, StringComparison.OrdinalIgnoreCase))?.DataType.Name.BaseIdentifier.Value;
         int count = r.UShort();
         var cols = new List<(TypeInfo Type, bool Default)>();
         if (count != 0xFFFF)
@@ -309,7 +313,7 @@ sealed partial class Session
         var rows = new List<object[]>();
         while (r.Byte() == 0x01)
             rows.Add(cols.Select(c => c.Default ? null : SqlType.ToStore(r.Value(c.Type))).ToArray());
-        var t = NewTableVariable(name, TableType(ti.TypeName), sc);
+        var t = NewTableVariable(name, TableType(typeName), sc);
         var names = t.Columns.Select(c => c.Name).ToList();
         var kept = Enumerable.Range(0, cols.Count).Where(i => !cols[i].Default && i < names.Count).ToList();
         InsertRows(t, kept.Select(i => names[i]).ToList(), rows.Select(row => kept.Select(i => row[i]).ToArray()).ToList());

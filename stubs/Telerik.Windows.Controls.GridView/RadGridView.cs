@@ -162,6 +162,8 @@ namespace Telerik.Windows.Controls
         public static readonly RoutedEvent DataLoadedEvent = EventManager.RegisterRoutedEvent(nameof(DataLoaded), RoutingStrategy.Bubble, typeof(EventHandler<EventArgs>), typeof(RadGridView));
 
         private readonly GridViewColumnCollection _columns;
+        private readonly ObservableCollection<object> _selectedItems = new ObservableCollection<object>();
+        private bool _syncingSelection;
 
         static RadGridView()
         {
@@ -182,7 +184,11 @@ namespace Telerik.Windows.Controls
             FilterDescriptors.ItemChanged += (s, e) => ApplyDescriptors();
             GroupDescriptors.ItemChanged += (s, e) => ApplyDescriptors();
             GroupStyle.Add(CreateGroupStyle());
+            _selectedItems.CollectionChanged += OnSelectedItemsChanged;
         }
+
+        /// <summary>The selected items as a collection of objects (callers copy it with ToList), kept in step with the grid's selection both ways.</summary>
+        public new ObservableCollection<object> SelectedItems => _selectedItems;
 
         /// <summary>The columns as the grid's own column type; they are DataGrid columns too.</summary>
         public new GridViewColumnCollection Columns => _columns;
@@ -263,7 +269,36 @@ namespace Telerik.Windows.Controls
 
         protected override void OnSelectionChanged(SelectionChangedEventArgs e)
         {
+            if (!_syncingSelection)
+            {
+                _syncingSelection = true;
+                try
+                {
+                    foreach (var item in e.RemovedItems) _selectedItems.Remove(item);
+                    foreach (var item in e.AddedItems) if (!_selectedItems.Contains(item)) _selectedItems.Add(item);
+                }
+                finally { _syncingSelection = false; }
+            }
             base.OnSelectionChanged(e is SelectionChangeEventArgs ? e : new SelectionChangeEventArgs(e.RoutedEvent, e.RemovedItems, e.AddedItems));
+        }
+
+        private void OnSelectedItemsChanged(object sender, NotifyCollectionChangedEventArgs e)
+        {
+            if (_syncingSelection) return;
+            _syncingSelection = true;
+            try
+            {
+                if (base.SelectionMode == DataGridSelectionMode.Single)
+                {
+                    SelectedItem = _selectedItems.LastOrDefault();
+                }
+                else
+                {
+                    base.SelectedItems.Clear();
+                    foreach (var item in _selectedItems) base.SelectedItems.Add(item);
+                }
+            }
+            finally { _syncingSelection = false; }
         }
 
         protected override void OnPreviewMouseLeftButtonDown(MouseButtonEventArgs e)

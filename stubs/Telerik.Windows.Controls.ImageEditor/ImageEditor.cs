@@ -66,6 +66,7 @@ namespace Telerik.Windows.Media.Imaging.FormatProviders
     {
         IEnumerable<string> SupportedExtensions { get; }
         RadBitmap Import(Stream input);
+        RadBitmap Import(byte[] input);
         byte[] Export(RadBitmap image);
     }
 
@@ -86,6 +87,12 @@ namespace Telerik.Windows.Media.Imaging.FormatProviders
         {
             var decoder = BitmapDecoder.Create(input, BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.OnLoad);
             return new RadBitmap(decoder.Frames[0]);
+        }
+
+        /// <summary>Reads an image held in memory (a stored photo's bytes).</summary>
+        public RadBitmap Import(byte[] input)
+        {
+            using (var stream = new MemoryStream(input)) return Import(stream);
         }
 
         public byte[] Export(RadBitmap image)

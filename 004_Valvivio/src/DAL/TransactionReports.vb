@@ -13,13 +13,13 @@ Friend Class TransactionReports
 
     Private Shared tableName As String = "TransactionReport"
     Private Shared table As DataTable
+    ' Shared fields initialize in textual order: CreateDataAdapter reads Columns.
+    Private Shared ReadOnly Columns As String() = {"Name", "FromDate", "ToDate", "IncludeGraph", "IncludeReportSettings", "PrintMiddleName", "IncludeCategory", "SelectedTimeOnly", "LastUpdate", "LastUpdateBy"}
     Private Shared theAdapter As DbDataAdapter = CreateDataAdapter()
 
     Shared Sub New()
         table = CreateTableAndFillSchema(tableName)
     End Sub
-
-    Private Shared ReadOnly Columns As String() = {"Name", "FromDate", "ToDate", "IncludeGraph", "IncludeReportSettings", "PrintMiddleName", "IncludeCategory", "SelectedTimeOnly", "LastUpdate", "LastUpdateBy"}
 
     Private Shared Function NewParameter(ByVal column As String, ByVal version As DataRowVersion) As DbParameter
         Select Case column
