@@ -1242,6 +1242,7 @@ CREATE TABLE [Reader] (
     [Panel_ID] uniqueidentifier NULL,
     [Number] int NULL,
     [Name] nvarchar(50) NULL,
+    [Location] nvarchar(255) NULL,
     [Direction] int NULL,
     [TimeZone_ID] uniqueidentifier NULL,
     [Present3_ID] uniqueidentifier NULL,

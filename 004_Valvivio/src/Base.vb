@@ -101,14 +101,16 @@ Public MustInherit Class Base
 #Region "Validation"
 
     ''' <summary>
-    ''' Adds a ValvivioValidationError to validationErrors for each rule of the properties'
-    ''' validation attributes that fails, and returns True when the list holds no error.
+    ''' Adds a ValvivioValidationError for each required property that has no value, and returns
+    ''' True when the list holds no error. The property setters check their other rules as values
+    ''' are set; a value a getter reports for an unused field (a network panel's baud rate of -1)
+    ''' is not checked again here.
     ''' </summary>
     Public Overridable Function Validate(ByVal validationErrors As List(Of ValvivioValidationError)) As Boolean
         If validationErrors Is Nothing Then validationErrors = New List(Of ValvivioValidationError)
 
         Dim results As New List(Of ValidationResult)
-        Validator.TryValidateObject(Me, New ValidationContext(Me, Nothing, Nothing), results, True)
+        Validator.TryValidateObject(Me, New ValidationContext(Me, Nothing, Nothing), results, False)
 
         For Each result As ValidationResult In results
             validationErrors.Add(New ValvivioValidationError(Me, result.MemberNames.ToArray(), result.ErrorMessage))

@@ -40,6 +40,7 @@ Public Class Site
 		' throws, so a ValvivioPrincipal must be current.
 		Name = String.Format("{0} # {1}", GetResource("Site"), TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).EnrolledSites.Count + 1)
 		_row("Number") = 0
+		_row("Deleted") = False
 		_timeZones = New TimeZoneSettingsBySiteList(Me)
 		_row("DefaultTimeZone_ID") = TimeZone.NotApplicable.ID
 		_row("AutoUpdate") = True

@@ -20,4 +20,13 @@ Public Class LicenceTests
         Assert.False(SoftwareRegistration.TrialPeriodExpired)
     End Sub
 
+    <Fact>
+    Public Sub ALicenceKeyOutsideThePatternIsRefused()
+        Dim licence As New License(Enums.LicenseType.Basic)
+        Dim value As String = licence.LicenseValue
+
+        Assert.Throws(Of ComponentModel.DataAnnotations.ValidationException)(Sub() licence.LicenseBody = "ABCDE-12345-ABCDE-12345")
+        Assert.Equal(value, licence.LicenseValue)
+    End Sub
+
 End Class

@@ -1,0 +1,82 @@
+Imports System.Security.Principal
+Imports Valvivio
+
+<Collection("Database")>
+Public Class CoreTests
+
+    Private Shared Function NewPersonType(ByVal name As Object) As PersonType
+        Dim table As New DataTable("PersonType")
+        table.Columns.Add("ID", GetType(Guid))
+        table.Columns.Add("Name", GetType(String))
+        table.Columns.Add("IsVisitor", GetType(Boolean))
+        table.Columns.Add("EPlexPersonType", GetType(Integer))
+        Dim row As DataRow = table.Rows.Add(Guid.NewGuid, name, False, 0)
+        row.AcceptChanges()
+        Return New PersonType(row)
+    End Function
+
+    <Fact>
+    Public Sub PropertyHistoryKeepsTheLoadedValueAndRejectChangesRestoresIt()
+        Dim type As PersonType = NewPersonType("Staff")
+
+        type.Name = "Supervisor"
+        type.Name = "Guard"
+
+        Assert.True(type.WasModified)
+        Assert.Equal("Name: Staff -> Guard", type._propertyHistory.ToString)
+        type.RejectChanges()
+        Assert.Equal("Staff", type.Name)
+        Assert.False(type.WasModified)
+        Assert.Empty(type._propertyHistory)
+    End Sub
+
+    <Fact>
+    Public Sub ValidateNamesTheMissingRequiredProperty()
+        Dim type As PersonType = NewPersonType(DBNull.Value)
+        Dim errors As New List(Of ValvivioValidationError)
+
+        Assert.False(type.Validate(errors))
+        Dim nameError As ValvivioValidationError = Assert.Single(errors)
+        Assert.Contains("Name", nameError.PropertyNames)
+        Assert.False(String.IsNullOrEmpty(nameError.ErrorMessage))
+    End Sub
+
+    <Fact>
+    Public Sub AFailedConnectionMarksTheDatabaseUnreachableOnce()
+        Dim connectionString As String = ApplicationSettings.ConnectionString
+        Dim states As New List(Of DAL.DatabaseStateChangedEventArgs.DatabaseState)
+        Dim handler As DAL.DatabaseStateChangedEventHandler = Sub(sender, e) states.Add(e.CurrentState)
+        DAL.DatabaseState.CanConnect = True
+        AddHandler DAL.DatabaseState.DatabaseStateChanged, handler
+        Try
+            ApplicationSettings.ConnectionString = "Data Source=127.0.0.1,1;Initial Catalog=Valvivio;User ID=sa;Password=x;Connect Timeout=1;Pooling=false"
+
+            Assert.False(DAL.Common.OpenConnection(DAL.Common.GetNewConnectionNoSQLServerCheck()))
+            Assert.False(DAL.DatabaseState.CanConnect)
+            Assert.False(DAL.Common.OpenConnection(DAL.Common.GetNewConnectionNoSQLServerCheck()))
+
+            Assert.Equal(DAL.DatabaseStateChangedEventArgs.DatabaseState.ConnectionFailed, Assert.Single(states))
+        Finally
+            RemoveHandler DAL.DatabaseState.DatabaseStateChanged, handler
+            ApplicationSettings.ConnectionString = connectionString
+            DAL.DatabaseState.CanConnect = True
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LoginChecksThePasswordAndCountsAFailedAttempt()
+        TestData.AddTrialSeat()
+        Dim userName As String = TestData.SeedUser(Enums.UserType.User, "Secret#1")
+
+        Dim wrong As IPrincipal = ValvivioPrincipal.Login(userName, "Secret#2")
+        Assert.IsType(Of ValvivioInvalidIdentity)(wrong.Identity)
+        Assert.False(wrong.Identity.IsAuthenticated)
+        Assert.Equal(1, CInt(TestData.Execute("SELECT NumberOfAttempts FROM FailedLoginAttempts WHERE UserName = @Name", "@Name", userName)))
+
+        Dim right As IPrincipal = ValvivioPrincipal.Login(userName, "Secret#1")
+        Assert.IsType(Of ValvivioPrincipal)(right)
+        Assert.True(right.Identity.IsAuthenticated)
+        Assert.Equal(userName, right.Identity.Name)
+    End Sub
+
+End Class

@@ -1,0 +1,60 @@
+Imports Valvivio
+
+<Collection("Database")>
+Public Class PeopleTests
+
+    <Fact>
+    Public Sub CardNumbersArePaddedToTheirFormat()
+        Assert.Equal(".012-00345", Credential.ConstructCardNumber(Enums.CredentialType.Valvivio, "12", "345"))
+        Assert.Equal(".00007-001234", Credential.ConstructCardNumber(Enums.CredentialType.H10304, Nothing, "7-1234"))
+        Assert.Throws(Of ArgumentException)(Function() Credential.ConstructCardNumber(Enums.CredentialType.Valvivio, "12", "7-345"))
+    End Sub
+
+    <Fact>
+    Public Sub AWrongLengthCardNumberIsRejected()
+        TestData.SignIn(Enums.UserType.User, "View-Credentials")
+        Dim number As String = Nothing, hex As String = Nothing
+
+        Assert.Empty(Credential.ValidateCardNumber(Enums.CredentialType.Valvivio, "12", "345", number, hex))
+        Assert.Equal(".012-00345", number)
+        Assert.NotEmpty(Credential.ValidateCardNumber(Enums.CredentialType.Valvivio, "12", "123456", number, hex))
+    End Sub
+
+    <Fact>
+    Public Sub ANewPINIsInRangeAndNotTaken()
+        TestData.SignIn(Enums.UserType.User)
+        Dim taken As New List(Of Integer)(Enumerable.Range(1, 65000))
+
+        Dim pin As Integer = Credential.ConstructPIN(taken)
+
+        Assert.InRange(pin, 65001, 65535)
+        Assert.Equal(pin, taken.Last)
+    End Sub
+
+    <Fact>
+    Public Sub APersonWithoutSurnameIsNotSaved()
+        Dim principal As ValvivioPrincipal = TestData.SignIn(Enums.UserType.User, "Add-People", "Edit-People")
+        Dim person As Person = principal.People.Create
+        person.GivenName = "Ann"
+
+        Dim refused As ValvivioValidationException = Assert.Throws(Of ValvivioValidationException)(Sub() person.Save())
+        Assert.Contains(refused.InvalidPropertyErrors, Function(e) e.PropertyNames.Contains("Surname"))
+    End Sub
+
+    <Fact>
+    Public Sub ImportWritesPeopleAndTheirCredentials()
+        Dim principal As ValvivioPrincipal = TestData.SignIn(Enums.UserType.Master)
+        Dim site As Site = TestData.SeedSite(principal)
+        Dim sites As New List(Of Site) From {site}
+        Dim imported As New ImportPerson("Ann", "Import", False, ApplicationSettings.PersonTypes(0), sites)
+        Dim credential As New ImportCredential(imported, Enums.CredentialType.Valvivio, ".012-00345", "0C0159", 4321, "Front", True, sites, False)
+        credential.CredentialSiteGroups.Add(New ImportCredentialSiteGroups(site, credential, New List(Of Group)))
+        imported.Credentials.Add(credential)
+
+        Assert.True(ImportPeople.Save(New List(Of ImportPerson) From {imported}, sites))
+
+        Assert.Equal("Import", TestData.Execute("SELECT Surname FROM Person WHERE ID = @ID", "@ID", imported.ID))
+        Assert.Equal(".012-00345", TestData.Execute("SELECT Number FROM Credential WHERE ID = @ID", "@ID", credential.ID))
+    End Sub
+
+End Class

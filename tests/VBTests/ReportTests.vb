@@ -1,0 +1,25 @@
+Imports Valvivio
+
+<Collection("Database")>
+Public Class ReportTests
+
+    <Fact>
+    Public Sub PeopleByHourCountsEachPersonOncePerHour()
+        Dim reader As Guid = Guid.NewGuid
+        Dim person As Guid = Guid.NewGuid
+        Dim hourAgo As Date = Date.UtcNow.AddHours(-1)
+        For Each seed In {New With {.Person = person, .Time = hourAgo}, New With {.Person = person, .Time = hourAgo.AddSeconds(1)}, New With {.Person = Guid.NewGuid, .Time = hourAgo}}
+            TestData.Execute("INSERT INTO Alarm (ID, TransType, [DateTime], AccessType_ID, Person_ID) VALUES (@ID, @Type, @Time, @Reader, @Person)",
+                             "@ID", Guid.NewGuid, "@Type", CInt(Enums.TransactionType.AccessGranted), "@Time", seed.Time, "@Reader", reader, "@Person", seed.Person)
+        Next
+        Dim startDate, endDate As Date
+
+        Dim hours As DataTable = DAL.CreateReport.TotalPeopleByHour(Guid.NewGuid, "Main", New List(Of Guid) From {reader}, startDate, endDate, False, Nothing)
+
+        Assert.Equal(24, hours.Rows.Count)
+        Dim counted As DataRow = hours.Rows.Cast(Of DataRow).Single(Function(r) CInt(r("GrantedCounter")) > 0)
+        Assert.Equal(2, counted("GrantedCounter"))
+        Assert.Equal(Utils.ConvertDateFromUTCDate(hourAgo).ToString("HH:00"), counted("GrantedHour"))
+    End Sub
+
+End Class

@@ -1,0 +1,71 @@
+Imports System.ComponentModel.DataAnnotations
+Imports System.Globalization
+Imports System.Threading
+Imports Valvivio
+
+<Collection("Database")>
+Public Class ScheduleTests
+
+    ''' <summary>
+    ''' The day of the month that is the nth (5: the last) given weekday of the month.
+    ''' </summary>
+    Private Shared Function NthWeekday(ByVal year As Integer, ByVal month As Integer, ByVal weekday As DayOfWeek, ByVal week As Integer) As Date
+        Dim days As List(Of Date) = Enumerable.Range(1, Date.DaysInMonth(year, month)).Select(Function(d) New Date(year, month, d)).Where(Function(d) d.DayOfWeek = weekday).ToList
+        Return If(week = 5, days.Last, days(week - 1))
+    End Function
+
+    <Fact>
+    Public Sub HolidaysFallOnTheirNextDate()
+        Dim culture As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
+        Try
+            Dim today As Date = Date.Today
+            ' A single date: upcoming while not past.
+            Assert.Equal(today.AddDays(10), Holiday.GetUpcomingDate(0, 0, 0, 0, today.AddDays(10)))
+            Assert.Equal(Date.MinValue, Holiday.GetUpcomingDate(0, 0, 0, 0, today.AddDays(-1)))
+
+            ' The fourth Thursday and the last Monday of a month, this year's unless passed.
+            For Each rule In {New With {.Week = 4, .Day = DayOfWeek.Thursday, .Month = 11}, New With {.Week = 5, .Day = DayOfWeek.Monday, .Month = 5}}
+                Dim expected As Date = NthWeekday(today.Year, rule.Month, rule.Day, rule.Week)
+                If expected < today Then expected = NthWeekday(today.Year + 1, rule.Month, rule.Day, rule.Week)
+                Assert.Equal(expected, Holiday.GetUpcomingDate(2, rule.Day, rule.Week, rule.Month))
+            Next
+        Finally
+            Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AGroupRangeRefusesAStartPastItsEnd()
+        Dim table As New DataTable("Group")
+        table.Columns.Add("ID", GetType(Guid))
+        table.Columns.Add("Number", GetType(Integer))
+        Dim groups As List(Of Group) = {3, 5, 7}.Select(Function(n) New Group(table.Rows.Add(Guid.NewGuid, n), Nothing)).ToList
+        Dim range As New GroupRange(groups(0))
+
+        range.BeginningGroup = groups(1)
+        Assert.Throws(Of ValidationException)(Sub() range.EndingGroup = groups(0))
+        range.EndingGroup = groups(1)
+        Assert.Throws(Of ValidationException)(Sub() range.BeginningGroup = groups(2))
+
+        Assert.Same(groups(1), range.BeginningGroup)
+        Assert.Same(groups(1), range.EndingGroup)
+    End Sub
+
+    <Fact>
+    Public Sub AnEPlexScheduleTakesOnePeriodADayWhileATimeZoneMergesTouchingPeriods()
+        Dim ordinary As New TimeZone(Enums.ScheduleTypes.ValvivioSchedule)
+        ordinary.AddTimePeriod(New TimePeriod(DayOfWeek.Monday, New TimeSpan(1, 8, 0, 0), New TimeSpan(1, 12, 0, 0)))
+        ordinary.AddTimePeriod(New TimePeriod(DayOfWeek.Monday, New TimeSpan(1, 12, 0, 0), New TimeSpan(1, 13, 0, 0)))
+
+        Dim merged As TimePeriod = Assert.Single(ordinary.TimeZoneTimePeriods)
+        Assert.Equal(New TimeSpan(1, 8, 0, 0), merged.StartTime)
+        Assert.Equal(New TimeSpan(1, 13, 0, 0), merged.EndTime)
+
+        Dim ePlex As New TimeZone(Enums.ScheduleTypes.EPlexSchedule)
+        ePlex.AddTimePeriod(New TimePeriod(DayOfWeek.Monday, New TimeSpan(1, 8, 0, 0), New TimeSpan(1, 12, 0, 0)))
+        Assert.Throws(Of ValidationException)(Sub() ePlex.AddTimePeriod(New TimePeriod(DayOfWeek.Monday, New TimeSpan(1, 14, 0, 0), New TimeSpan(1, 16, 0, 0))))
+        Assert.Single(ePlex.TimeZoneTimePeriods)
+    End Sub
+
+End Class
