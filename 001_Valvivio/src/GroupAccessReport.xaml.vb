@@ -259,7 +259,7 @@ Public Class GroupAccessReport
                 ' The time uses hyphens because colons are not allowed in Windows file names. Two
                 ' exports in the same minute get the same name, and the StreamWriter overwrites
                 ' the earlier file.
-                outputFile = String.Format("{0} {1} {2} {3} {4} {5}.csv", folderName, Title, Utils.GetResource("RunOn"), Now.ToString("yyyy-MM-dd"), Utils.GetResource("At"), Now.ToString("HH-mm"))
+                outputFile = String.Format("{0} {1} {2} {3} {4} {5}.csv", folderName, Title, Utils.GetResource("RunOn"), Now.ToString("yyyy-MM-dd"), Utils.GetResource("at"), Now.ToString("HH-mm"))
 
                 Using sw As New StreamWriter(outputFile)
 

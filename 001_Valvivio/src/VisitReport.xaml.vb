@@ -127,7 +127,7 @@ Partial Public Class VisitReport
 
                 ' The time uses hyphens because colons are not allowed in Windows file names. Two
                 ' exports in the same minute share a name, and the second overwrites the first.
-                Dim saveLocation As String = (String.Format("{0}{1} {2} {3} {4} {5}.csv", directory, fileName, Utils.GetResource("RunOn"), Now.ToString("yyyy-MM-dd"), Utils.GetResource("At"), Now.ToString("HH-mm")))
+                Dim saveLocation As String = (String.Format("{0}{1} {2} {3} {4} {5}.csv", directory, fileName, Utils.GetResource("RunOn"), Now.ToString("yyyy-MM-dd"), Utils.GetResource("at"), Now.ToString("HH-mm")))
 
                 Using write As New IO.StreamWriter(saveLocation)
                     Dim header As String()
