@@ -22,4 +22,28 @@ Public Class ReportTests
         Assert.Equal(Utils.ConvertDateFromUTCDate(hourAgo).ToString("HH:00"), counted("GrantedHour"))
     End Sub
 
+    ''' <summary>
+    ''' The filters the transaction report page's handlers build: a site and a person added, a door
+    ''' added then deselected, a transaction type chosen; saved and read back.
+    ''' </summary>
+    <Fact>
+    Public Sub TheTransactionReportKeepsTheFiltersOfThePageSelections()
+        TestData.SignIn(Enums.UserType.User, "CanRunReports")
+        Dim siteID As Guid = Guid.NewGuid
+        Dim personID As Guid = Guid.NewGuid
+        Dim report As New TransactionReport With {.Name = "Night shift"}
+
+        report.AddFilter(Enums.ReportFilterType.Site, siteID, Nothing)
+        report.AddFilter(Enums.ReportFilterType.Person, personID, Nothing)
+        report.Filters.Remove(report.AddFilter(Enums.ReportFilterType.Door, Guid.NewGuid, Nothing))
+        report.AddFilter(Enums.ReportFilterType.Transaction, Nothing, Enums.TransactionType.AccessGranted)
+        report.Save()
+
+        Dim stored As TransactionReport = TransactionReport.GetReport(report.ID)
+        Assert.Equal({siteID}, stored.SiteFilters.Select(Function(f) f.Filter_ID.Value))
+        Assert.Equal({personID}, stored.Filters.Where(Function(f) f.FilterType = Enums.ReportFilterType.Person).Select(Function(f) f.Filter_ID.Value))
+        Assert.Equal(New Integer?() {Enums.TransactionType.AccessGranted}, stored.Filters.Where(Function(f) f.FilterType = Enums.ReportFilterType.Transaction).Select(Function(f) f.TransactionType))
+        Assert.Equal(3, stored.Filters.Count)
+    End Sub
+
 End Class
