@@ -2,6 +2,7 @@ Imports System.ComponentModel
 Imports System.Threading
 Imports System.Windows
 Imports System.Windows.Controls
+Imports System.Windows.Data
 
 ''' <summary>
 ''' Search page for access-control transactions: filter, open response instructions, set Hold or
@@ -23,6 +24,16 @@ Public Class TransactionResponsePage
                 Me.SitePanels.Add(dcPanel)
             Next 'dcPanel
         Next 'dcSite
+
+        ' The search lists. The site, device type and transaction type lists start with their
+        ' "All" entry; the class list holds the classes alone.
+        Dim allText As String = CStr(ResourceTools.LocalizationExtension.GetResource("All", Nothing))
+        Dim sites As New List(Of Object) From {New AllComboBoxItem() With {.Name = allText}}
+        sites.AddRange(CType(Thread.CurrentPrincipal, ValvivioPrincipal).Sites)
+        CType(Me.Resources("siteIDViewSource"), CollectionViewSource).Source = sites
+        CType(Me.Resources("deviceTypeViewSource"), CollectionViewSource).Source = New Object() {allText}.Concat([Enum].GetValues(GetType(Enums.DeviceType)).Cast(Of Object)().Distinct()).ToList()
+        CType(Me.Resources("transactionTypeViewSource"), CollectionViewSource).Source = New Object() {allText}.Concat([Enum].GetValues(GetType(Enums.TransactionType)).Cast(Of Object)().Distinct()).ToList()
+        CType(Me.Resources("generalTransactionTypeViewSource"), CollectionViewSource).Source = [Enum].GetValues(GetType(Enums.GeneralTransactionType))
 
         'Subscribe to event when the items in the grid change
         AddHandler CType(Me.TransactionGridView.Items, Specialized.INotifyCollectionChanged).CollectionChanged, AddressOf TransactionGridViewItems_CollectionChanged
@@ -109,8 +120,8 @@ Public Class TransactionResponsePage
             selectedTransactionType = CType(Me.TransactionTypeComboBox.SelectedItem, Enums.TransactionType)
         End If
 
-        ' The class number comes from the selected item's Tag, not from its index.
-        Dim generalType As Integer = CInt(Me.GeneralTransactionTypeComboBox.SelectedValue.Tag)
+        ' The class number is the selected class's value, not its index.
+        Dim generalType As Integer = CInt(Me.GeneralTransactionTypeComboBox.SelectedValue)
 
         Using New WaitCursor()
             Dim transactions As List(Of Transaction) = TransactionResponse.GetTransactions(Me.NewRadioButton.IsChecked, Me.FromDate.SelectedValue, Me.ToDate.SelectedValue, siteID, panelID, selectedDeviceType, Me.DeviceNameTextBox.Text, selectedTransactionType, generalType)

@@ -1785,6 +1785,7 @@ GO
 CREATE TABLE [VideoAction] (
     [ID] uniqueidentifier NOT NULL,
     [TimeZone_ID] uniqueidentifier NULL,
+    [DuringTimeZone] bit NULL DEFAULT 0,
     [VideoDevice_ID] uniqueidentifier NULL,
     [Camera_ID] uniqueidentifier NULL,
     [RowVersion] rowversion NOT NULL,

@@ -1,12 +1,13 @@
 ''' <summary>
-''' An action that shows the video of the event to the operator when the event comes in within its
-''' time zone.
+''' An action that shows the video of the event to the operator when the event comes in during or
+''' outside its time zone.
 ''' </summary>
 Public Class VideoAction
     Inherits EventAction
 
     Protected Shared ReadOnly VideoDeviceEventArgs As New System.ComponentModel.PropertyChangedEventArgs("VideoDevice")
     Protected Shared ReadOnly CameraEventArgs As New System.ComponentModel.PropertyChangedEventArgs("Camera")
+    Protected Shared ReadOnly DuringTimeZoneEventArgs As New System.ComponentModel.PropertyChangedEventArgs("DuringTimeZone")
 
     Protected Friend Sub New(ByVal row As DataRow, ByVal parentTransactionSettings As TransactionSettings)
         MyBase.New(row, parentTransactionSettings)
@@ -14,6 +15,7 @@ Public Class VideoAction
 
     Protected Friend Sub New(ByVal parentTransactionSettings As TransactionSettings)
         MyBase.New(DAL.VideoAction.Create(), parentTransactionSettings)
+        _row("DuringTimeZone") = True
     End Sub
 
     ''' <summary>
@@ -46,10 +48,22 @@ Public Class VideoAction
         End Set
     End Property
 
+    Public Property DuringTimeZone() As Boolean
+        Get
+            Return Not IsDBNull(_row("DuringTimeZone")) AndAlso CBool(_row("DuringTimeZone"))
+        End Get
+        Set(ByVal value As Boolean)
+            _propertyHistory.Add("DuringTimeZone", DuringTimeZone, Me, False, "", True, Nothing)
+            _row("DuringTimeZone") = value
+            OnPropertyChanged(DuringTimeZoneEventArgs)
+        End Set
+    End Property
+
     Protected Overrides Sub RaisePropertyChangedEvents()
         MyBase.RaisePropertyChangedEvents()
         OnPropertyChanged(VideoDeviceEventArgs)
         OnPropertyChanged(CameraEventArgs)
+        OnPropertyChanged(DuringTimeZoneEventArgs)
     End Sub
 
     Protected Overrides Function FindLinkRow(ByVal transactionSettingsID As Guid) As DataRow

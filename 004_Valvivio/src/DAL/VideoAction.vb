@@ -27,16 +27,18 @@ Friend Class VideoAction
 
         ' The inserted and updated rows read their new RowVersion back.
         Dim insertCommand As DbCommand = GetNewCommand(CommandTimeoutValue.Insert)
-        insertCommand.CommandText = "INSERT INTO [VideoAction] ([ID], [TimeZone_ID], [VideoDevice_ID], [Camera_ID]) VALUES (@ID, @TimeZone_ID, @VideoDevice_ID, @Camera_ID); SELECT [RowVersion] FROM [VideoAction] WHERE ID = @ID"
+        insertCommand.CommandText = "INSERT INTO [VideoAction] ([ID], [TimeZone_ID], [DuringTimeZone], [VideoDevice_ID], [Camera_ID]) VALUES (@ID, @TimeZone_ID, @DuringTimeZone, @VideoDevice_ID, @Camera_ID); SELECT [RowVersion] FROM [VideoAction] WHERE ID = @ID"
         insertCommand.Parameters.Add(CreateParameter("@ID", DbDataType.UniqueIdentifier, 16, "ID", DataRowVersion.Current, False, ParameterDirection.Input))
         insertCommand.Parameters.Add(CreateParameter("@TimeZone_ID", DbDataType.UniqueIdentifier, 16, "TimeZone_ID", DataRowVersion.Current, True, ParameterDirection.Input))
+        insertCommand.Parameters.Add(CreateParameter("@DuringTimeZone", DbDataType.Bit, 1, "DuringTimeZone", DataRowVersion.Current, True, ParameterDirection.Input))
         insertCommand.Parameters.Add(CreateParameter("@VideoDevice_ID", DbDataType.UniqueIdentifier, 16, "VideoDevice_ID", DataRowVersion.Current, True, ParameterDirection.Input))
         insertCommand.Parameters.Add(CreateParameter("@Camera_ID", DbDataType.UniqueIdentifier, 16, "Camera_ID", DataRowVersion.Current, True, ParameterDirection.Input))
         adapter.InsertCommand = insertCommand
 
         Dim updateCommand As DbCommand = GetNewCommand(CommandTimeoutValue.Insert)
-        updateCommand.CommandText = "UPDATE [VideoAction] SET [TimeZone_ID] = @TimeZone_ID, [VideoDevice_ID] = @VideoDevice_ID, [Camera_ID] = @Camera_ID WHERE ID = @Original_ID AND [RowVersion] = @Original_RowVersion; SELECT [RowVersion] FROM [VideoAction] WHERE ID = @Original_ID"
+        updateCommand.CommandText = "UPDATE [VideoAction] SET [TimeZone_ID] = @TimeZone_ID, [DuringTimeZone] = @DuringTimeZone, [VideoDevice_ID] = @VideoDevice_ID, [Camera_ID] = @Camera_ID WHERE ID = @Original_ID AND [RowVersion] = @Original_RowVersion; SELECT [RowVersion] FROM [VideoAction] WHERE ID = @Original_ID"
         updateCommand.Parameters.Add(CreateParameter("@TimeZone_ID", DbDataType.UniqueIdentifier, 16, "TimeZone_ID", DataRowVersion.Current, True, ParameterDirection.Input))
+        updateCommand.Parameters.Add(CreateParameter("@DuringTimeZone", DbDataType.Bit, 1, "DuringTimeZone", DataRowVersion.Current, True, ParameterDirection.Input))
         updateCommand.Parameters.Add(CreateParameter("@VideoDevice_ID", DbDataType.UniqueIdentifier, 16, "VideoDevice_ID", DataRowVersion.Current, True, ParameterDirection.Input))
         updateCommand.Parameters.Add(CreateParameter("@Camera_ID", DbDataType.UniqueIdentifier, 16, "Camera_ID", DataRowVersion.Current, True, ParameterDirection.Input))
         updateCommand.Parameters.Add(CreateParameter("@Original_ID", DbDataType.UniqueIdentifier, 16, "ID", DataRowVersion.Original, False, ParameterDirection.Input))
