@@ -81,17 +81,26 @@ sealed class Database
         Conn.CreateFunction("UDF", (object[] args) => Current.CallFunction((string)args[0], args.Skip(1).ToArray()));
     }
 
-    /// <summary>Waits for the database; a session holding an open transaction keeps it for a while.</summary>
-    public void Enter(Session s)
+    /// <summary>Waits for the database; a session holding an open transaction keeps it for a while, but not
+    /// from a request that may only read (readOnly): that one reads the open transaction's rows, as NOLOCK does.</summary>
+    public void Enter(Session s, bool readOnly = false)
     {
         lock (_sync)
         {
             var until = DateTime.UtcNow.AddSeconds(5);
-            while (_busy || (TransactionOwner != null && TransactionOwner != s && DateTime.UtcNow < until))
+            while (_busy || (!readOnly && TransactionOwner != null && TransactionOwner != s && DateTime.UtcNow < until))
                 Monitor.Wait(_sync, 200);
             _busy = true;
             Current = s;
         }
+    }
+
+    /// <summary>A request entered as one that may only read and found to write gives the database up and waits as Enter does.</summary>
+    public void AwaitTransaction(Session s)
+    {
+        if (TransactionOwner == null || TransactionOwner == s) return;
+        Leave();
+        Enter(s);
     }
 
     public void Leave()

@@ -257,6 +257,7 @@ sealed partial class Session
     public void RunText(string text, Scope sc)
     {
         var script = Parse(text);
+        Decide(script.Batches.SelectMany(b => b.Statements));
         foreach (var batch in script.Batches)
             foreach (var st in batch.Statements)
                 if (Guarded(st, sc) == Flow.Return) return;
@@ -767,10 +768,10 @@ sealed partial class Session
         sc.Owned.Clear();
     }
 
-    /// <summary>A pooled connection handed out again: the session starts as if new.</summary>
+    /// <summary>A pooled connection handed out again: the session starts as if new (with nothing to undo, at once).</summary>
     public void Reset()
     {
-        Db.Enter(this);
+        Db.Enter(this, TranCount == 0 && _temps.Count == 0);
         try { EndSession(); } finally { Db.Leave(); }
         NoCount = FmtOnly = Browse = false;
     }
@@ -875,6 +876,7 @@ sealed partial class Session
 
     public int CallProc(ProcInfo p, List<Arg> args)
     {
+        Decide(p.Body.Statements);
         var sc = new Scope { InProc = true, Proc = p.Name };
         int pos = 0;
         foreach (var a in args.Where(a => a.Name != null))

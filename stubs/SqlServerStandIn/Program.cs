@@ -6,6 +6,7 @@ using System.Net;
 using System.Net.Sockets;
 using System.Text;
 using System.Text.RegularExpressions;
+using Microsoft.SqlServer.TransactSql.ScriptDom;
 
 namespace SqlServerStandIn;
 
@@ -137,8 +138,8 @@ sealed partial class Session
         {
             case 0x12: PreLogin(); break;
             case 0x10: Login(payload); break;
-            case 0x01: Request(() => Batch(payload)); break;
-            case 0x03: Request(() => Rpc(payload)); break;
+            case 0x01: Request(() => Batch(payload), true); break;
+            case 0x03: Request(() => Rpc(payload), true); break;
             case 0x0E: Request(() => TransactionRequest(payload)); break;
             case 0x06: W.Done(0xFD, TdsWriter.DoneAttn, 0, 0); W.Flush(); break;
             default: throw new IOException($"TDS message type 0x{type:X2} is not supported");
@@ -187,10 +188,12 @@ sealed partial class Session
         if (packetSize >= 512 && packetSize <= 32767) W.PacketSize = packetSize;
     }
 
-    /// <summary>One request under the database lock, then the transaction state the client must learn and the last DONE.</summary>
-    void Request(Action run)
+    /// <summary>One request under the database lock, then the transaction state the client must learn and the last DONE.
+    /// A batch or RPC (mayRead) runs at once beside another session's open transaction as long as it only reads (Decide).</summary>
+    void Request(Action run, bool mayRead = false)
     {
-        Db.Enter(this);
+        Db.Enter(this, mayRead);
+        _undecided = mayRead;
         HadError = false;
         _wasInTran = TranCount > 0;
         try
@@ -206,7 +209,17 @@ sealed partial class Session
     byte[] _descriptor = new byte[8];
     long _tranNumber;
 
-    bool _wasInTran;
+    bool _wasInTran, _undecided;
+
+    /// <summary>Before the first statement of a request entered as one that may only read: unless all its statements
+    /// are SELECT without INTO or SET options (none given: it writes), it waits for another session's open transaction.</summary>
+    void Decide(IEnumerable<TSqlStatement> statements)
+    {
+        if (!_undecided) return;
+        _undecided = false;
+        if (statements == null || !statements.All(st => st is SelectStatement { Into: null } or PredicateSetStatement))
+            Db.AwaitTransaction(this);
+    }
 
     /// <summary>The last DONE of a request (or of one RPC), after telling the client of a transaction begun or ended.</summary>
     void FinalDone(byte token, ushort status, ushort curCmd)
@@ -292,6 +305,7 @@ sealed partial class Session
         string typeName = ti.TypeName;
         if (string.IsNullOrEmpty(typeName) && Db.Procs.TryGetValue(proc, out var p))
             typeName = p.Parameters.FirstOrDefault(x => string.Equals(x.VariableName.Value, name, StringComparison.OrdinalIgnoreCase))?.DataType.Name.BaseIdentifier.Value;
+        Decide(null);   // the table variable is written before the statements are known
         int count = r.UShort();
         var cols = new List<(TypeInfo Type, bool Default)>();
         if (count != 0xFFFF)

@@ -37,6 +37,36 @@ Public Class HardwareTests
     End Sub
 
     <Fact>
+    Public Sub SavingAnACUQueuesItsPasswordPackageButSavingAnICUQueuesNone()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
+        Dim icuID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO Panel (ID, Site_ID, Type, Name, Number, Password, OldPassword, SerialNumber, CommsType, CommsBaudRate, CommsPort, ReaderJumpers, IOCBComms, CardCountdown, LockdownLED, ReaderLED, ExtendedEntryRelay, CardLockoutSkip, SupervisionMode, ExtendedMemory, Deleted) " &
+                         "VALUES (@ID, @Site, @Type, N'ICU', 2, N'VALVIVIO', N'VALVIVIO', N'', @Serial, 0, 2, 0, 0, 0, 0, 1, 0, 0, 0, 0, 0)",
+                         "@ID", icuID, "@Site", site.ID, "@Type", CInt(Enums.PanelType.DSCPC1864), "@Serial", CInt(Enums.PanelCommunicationType.Serial))
+        TestData.Execute("INSERT INTO IntrusionUser (ID, Panel_ID, Name, Number, PIN, IsActive, Deleted) VALUES (@ID, @Panel, N'Installer', 1, 1234, 0, 0)", "@ID", Guid.NewGuid, "@Panel", icuID)
+        SeedDoor(site)
+        Dim acu As ACU = site.Panels.OfType(Of ACU).Single
+        Dim icu As ICU = site.Panels.OfType(Of ICU).Single
+        Dim serverID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO CommunicationServers (ID, Name) VALUES (@ID, @Name)", "@ID", serverID, "@Name", "Comms " & serverID.ToString("N").Substring(0, 8))
+        ApplicationSettings.CommunicationServers.Refresh()
+        For Each panel As Panel In {acu, icu}
+            ' Without a status row a panel reads as Disabled, and a disabled panel queues nothing.
+            TestData.Execute("INSERT INTO DeviceStatus (Device_ID, Status) VALUES (@ID, @Status)", "@ID", panel.ID, "@Status", CInt(Enums.PanelStatus.Active))
+            panel.Communication.CommsLocation = ApplicationSettings.CommunicationServers.Single(Function(s) s.ID = serverID)
+            panel.Password = "SECRET"
+        Next
+        icu.Users.Single.Description = "Edited"   ' the clock sync of a saved ICU takes the code of a user not yet sent
+
+        acu.Save()
+        icu.Save()
+
+        Const passwordPackage As String = "SELECT Package FROM ServerPackage WHERE Panel_ID = @ID AND MemoryLocation = N'1288'"
+        Assert.Equal("SECRET" & vbCr & ChrW(3), TestData.Execute(passwordPackage, "@ID", acu.ID))
+        Assert.Null(TestData.Execute(passwordPackage, "@ID", icu.ID))
+    End Sub
+
+    <Fact>
     Public Sub AnIORuleWithoutInputAndOutputFailsValidation()
         Dim rule As New IORule(DAL.IORule.Create, Nothing)
         Dim errors As New List(Of ValvivioValidationError)
