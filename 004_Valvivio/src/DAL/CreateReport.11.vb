@@ -71,6 +71,22 @@ Namespace DAL
             Return New Valvivio.Credential(row)
         End Function
 
+        ''' <summary>
+        ''' The readers saved for a site's report in the report's reader table (Site_ID, Reader_ID).
+        ''' </summary>
+        Private Shared Function SavedReaderIDs(ByVal conn As DbConnection, ByVal tableName As String, ByVal siteID As Guid) As List(Of Guid)
+            Dim readerIDs As New List(Of Guid)
+            Using cmd As DbCommand = GetNewCommand("SELECT Reader_ID FROM " & tableName & " WHERE Site_ID = @Site_ID", conn, 90)
+                cmd.Parameters.Add(CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, siteID))
+                Using dr As DbDataReader = cmd.ExecuteReader
+                    While dr.Read
+                        readerIDs.Add(CType(dr("Reader_ID"), Guid))
+                    End While
+                End Using
+            End Using
+            Return readerIDs
+        End Function
+
 #End Region
 
 #Region "Alarm Watch"
@@ -96,25 +112,9 @@ Namespace DAL
 
             Dim dt As New DataTable
             Using conn As DbConnection = GetNewConnection()
-                Try
-                    conn.Open()
-                Catch e As Exception
-                    ErrorManagement.LogError(e.ToString)
-                    DatabaseState.CanConnect = False
-                    Return Nothing
-                End Try
+                If Not OpenConnection(conn) Then Return Nothing
 
-                If readerIDs Is Nothing OrElse readerIDs.Count = 0 Then
-                    readerIDs = New List(Of Guid)
-                    Using cmd As DbCommand = GetNewCommand("SELECT Reader_ID FROM AlarmWatchReaders WHERE Site_ID = @Site_ID", conn, 90)
-                        cmd.Parameters.Add(CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, siteID))
-                        Using dr As DbDataReader = cmd.ExecuteReader
-                            While dr.Read
-                                readerIDs.Add(CType(dr("Reader_ID"), Guid))
-                            End While
-                        End Using
-                    End Using
-                End If
+                If readerIDs Is Nothing OrElse readerIDs.Count = 0 Then readerIDs = SavedReaderIDs(conn, "AlarmWatchReaders", siteID)
 
                 Using cmd As DbCommand = GetNewCommand(90)
                     cmd.Connection = conn
@@ -217,25 +217,9 @@ Namespace DAL
 
             Dim granted As New DataTable
             Using conn As DbConnection = GetNewConnection()
-                Try
-                    conn.Open()
-                Catch e As Exception
-                    ErrorManagement.LogError(e.ToString)
-                    DatabaseState.CanConnect = False
-                    Return Nothing
-                End Try
+                If Not OpenConnection(conn) Then Return Nothing
 
-                If readerIDs Is Nothing OrElse readerIDs.Count = 0 Then
-                    readerIDs = New List(Of Guid)
-                    Using cmd As DbCommand = GetNewCommand("SELECT Reader_ID FROM TotalPeopleByHourReportReaders WHERE Site_ID = @Site_ID", conn, 90)
-                        cmd.Parameters.Add(CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, siteID))
-                        Using dr As DbDataReader = cmd.ExecuteReader
-                            While dr.Read
-                                readerIDs.Add(CType(dr("Reader_ID"), Guid))
-                            End While
-                        End Using
-                    End Using
-                End If
+                If readerIDs Is Nothing OrElse readerIDs.Count = 0 Then readerIDs = SavedReaderIDs(conn, "TotalPeopleByHourReportReaders", siteID)
 
                 If String.IsNullOrEmpty(siteName) Then
                     Using cmd As DbCommand = GetNewCommand("SELECT Name FROM [Site] WHERE ID = @Site_ID", conn, 90)
@@ -322,13 +306,7 @@ Namespace DAL
 
             Dim ids As New List(Of Guid)
             Using conn As DbConnection = GetNewConnection()
-                Try
-                    conn.Open()
-                Catch e As Exception
-                    ErrorManagement.LogError(e.ToString)
-                    DatabaseState.CanConnect = False
-                    Return people
-                End Try
+                If Not OpenConnection(conn) Then Return people
                 Using cmd As DbCommand = GetNewCommand(90)
                     cmd.Connection = conn
                     Dim query As String = "SELECT ID FROM Person WHERE Deleted = 1 "
@@ -367,13 +345,7 @@ Namespace DAL
             Dim dt As New DataTable
             If siteIDs Is Nothing OrElse siteIDs.Count = 0 Then Return dt
             Using conn As DbConnection = GetNewConnection()
-                Try
-                    conn.Open()
-                Catch e As Exception
-                    ErrorManagement.LogError(e.ToString)
-                    DatabaseState.CanConnect = False
-                    Return Nothing
-                End Try
+                If Not OpenConnection(conn) Then Return Nothing
                 Using cmd As DbCommand = GetNewCommand(90)
                     cmd.Connection = conn
                     cmd.CommandText = "SELECT Reader.ID, Reader.Name, Reader.Direction, Panel.Name AS PanelName, [Site].Name AS SiteName " &
@@ -404,13 +376,7 @@ Namespace DAL
 
             Dim transactions As New DataTable
             Using conn As DbConnection = GetNewConnection()
-                Try
-                    conn.Open()
-                Catch e As Exception
-                    ErrorManagement.LogError(e.ToString)
-                    DatabaseState.CanConnect = False
-                    Return Nothing
-                End Try
+                If Not OpenConnection(conn) Then Return Nothing
                 If peopleIDs.Count > 0 AndAlso readerIDs.Count > 0 AndAlso siteIDs.Count > 0 Then
                     Using cmd As DbCommand = GetNewCommand(90)
                         cmd.Connection = conn
@@ -507,13 +473,7 @@ Namespace DAL
 
             Dim ds As New DataSet
             Using conn As DbConnection = GetNewConnection()
-                Try
-                    conn.Open()
-                Catch e As Exception
-                    ErrorManagement.LogError(e.ToString)
-                    DatabaseState.CanConnect = False
-                    Return Nothing
-                End Try
+                If Not OpenConnection(conn) Then Return Nothing
 
                 Using cmd As DbCommand = GetNewCommand(90)
                     cmd.Connection = conn
@@ -663,13 +623,7 @@ Namespace DAL
 
             Dim ds As New DataSet
             Using conn As DbConnection = GetNewConnection()
-                Try
-                    conn.Open()
-                Catch e As Exception
-                    ErrorManagement.LogError(e.ToString)
-                    DatabaseState.CanConnect = False
-                    Return Nothing
-                End Try
+                If Not OpenConnection(conn) Then Return Nothing
 
                 Using cmd As DbCommand = GetNewCommand(90)
                     cmd.Connection = conn
@@ -738,13 +692,7 @@ Namespace DAL
 
             Dim ds As New DataSet
             Using conn As DbConnection = GetNewConnection()
-                Try
-                    conn.Open()
-                Catch e As Exception
-                    ErrorManagement.LogError(e.ToString)
-                    DatabaseState.CanConnect = False
-                    Return Nothing
-                End Try
+                If Not OpenConnection(conn) Then Return Nothing
 
                 Using cmd As DbCommand = GetNewCommand(90)
                     cmd.Connection = conn
