@@ -25,9 +25,10 @@ Public Class RunWorkerOnDataLoad
 End Class
 
 ''' <summary>
-''' Missed credentials above zero show red; otherwise the header's white.
+''' A count above zero shows red; otherwise the header's white. The header counts of the main window
+''' each name their own converter below.
 ''' </summary>
-Public Class MissedCredentialsCountToBrushConverter
+Public Class CountToAlertBrushConverter
     Implements IValueConverter
 
     Public Function Convert(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As CultureInfo) As Object Implements IValueConverter.Convert
@@ -37,36 +38,27 @@ Public Class MissedCredentialsCountToBrushConverter
     Public Function ConvertBack(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
         Throw New NotSupportedException()
     End Function
+End Class
+
+''' <summary>
+''' Missed credentials above zero show red; otherwise the header's white.
+''' </summary>
+Public Class MissedCredentialsCountToBrushConverter
+    Inherits CountToAlertBrushConverter
 End Class
 
 ''' <summary>
 ''' Health problems above zero show red; otherwise the header's white.
 ''' </summary>
 Public Class HealthProblemsToBrushConverter
-    Implements IValueConverter
-
-    Public Function Convert(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As CultureInfo) As Object Implements IValueConverter.Convert
-        Return If(CountOf(value) > 0, Brushes.Red, Brushes.White)
-    End Function
-
-    Public Function ConvertBack(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
-        Throw New NotSupportedException()
-    End Function
+    Inherits CountToAlertBrushConverter
 End Class
 
 ''' <summary>
 ''' People waiting for an arbiter above zero show red; otherwise white.
 ''' </summary>
 Public Class WaitingArbitersToBrushConverter
-    Implements IValueConverter
-
-    Public Function Convert(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As CultureInfo) As Object Implements IValueConverter.Convert
-        Return If(CountOf(value) > 0, Brushes.Red, Brushes.White)
-    End Function
-
-    Public Function ConvertBack(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
-        Throw New NotSupportedException()
-    End Function
+    Inherits CountToAlertBrushConverter
 End Class
 
 ''' <summary>
