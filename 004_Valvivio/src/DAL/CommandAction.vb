@@ -64,13 +64,7 @@ Friend Class CommandAction
     ''' The cached rows linked to the setting through TransactionSettingsCommandActions.
     ''' </summary>
     Public Shared Function SettingsRows(ByVal transactionSettingsID As Guid) As IEnumerable(Of DataRow)
-        If table.Columns.Count = 0 OrElse ds.Tables("TransactionSettingsCommandActions").Columns.Count = 0 Then Return Enumerable.Empty(Of DataRow)()
-
-        Return From link As DataRow In ds.Tables("TransactionSettingsCommandActions")
-               Where link.RowState <> DataRowState.Deleted AndAlso Object.Equals(link("TransactionSettings_ID"), transactionSettingsID)
-               From row As DataRow In ds.Tables(tableName)
-               Where row.RowState <> DataRowState.Deleted AndAlso Object.Equals(row("ID"), link("CommandAction_ID"))
-               Select row
+        Return LinkedRows(table, "TransactionSettingsCommandActions", "CommandAction_ID", transactionSettingsID)
     End Function
 
     ''' <summary>

@@ -68,13 +68,7 @@ Friend Class Escalation
     ''' The cached rows linked to the setting through TransactionSettingsEscalations.
     ''' </summary>
     Public Shared Function SettingsRows(ByVal transactionSettingsID As Guid) As IEnumerable(Of DataRow)
-        If table.Columns.Count = 0 OrElse ds.Tables("TransactionSettingsEscalations").Columns.Count = 0 Then Return Enumerable.Empty(Of DataRow)()
-
-        Return From link As DataRow In ds.Tables("TransactionSettingsEscalations")
-               Where link.RowState <> DataRowState.Deleted AndAlso Object.Equals(link("TransactionSettings_ID"), transactionSettingsID)
-               From row As DataRow In ds.Tables(tableName)
-               Where row.RowState <> DataRowState.Deleted AndAlso Object.Equals(row("ID"), link("Escalation_ID"))
-               Select row
+        Return LinkedRows(table, "TransactionSettingsEscalations", "Escalation_ID", transactionSettingsID)
     End Function
 
     ''' <summary>

@@ -5,7 +5,8 @@ Namespace DAL
 ''' <summary>
 ''' The reload shared by the data classes of the parts of an event setting (logging filter,
 ''' response instruction, actions, escalations) and of a site's priorities and sounds: one owner's
-''' rows are read through the adapter's select command and merged into the shared table.
+''' rows are read through the adapter's select command and merged into the shared table; and the
+''' cached rows an event setting's link table ties to it.
 ''' </summary>
 Friend Module EventSettingsRows
 
@@ -61,6 +62,21 @@ Friend Module EventSettingsRows
         If row.RowState = DataRowState.Detached Then Return
         Common.Save(row, adapter, transaction)
     End Sub
+
+    ''' <summary>
+    ''' The cached rows of the table that the link table ties to the event setting (its
+    ''' TransactionSettings_ID column against the row's ID in itemColumn); none while either table
+    ''' has no schema yet.
+    ''' </summary>
+    Friend Function LinkedRows(ByVal table As DataTable, ByVal linkTableName As String, ByVal itemColumn As String, ByVal transactionSettingsID As Guid) As IEnumerable(Of DataRow)
+        If table.Columns.Count = 0 OrElse ds.Tables(linkTableName).Columns.Count = 0 Then Return Enumerable.Empty(Of DataRow)()
+
+        Return From link As DataRow In ds.Tables(linkTableName)
+               Where link.RowState <> DataRowState.Deleted AndAlso Object.Equals(link("TransactionSettings_ID"), transactionSettingsID)
+               From row As DataRow In table
+               Where row.RowState <> DataRowState.Deleted AndAlso Object.Equals(row("ID"), link(itemColumn))
+               Select row
+    End Function
 
 End Module
 

@@ -60,13 +60,7 @@ Friend Class MapAction
     ''' The cached rows linked to the setting through TransactionSettingsMapActions.
     ''' </summary>
     Public Shared Function SettingsRows(ByVal transactionSettingsID As Guid) As IEnumerable(Of DataRow)
-        If table.Columns.Count = 0 OrElse ds.Tables("TransactionSettingsMapActions").Columns.Count = 0 Then Return Enumerable.Empty(Of DataRow)()
-
-        Return From link As DataRow In ds.Tables("TransactionSettingsMapActions")
-               Where link.RowState <> DataRowState.Deleted AndAlso Object.Equals(link("TransactionSettings_ID"), transactionSettingsID)
-               From row As DataRow In ds.Tables(tableName)
-               Where row.RowState <> DataRowState.Deleted AndAlso Object.Equals(row("ID"), link("MapAction_ID"))
-               Select row
+        Return LinkedRows(table, "TransactionSettingsMapActions", "MapAction_ID", transactionSettingsID)
     End Function
 
     ''' <summary>

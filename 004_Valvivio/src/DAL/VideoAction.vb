@@ -66,13 +66,7 @@ Friend Class VideoAction
     ''' The cached rows linked to the setting through TransactionSettingsVideoActions.
     ''' </summary>
     Public Shared Function SettingsRows(ByVal transactionSettingsID As Guid) As IEnumerable(Of DataRow)
-        If table.Columns.Count = 0 OrElse ds.Tables("TransactionSettingsVideoActions").Columns.Count = 0 Then Return Enumerable.Empty(Of DataRow)()
-
-        Return From link As DataRow In ds.Tables("TransactionSettingsVideoActions")
-               Where link.RowState <> DataRowState.Deleted AndAlso Object.Equals(link("TransactionSettings_ID"), transactionSettingsID)
-               From row As DataRow In ds.Tables(tableName)
-               Where row.RowState <> DataRowState.Deleted AndAlso Object.Equals(row("ID"), link("VideoAction_ID"))
-               Select row
+        Return LinkedRows(table, "TransactionSettingsVideoActions", "VideoAction_ID", transactionSettingsID)
     End Function
 
     ''' <summary>
