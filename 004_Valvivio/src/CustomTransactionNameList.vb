@@ -6,10 +6,7 @@ Imports System.Security
 ''' the next Save; names added unsaved leave again on RejectChanges.
 ''' </summary>
 Public Class CustomTransactionNameList
-    Inherits HelperClasses.MTObservableCollection(Of CustomTransactionName)
-
-    Private ReadOnly _deletedItems As New List(Of CustomTransactionName)
-    Private _refreshing As Boolean
+    Inherits RemovableItemList(Of CustomTransactionName)
 
     Protected Friend Sub New()
         MyBase.New(LoadNames())
@@ -51,26 +48,6 @@ Public Class CustomTransactionNameList
         Return item
     End Function
 
-    Protected Overrides Sub RemoveItem(ByVal index As Integer)
-        Dim item As CustomTransactionName = Me.Items(index)
-        MyBase.RemoveItem(index)
-        If _refreshing Then Return
-        If item.IsNew Then
-            item.RejectChanges()
-        Else
-            item.Delete()
-            _deletedItems.Add(item)
-        End If
-    End Sub
-
-    Public Function Validate(ByVal validationErrors As List(Of ValvivioValidationError)) As Boolean
-        Dim result As Boolean = True
-        For Each item As CustomTransactionName In Me.Items
-            result = item.Validate(validationErrors) And result
-        Next
-        Return result
-    End Function
-
     ''' <summary>
     ''' Writes the deleted, new and renamed names in one transaction; needs the Edit-EventSettings
     ''' role.
@@ -97,31 +74,7 @@ Public Class CustomTransactionNameList
             End Using
         End Using
 
-        For Each item As CustomTransactionName In _deletedItems.Concat(Me.Items)
-            item.AcceptChanges()
-        Next
-        _deletedItems.Clear()
-    End Sub
-
-    ''' <summary>
-    ''' Brings back the removed names, drops those never saved and restores the old names.
-    ''' </summary>
-    Public Sub RejectChanges()
-        _refreshing = True
-        Try
-            For Each item As CustomTransactionName In _deletedItems
-                item.RejectChanges()
-                If Not Contains(item) Then Add(item)
-            Next
-            _deletedItems.Clear()
-            For Each item As CustomTransactionName In Me.Items.ToList()
-                Dim wasNew As Boolean = item.IsNew
-                item.RejectChanges()
-                If wasNew Then Remove(item)
-            Next
-        Finally
-            _refreshing = False
-        End Try
+        AcceptChanges()
     End Sub
 
     ''' <summary>

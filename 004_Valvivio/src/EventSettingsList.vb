@@ -7,7 +7,7 @@ Imports System.Data.Common
 ''' simply leaves; Refresh brings the list in line with the rows the data layer holds.
 ''' </summary>
 Public MustInherit Class EventSettingsList(Of T As UniqueBase)
-    Inherits HelperClasses.MTObservableCollection(Of T)
+    Inherits RemovableItemList(Of T)
 
     ''' <summary>
     ''' Raised when an item of the list is edited.
@@ -15,8 +15,6 @@ Public MustInherit Class EventSettingsList(Of T As UniqueBase)
     Friend Event ItemChanged(ByVal sender As Object)
 
     Protected ReadOnly _parent As TransactionSettings
-    Protected ReadOnly _deletedItems As New List(Of T)
-    Private _refreshing As Boolean
 
     Protected Sub New(ByVal parentTransactionSettings As TransactionSettings, ByVal items As IEnumerable(Of T))
         MyBase.New(items)
@@ -66,31 +64,13 @@ Public MustInherit Class EventSettingsList(Of T As UniqueBase)
     End Sub
 
     Protected Overrides Sub RemoveItem(ByVal index As Integer)
-        Dim item As T = Me.Items(index)
-        Unwatch(item)
+        Unwatch(Me.Items(index))
         MyBase.RemoveItem(index)
-        If _refreshing Then Return
-
-        If item.IsNew Then
-            item.RejectChanges()
-        Else
-            item.Delete()
-            _deletedItems.Add(item)
-        End If
     End Sub
 
 #End Region
 
 #Region "CRUD"
-
-    ''' <summary>
-    ''' Marks every item deleted and empties the list; the deletes are written with Save.
-    ''' </summary>
-    Friend Sub Delete()
-        For Each item As T In Me.Items.ToList()
-            Remove(item)
-        Next
-    End Sub
 
     ''' <summary>
     ''' The deleted items first, then the others.
@@ -103,45 +83,6 @@ Public MustInherit Class EventSettingsList(Of T As UniqueBase)
             SaveItem(item, transaction)
         Next
     End Sub
-
-    Friend Sub AcceptChanges()
-        For Each item As T In _deletedItems
-            item.AcceptChanges()
-        Next
-        _deletedItems.Clear()
-        For Each item As T In Me.Items
-            item.AcceptChanges()
-        Next
-    End Sub
-
-    ''' <summary>
-    ''' Brings back the deleted items and drops those never saved.
-    ''' </summary>
-    Public Sub RejectChanges()
-        _refreshing = True
-        Try
-            For Each item As T In _deletedItems
-                item.RejectChanges()
-                If Not Contains(item) Then Add(item)
-            Next
-            _deletedItems.Clear()
-            For Each item As T In Me.Items.ToList()
-                Dim wasNew As Boolean = item.IsNew
-                item.RejectChanges()
-                If wasNew Then Remove(item)
-            Next
-        Finally
-            _refreshing = False
-        End Try
-    End Sub
-
-    Public Function Validate(ByVal validationErrors As List(Of ValvivioValidationError)) As Boolean
-        Dim result As Boolean = True
-        For Each item As T In Me.Items
-            result = item.Validate(validationErrors) And result
-        Next
-        Return result
-    End Function
 
     ''' <summary>
     ''' Reloads the setting's items: those gone from the database leave the list (with keepChanges,

@@ -2,18 +2,14 @@ Imports System.Data.Common
 Imports System.Security
 
 ''' <summary>
-''' What a site's priority and sound lists share: the site's items loaded from their table, items
-''' removed from the list deleted with the next Save, items added unsaved leaving again on
-''' RejectChanges, and Save writing every change in one transaction for holders of the list's
-''' edit role.
+''' What a site's priority and sound lists share: the site's items loaded from their table, Save
+''' writing every change in one transaction for holders of the list's edit role, and Refresh.
 ''' </summary>
 Public MustInherit Class SiteItemList(Of T As UniqueBase)
-    Inherits HelperClasses.MTObservableCollection(Of T)
+    Inherits RemovableItemList(Of T)
 
     Protected ReadOnly _parent As Site
     Private ReadOnly _editRole As String
-    Private ReadOnly _deletedItems As New List(Of T)
-    Private _refreshing As Boolean
 
     Protected Sub New(ByVal parentSite As Site, ByVal editRole As String)
         _parent = parentSite
@@ -68,46 +64,6 @@ Public MustInherit Class SiteItemList(Of T As UniqueBase)
         Return item
     End Function
 
-    Protected Overrides Sub RemoveItem(ByVal index As Integer)
-        Dim item As T = Me.Items(index)
-        MyBase.RemoveItem(index)
-        If _refreshing Then Return
-        If item.IsNew Then
-            item.RejectChanges()
-        Else
-            item.Delete()
-            _deletedItems.Add(item)
-        End If
-    End Sub
-
-    ''' <summary>
-    ''' Marks every item deleted with its site and empties the list; the site's delete removes
-    ''' them from the database.
-    ''' </summary>
-    Friend Sub Delete()
-        For Each item As T In Me.Items.ToList()
-            Remove(item)
-        Next
-    End Sub
-
-    ''' <summary>
-    ''' Called once the site's changes are committed.
-    ''' </summary>
-    Friend Sub AcceptChanges()
-        For Each item As T In _deletedItems.Concat(Me.Items)
-            item.AcceptChanges()
-        Next
-        _deletedItems.Clear()
-    End Sub
-
-    Public Function Validate(ByVal validationErrors As List(Of ValvivioValidationError)) As Boolean
-        Dim result As Boolean = True
-        For Each item As T In Me.Items
-            result = item.Validate(validationErrors) And result
-        Next
-        Return result
-    End Function
-
     ''' <summary>
     ''' Writes the deleted, new and changed items in one transaction; needs the list's edit role.
     ''' </summary>
@@ -135,27 +91,6 @@ Public MustInherit Class SiteItemList(Of T As UniqueBase)
         End Using
 
         AcceptChanges()
-    End Sub
-
-    ''' <summary>
-    ''' Brings back the deleted items and drops those never saved.
-    ''' </summary>
-    Public Sub RejectChanges()
-        _refreshing = True
-        Try
-            For Each item As T In _deletedItems
-                item.RejectChanges()
-                If Not Contains(item) Then Add(item)
-            Next
-            _deletedItems.Clear()
-            For Each item As T In Me.Items.ToList()
-                Dim wasNew As Boolean = item.IsNew
-                item.RejectChanges()
-                If wasNew Then Remove(item)
-            Next
-        Finally
-            _refreshing = False
-        End Try
     End Sub
 
     ''' <summary>
