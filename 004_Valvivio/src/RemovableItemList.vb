@@ -56,7 +56,7 @@ Public MustInherit Class RemovableItemList(Of T As Base)
     Public Sub RejectChanges()
         _refreshing = True
         Try
-            For Each item As T In _deletedItems
+            For Each item As T In _deletedItems.ToList()
                 item.RejectChanges()
                 If Not Contains(item) Then Add(item)
             Next
