@@ -13,8 +13,11 @@ Public Class Transaction
 
     Private _response As TransactionResponse
 
+    ''' <summary>
+    ''' The event's Parent is the panel that reported it, when its site is loaded.
+    ''' </summary>
     Protected Friend Sub New(ByVal row As DataRow)
-        MyBase.New(row)
+        MyBase.New(row, FindPanel(row))
     End Sub
 
 #Region "Properties"
@@ -41,6 +44,24 @@ Public Class Transaction
     Public ReadOnly Property TransactionType() As Integer
         Get
             Return If(IsDBNull(_row("TransType")), 0, CInt(_row("TransType")))
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The event type number, under the name the response page reads.
+    ''' </summary>
+    Public ReadOnly Property Code() As Integer
+        Get
+            Return TransactionType
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The class of the event (the Type column), which the response page searches by.
+    ''' </summary>
+    Public ReadOnly Property TransactionClass() As Enums.GeneralTransactionType
+        Get
+            Return If(IsDBNull(_row("Type")), CType(0, Enums.GeneralTransactionType), CType(CInt(_row("Type")), Enums.GeneralTransactionType))
         End Get
     End Property
 
@@ -86,6 +107,12 @@ Public Class Transaction
         End Get
     End Property
 
+    Public ReadOnly Property CredentialNumber() As String
+        Get
+            Return Credential_Number
+        End Get
+    End Property
+
     ''' <summary>
     ''' The number of the credential used, as the reports show it.
     ''' </summary>
@@ -101,6 +128,18 @@ Public Class Transaction
     Public ReadOnly Property Person() As String
         Get
             Return String.Format("{0} {1}", _row("GivenName"), _row("Surname")).Trim()
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The bytes of the person's default photo; Nothing when the event names no person or the
+    ''' person has no photo.
+    ''' </summary>
+    Public ReadOnly Property Photo() As Byte()
+        Get
+            If Person_ID = Guid.Empty Then Return Nothing
+            Dim defaultPhoto As ValvivioImage = DAL.JoinImageLookup.GetImage(Person_ID, Nothing)
+            Return If(defaultPhoto Is Nothing, Nothing, defaultPhoto.Image)
         End Get
     End Property
 
@@ -137,6 +176,15 @@ Public Class Transaction
     End Property
 
     ''' <summary>
+    ''' The device's name, by the location stored with the event; the event's panel is its Parent.
+    ''' </summary>
+    Public ReadOnly Property Name() As String
+        Get
+            Return Location
+        End Get
+    End Property
+
+    ''' <summary>
     ''' The active event setting of the device and event type; Nothing when none applies or the
     ''' event's site is not loaded.
     ''' </summary>
@@ -163,6 +211,33 @@ Public Class Transaction
     End Property
 
     ''' <summary>
+    ''' The text of the response instruction; Nothing when no event setting applies.
+    ''' </summary>
+    Public ReadOnly Property Instructions() As String
+        Get
+            Dim instruction As ResponseInstruction = ResponseInstruction
+            Return If(instruction Is Nothing, Nothing, instruction.Instructions)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The number of the priority that the view filters of the event's setting give the signed-in
+    ''' user (the lowest when several do); lower numbers come first, and an event no filter gives a
+    ''' priority comes after the rest.
+    ''' </summary>
+    Public ReadOnly Property PriorityNumber() As Integer
+        Get
+            Dim settings As TransactionSettings = TransactionSettings
+            Dim principal As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
+            If settings Is Nothing OrElse principal Is Nothing Then Return Integer.MaxValue
+            Dim numbers As List(Of Integer) = (From filter As ViewFilter In settings.ViewFilters
+                                               Where filter.Priority IsNot Nothing AndAlso filter.Users.Contains(principal)
+                                               Select filter.Priority.Number).ToList()
+            Return If(numbers.Count = 0, Integer.MaxValue, numbers.Min())
+        End Get
+    End Property
+
+    ''' <summary>
     ''' The video actions of the event's setting; Nothing when no event setting applies.
     ''' </summary>
     Public ReadOnly Property VideoAction() As List(Of VideoAction)
@@ -178,6 +253,15 @@ Public Class Transaction
     Public ReadOnly Property Type() As String
         Get
             Return GetDescription(TransactionType.ToString)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The event type as the operator reads it, under the name the response page reads.
+    ''' </summary>
+    Public ReadOnly Property Message() As String
+        Get
+            Return Type
         End Get
     End Property
 
@@ -260,6 +344,15 @@ Public Class Transaction
 #End Region
 
 #Region "Methods"
+
+    ''' <summary>
+    ''' The panel of the event row among the loaded sites; Nothing when its site is not loaded.
+    ''' </summary>
+    Private Shared Function FindPanel(ByVal row As DataRow) As Panel
+        If IsDBNull(row("Site_ID")) OrElse IsDBNull(row("Panel_ID")) Then Return Nothing
+        Dim eventSite As Site = ApplicationSettings.Sites.FirstOrDefault(Function(x) x.ID.Equals(row("Site_ID")))
+        Return If(eventSite Is Nothing, Nothing, eventSite.Panels.FirstOrDefault(Function(x) x.ID.Equals(row("Panel_ID"))))
+    End Function
 
     ''' <summary>
     ''' A new response to the event with the comment; set it as the event's Response to save it
