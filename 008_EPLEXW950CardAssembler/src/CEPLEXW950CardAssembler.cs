@@ -60,8 +60,13 @@ namespace EPLEXW950CardAssembler
                 {
                     case (eEPLEXW950CardTypeCategory.USERCARD):
                         {
-                            // With everything zeroed, this loop leaves bytes 0-5 at 0 and sets
-                            // every byte from 6 to 43 to 0x10.
+                            // Each field goes in at its position for its length, as given; a
+                            // field that doesn't fit the image refuses the card.
+                            if (!PlaceField(CardInfo.UserID, CardInfo.UserIDPos, CardInfo.UserIDLength, CardInfo.CardRawData) ||
+                                !PlaceField(CardInfo.SiteID, CardInfo.SiteIDPos, CardInfo.SiteIDLength, CardInfo.CardRawData) ||
+                                !PlaceField(CardInfo.CardSequence, CardInfo.CardSequencePos, CardInfo.CardSequenceLength, CardInfo.CardRawData))
+                                return false;
+
                             OnesRetVal = 0x00;
 
                             // Parity starts at byte 6, so bytes 0-5 never get a parity bit.
@@ -292,14 +297,24 @@ namespace EPLEXW950CardAssembler
                         }
                         
                 }
-                // True means only that no exception was thrown. A failed SetCCSiteID inside a case
-                // does not change this result.
+                // Past the user card's field check, true means only that no exception was thrown.
+                // A failed SetCCSiteID inside a case does not change this result.
                 return true;
             }
             catch (Exception)
             {
                 return false;
             }
+        }
+
+        // Copies the first Length bytes of a field into the image at Pos; false when they don't fit
+        private bool PlaceField(byte[] Field, UInt32 Pos, UInt32 Length, byte[] CardRawData)
+        {
+            if (Length > Field.Length || Pos + Length > CardRawData.Length)
+                return false;
+
+            Array.Copy(Field, 0, CardRawData, Pos, Length);
+            return true;
         }
 
         // Function to calculate parity
@@ -327,12 +342,62 @@ namespace EPLEXW950CardAssembler
         /// Disassemble card
         /// </summary>
         /// <param name="CardInfo">Card Info struct</param>
-        /// <returns></returns>
+        /// <returns>False when the image isn't a command card as AssembleCard writes one</returns>
         public bool DisassembleCard(ref CEPLEXW950CardInfo CardInfo)
         {
-            // Always returns true and leaves CardInfo unchanged.
+            // Reads a command card back: the fixed bytes, parity, end marker and LRC must hold,
+            // bytes 6-9 give the command code and 10 onward the reversed site ID or ZAC ID.
             try
             {
+                Int32 i;
+                Int32 LRCVal = 0x00;
+                Int32 Code = 0;
+                byte[] Raw = CardInfo.CardRawData;
+
+                if (Raw.Length != 44 || Raw[4] != 0x0B || Raw[5] != 0x1A || Raw[42] != 0x1F)
+                    return false;
+
+                for (i = 4; i <= 42; i++)
+                    LRCVal = LRCVal ^ Raw[i];
+                if (LRCVal != Raw[43])
+                    return false;
+
+                // Every byte from 6 carries odd parity over its five low bits
+                for (i = 6; i < 42; i++)
+                {
+                    if (CalculateParity(Raw[i]) == ((Raw[i] & 0x10) >> 4))
+                        return false;
+                }
+
+                // The code is the command's value plus one, one decimal digit a byte; 0 for UNKNOWN
+                for (i = 6; i <= 9; i++)
+                {
+                    if ((Raw[i] & 0x0F) > 9)
+                        return false;
+                    Code = Code * 10 + (Raw[i] & 0x0F);
+                }
+                if (Code > (Int32)eEPLEXW950CardTypeCommand.UNKNOWN)
+                    return false;
+
+                CardInfo.eCardTypeCat = eEPLEXW950CardTypeCategory.CMDCARD;
+                CardInfo.eCardTypeCmd = (Code == 0) ? eEPLEXW950CardTypeCommand.UNKNOWN : (eEPLEXW950CardTypeCommand)(Code - 1);
+
+                switch (CardInfo.eCardTypeCmd)
+                {
+                    case (eEPLEXW950CardTypeCommand.FACTORY_CARD):
+                    case (eEPLEXW950CardTypeCommand.FACTORY_COMMUNICATION_CARD):
+                    case (eEPLEXW950CardTypeCommand.UNKNOWN):
+                        break;
+                    case (eEPLEXW950CardTypeCommand.ZAC_CARD):
+                        for (i = 0; i < 8; i++)
+                            CardInfo.ZACID[7 - i] = (byte)(Raw[10 + i] & 0x0F);
+                        break;
+                    default:
+                        for (i = 0; i < 6; i++)
+                            CardInfo.SiteID[5 - i] = (byte)(Raw[10 + i] & 0x0F);
+                        break;
+                }
+
                 return true;
             }
             catch (Exception)

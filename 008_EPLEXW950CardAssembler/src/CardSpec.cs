@@ -41,16 +41,16 @@ namespace EPLEXW950CardAssembler
     }
 
     /// <summary>
-    /// User card kinds. The assembler builds every user card alike and reads none of them, so
-    /// only the default stands.
+    /// User card kinds. The assembler reads none of them, so only the default stands.
     /// </summary>
     public enum eEPLEXW950CardTypeUser
     {
         UNKNOWN = 0x00
     }
     /// <summary>
-    /// Holds the input fields and the 44-byte output image. The assembler reads only the category,
-    /// the command type, SiteID and ZACID, and writes only CardRawData.
+    /// Holds the input fields and the 44-byte output image. A user card takes UserID, SiteID and
+    /// CardSequence at their Pos for their Length; a command card takes the command type, SiteID
+    /// or ZACID.
     /// </summary>
     public class CEPLEXW950CardInfo
     {
