@@ -47,3 +47,20 @@ Public Class PermissionCheckedConverter
     End Function
 
 End Class
+
+''' <summary>
+''' Tells whether the current user holds Role; pages enable their editing controls by binding to
+''' HasPermission. The value is read on each binding update, so the pages refresh the binding when
+''' they load.
+''' </summary>
+Public Class WritePermissionChecker
+
+    Public Property Role As String
+
+    Public ReadOnly Property HasPermission As Boolean
+        Get
+            Return Thread.CurrentPrincipal.IsInRole(Role)
+        End Get
+    End Property
+
+End Class
