@@ -29,6 +29,9 @@ Partial Public Class MainWindow
         For Each item In _bubbleBar.MenuItems
             Dim foo As New MenuItem()
             foo.DataContext = item
+            ' The group shows its text, as the entries below it do, with its picture beside it.
+            foo.Header = item.Details
+            foo.Icon = New Image With {.Source = item.Image}
             ' The automation id comes from DetailsKey, so UI automation can find each top-level
             ' item by key.
             foo.SetValue(AutomationProperties.AutomationIdProperty, item.DetailsKey)
