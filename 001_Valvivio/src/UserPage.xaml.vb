@@ -373,7 +373,8 @@ Public Class UserPage
                 ' turns into a message and blocks the store.
                 If metPWRequirements AndAlso pwValid Then
                     Try
-                        Dim ident = TryCast(_principal.Identity, ValvivioIdentity)
+                        ' A new user gets his identity from the login name and this password.
+                        Dim ident = If(_principal.IsNew, _principal.CreateIdentity(password.Password), TryCast(_principal.Identity, ValvivioIdentity))
                         If ident IsNot Nothing Then
                             ident.Password = password.Password
                         End If

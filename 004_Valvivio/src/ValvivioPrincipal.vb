@@ -64,12 +64,32 @@ Partial Public Class ValvivioPrincipal
         End Get
     End Property
 
+    Protected Shared ReadOnly Identity_NameEventArgs As New PropertyChangedEventArgs("Identity_Name")
     ''' <summary>
-    ''' The login name; the key between this row and the ValvivioIdentity row.
+    ''' The login name; the key between this row and the ValvivioIdentity row. The user page sets
+    ''' it for a new user who signs in with a Valvivio login; CreateIdentity makes his identity
+    ''' under it.
     ''' </summary>
-    Public ReadOnly Property Identity_Name As String
+    Public Property Identity_Name As String
         Get
             Return If(IsDBNull(_row("Identity_Name")), String.Empty, CStr(_row("Identity_Name")))
+        End Get
+        Set(ByVal value As String)
+            CheckEditPermission()
+            _propertyHistory.Add("Identity_Name", Identity_Name, Me)
+            _row("Identity_Name") = value
+            OnPropertyChanged(Identity_NameEventArgs)
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' True while the user gave the right password but must change it before his session opens
+    ''' (ChangeLoggedInUserPassword); the main window then shows its new-password fields.
+    ''' </summary>
+    Public ReadOnly Property PasswordChangeRequired As Boolean
+        Get
+            Dim login As ValvivioIdentity = TryCast(_identity, ValvivioIdentity)
+            Return login IsNot Nothing AndAlso Not login.IsAuthenticated AndAlso login.RequiresPasswordReset
         End Get
     End Property
 
@@ -475,6 +495,18 @@ Partial Public Class ValvivioPrincipal
     End Function
 
     ''' <summary>
+    ''' Gives a new user who signs in with a Valvivio login his identity, made from his login name
+    ''' and password (ValvivioIdentity.Create); an identity made before for him is dropped. The
+    ''' caller sets its Password; Save writes it with the user.
+    ''' </summary>
+    Public Function CreateIdentity(ByVal password As String) As ValvivioIdentity
+        Dim login As ValvivioIdentity = ValvivioIdentity.Create(Identity_Name, password)
+        If TypeOf _identity Is ValvivioIdentity Then DirectCast(_identity, ValvivioIdentity).RejectChanges()
+        _identity = login
+        Return login
+    End Function
+
+    ''' <summary>
     ''' A new, unsaved user with this user's names, type, sign-in kind and roles.
     ''' </summary>
     Public Function Clone() As ValvivioPrincipal
@@ -490,10 +522,12 @@ Partial Public Class ValvivioPrincipal
     End Function
 
     ''' <summary>
-    ''' Validates and writes the user, his roles and his site assignments in one transaction, and
-    ''' accepts the changes after the commit.
+    ''' Validates and writes the user, his new identity, his roles and his site assignments in one
+    ''' transaction, and accepts the changes after the commit.
     ''' </summary>
     Public Overloads Sub Save()
+        If _validationErrors Is Nothing Then _validationErrors = New List(Of ValvivioValidationError)
+        _validationErrors.Clear()
         If Not Validate(_validationErrors) Then Throw New ValvivioValidationException(_validationErrors)
         If Not DAL.DbExtensions.DatabaseState.CanConnect Then Exit Sub
 
@@ -522,6 +556,7 @@ Partial Public Class ValvivioPrincipal
                                                                               New List(Of Object) From {Me}, _propertyHistory, Nothing, String.Empty, Name)
         End If
         PreSave()
+        If IsNew AndAlso IdentityType = Enums.IdentityType.Valvivio AndAlso TypeOf _identity Is ValvivioIdentity Then DirectCast(_identity, ValvivioIdentity).Save(transaction)
         DAL.ValvivioPrincipals.Save(_row, transaction)
         If _addedRoles.Count > 0 OrElse _removedRoles.Count > 0 Then
             DAL.ValvivioPrincipalRoles.Save(_addedRoles.Values.Concat(_removedRoles.Values).ToList, transaction)
@@ -575,6 +610,7 @@ Partial Public Class ValvivioPrincipal
         Next
         _addedRoles.Clear()
         _removedRoles.Clear()
+        If TypeOf _identity Is ValvivioIdentity Then DirectCast(_identity, ValvivioIdentity).AcceptChanges()
         AcceptSiteAssignments()
         If _savedSystemTransaction IsNot Nothing Then
             _savedSystemTransaction.AcceptChanges()
@@ -600,6 +636,10 @@ Partial Public Class ValvivioPrincipal
         _removedRoles.Clear()
         _roles = Nothing
         _photo = Nothing
+        If wasNew AndAlso TypeOf _identity Is ValvivioIdentity Then
+            DirectCast(_identity, ValvivioIdentity).RejectChanges()
+            _identity = Nothing
+        End If
         RejectSiteAssignments()
         If _savedSystemTransaction IsNot Nothing Then
             _savedSystemTransaction.RejectChanges()
@@ -663,6 +703,14 @@ Partial Public Class ValvivioPrincipal
         End If
         If IdentityType <> Enums.IdentityType.Valvivio AndAlso String.IsNullOrEmpty(IdentitySID) Then
             validationErrors.Add(New ValvivioValidationError(Me, {"IdentitySID"}, Utils.DataValidationResourceManager.GetString("RequiredUserName")))
+        End If
+        ' A new user of a Valvivio login needs the identity he signs in with.
+        If IsNew AndAlso IdentityType = Enums.IdentityType.Valvivio Then
+            If TypeOf _identity Is ValvivioIdentity Then
+                DirectCast(_identity, ValvivioIdentity).Validate(validationErrors)
+            Else
+                validationErrors.Add(New ValvivioValidationError(Me, {"Identity_Name"}, Utils.DataValidationResourceManager.GetString("RequiredUserName")))
+            End If
         End If
         Return MyBase.Validate(validationErrors)
     End Function

@@ -1,4 +1,5 @@
 Imports System.Security.Principal
+Imports System.Threading
 Imports Valvivio
 
 <Collection("Database")>
@@ -77,6 +78,38 @@ Public Class CoreTests
         Assert.IsType(Of ValvivioPrincipal)(right)
         Assert.True(right.Identity.IsAuthenticated)
         Assert.Equal(userName, right.Identity.Name)
+    End Sub
+
+    <Fact>
+    Public Sub AUserMadeAsTheUserPageMakesHimSignsInWithHisPassword()
+        Dim master As ValvivioPrincipal = TestData.SignIn(Enums.UserType.Master, "Add-Users")
+        TestData.AddTrialSeat()
+        Dim userName As String = "uma" & Guid.NewGuid.ToString("N").Substring(0, 8)
+
+        ' As UserSearch's Add and UserPage's boxes and Save do.
+        Dim user As ValvivioPrincipal = master.Principals.Create()
+        user.GivenName = "Uma"
+        user.Identity_Name = userName
+        user.CreateIdentity("Secret#1").Password = "Secret#1"
+        user.Save()
+
+        ' The password given on the page is temporary: the first login asks for a new one.
+        Dim first As ValvivioPrincipal = Assert.IsType(Of ValvivioPrincipal)(ValvivioPrincipal.Login(userName, "Secret#1"))
+        Assert.True(first.PasswordChangeRequired)
+        Thread.CurrentPrincipal = first
+        Assert.True(ValvivioPrincipal.ChangeLoggedInUserPassword(userName, "Secret#1", "Secret#2"))
+        Assert.True(first.Identity.IsAuthenticated)
+        Assert.Equal(userName, first.Identity_Name)
+        Assert.True(ValvivioPrincipal.Login(userName, "Secret#2").Identity.IsAuthenticated)
+    End Sub
+
+    <Fact>
+    Public Sub SavingAUserWithoutNamesGivesTheValidationError()
+        Dim master As ValvivioPrincipal = TestData.SignIn(Enums.UserType.Master, "Add-Users")
+        Dim user As ValvivioPrincipal = master.Principals.Create()
+
+        Dim thrown As ValvivioValidationException = Assert.Throws(Of ValvivioValidationException)(Sub() user.Save())
+        Assert.Contains(thrown.InvalidPropertyErrors, Function(e) e.PropertyNames.Contains("GivenName"))
     End Sub
 
 End Class
