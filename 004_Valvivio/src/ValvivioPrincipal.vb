@@ -36,6 +36,7 @@ Partial Public Class ValvivioPrincipal
     Private _identity As IIdentity
     Private _sessionID As Guid
     Private _softwareConnection As SoftwareConnection
+    Private _license As AssignablePrincpalLicense
     Private _roles As List(Of String)
     ''' <summary>
     ''' Role rows added or removed since the last save, keyed by role name.
@@ -356,6 +357,19 @@ Partial Public Class ValvivioPrincipal
     End Function
 
     ''' <summary>
+    ''' True for a signed-in user who may only look: no Master, and none of his roles adds, edits
+    ''' or deletes (Add-, Edit-, Delete-, EditVisitorsOnly). The main window shows "Read mode" then.
+    ''' </summary>
+    Public ReadOnly Property IsReadOnly As Boolean
+        Get
+            If _identity Is Nothing OrElse Not _identity.IsAuthenticated OrElse Type = Enums.UserType.Master Then Return False
+            Return Not Roles.Any(Function(role) role.StartsWith("Add-", StringComparison.OrdinalIgnoreCase) OrElse
+                                                role.StartsWith("Edit", StringComparison.OrdinalIgnoreCase) OrElse
+                                                role.StartsWith("Delete-", StringComparison.OrdinalIgnoreCase))
+        End Get
+    End Property
+
+    ''' <summary>
     ''' Users are edited by a Master, or by a user with Edit-Users (Add-Users for a new user).
     ''' </summary>
     Private Sub CheckEditPermission()
@@ -467,7 +481,8 @@ Partial Public Class ValvivioPrincipal
         _softwareConnection = DAL.SoftwareConnections.CreateSoftwareConnection(ID, Identity_Name, Environment.MachineName)
         If _softwareConnection Is Nothing Then Exit Sub
 
-        If DAL.AvailableLicenses.GetAvailableLogInLicense(Me) Is Nothing Then
+        _license = DAL.AvailableLicenses.GetAvailableLogInLicense(Me)
+        If _license Is Nothing Then
             _softwareConnection.StopHeartBeat()
             Throw New NoLicensesAvailableException(Utils.GetResource("NoAvailableClientLicenses"))
         End If
@@ -724,6 +739,11 @@ Partial Public Class ValvivioPrincipal
             If _softwareConnection IsNot Nothing Then
                 _softwareConnection.StopHeartBeat()
                 _softwareConnection = Nothing
+            End If
+            ' The seat of the session is free for the next login.
+            If _license IsNot Nothing Then
+                _license.Release()
+                _license = Nothing
             End If
             ReleaseSites()
             If _savedSystemTransaction IsNot Nothing Then
