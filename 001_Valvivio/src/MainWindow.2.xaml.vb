@@ -206,6 +206,7 @@ Partial Public Class MainWindow
         ' GetBindingExpression returns Nothing when Source has no binding, so the image must keep
         ' its binding in XAML.
         binding.UpdateTarget()
+        CType(FindResource("MainWindowVM"), MainWindowVM).CheckWorkingSites()
 
         ' AppSettings is read here without a check for Nothing.
         If (ApplicationSettings.AppSettings.CMACFeaturesEnabled AndAlso ApplicationSettings.AppSettings.ForcedWorkingSites) Then
@@ -373,6 +374,7 @@ Partial Public Class MainWindow
         End If
 
         CurrentWorkingSitesManager.CheckWorkingSites()
+        CType(FindResource("MainWindowVM"), MainWindowVM).CheckWorkingSites()
 
         If (bForcedWorkingSites) Then
             'when the page changes, if forced working sites -> refresh the menu

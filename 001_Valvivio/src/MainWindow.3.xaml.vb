@@ -134,6 +134,81 @@ Partial Public Class MainWindow
     End Sub
 
     ''' <summary>
+    ''' Enter in the user name or a password box signs in as the Login button does.
+    ''' </summary>
+    Private Sub LoginBox_KeyDown(ByVal sender As Object, ByVal e As KeyEventArgs) Handles UserName.KeyDown, UserPassword.KeyDown, NewPassword.KeyDown, ReenterPassword.KeyDown
+        If e.Key <> Key.Enter Then Exit Sub
+        e.Handled = True
+        LoginButton_Click(LoginButton, e)
+    End Sub
+
+    ''' <summary>
+    ''' Ends the session as the program's own exits do (DatabaseConnectionLost,
+    ''' SoftwareConnectionNoLongerValid) but keeps the program open: the page shown may ask to save
+    ''' first; the heartbeat stops and the principal is disposed; the working sites, the menu and the
+    ''' session's pages and status windows go; the login panel waits for the next user.
+    ''' </summary>
+    Private Sub LogoutButton_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles LogoutButton.Click
+        Dim principal As ValvivioPrincipal = TryCast(_user, ValvivioPrincipal)
+        If principal Is Nothing OrElse Not CanExitToMainPage() Then Exit Sub
+
+        If _healthProblemsTimer IsNot Nothing Then _healthProblemsTimer.Stop()
+        If principal.SoftwareConnection IsNot Nothing Then
+            RemoveHandler principal.SoftwareConnection.ConnectionNoLongerValid, AddressOf SoftwareConnectionNoLongerValid
+            principal.SoftwareConnection.StopHeartBeat()
+        End If
+        For Each w In Application.Current.Windows
+            If TypeOf w Is ValvivioDialogWindow AndAlso TypeOf w.Content Is StatusDock Then CType(w, ValvivioDialogWindow).Close()
+        Next
+
+        ' From here on no one is signed in, as at a start without a login.
+        _user = Nothing
+        Thread.CurrentPrincipal = New GenericPrincipal(New GenericIdentity(String.Empty), New String() {})
+        CType(FindResource("MainWindowVM"), MainWindowVM).CheckUserLoggedIn()
+        CurrentWorkingSitesManager.CheckUserLoggedIn()
+        principal.Dispose()
+
+        If _bubbleBar IsNot Nothing Then RemoveHandler _bubbleBar.MenuChanged, AddressOf RebuildMenuBar
+        _bubbleBar = Nothing
+        BubbleBarMenu.ItemsSource = Nothing
+        RefreshBannerText()
+        ClearAllPages()
+        _forceWorkingSites = Nothing
+        ContentFrame.Navigate(mainPage)
+        ' As NavigateHome does: let the navigation finish, then drop the session's history.
+        Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Input, Sub()
+                                                                             End Sub)
+        ClearHistory()
+
+        MainDockPanel.DataContext = Thread.CurrentPrincipal
+        UserName.Clear()
+        UserPassword.Clear()
+        NewPassword.Clear()
+        ReenterPassword.Clear()
+        LoginMessage.Text = String.Empty
+        UserName.Focus()
+    End Sub
+
+    ''' <summary>
+    ''' Ctrl+H goes home (once the page shown may be left), Ctrl+S saves and Ctrl+R refreshes the
+    ''' page shown as the Save and Refresh buttons do, while the button shows.
+    ''' </summary>
+    Private Sub MainWindow_KeyDown(ByVal sender As Object, ByVal e As KeyEventArgs) Handles Me.KeyDown
+        If Keyboard.Modifiers <> ModifierKeys.Control Then Exit Sub
+        Select Case e.Key
+            Case Key.H
+                If CanExitToMainPage() Then NavigateHome()
+            Case Key.S
+                If SaveButton.IsVisible Then SaveButton_Click(SaveButton, e)
+            Case Key.R
+                If RefreshButton.IsVisible Then RefreshButton_Click(RefreshButton, e)
+            Case Else
+                Exit Sub
+        End Select
+        e.Handled = True
+    End Sub
+
+    ''' <summary>
     ''' Shows the firmware warning at most once per Windows user. The HKCU value is the marker, and
     ''' GetValue returns Nothing while the key or value is missing.
     ''' </summary>

@@ -51,6 +51,27 @@ Class MainWindowVM
             Return False
         End Get
     End Property
+    ''' <summary>
+    ''' The site icon of the main window while the signed-in user works with at least one site;
+    ''' no image otherwise.
+    ''' </summary>
+    Public ReadOnly Property WorkingSitesImagePath As String
+        Get
+            Dim user = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
+            If user Is Nothing OrElse Not user.Identity.IsAuthenticated OrElse user.Sites.Count = 0 Then Return Nothing
+            Return "pack://application:,,,/Aurora;component/Images/SiteIcon.png"
+        End Get
+    End Property
+    ''' <summary>
+    ''' The signed-in user's working sites, one a line, for the site icon's tooltip.
+    ''' </summary>
+    Public ReadOnly Property WorkingSiteList As String
+        Get
+            Dim user = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
+            If user Is Nothing OrElse Not user.Identity.IsAuthenticated Then Return String.Empty
+            Return String.Join(Environment.NewLine, user.Sites.Select(Function(s) s.ToString))
+        End Get
+    End Property
     Public Property PreviousCulture As System.Globalization.CultureInfo
         Get
             Return Me._previousCulture
@@ -119,6 +140,14 @@ Class MainWindowVM
             Me.RaisePropertyChangedEvent(Me, New System.ComponentModel.PropertyChangedEventArgs("InvertedUserLoggedInVisibility"))
             Me.RaisePropertyChangedEvent(Me, New System.ComponentModel.PropertyChangedEventArgs("EnrollNewPeopleInAllSites"))
         End If
+        CheckWorkingSites()
+    End Sub
+    ''' <summary>
+    ''' The site icon and its tooltip read the working sites again.
+    ''' </summary>
+    Public Sub CheckWorkingSites()
+        Me.RaisePropertyChangedEvent(Me, New System.ComponentModel.PropertyChangedEventArgs("WorkingSitesImagePath"))
+        Me.RaisePropertyChangedEvent(Me, New System.ComponentModel.PropertyChangedEventArgs("WorkingSiteList"))
     End Sub
     Public Overrides Function Validate(ByVal propertyName As String) As Boolean
         Dim valid = True

@@ -675,6 +675,14 @@ Friend Class UserWorkingSitesVM
                 ' refreshes them without null checks.
                 AddHandler _associatedUser.Sites.CollectionChanged, AddressOf EnrolledSitesCollectionChanged
             End If
+        ElseIf _associatedUser IsNot Nothing Then
+            ' Logged out: the user's sites leave the lists.
+            RemoveHandler _associatedUser.Sites.CollectionChanged, AddressOf EnrolledSitesCollectionChanged
+            _associatedUser = Nothing
+            ResetWorkingOptions(True)
+            RaisePropertyChangedEvent(Me, New PropertyChangedEventArgs("UserLoggedIn"))
+            RaisePropertyChangedEvent(Me, New PropertyChangedEventArgs("UserLoggedInVisibility"))
+            RaisePropertyChangedEvent(Me, New PropertyChangedEventArgs("InvertedUserLoggedInVisibility"))
         End If
     End Sub
 
