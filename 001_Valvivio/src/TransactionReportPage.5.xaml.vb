@@ -41,6 +41,9 @@ Partial Public Class TransactionReportPage
             schedules.Rows.Add(schedule.ID, schedule.Name)
         Next
         ScheduleGridView.ItemsSource = schedules.Rows
+
+        ' The People tab's search boxes look the people up as they change.
+        AddHandler CType(Resources("SearchCriteria"), PersonSearchCriteria).PropertyChanged, Sub(sender, e) RefreshFilter()
     End Sub
 
     Private Sub TransactionReportPage_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
@@ -70,6 +73,7 @@ Partial Public Class TransactionReportPage
         ' The devices come from the report's sites; the other grids are re-selected from its filters.
         LoadSiteDevices()
         LoadReportPeople()
+        RefreshFilter()
         UpdateUI()
     End Sub
 #End Region
@@ -182,9 +186,10 @@ Partial Public Class TransactionReportPage
         If UpdatingSites OrElse CurrentReport Is Nothing Then Exit Sub
         ApplySelection(ReportFilterType.Site, e)
 
-        ' The devices offered are those of the selected sites.
+        ' The devices offered are those of the selected sites, and the people found theirs.
         LoadSiteDevices()
         UpdateUI()
+        RefreshFilter()
     End Sub
 
     ''' <summary>
