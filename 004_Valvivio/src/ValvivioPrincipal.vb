@@ -36,6 +36,7 @@ Partial Public Class ValvivioPrincipal
     Private _identity As IIdentity
     Private _sessionID As Guid
     Private _softwareConnection As SoftwareConnection
+    Private _license As AssignablePrincpalLicense
     Private _roles As List(Of String)
     ''' <summary>
     ''' Role rows added or removed since the last save, keyed by role name.
@@ -64,12 +65,32 @@ Partial Public Class ValvivioPrincipal
         End Get
     End Property
 
+    Protected Shared ReadOnly Identity_NameEventArgs As New PropertyChangedEventArgs("Identity_Name")
     ''' <summary>
-    ''' The login name; the key between this row and the ValvivioIdentity row.
+    ''' The login name; the key between this row and the ValvivioIdentity row. The user page sets
+    ''' it for a new user who signs in with a Valvivio login; CreateIdentity makes his identity
+    ''' under it.
     ''' </summary>
-    Public ReadOnly Property Identity_Name As String
+    Public Property Identity_Name As String
         Get
             Return If(IsDBNull(_row("Identity_Name")), String.Empty, CStr(_row("Identity_Name")))
+        End Get
+        Set(ByVal value As String)
+            CheckEditPermission()
+            _propertyHistory.Add("Identity_Name", Identity_Name, Me)
+            _row("Identity_Name") = value
+            OnPropertyChanged(Identity_NameEventArgs)
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' True while the user gave the right password but must change it before his session opens
+    ''' (ChangeLoggedInUserPassword); the main window then shows its new-password fields.
+    ''' </summary>
+    Public ReadOnly Property PasswordChangeRequired As Boolean
+        Get
+            Dim login As ValvivioIdentity = TryCast(_identity, ValvivioIdentity)
+            Return login IsNot Nothing AndAlso Not login.IsAuthenticated AndAlso login.RequiresPasswordReset
         End Get
     End Property
 
@@ -336,6 +357,19 @@ Partial Public Class ValvivioPrincipal
     End Function
 
     ''' <summary>
+    ''' True for a signed-in user who may only look: no Master, and none of his roles adds, edits
+    ''' or deletes (Add-, Edit-, Delete-, EditVisitorsOnly). The main window shows "Read mode" then.
+    ''' </summary>
+    Public ReadOnly Property IsReadOnly As Boolean
+        Get
+            If _identity Is Nothing OrElse Not _identity.IsAuthenticated OrElse Type = Enums.UserType.Master Then Return False
+            Return Not Roles.Any(Function(role) role.StartsWith("Add-", StringComparison.OrdinalIgnoreCase) OrElse
+                                                role.StartsWith("Edit", StringComparison.OrdinalIgnoreCase) OrElse
+                                                role.StartsWith("Delete-", StringComparison.OrdinalIgnoreCase))
+        End Get
+    End Property
+
+    ''' <summary>
     ''' Users are edited by a Master, or by a user with Edit-Users (Add-Users for a new user).
     ''' </summary>
     Private Sub CheckEditPermission()
@@ -447,7 +481,8 @@ Partial Public Class ValvivioPrincipal
         _softwareConnection = DAL.SoftwareConnections.CreateSoftwareConnection(ID, Identity_Name, Environment.MachineName)
         If _softwareConnection Is Nothing Then Exit Sub
 
-        If DAL.AvailableLicenses.GetAvailableLogInLicense(Me) Is Nothing Then
+        _license = DAL.AvailableLicenses.GetAvailableLogInLicense(Me)
+        If _license Is Nothing Then
             _softwareConnection.StopHeartBeat()
             Throw New NoLicensesAvailableException(Utils.GetResource("NoAvailableClientLicenses"))
         End If
@@ -475,6 +510,18 @@ Partial Public Class ValvivioPrincipal
     End Function
 
     ''' <summary>
+    ''' Gives a new user who signs in with a Valvivio login his identity, made from his login name
+    ''' and password (ValvivioIdentity.Create); an identity made before for him is dropped. The
+    ''' caller sets its Password; Save writes it with the user.
+    ''' </summary>
+    Public Function CreateIdentity(ByVal password As String) As ValvivioIdentity
+        Dim login As ValvivioIdentity = ValvivioIdentity.Create(Identity_Name, password)
+        If TypeOf _identity Is ValvivioIdentity Then DirectCast(_identity, ValvivioIdentity).RejectChanges()
+        _identity = login
+        Return login
+    End Function
+
+    ''' <summary>
     ''' A new, unsaved user with this user's names, type, sign-in kind and roles.
     ''' </summary>
     Public Function Clone() As ValvivioPrincipal
@@ -490,10 +537,12 @@ Partial Public Class ValvivioPrincipal
     End Function
 
     ''' <summary>
-    ''' Validates and writes the user, his roles and his site assignments in one transaction, and
-    ''' accepts the changes after the commit.
+    ''' Validates and writes the user, his new identity, his roles and his site assignments in one
+    ''' transaction, and accepts the changes after the commit.
     ''' </summary>
     Public Overloads Sub Save()
+        If _validationErrors Is Nothing Then _validationErrors = New List(Of ValvivioValidationError)
+        _validationErrors.Clear()
         If Not Validate(_validationErrors) Then Throw New ValvivioValidationException(_validationErrors)
         If Not DAL.DbExtensions.DatabaseState.CanConnect Then Exit Sub
 
@@ -522,6 +571,7 @@ Partial Public Class ValvivioPrincipal
                                                                               New List(Of Object) From {Me}, _propertyHistory, Nothing, String.Empty, Name)
         End If
         PreSave()
+        If IsNew AndAlso IdentityType = Enums.IdentityType.Valvivio AndAlso TypeOf _identity Is ValvivioIdentity Then DirectCast(_identity, ValvivioIdentity).Save(transaction)
         DAL.ValvivioPrincipals.Save(_row, transaction)
         If _addedRoles.Count > 0 OrElse _removedRoles.Count > 0 Then
             DAL.ValvivioPrincipalRoles.Save(_addedRoles.Values.Concat(_removedRoles.Values).ToList, transaction)
@@ -575,6 +625,7 @@ Partial Public Class ValvivioPrincipal
         Next
         _addedRoles.Clear()
         _removedRoles.Clear()
+        If TypeOf _identity Is ValvivioIdentity Then DirectCast(_identity, ValvivioIdentity).AcceptChanges()
         AcceptSiteAssignments()
         If _savedSystemTransaction IsNot Nothing Then
             _savedSystemTransaction.AcceptChanges()
@@ -600,6 +651,10 @@ Partial Public Class ValvivioPrincipal
         _removedRoles.Clear()
         _roles = Nothing
         _photo = Nothing
+        If wasNew AndAlso TypeOf _identity Is ValvivioIdentity Then
+            DirectCast(_identity, ValvivioIdentity).RejectChanges()
+            _identity = Nothing
+        End If
         RejectSiteAssignments()
         If _savedSystemTransaction IsNot Nothing Then
             _savedSystemTransaction.RejectChanges()
@@ -664,6 +719,14 @@ Partial Public Class ValvivioPrincipal
         If IdentityType <> Enums.IdentityType.Valvivio AndAlso String.IsNullOrEmpty(IdentitySID) Then
             validationErrors.Add(New ValvivioValidationError(Me, {"IdentitySID"}, Utils.DataValidationResourceManager.GetString("RequiredUserName")))
         End If
+        ' A new user of a Valvivio login needs the identity he signs in with.
+        If IsNew AndAlso IdentityType = Enums.IdentityType.Valvivio Then
+            If TypeOf _identity Is ValvivioIdentity Then
+                DirectCast(_identity, ValvivioIdentity).Validate(validationErrors)
+            Else
+                validationErrors.Add(New ValvivioValidationError(Me, {"Identity_Name"}, Utils.DataValidationResourceManager.GetString("RequiredUserName")))
+            End If
+        End If
         Return MyBase.Validate(validationErrors)
     End Function
 
@@ -676,6 +739,11 @@ Partial Public Class ValvivioPrincipal
             If _softwareConnection IsNot Nothing Then
                 _softwareConnection.StopHeartBeat()
                 _softwareConnection = Nothing
+            End If
+            ' The seat of the session is free for the next login.
+            If _license IsNot Nothing Then
+                _license.Release()
+                _license = Nothing
             End If
             ReleaseSites()
             If _savedSystemTransaction IsNot Nothing Then
