@@ -15,6 +15,7 @@ Public Class SiteHolidayList
     Private _addedItems As New List(Of SiteHoliday)
     Private _deletedItems As New List(Of SiteHoliday)
     Private _savedItems As New List(Of SiteHoliday)
+    Private _packageRows As New List(Of DataRow)
 
 #End Region
 
@@ -143,14 +144,20 @@ Public Class SiteHolidayList
     End Sub
 
     ''' <summary>
-    ''' Writes the removed, added and changed links inside the transaction; the changes stay
-    ''' pending until AcceptChanges. Needs the Delete-, Add- and Edit-Holidays roles for each kind.
+    ''' Writes the removed, added and changed links, and the holiday package of the site's panels,
+    ''' inside the transaction; the changes stay pending until AcceptChanges. Needs the Delete-,
+    ''' Add- and Edit-Holidays roles for each kind.
     ''' </summary>
     Friend Sub Save(ByVal transaction As DbTransaction)
         If _deletedItems.Count > 0 AndAlso Not Threading.Thread.CurrentPrincipal.IsInRole("Delete-Holidays") Then Throw New Security.SecurityException
         If _addedItems.Count > 0 AndAlso Not Threading.Thread.CurrentPrincipal.IsInRole("Add-Holidays") Then Throw New Security.SecurityException
 
         _savedItems.Clear()
+        ' Package rows of an earlier save that was rolled back leave the cache.
+        For Each row As DataRow In _packageRows
+            DAL.ServerPackage.RejectChanges(row)
+        Next
+        _packageRows.Clear()
         For Each item As SiteHoliday In _deletedItems
             item.Save(transaction)
             _savedItems.Add(item)
@@ -162,12 +169,25 @@ Public Class SiteHolidayList
                 _savedItems.Add(item)
             End If
         Next
+
+        ' Whenever a link was written, the site's panels are sent the whole holiday table again.
+        If _savedItems.Count > 0 Then
+            For Each row As DataRow In Comms.CreateHolidayPackageRows(_site)
+                DAL.ServerPackage.Add(row)
+                DAL.ServerPackage.Save(row, transaction)
+                _packageRows.Add(row)
+            Next
+        End If
     End Sub
 
     Friend Sub AcceptChanges()
         For Each item As SiteHoliday In _savedItems
             item.AcceptChanges()
         Next
+        For Each row As DataRow In _packageRows
+            DAL.ServerPackage.AcceptChanges(row)
+        Next
+        _packageRows.Clear()
         _savedItems.Clear()
         _addedItems.Clear()
         _deletedItems.Clear()
@@ -187,6 +207,10 @@ Public Class SiteHolidayList
             AttachItem(item)
             Items.Add(item)
         Next
+        For Each row As DataRow In _packageRows
+            DAL.ServerPackage.RejectChanges(row)
+        Next
+        _packageRows.Clear()
         _addedItems.Clear()
         _deletedItems.Clear()
         _savedItems.Clear()

@@ -157,6 +157,13 @@ Public Class TimeZoneSettingsBySiteList
             Me.Add(NewTimeZoneItem)
         End If
 
+        ' Tracked as the loaded entries are, so that Save writes it with the site's packages.
+        _addedItems.Add(NewTimeZoneItem)
+        AddHandler NewTimeZone.SchedulesChanged, AddressOf ScheduleCountChanged
+        AddHandler NewTimeZoneItem.PropertyChanged, AddressOf TimeZonePropertyChanged
+        AddHandler NewTimeZoneItem.TimeZoneSettingsBySiteRejected, AddressOf TimeZoneSettingsBySiteRejected
+        _wasModified = True
+
         Return NewTimeZoneItem
     End Function
 #End Region
@@ -205,6 +212,13 @@ Public Class TimeZoneSettingsBySiteList
         Else
             Me.Add(NewTimeZoneItem)
         End If
+
+        _addedItems.Add(NewTimeZoneItem)
+        If NewTimeZone.Type = ScheduleTypes.ValvivioSchedule Then _numberOfSchedules += NewTimeZone.Schedules.Count
+        AddHandler NewTimeZone.SchedulesChanged, AddressOf ScheduleCountChanged
+        AddHandler NewTimeZoneItem.PropertyChanged, AddressOf TimeZonePropertyChanged
+        AddHandler NewTimeZoneItem.TimeZoneSettingsBySiteRejected, AddressOf TimeZoneSettingsBySiteRejected
+        _wasModified = True
 
         Return NewTimeZoneItem
     End Function

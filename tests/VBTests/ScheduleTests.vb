@@ -68,4 +68,44 @@ Public Class ScheduleTests
         Assert.Single(ePlex.TimeZoneTimePeriods)
     End Sub
 
+    ''' <summary>
+    ''' Seeds an active ACU of the site (panels queue nothing while disabled) and returns its ID.
+    ''' </summary>
+    Private Shared Function SeedActivePanel(ByVal site As Site) As Guid
+        Dim panelID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO Panel (ID, Site_ID, Type, Name, Number, Password, OldPassword, SerialNumber, CommsType, CommsBaudRate, CommsPort, ReaderJumpers, IOCBComms, CardCountdown, LockdownLED, ReaderLED, ExtendedEntryRelay, CardLockoutSkip, SupervisionMode, ExtendedMemory, Deleted) " &
+                         "VALUES (@ID, @Site, @Type, N'ACU', 1, N'VALVIVIO', N'VALVIVIO', @Serial, @Comms, 0, 1, 0, 0, 0, 0, 1, 0, 0, 0, 0, 0)",
+                         "@ID", panelID, "@Site", site.ID, "@Type", CInt(Enums.PanelType.CA4000), "@Serial", panelID.ToString("N").Substring(0, 7), "@Comms", CInt(Enums.PanelCommunicationType.Serial))
+        TestData.Execute("INSERT INTO ACU (Panel_ID) VALUES (@ID)", "@ID", panelID)
+        TestData.Execute("INSERT INTO DeviceStatus (Device_ID, Status) VALUES (@ID, @Status)", "@ID", panelID, "@Status", CInt(Enums.PanelStatus.Active))
+        Return panelID
+    End Function
+
+    <Fact>
+    Public Sub AnAddedTimeZoneQueuesTheSitesTimeZonePackageOnSave()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Add-TimeZones"))
+        Dim panelID As Guid = SeedActivePanel(site)
+
+        Dim added As TimeZoneSettingsBySite = site.TimeZones.Create(Enums.ScheduleTypes.ValvivioSchedule)
+        added.TimeZone.AddTimePeriod(New TimePeriod(DayOfWeek.Monday, New TimeSpan(1, 8, 0, 0), New TimeSpan(1, 17, 0, 0)))
+        site.TimeZones.Save()
+
+        Assert.Equal(40, TestData.Execute("SELECT RequestedAction FROM ServerPackage WHERE Panel_ID = @ID", "@ID", panelID))
+    End Sub
+
+    <Fact>
+    Public Sub ASiteHolidaySaveQueuesTheHolidayPackage()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Add-Holidays"))
+        Dim panelID As Guid = SeedActivePanel(site)
+        Dim holidayID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO Holiday (ID, IsMaster, Name, HolidayDate, RecurrenceMode, Deleted) VALUES (@ID, 1, N'Fourth', @Date, @Mode, 0)",
+                         "@ID", holidayID, "@Date", New Date(Date.Today.Year + 1, 7, 4), "@Mode", CInt(Enums.HolidayRecurrenceMode.Once))
+        ApplicationSettings.MasterHolidays.Refresh(False)
+
+        site.Holidays.Add(New SiteHoliday(site, ApplicationSettings.MasterHolidays.Single(Function(h) h.ID = holidayID)))
+        site.Holidays.Save()
+
+        Assert.StartsWith(ChrW(4) & ChrW(7), CStr(TestData.Execute("SELECT Package FROM ServerPackage WHERE Panel_ID = @ID AND RequestedAction = 22", "@ID", panelID)))
+    End Sub
+
 End Class
