@@ -233,7 +233,7 @@ Namespace DAL
         End Function
 
         Public Shared Function Create() As DataRow
-            Return Common.CreateRow(tableName)
+            Return Common.CreateRow(tableName, "Deleted", False)
         End Function
 
         Public Shared Sub Add(ByVal row As DataRow)
