@@ -1,3 +1,4 @@
+Imports System.Security
 Imports System.Windows
 Imports System.Windows.Controls
 Imports Valvivio.ResourceTools
@@ -70,6 +71,8 @@ Public Class TimeZoneSetup
     Private Sub TimeZonesListing_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles TimeZonesListing.SelectionChanged
         Dim settings = TryCast(TimeZonesListing.SelectedItem, TimeZoneSettingsBySite)
         FirstPersonInSetupControl.TimeZone = If(settings Is Nothing, Nothing, settings.TimeZone)
+        ' The calendar draws on the schedule's site settings (its site's schedule count, its holidays).
+        TimeZoneCalendarControl.DataContext = If(settings Is Nothing, Nothing, New TimeZoneViewModel With {.TimeZoneSettingsBySite = settings})
         TimeZoneReferencesControl.References.ItemsSource = If(settings Is Nothing, Nothing, settings.References)
         If settings Is Nothing Then
             RaiseEvent SearchDisplayed()
@@ -77,6 +80,35 @@ Public Class TimeZoneSetup
             RaiseEvent DetailsDisplayed()
         End If
         e.Handled = True
+    End Sub
+
+    ''' <summary>
+    ''' Adds a new schedule to the site and shows it; it is written, with the site's package, on save.
+    ''' </summary>
+    Private Sub AddTimeZoneButton_Click(sender As Object, e As RoutedEventArgs)
+        If CurrentSite Is Nothing Then Return
+        AddTimeZone(Function() CurrentSite.TimeZones.Create(Enums.ScheduleTypes.ValvivioSchedule))
+    End Sub
+
+    ''' <summary>
+    ''' Adds a copy of the selected schedule to the site and shows it.
+    ''' </summary>
+    Private Sub CopyTimeZoneButton_Click(sender As Object, e As RoutedEventArgs)
+        Dim settings = TryCast(TimeZonesListing.SelectedItem, TimeZoneSettingsBySite)
+        If CurrentSite Is Nothing OrElse settings Is Nothing Then Return
+        AddTimeZone(Function() CurrentSite.TimeZones.Clone(settings))
+    End Sub
+
+    Private Sub AddTimeZone(ByVal add As Func(Of TimeZoneSettingsBySite))
+        Dim title = CStr(GetResource("TimeZoneSetup", Nothing))
+        Try
+            TimeZonesListing.SelectedItem = add()
+        Catch ex As SecurityException
+            MessageBox.Show(String.Format(CStr(GetResource("NoPermissionToAdd", Nothing)), title), title, MessageBoxButton.OK, MessageBoxImage.Error)
+        Catch ex As ArgumentOutOfRangeException
+            ' The site holds as many schedules as it may.
+            MessageBox.Show(ex.Message, title, MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
     End Sub
 
     Public Function Save() As Boolean
