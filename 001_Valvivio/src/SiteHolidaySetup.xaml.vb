@@ -4,7 +4,8 @@ Imports System.Windows.Controls
 Imports Valvivio.ResourceTools
 
 ''' <summary>
-''' The holidays a site observes, from the master holiday list.
+''' The holidays a site observes: its own, which are named and dated here, and those it takes
+''' from the master holiday list.
 ''' </summary>
 Public Class SiteHolidaySetup
     Implements IAuroraSetupControl
@@ -51,6 +52,26 @@ Public Class SiteHolidaySetup
         Using New WaitCursor
             _pageManager.SitesListing_SelectionChanged(sender, e)
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' Adds a holiday of the site's own and selects it, so its name and date can be given.
+    ''' </summary>
+    Private Sub AddSiteHolidayButton_Click(sender As Object, e As RoutedEventArgs)
+        If CurrentSite Is Nothing Then Return
+        SiteHolidaysGrid.SelectedItem = CurrentSite.Holidays.Create()
+    End Sub
+
+    ''' <summary>
+    ''' Gives the site the master holiday picked beside the button, unless it has it already.
+    ''' </summary>
+    Private Sub AssignMasterHolidayButton_Click(sender As Object, e As RoutedEventArgs)
+        Dim master = TryCast(MasterHolidayListing.SelectedItem, MasterHoliday)
+        If CurrentSite Is Nothing OrElse master Is Nothing Then Return
+        If CurrentSite.Holidays.Any(Function(sh) Object.Equals(sh.Holiday.ID, master.ID)) Then Return
+        Dim siteHoliday As New SiteHoliday(CurrentSite, master)
+        CurrentSite.Holidays.Add(siteHoliday)
+        SiteHolidaysGrid.SelectedItem = siteHoliday
     End Sub
 
     ''' <summary>
