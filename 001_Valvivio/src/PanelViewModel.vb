@@ -14,6 +14,15 @@ Class PanelViewModel
     Private Shared PanelPropertyChangedEventArgs As New System.ComponentModel.PropertyChangedEventArgs("Panel")
 
     Public Property Ping As Commands.RelayCommand
+    ''' <summary>
+    ''' Whether the signed-in user may change the panel: the hardware page saves only for the
+    ''' Edit-Hardware role.
+    ''' </summary>
+    Public ReadOnly Property CanEdit As Boolean
+        Get
+            Return TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal AndAlso System.Threading.Thread.CurrentPrincipal.IsInRole("Edit-Hardware")
+        End Get
+    End Property
     Public Property Version As Commands.RelayCommand
     Public Property Panel As Panel
         Get

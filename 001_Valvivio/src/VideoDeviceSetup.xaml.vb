@@ -1,5 +1,15 @@
 Public Class VideoDeviceSetup
 
+    ''' <summary>
+    ''' The authentication choices of a Milestone device, each with its text.
+    ''' </summary>
+    Public ReadOnly Property Authentications As IEnumerable
+        Get
+            Return (From value As Enums.MilestoneAuthenticationTypeEnum In [Enum].GetValues(GetType(Enums.MilestoneAuthenticationTypeEnum))
+                    Select New ListItem(value, "", Utils.GetEnumResource(value))).ToList()
+        End Get
+    End Property
+
     Private Sub VideoDeviceSetup_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         UpdatePermissionBindings()
     End Sub

@@ -58,6 +58,16 @@ Public Class DoorGroup
 		End Set
 	End Property
 
+	''' <summary>
+	''' The number the group's row holds; groups made here get 0.
+	''' </summary>
+	Public ReadOnly Property Number() As Integer
+		Get
+			If _row.RowState = DataRowState.Deleted OrElse IsDBNull(_row("Number")) Then Return 0
+			Return CInt(_row("Number"))
+		End Get
+	End Property
+
 #Region " TreeView properties"
 	Public Shadows ReadOnly Property Parent() As Site
 		Get

@@ -19,6 +19,7 @@ Public Class DoorGroupSchedule
     Private _timeZone As TimeZone
 
     Protected Shared ReadOnly TimeZoneEventArgs As New ComponentModel.PropertyChangedEventArgs("TimeZone")
+    Protected Shared ReadOnly PassageModeEventArgs As New ComponentModel.PropertyChangedEventArgs("PassageMode")
 
 #End Region
 
@@ -59,6 +60,21 @@ Public Class DoorGroupSchedule
         End Get
     End Property
 
+    ''' <summary>
+    ''' How the group's doors pass while the time zone is on (None for a new assignment).
+    ''' </summary>
+    Public Property PassageMode() As Enums.PassageMode
+        Get
+            If _row.RowState = DataRowState.Deleted OrElse IsDBNull(_row("PassageMode")) Then Return Enums.PassageMode.None
+            Return CType(CInt(_row("PassageMode")), Enums.PassageMode)
+        End Get
+        Set(ByVal value As Enums.PassageMode)
+            _propertyHistory.Add("PassageMode", PassageMode, Me, False, "", True, Nothing)
+            _row("PassageMode") = value
+            OnPropertyChanged(PassageModeEventArgs)
+        End Set
+    End Property
+
 #End Region
 
 #Region "Methods"
@@ -86,6 +102,7 @@ Public Class DoorGroupSchedule
         MyBase.RaisePropertyChangedEvents()
         _timeZone = Nothing
         OnPropertyChanged(TimeZoneEventArgs)
+        OnPropertyChanged(PassageModeEventArgs)
     End Sub
 
     Public Overrides Function ToString() As String

@@ -201,6 +201,16 @@ Public Class VideoDevice
     End Set
   End Property
 
+  ''' <summary>
+  ''' Whether the signed-in user may change the device: the hardware page saves only for the
+  ''' Edit-Hardware role.
+  ''' </summary>
+  Public ReadOnly Property CanEdit() As Boolean
+    Get
+      Return TypeOf Threading.Thread.CurrentPrincipal Is ValvivioPrincipal AndAlso Threading.Thread.CurrentPrincipal.IsInRole("Edit-Hardware")
+    End Get
+  End Property
+
 #End Region
 
 #Region "Collections"
