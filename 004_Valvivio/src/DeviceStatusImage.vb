@@ -53,6 +53,27 @@ Public Class DeviceStatusImage
     _photos = New ValvivioImageList(Me)
   End Sub
 
+  ''' <summary>
+  ''' The picture the client shows for a status: the one chosen for it among the device status
+  ''' images, else the client's own picture of that name (Resources/builtInName.png of the running
+  ''' program).
+  ''' </summary>
+  Friend Shared Function ImageSourceOf(ByVal status As DeviceStatusImages, ByVal builtInName As String) As System.Windows.Media.ImageSource
+    Dim chosen As DeviceStatusImage = ApplicationSettings.DeviceStatusImages.FirstOrDefault(Function(x) x.Status = status)
+    If chosen IsNot Nothing AndAlso chosen.Photo IsNot Nothing AndAlso chosen.Photo.Image IsNot Nothing Then
+      Dim picture As New System.Windows.Media.Imaging.BitmapImage()
+      Using stream As New IO.MemoryStream(chosen.Photo.Image)
+        picture.BeginInit()
+        picture.CacheOption = System.Windows.Media.Imaging.BitmapCacheOption.OnLoad
+        picture.StreamSource = stream
+        picture.EndInit()
+      End Using
+      picture.Freeze()
+      Return picture
+    End If
+    Return New System.Windows.Media.Imaging.BitmapImage(New Uri(String.Format("pack://application:,,,/Resources/{0}.png", builtInName)))
+  End Function
+
   Protected Overrides Sub RaisePropertyChangedEvents()
     MyBase.RaisePropertyChangedEvents()
     OnPropertyChanged(PhotoEventArgs)

@@ -346,6 +346,24 @@ Public Class Door
     End Set
   End Property
 
+  ''' <summary>
+  ''' Whether the signed-in user holds the role Pulse asks for.
+  ''' </summary>
+  Public ReadOnly Property CanPulse() As Boolean
+    Get
+      Return TypeOf (Thread.CurrentPrincipal) Is ValvivioPrincipal AndAlso Thread.CurrentPrincipal.IsInRole("CanPulse")
+    End Get
+  End Property
+
+  ''' <summary>
+  ''' Whether the signed-in user holds the role TimedUnlock asks for.
+  ''' </summary>
+  Public ReadOnly Property CanUnlock() As Boolean
+    Get
+      Return TypeOf (Thread.CurrentPrincipal) Is ValvivioPrincipal AndAlso Thread.CurrentPrincipal.IsInRole("CanTimed")
+    End Get
+  End Property
+
 #End Region 'Properties
 
 #Region "Methods"

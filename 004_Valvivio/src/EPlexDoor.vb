@@ -20,6 +20,8 @@ Public Class EPlexDoor
     Private Const Default7900ZAC As Integer = 10801080
     Private _p3Range As GroupRange
     Private _lockDownStatus As Integer
+    Private _batteryStatus As Integer
+    Private _signalStrength As Integer
 #End Region
 
 #Region "Properties"
@@ -383,12 +385,105 @@ Public Class EPlexDoor
     End Property
     Protected Shared ReadOnly LockDownStatusEventArgs As New System.ComponentModel.PropertyChangedEventArgs("LockDownStatus") 'cached property change event args
 
+    ''' <summary>
+    ''' The lock's battery as its status row last reported it.
+    ''' </summary>
+    Public ReadOnly Property BatteryStatus As Enums.BatteryStatus
+        Get
+            If _row.RowState <> DataRowState.Deleted AndAlso StatusRow IsNot Nothing AndAlso StatusRow.RowState <> DataRowState.Deleted AndAlso Not IsDBNull(StatusRow("BatteryStatus")) Then
+                _batteryStatus = CInt(StatusRow("BatteryStatus"))
+                Return CType(_batteryStatus, Enums.BatteryStatus)
+            End If
+            Return Enums.BatteryStatus.Unknown
+        End Get
+    End Property
+    Protected Shared ReadOnly BatteryStatusEventArgs As New System.ComponentModel.PropertyChangedEventArgs("BatteryStatus")
+
+    ''' <summary>
+    ''' The lock's radio signal as its status row last reported it.
+    ''' </summary>
+    Public ReadOnly Property SignalStrength As Enums.SignalStrength
+        Get
+            If _row.RowState <> DataRowState.Deleted AndAlso StatusRow IsNot Nothing AndAlso StatusRow.RowState <> DataRowState.Deleted AndAlso Not IsDBNull(StatusRow("SignalStrength")) Then
+                _signalStrength = CInt(StatusRow("SignalStrength"))
+                Return CType(_signalStrength, Enums.SignalStrength)
+            End If
+            Return Enums.SignalStrength.Unknown
+        End Get
+    End Property
+    Protected Shared ReadOnly SignalStrengthEventArgs As New System.ComponentModel.PropertyChangedEventArgs("SignalStrength")
+
+    ''' <summary>
+    ''' The status tile's pictures of the armed state, the signal and the battery.
+    ''' </summary>
+    Public ReadOnly Property ArmedStatusImageSource As System.Windows.Media.ImageSource
+        Get
+            If Equals(ArmedStatus, Enums.ArmedStatus.Armed) Then Return DeviceStatusImage.ImageSourceOf(DeviceStatusImages.DoorArmed, "DoorArmedImage")
+            Return DeviceStatusImage.ImageSourceOf(DeviceStatusImages.DoorDisarmed, "DoorDisarmedImage")
+        End Get
+    End Property
+    Protected Shared ReadOnly ArmedStatusImageSourceEventArgs As New System.ComponentModel.PropertyChangedEventArgs("ArmedStatusImageSource")
+
+    Public ReadOnly Property SignalStrengthImageSource As System.Windows.Media.ImageSource
+        Get
+            Select Case SignalStrength
+                Case Enums.SignalStrength.Excellent : Return DeviceStatusImage.ImageSourceOf(DeviceStatusImages.SignalExcellent, "SignalExcellentImage")
+                Case Enums.SignalStrength.VeryGood : Return DeviceStatusImage.ImageSourceOf(DeviceStatusImages.SignalVeryGood, "SignalVeryGoodImage")
+                Case Enums.SignalStrength.Good : Return DeviceStatusImage.ImageSourceOf(DeviceStatusImages.SignalGood, "SignalGoodImage")
+                Case Enums.SignalStrength.Fair : Return DeviceStatusImage.ImageSourceOf(DeviceStatusImages.SignalFair, "SignalFairImage")
+                Case Enums.SignalStrength.Weak, Enums.SignalStrength.NoSignal : Return DeviceStatusImage.ImageSourceOf(DeviceStatusImages.SignalWeak, "SignalWeakImage")
+            End Select
+            Return Nothing
+        End Get
+    End Property
+    Protected Shared ReadOnly SignalStrengthImageSourceEventArgs As New System.ComponentModel.PropertyChangedEventArgs("SignalStrengthImageSource")
+
+    Public ReadOnly Property BatteryStatusImageSource As System.Windows.Media.ImageSource
+        Get
+            Select Case BatteryStatus
+                Case Enums.BatteryStatus.Normal : Return DeviceStatusImage.ImageSourceOf(DeviceStatusImages.BatteryNormal, "BatteryNormalImage")
+                Case Enums.BatteryStatus.Low : Return DeviceStatusImage.ImageSourceOf(DeviceStatusImages.BatteryLow, "BatteryLowImage")
+                Case Enums.BatteryStatus.Dead : Return DeviceStatusImage.ImageSourceOf(DeviceStatusImages.BatteryDead, "BatteryDeadImage")
+            End Select
+            Return Nothing
+        End Get
+    End Property
+    Protected Shared ReadOnly BatteryStatusImageSourceEventArgs As New System.ComponentModel.PropertyChangedEventArgs("BatteryStatusImageSource")
+
+    ''' <summary>
+    ''' Whether the signed-in user holds a role that Lock or Unlock asks for.
+    ''' </summary>
+    Public ReadOnly Property CanToggle As Boolean
+        Get
+            Dim principal As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
+            Return principal IsNot Nothing AndAlso (principal.IsInRole("CanArm") OrElse principal.IsInRole("CanDisarm"))
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Whether the signed-in user holds the role Pulse asks for.
+    ''' </summary>
+    Public ReadOnly Property CanPulse As Boolean
+        Get
+            Dim principal As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
+            Return principal IsNot Nothing AndAlso principal.IsInRole("CanPulse")
+        End Get
+    End Property
+
     Public Overrides Sub RefreshStatus()
         MyBase.RefreshStatus()
         ' LockDownStatus change is raised only when the status row differs from the value last
-        ' read through the getter.
+        ' read through the getter; the battery and the signal likewise.
         If StatusRow("LockDownStatus") <> _lockDownStatus Then
             OnPropertyChanged(LockDownStatusEventArgs)
+        End If
+        If Not IsDBNull(StatusRow("BatteryStatus")) AndAlso CInt(StatusRow("BatteryStatus")) <> _batteryStatus Then
+            OnPropertyChanged(BatteryStatusEventArgs)
+            OnPropertyChanged(BatteryStatusImageSourceEventArgs)
+        End If
+        If Not IsDBNull(StatusRow("SignalStrength")) AndAlso CInt(StatusRow("SignalStrength")) <> _signalStrength Then
+            OnPropertyChanged(SignalStrengthEventArgs)
+            OnPropertyChanged(SignalStrengthImageSourceEventArgs)
         End If
     End Sub
 
@@ -841,6 +936,7 @@ Public Class EPlexDoor
             _wasModified = True
         End If
         MyBase.OnPropertyChanged(e)
+        If e.PropertyName = "ArmedStatus" Then MyBase.OnPropertyChanged(ArmedStatusImageSourceEventArgs)
     End Sub
 
 #End Region
