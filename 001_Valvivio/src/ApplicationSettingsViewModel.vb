@@ -28,6 +28,16 @@ Friend Class ApplicationSettingsViewModel : Inherits ViewModelBase
         End Get
     End Property
 
+    ''' <summary>
+    ''' Whether the signed-in user may add and delete optional fields: the lists' Create and
+    ''' Delete ask for the Edit-OptionalFields role.
+    ''' </summary>
+    Public ReadOnly Property CanEditOptionalFields() As Boolean
+        Get
+            Return TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal AndAlso System.Threading.Thread.CurrentPrincipal.IsInRole("Edit-OptionalFields")
+        End Get
+    End Property
+
     Public ReadOnly Property CommonOptionalFieldsList() As ICollectionView
         Get
             ' GetDefaultView returns the same view for the same collection, so this view carries

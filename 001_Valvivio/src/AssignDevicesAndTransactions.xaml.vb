@@ -15,6 +15,16 @@ Public Class AssignDevicesAndTransactions
 
 #End Region
 
+    ''' <summary>
+    ''' Whether the signed-in user may assign transactions: saving event settings asks for the
+    ''' Edit-EventSettings role.
+    ''' </summary>
+    Public ReadOnly Property IsAddAllowed As Boolean
+        Get
+            Return System.Threading.Thread.CurrentPrincipal.IsInRole("Edit-EventSettings")
+        End Get
+    End Property
+
     Private Sub AssignDevicesAndTransactions_Loaded(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         UpdatePermissionBindings()
     End Sub

@@ -35,6 +35,20 @@ Partial Public Class BulkPrintCardsPage
         End Get
     End Property
 
+    Private _updateSearchList As Commands.RelayCommand
+
+    ''' <summary>
+    ''' Enter in a criteria box searches at once rather than after the pause in typing.
+    ''' </summary>
+    Public ReadOnly Property UpdateSearchList As Commands.RelayCommand
+        Get
+            If _updateSearchList Is Nothing Then
+                _updateSearchList = New Commands.RelayCommand(Sub(parameter) SearchCredentials())
+            End If
+            Return _updateSearchList
+        End Get
+    End Property
+
     ''' <summary>
     ''' Rebuilds the master card list from a fresh search limited to valid cards, filtered by the
     ''' last search result and sorted by card number. An existing print list is kept.

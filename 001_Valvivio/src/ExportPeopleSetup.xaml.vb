@@ -26,7 +26,7 @@ Partial Public Class ExportPeopleSetup
 	Private Property PersonColumns As ObservableCollection(Of ExportColumn)
 	Private Property CredentialColumns As ObservableCollection(Of ExportColumn)
 	Private Property CommonOptionalFieldColumns As ObservableCollection(Of ExportColumn)
-	Private Property SiteOptionalFieldColumns As ObservableCollection(Of ExportColumn)
+	Public Property SiteOptionalFieldColumns As ObservableCollection(Of ExportColumn)
 	Protected WithEvents waitTimer As System.Timers.Timer
 #End Region
 

@@ -36,6 +36,15 @@ Partial Public Class SiteSearchPage
             Return TypeOf (Me._setupControl) Is SiteInformation
         End Get
     End Property
+    ''' <summary>
+    ''' Whether the signed-in user may delete sites: DeleteButton_Click asks for the Master role.
+    ''' </summary>
+    Public ReadOnly Property CanDeleteSites() As Boolean
+        Get
+            Dim currentPrincipal = TryCast(Thread.CurrentPrincipal, ValvivioPrincipal)
+            Return currentPrincipal IsNot Nothing AndAlso currentPrincipal.IsInRole("Master")
+        End Get
+    End Property
     Public Property InactivePanelsOnly() As Boolean
         Get
             Return Me._InactivePanelsOnly

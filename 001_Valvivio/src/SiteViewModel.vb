@@ -64,6 +64,16 @@ Partial Public Class SiteViewModel
     End Property
 
     ''' <summary>
+    ''' The site's access control panels, the ones of its panels that are ACUs.
+    ''' </summary>
+    Public ReadOnly Property ACUs As List(Of ACU)
+        Get
+            If _site Is Nothing OrElse _site.Panels Is Nothing Then Return Nothing
+            Return _site.Panels.OfType(Of ACU).ToList
+        End Get
+    End Property
+
+    ''' <summary>
     ''' Holds the validation error of the E-Plex master credential entry.
     ''' </summary>
     Public ReadOnly Property EPlexMasterCredentialBindingGroup As BindingGroup

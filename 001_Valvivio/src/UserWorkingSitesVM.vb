@@ -116,6 +116,18 @@ Friend Class UserWorkingSitesVM
         End Get
     End Property
 
+    ''' <summary>Holds RelayCommand for ending editing working sites without keeping the picks.</summary>
+    Private _cancelEditWorkingSites As Commands.RelayCommand
+
+    Public ReadOnly Property CancelEditWorkingSites As Commands.RelayCommand
+        Get
+            If _cancelEditWorkingSites Is Nothing Then
+                _cancelEditWorkingSites = New Commands.RelayCommand(Sub(parameter) EndEdit(True))
+            End If
+            Return _cancelEditWorkingSites
+        End Get
+    End Property
+
     ''' <summary>Ends working site edit functionality.</summary>
     Public Sub EndEdit(ByVal cancel As Boolean)
         If MainWindowReference Is Nothing Then
@@ -544,6 +556,13 @@ Friend Class UserWorkingSitesVM
                 Return Visibility.Collapsed
             End If
             Return Visibility.Collapsed
+        End Get
+    End Property
+
+    ''' <summary>Gets whether the logged-in user works with all sites, as WorkingWithAllSitesVisibility shows it.</summary>
+    Public ReadOnly Property WorkingWithAllSites() As Boolean
+        Get
+            Return WorkingWithAllSitesVisibility = Visibility.Visible
         End Get
     End Property
 
