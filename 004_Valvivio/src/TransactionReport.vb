@@ -18,6 +18,18 @@ Public Class TransactionReport
     Protected Shared ReadOnly NameEventArgs As New PropertyChangedEventArgs("Name")
     Protected Shared ReadOnly FromDateEventArgs As New PropertyChangedEventArgs("FromDate")
     Protected Shared ReadOnly ToDateEventArgs As New PropertyChangedEventArgs("ToDate")
+    Protected Shared ReadOnly AllPeopleEventArgs As New PropertyChangedEventArgs("AllPeople")
+    Protected Shared ReadOnly AllCredentialsEventArgs As New PropertyChangedEventArgs("AllCredentials")
+    Protected Shared ReadOnly AllDevicesEventArgs As New PropertyChangedEventArgs("AllDevices")
+    Protected Shared ReadOnly AllSchedulesEventArgs As New PropertyChangedEventArgs("AllSchedules")
+
+    ''' <summary>
+    ''' The filter kinds that name a device.
+    ''' </summary>
+    Private Shared ReadOnly DeviceFilterTypes() As Enums.ReportFilterType = {
+        Enums.ReportFilterType.Panel, Enums.ReportFilterType.Door, Enums.ReportFilterType.Reader, Enums.ReportFilterType.AuxiliaryOutput,
+        Enums.ReportFilterType.Input, Enums.ReportFilterType.IOCB, Enums.ReportFilterType.Floor, Enums.ReportFilterType.Partition,
+        Enums.ReportFilterType.Zone, Enums.ReportFilterType.Area, Enums.ReportFilterType.EPlexDoor}
 
     Private _filters As ObservableCollection(Of TransactionReportFilter)
     Private ReadOnly _deletedFilters As New List(Of TransactionReportFilter)
@@ -163,6 +175,47 @@ Public Class TransactionReport
         End Get
     End Property
 
+    ''' <summary>
+    ''' True while the report names no person, so every person counts (the report's query leaves
+    ''' out a kind it has no filters of); setting True drops the report's person filters. The same
+    ''' holds for credentials, devices and schedules below.
+    ''' </summary>
+    Public Property AllPeople() As Boolean
+        Get
+            Return Not HasFilters(Enums.ReportFilterType.Person)
+        End Get
+        Set(ByVal value As Boolean)
+            If value Then RemoveFilters(Enums.ReportFilterType.Person)
+        End Set
+    End Property
+
+    Public Property AllCredentials() As Boolean
+        Get
+            Return Not HasFilters(Enums.ReportFilterType.Credential)
+        End Get
+        Set(ByVal value As Boolean)
+            If value Then RemoveFilters(Enums.ReportFilterType.Credential)
+        End Set
+    End Property
+
+    Public Property AllDevices() As Boolean
+        Get
+            Return Not HasFilters(DeviceFilterTypes)
+        End Get
+        Set(ByVal value As Boolean)
+            If value Then RemoveFilters(DeviceFilterTypes)
+        End Set
+    End Property
+
+    Public Property AllSchedules() As Boolean
+        Get
+            Return Not HasFilters(Enums.ReportFilterType.TimeZone)
+        End Get
+        Set(ByVal value As Boolean)
+            If value Then RemoveFilters(Enums.ReportFilterType.TimeZone)
+        End Set
+    End Property
+
     Public Overrides ReadOnly Property WasModified() As Boolean
         Get
             Return MyBase.WasModified OrElse _deletedFilters.Count > 0 OrElse (_filters IsNot Nothing AndAlso _filters.Any(Function(x) x.WasModified))
@@ -191,7 +244,21 @@ Public Class TransactionReport
         Return (From filter In Filters Where filterTypes.Contains(filter.FilterType) AndAlso filter.Filter_ID.HasValue Select filter.Filter_ID.Value).ToList()
     End Function
 
+    Private Function HasFilters(ParamArray filterTypes() As Enums.ReportFilterType) As Boolean
+        Return Filters.Any(Function(x) filterTypes.Contains(x.FilterType))
+    End Function
+
+    Private Sub RemoveFilters(ParamArray filterTypes() As Enums.ReportFilterType)
+        For Each filter As TransactionReportFilter In Filters.Where(Function(x) filterTypes.Contains(x.FilterType)).ToList()
+            Filters.Remove(filter)
+        Next
+    End Sub
+
     Private Sub FiltersChanged(ByVal sender As Object, ByVal e As Specialized.NotifyCollectionChangedEventArgs)
+        OnPropertyChanged(AllPeopleEventArgs)
+        OnPropertyChanged(AllCredentialsEventArgs)
+        OnPropertyChanged(AllDevicesEventArgs)
+        OnPropertyChanged(AllSchedulesEventArgs)
         If e.OldItems Is Nothing Then Return
         For Each filter As TransactionReportFilter In e.OldItems
             If filter.IsNew Then

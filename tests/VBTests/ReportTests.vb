@@ -46,4 +46,28 @@ Public Class ReportTests
         Assert.Equal(3, stored.Filters.Count)
     End Sub
 
+    ''' <summary>
+    ''' The page's "All devices" box: devices of two kinds chosen, then the box ticked; every
+    ''' device filter goes, the site, person and transaction filters stay, also once saved.
+    ''' </summary>
+    <Fact>
+    Public Sub TickingAllDevicesDropsEveryDeviceFilterOfTheReport()
+        TestData.SignIn(Enums.UserType.User, "CanRunReports")
+        Dim report As New TransactionReport With {.Name = "Doors"}
+        report.AddFilter(Enums.ReportFilterType.Site, Guid.NewGuid, Nothing)
+        report.AddFilter(Enums.ReportFilterType.Person, Guid.NewGuid, Nothing)
+        report.AddFilter(Enums.ReportFilterType.Door, Guid.NewGuid, Nothing)
+        report.AddFilter(Enums.ReportFilterType.EPlexDoor, Guid.NewGuid, Nothing)
+        report.AddFilter(Enums.ReportFilterType.Transaction, Nothing, Enums.TransactionType.AccessGranted)
+        Assert.False(report.AllDevices)
+
+        report.AllDevices = True
+        report.Save()
+
+        Dim stored As TransactionReport = TransactionReport.GetReport(report.ID)
+        Assert.True(stored.AllDevices)
+        Assert.False(stored.AllPeople)
+        Assert.Equal(3, stored.Filters.Count)
+    End Sub
+
 End Class
