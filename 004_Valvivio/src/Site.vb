@@ -1017,6 +1017,7 @@ Public Class Site
 			If _photos IsNot Nothing Then
 				_photos.Save(transaction)
 			End If
+			If _optionalFields IsNot Nothing Then _optionalFields.Save(transaction)
 			' Assigned users are saved only with Edit-Users, or with Edit-SiteInformation when the
 			' site is new. AcceptChanges applies the same rule, so user changes that were not
 			' saved are rejected rather than accepted.
@@ -1170,6 +1171,7 @@ Public Class Site
 		If _photos IsNot Nothing Then
 			_photos.AcceptChanges()
 		End If
+		If _optionalFields IsNot Nothing Then _optionalFields.AcceptChanges()
 		'Accept Changes for the users list if they were changed
 		If _assignedUsers IsNot Nothing AndAlso _assignedUsers.WasModified Then
 			If Threading.Thread.CurrentPrincipal.IsInRole("Edit-Users") OrElse (Threading.Thread.CurrentPrincipal.IsInRole("Edit-SiteInformation") AndAlso newlyCreated) Then
@@ -1197,7 +1199,6 @@ Public Class Site
 			If _banks IsNot Nothing Then _banks.AcceptChanges()
 			If _groups IsNot Nothing Then _groups.AcceptChanges()
 			If _holidays IsNot Nothing Then _holidays.AcceptChanges()
-			If _optionalFields IsNot Nothing Then _optionalFields.AcceptChanges()
 			If _panels IsNot Nothing Then _panels.AcceptChanges()
 			If _doorGroups IsNot Nothing Then _doorGroups.AcceptChanges()
 			If _priorities IsNot Nothing Then _priorities.AcceptChanges()

@@ -57,4 +57,18 @@ Public Class PeopleTests
         Assert.Equal(".012-00345", TestData.Execute("SELECT Number FROM Credential WHERE ID = @ID", "@ID", credential.ID))
     End Sub
 
+    <Fact>
+    Public Sub AnOptionalFieldAssignedToASiteIsSavedWithTheSite()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-SiteInformation", "Edit-OptionalFields"))
+        Dim fieldID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO OptionalField (ID, Name, Type, IsGlobal, SecurityLevel) VALUES (@ID, @Name, N'String', 0, 0)", "@ID", fieldID, "@Name", "Field " & fieldID.ToString("N").Substring(0, 8))
+        ApplicationSettings.SiteOptionalFields.Refresh()
+
+        site.OptionalFields.Add(ApplicationSettings.SiteOptionalFields.Single(Function(f) f.ID = fieldID))
+        site.Save()
+
+        Assert.Equal(1, CInt(TestData.Execute("SELECT COUNT(*) FROM SiteOptionalFields WHERE Site_ID = @Site AND OptionalField_ID = @Field", "@Site", site.ID, "@Field", fieldID)))
+        Assert.False(site.OptionalFields.WasModified)
+    End Sub
+
 End Class
