@@ -217,6 +217,14 @@ Public MustInherit Class Template
     End Sub
 
     ''' <summary>
+    ''' A new template's row joins the Template table, so that it is inserted when saved.
+    ''' </summary>
+    Friend Overrides Sub PreSave()
+        MyBase.PreSave()
+        DAL.Template.Add(_row)
+    End Sub
+
+    ''' <summary>
     ''' Marks the template and its images deleted; they leave the database when saved.
     ''' </summary>
     Protected Friend Overrides Sub Delete()

@@ -71,4 +71,18 @@ Public Class PeopleTests
         Assert.False(site.OptionalFields.WasModified)
     End Sub
 
+    <Fact>
+    Public Sub ASavedCardTemplateIsWrittenAndReloaded()
+        TestData.SignIn(Enums.UserType.User, "Add-CardTemplates", "Edit-CardTemplates")
+        Dim template As New CardTemplate()
+        template.Name = "Badge " & Guid.NewGuid.ToString("N").Substring(0, 8)
+
+        template.Save()
+        ApplicationSettings.GlobalCardTemplates.Refresh(True)
+        template.Refresh(False)
+
+        Assert.Equal(template.Name, TestData.Execute("SELECT Name FROM Template WHERE ID = @ID", "@ID", template.ID))
+        Assert.Contains(template, ApplicationSettings.GlobalCardTemplates)
+    End Sub
+
 End Class

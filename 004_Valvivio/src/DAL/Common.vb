@@ -435,12 +435,30 @@ Friend Module Common
     End Function
 
     ''' <summary>
+    ''' The highest of the RowVersion values as loaded, each read as a big-endian number. Returns 0
+    ''' when there is none.
+    ''' </summary>
+    Public Function GetMaxRowVersion(ByVal rowVersions As IEnumerable(Of Object)) As Long
+        Dim maxVersion As Long = 0
+
+        For Each value As Object In rowVersions.ToArray()
+            Dim version As Long = RowVersionToLong(value)
+            If version > maxVersion Then maxVersion = version
+        Next
+
+        Return maxVersion
+    End Function
+
+    ''' <summary>
     ''' The row's RowVersion as loaded, read as a big-endian number, or 0 when it has none.
     ''' </summary>
     Friend Function RowVersionToLong(ByVal row As DataRow) As Long
         If Not row.HasVersion(DataRowVersion.Original) OrElse Not row.Table.Columns.Contains("RowVersion") Then Return 0
 
-        Dim value As Object = row("RowVersion", DataRowVersion.Original)
+        Return RowVersionToLong(row("RowVersion", DataRowVersion.Original))
+    End Function
+
+    Private Function RowVersionToLong(ByVal value As Object) As Long
         If IsDBNull(value) Then Return 0
 
         Dim bytes As Byte() = DirectCast(value, Byte())
