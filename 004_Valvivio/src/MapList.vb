@@ -34,6 +34,8 @@ Public Class MapList
     Public Function Delete(ByVal map As Map) As Boolean
         If Not Thread.CurrentPrincipal.IsInRole("Delete-Maps") Then Throw New SecurityException
         If Not Items.Contains(map) Then Return False
+        ' The map leaves the list first: once saved, its deleted row holds no ID to find it by.
+        MyBase.Remove(map)
         If map.IsNew Then
             map.RejectChanges()
         Else
@@ -42,10 +44,11 @@ Public Class MapList
                 map.Save()
             Catch
                 map.RejectChanges()
+                MyBase.InsertItem(Items.Count, map)
                 Throw
             End Try
         End If
-        Return MyBase.Remove(map)
+        Return True
     End Function
 
     ''' <summary>

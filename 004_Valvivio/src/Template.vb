@@ -42,7 +42,9 @@ Public MustInherit Class Template
      StringLength(50, ErrorMessageResourceName:="LengthName", ErrorMessageResourceType:=GetType(My.Resources.DataValidation))>
     Public Property Name() As String
         Get
-            Return If(IsDBNull(_row("Name")), String.Empty, CStr(_row("Name")))
+            ' A deleted template still names itself, in the audit entry of its deletion.
+            Dim version As DataRowVersion = If(_row.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Default)
+            Return If(IsDBNull(_row("Name", version)), String.Empty, CStr(_row("Name", version)))
         End Get
         Set(ByVal value As String)
             SetValue("Name", Name, value, NameEventArgs)
@@ -234,8 +236,10 @@ Public MustInherit Class Template
     End Sub
 
     Friend Overrides Sub AcceptChanges()
-        MyBase.AcceptChanges()
+        ' The images go first: they find their links through the template's ID, which a deleted
+        ' template's row no longer holds once accepted.
         If _images IsNot Nothing Then _images.AcceptChanges()
+        MyBase.AcceptChanges()
         If _savedSystemTransaction IsNot Nothing Then
             _savedSystemTransaction.AcceptChanges()
             _savedSystemTransaction = Nothing
