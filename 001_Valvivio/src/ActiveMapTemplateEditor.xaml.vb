@@ -178,6 +178,32 @@ Partial Public Class ActiveMapTemplateEditor
         End If
     End Sub
 
+    ''' <summary>
+    ''' Deletes the map shown from its site, once the user confirms; the surface is left empty.
+    ''' </summary>
+    Private Sub DeleteMap_Click(sender As Object, e As System.Windows.RoutedEventArgs)
+        Dim map As Map = theMap.Map
+        If map Is Nothing OrElse theMap.Site Is Nothing Then Exit Sub
+
+        If Not DAL.DbExtensions.DatabaseState.CanConnect Then
+            HelperFunctions.DisplayDatabaseConnectionDeleteFailMessage()
+            Exit Sub
+        End If
+
+        Dim mapCaption As String = ResourceTools.LocalizationExtension.GetResource("Map", Nothing)
+        If Not HelperFunctions.ConfirmDelete(mapCaption, map.Name, mapCaption) Then Exit Sub
+
+        Try
+            theMap.Site.Maps.Delete(map)
+            theMap.Load(Nothing)
+        Catch ex As System.Security.SecurityException
+            MessageBox.Show(String.Format(ResourceTools.LocalizationExtension.GetResource("NoPermissionToDelete", Nothing), mapCaption), mapCaption, MessageBoxButton.OK, MessageBoxImage.Error)
+        Catch ex As Exception
+            ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Delete Error", Environment.NewLine, ex.ToString, ex.StackTrace))
+            MessageBox.Show(ResourceTools.LocalizationExtension.GetResource("DeleteError", Nothing), mapCaption, MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
     Private Sub MapListing_SelectionChanged(ByVal sender As System.Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs)
         If MapListing.SelectedIndex >= 0 Then
             If MapListing.SelectedValue IsNot Nothing Then

@@ -271,6 +271,36 @@ Public Partial Class CardTemplateEditor : Inherits System.Windows.Controls.Page
         EditorVM.Template = theCardTemplate
     End Sub
 
+    ''' <summary>
+    ''' Deletes the card template shown, once the user confirms; a saved one leaves the database at
+    ''' once, and the surface is left empty.
+    ''' </summary>
+    Private Sub DeleteCardTemplate_Click(sender As Object, e As RoutedEventArgs)
+        Dim template As CardTemplate = Me.theCardTemplate.CardTemplate
+        If template Is Nothing Then Exit Sub
+
+        If Not DatabaseState.CanConnect Then
+            HelperFunctions.DisplayDatabaseConnectionDeleteFailMessage()
+            Exit Sub
+        End If
+
+        Dim caption As String = GetResource("CardTemplate", Nothing)
+        If Not HelperFunctions.ConfirmDelete(caption, template.Name, caption) Then Exit Sub
+
+        Try
+            If ApplicationSettings.GlobalCardTemplates.Delete(template) AndAlso Not template.IsNew Then template.Save()
+            Me.theCardTemplate.Load(Nothing)
+        Catch ex As System.Security.SecurityException
+            MessageBox.Show(String.Format(GetResource("NoPermissionToDelete", Nothing), caption), caption, MessageBoxButton.OK, MessageBoxImage.Error)
+        Catch ex As Exception
+            ' The template comes back, unchanged, to the list it was taken from.
+            template.RejectChanges()
+            If Not ApplicationSettings.GlobalCardTemplates.Contains(template) Then ApplicationSettings.GlobalCardTemplates.Add(template)
+            ErrorManagement.LogError($"Delete Error{Environment.NewLine}{ex.ToString}{Environment.NewLine}{ex.StackTrace}")
+            MessageBox.Show(GetResource("DeleteError", Nothing), caption, MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
     Private Sub TemplateEditor_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) _
     Handles Me.DataContextChanged
         If Me.DataContext Is Nothing Then Exit Sub
