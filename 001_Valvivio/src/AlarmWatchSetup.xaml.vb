@@ -93,14 +93,14 @@ Partial Public Class AlarmWatchSetup
     End Sub
 
     Private Sub ReaderClick(sender As Object, e As System.Windows.RoutedEventArgs)
-        ' The check box sits in a grid row, so its DataContext is that row's item; this call is
-        ' late-bound on Object.
-        Dim clickedReader As Reader = TryCast(sender.datacontext, Reader)
+        ' The check box sits in a grid row, so its DataContext is that row's reader assignment; this
+        ' call is late-bound on Object.
+        Dim clickedReader As Reader = TryCast(sender.datacontext, AlarmWatchAssignmentViewModel)?.Reader
         If clickedReader Is Nothing Then
             Exit Sub
         End If
 
-        Dim watch As AlarmWatch = TryCast(Me.DataContext, AlarmWatch)
+        Dim watch As AlarmWatch = TryCast(Me.DataContext, SiteViewModel)?.Site?.AlarmWatch
         If watch Is Nothing Then
             Exit Sub
         End If
