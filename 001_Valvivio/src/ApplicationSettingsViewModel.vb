@@ -36,6 +36,16 @@ Friend Class ApplicationSettingsViewModel : Inherits ViewModelBase
         End Get
     End Property
 
+    ''' <summary>
+    ''' Whether the current user may set up the actions of event settings (Edit-EventSettings), as
+    ''' the map action editor needs; read again each time the editor loads.
+    ''' </summary>
+    Public ReadOnly Property CanUsePeripheryAuthorization() As Boolean
+        Get
+            Return System.Threading.Thread.CurrentPrincipal.IsInRole("Edit-EventSettings")
+        End Get
+    End Property
+
     Public ReadOnly Property CustomTransactionNames() As ObservableCollection(Of CustomTransactionName)
         Get
             If _customTransactionNames Is Nothing Then

@@ -90,6 +90,15 @@ Partial Public Class SiteViewModel
         End Get
     End Property
 
+    ''' <summary>
+    ''' Dual custody is a setting of a door, so it is edited with Edit-Doors.
+    ''' </summary>
+    Public ReadOnly Property CanEditDualCustody As Boolean
+        Get
+            Return _site IsNot Nothing AndAlso CurrentPrincipal.IsInRole("Edit-Doors")
+        End Get
+    End Property
+
     Public ReadOnly Property HasNoViewPermission As Boolean
         Get
             Return _site IsNot Nothing AndAlso Not CanViewSite
