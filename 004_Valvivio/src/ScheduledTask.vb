@@ -319,7 +319,8 @@ Public Class ScheduledTask
     End Sub
 
     Public Overrides Function ToString() As String
-        Return Name
+        ' A deleted task, logged as it is deleted, is named as it was loaded.
+        Return If(_row.RowState = DataRowState.Deleted, _row("Name", DataRowVersion.Original).ToString, Name)
     End Function
 
 #End Region

@@ -68,4 +68,32 @@ Public Class ScheduleTests
         Assert.Single(ePlex.TimeZoneTimePeriods)
     End Sub
 
+    <Fact>
+    Public Sub ANewMasterHolidayIsSaved()
+        TestData.SignIn(Enums.UserType.User, "Add-Holidays")
+        Dim holiday As New MasterHoliday
+        ApplicationSettings.MasterHolidays.Add(holiday)
+        holiday.Name = "Founders " & Guid.NewGuid.ToString("N").Substring(0, 8)
+        holiday.HolidayDate = Date.Today.AddDays(30)
+
+        ApplicationSettings.MasterHolidays.Save()
+
+        Assert.Equal(holiday.Name, TestData.Execute("SELECT Name FROM Holiday WHERE ID = @ID AND IsMaster = 1 AND Deleted = 0", "@ID", holiday.ID))
+    End Sub
+
+    <Fact>
+    Public Sub ASavedScheduledTaskCanBeDeleted()
+        TestData.SignIn(Enums.UserType.User, "Master")
+        Dim task As ScheduledTask = ApplicationSettings.ScheduledTasks.Create(Enums.ScheduleType.TransactionReport)
+        task.Email = "guard@example.com"
+        task.Save()
+        Dim taskID As Guid = task.ID
+        Assert.Equal(1, CInt(TestData.Execute("SELECT COUNT(*) FROM ScheduledTask WHERE ID = @ID", "@ID", taskID)))
+
+        ApplicationSettings.ScheduledTasks.Remove(task)
+
+        Assert.Equal(0, CInt(TestData.Execute("SELECT COUNT(*) FROM ScheduledTask WHERE ID = @ID", "@ID", taskID)))
+        Assert.DoesNotContain(ApplicationSettings.ScheduledTasks, Function(t) t Is task)
+    End Sub
+
 End Class

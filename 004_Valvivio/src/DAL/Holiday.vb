@@ -293,7 +293,7 @@ Namespace DAL
         End Sub
 
         Public Shared Function Create() As DataRow
-            Return Common.CreateRow(tableName)
+            Return Common.CreateRow(tableName, "Deleted", False)
         End Function
 
         Public Shared Sub Delete(ByVal row As DataRow)
