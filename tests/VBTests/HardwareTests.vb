@@ -78,4 +78,16 @@ Public Class HardwareTests
         Assert.Contains(Utils.GetDataValidationResource("RequiredIORuleOutput"), messages)
     End Sub
 
+    <Fact>
+    Public Sub ANewVideoDeviceIsSaved()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
+        Dim device As New VideoDevice(site, Enums.VideoDeviceManufacturerEnum.Exacq)
+        site.VideoDevices.Add(device)
+        device.Host = "192.0.2.10"
+
+        device.Save()
+
+        Assert.Equal(1, CInt(TestData.Execute("SELECT COUNT(*) FROM VideoDevice JOIN SiteVideoDevices ON VideoDevice_ID = ID WHERE ID = @ID AND Site_ID = @Site AND Deleted = 0", "@ID", device.ID, "@Site", site.ID)))
+    End Sub
+
 End Class

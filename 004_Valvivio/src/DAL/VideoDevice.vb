@@ -272,7 +272,7 @@ Friend Class VideoDevice
 #Region " Shared Methods "
 
     Public Shared Function Create() As DataRow
-        Return CreateRow(tableName)
+        Return CreateRow(tableName, "Deleted", False)
     End Function
 
     Public Shared Sub Add(ByVal row As DataRow)
