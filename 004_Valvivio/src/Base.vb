@@ -38,10 +38,12 @@ Public MustInherit Class Base
 #Region "Properties"
 
     ''' <summary>
-    ''' The row's ID; a deleted row gives the ID it was loaded with.
+    ''' The row's ID; a deleted row gives the ID it was loaded with. A row of a table without an ID
+    ''' column (an access level, an alarm watch) has none: Guid.Empty.
     ''' </summary>
     Public ReadOnly Property ID() As Guid
         Get
+            If Not _row.Table.Columns.Contains("ID") Then Return Guid.Empty
             Return CType(_row("ID", If(_row.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Default)), Guid)
         End Get
     End Property

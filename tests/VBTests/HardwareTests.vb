@@ -17,6 +17,28 @@ Public Class HardwareTests
         Return site.Panels.OfType(Of ACU).Single.Doors.Single
     End Function
 
+    ''' <summary>
+    ''' Seeds reader number 1 of the door's ACU, assigned to the door, with Present3 settings not used
+    ''' and the access level of a new group of the site in No Access, and returns the reader as the
+    ''' ACU loads it.
+    ''' </summary>
+    Private Shared Function SeedReader(ByVal door As Door) As Reader
+        Dim acu As ACU = DirectCast(door.Parent, ACU)
+        Dim site As Site = DirectCast(acu.Parent, Site)
+        Dim readerID As Guid = Guid.NewGuid
+        Dim present3ID As Guid = Guid.NewGuid
+        Dim groupID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO Present3 (ID, Mode) VALUES (@ID, 0)", "@ID", present3ID)
+        TestData.Execute("INSERT INTO Reader (ID, Panel_ID, Number, Name, Direction, Present3_ID, Deleted) VALUES (@ID, @Panel, 1, N'Entry', 0, @Present3, 0)",
+                         "@ID", readerID, "@Panel", acu.ID, "@Present3", present3ID)
+        TestData.Execute("INSERT INTO DoorReaders (Door_ID, Reader_ID) VALUES (@Door, @Reader)", "@Door", door.ID, "@Reader", readerID)
+        TestData.Execute("INSERT INTO [Group] (ID, Number, Name, Deleted) VALUES (@ID, 1, N'Staff', 0)", "@ID", groupID)
+        TestData.Execute("INSERT INTO SiteGroups (Site_ID, Group_ID) VALUES (@Site, @ID)", "@Site", site.ID, "@ID", groupID)
+        TestData.Execute("INSERT INTO DoorGroupAccessLevel (Site_ID, Group_ID, Reader_ID, TimeZone_ID) VALUES (@Site, @Group, @Reader, @TimeZone)",
+                         "@Site", site.ID, "@Group", groupID, "@Reader", readerID, "@TimeZone", TimeZone.NotApplicable.ID)
+        Return acu.Readers.Single
+    End Function
+
     <Fact>
     Public Sub DoorCommandsQueueTheirPackageAtTheDoorsMemoryLocation()
         Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "CanDisarm", "CanTimed"))
@@ -88,6 +110,18 @@ Public Class HardwareTests
         device.Save()
 
         Assert.Equal(1, CInt(TestData.Execute("SELECT COUNT(*) FROM VideoDevice JOIN SiteVideoDevices ON VideoDevice_ID = ID WHERE ID = @ID AND Site_ID = @Site AND Deleted = 0", "@ID", device.ID, "@Site", site.ID)))
+    End Sub
+
+    <Fact>
+    Public Sub ADoorAccessLevelIsSaved()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-GroupAccessLevels"))
+        Dim reader As Reader = SeedReader(SeedDoor(site))
+        Dim level As DoorGroupAccessLevel = site.DoorGroupAccessLevels.Single
+
+        level.TimeZone = TimeZone.AllDay
+        site.SaveGroupAccessLevels()
+
+        Assert.Equal(TimeZone.AllDay.ID, TestData.Execute("SELECT TimeZone_ID FROM DoorGroupAccessLevel WHERE Reader_ID = @Reader", "@Reader", reader.ID))
     End Sub
 
 End Class
