@@ -39,6 +39,16 @@ Public Class HardwareTests
         Return acu.Readers.Single
     End Function
 
+    ''' <summary>
+    ''' Seeds a communication server and returns it as the program lists it.
+    ''' </summary>
+    Private Shared Function SeedCommunicationServer() As CommunicationServer
+        Dim serverID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO CommunicationServers (ID, Name) VALUES (@ID, @Name)", "@ID", serverID, "@Name", "Comms " & serverID.ToString("N").Substring(0, 8))
+        ApplicationSettings.CommunicationServers.Refresh()
+        Return ApplicationSettings.CommunicationServers.Single(Function(s) s.ID = serverID)
+    End Function
+
     <Fact>
     Public Sub DoorCommandsQueueTheirPackageAtTheDoorsMemoryLocation()
         Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "CanDisarm", "CanTimed"))
@@ -122,6 +132,21 @@ Public Class HardwareTests
         site.SaveGroupAccessLevels()
 
         Assert.Equal(TimeZone.AllDay.ID, TestData.Execute("SELECT TimeZone_ID FROM DoorGroupAccessLevel WHERE Reader_ID = @Reader", "@Reader", reader.ID))
+    End Sub
+
+    <Fact>
+    Public Sub APresent3EditIsSavedWithItsACU()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
+        Dim reader As Reader = SeedReader(SeedDoor(site))
+        Dim acu As ACU = DirectCast(reader.Parent, ACU)
+
+        reader.Present3.Mode = Enums.Present3Mode.DoorToggle
+        Assert.True(acu.WasModified)
+        acu.SerialNumber = "BAA0003"
+        acu.Communication.CommsLocation = SeedCommunicationServer()
+        acu.Save()
+
+        Assert.Equal(CInt(Enums.Present3Mode.DoorToggle), TestData.Execute("SELECT Mode FROM Present3 WHERE ID = @ID", "@ID", reader.Present3.ID))
     End Sub
 
 End Class

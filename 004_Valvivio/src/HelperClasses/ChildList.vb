@@ -33,6 +33,7 @@ Public MustInherit Class ChildList(Of T As UniqueBase)
         _parent = parent
         For Each item As T In Me.Items
             AddHandler item.PropertyChanged, AddressOf ItemHasChanged
+            WatchReader(item, True)
         Next
     End Sub
 
@@ -73,6 +74,7 @@ Public MustInherit Class ChildList(Of T As UniqueBase)
         If Not _isRefreshing AndAlso Not _deletedItems.Remove(item) Then _addedItems.Add(item)
         MyBase.InsertItem(index, item)
         AddHandler item.PropertyChanged, AddressOf ItemHasChanged
+        WatchReader(item, True)
     End Sub
 
     ''' <summary>
@@ -82,6 +84,7 @@ Public MustInherit Class ChildList(Of T As UniqueBase)
     Protected Overrides Sub RemoveItem(ByVal index As Integer)
         Dim item As T = Items(index)
         RemoveHandler item.PropertyChanged, AddressOf ItemHasChanged
+        WatchReader(item, False)
         MyBase.RemoveItem(index)
         If _isRefreshing Then Return
         If _addedItems.Remove(item) Then
@@ -98,6 +101,7 @@ Public MustInherit Class ChildList(Of T As UniqueBase)
     Friend Overridable Sub DeleteAllItems()
         For Each item As T In Items.ToList
             RemoveHandler item.PropertyChanged, AddressOf ItemHasChanged
+            WatchReader(item, False)
             item.Delete()
             If Not _addedItems.Remove(item) Then _deletedItems.Add(item)
         Next
@@ -217,6 +221,24 @@ Public MustInherit Class ChildList(Of T As UniqueBase)
         If e.PropertyName Is Nothing OrElse e.PropertyName.Contains("Status") OrElse e.PropertyName = "LastRefreshed" OrElse
            e.PropertyName.Contains("CardCount") OrElse e.PropertyName = "SignalStrength" OrElse e.PropertyName = "TimedUnlockUntil" Then Return
         RaiseEvent ItemChanged(sender)
+    End Sub
+
+    ''' <summary>
+    ''' A reader tells of edits of its Present3 settings through its own ItemChanged only; that is
+    ''' passed on too.
+    ''' </summary>
+    Private Sub WatchReader(ByVal item As T, ByVal watch As Boolean)
+        Dim reader As Reader = TryCast(item, Reader)
+        If reader Is Nothing Then Return
+        If watch Then
+            AddHandler reader.ItemChanged, AddressOf ReaderItemChanged
+        Else
+            RemoveHandler reader.ItemChanged, AddressOf ReaderItemChanged
+        End If
+    End Sub
+
+    Private Sub ReaderItemChanged(ByVal sender As Object)
+        If Not _isRefreshing Then RaiseEvent ItemChanged(sender)
     End Sub
 
 #End Region
