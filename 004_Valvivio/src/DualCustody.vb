@@ -111,6 +111,9 @@ Public Class DualCustody
         Get
             If _row.RowState = DataRowState.Deleted OrElse IsDBNull(_row("DualCustodyTimeZone_ID")) Then Return TimeZone.NotApplicable
             Dim id As Object = _row("DualCustodyTimeZone_ID")
+            ' The built-in schedules are the shared objects the panel upload compares against.
+            If Object.Equals(id, TimeZone.NotApplicable.ID) Then Return TimeZone.NotApplicable
+            If Object.Equals(id, TimeZone.AllDay.ID) Then Return TimeZone.AllDay
             Dim found As TimeZone = ApplicationSettings.TimeZones.FirstOrDefault(Function(x) Object.Equals(x.ID, id))
             Return If(found, TimeZone.NotApplicable)
         End Get

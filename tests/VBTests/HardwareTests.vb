@@ -149,4 +149,20 @@ Public Class HardwareTests
         Assert.Equal(CInt(Enums.Present3Mode.DoorToggle), TestData.Execute("SELECT Mode FROM Present3 WHERE ID = @ID", "@ID", reader.Present3.ID))
     End Sub
 
+    <Fact>
+    Public Sub ANewACUIsUploaded()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Master"))
+        Dim acu As New ACU(site, Enums.PanelType.CA4000)
+        site.Panels.Add(acu)
+        acu.SerialNumber = "BAA0002"
+        acu.Communication.Type = Enums.PanelCommunicationType.Serial
+        acu.Communication.CommsLocation = SeedCommunicationServer()
+        acu.Save()
+
+        acu.PanelUpload(Enums.UploadType.HardwareSettingsUpload)
+
+        Assert.Equal(1, CInt(TestData.Execute("SELECT COUNT(*) FROM SystemTransaction t JOIN SystemTransactionItems i ON i.SystemTransaction_ID = t.ID WHERE i.ObjectID = @ID AND t.Type = @Type",
+                                              "@ID", acu.ID, "@Type", CInt(Enums.SystemTransactionType.Upload))))
+    End Sub
+
 End Class
