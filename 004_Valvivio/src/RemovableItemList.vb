@@ -62,9 +62,10 @@ Public MustInherit Class RemovableItemList(Of T As Base)
             Next
             _deletedItems.Clear()
             For Each item As T In Me.Items.ToList()
-                Dim wasNew As Boolean = item.IsNew
+                ' A new item leaves the list before its row leaves the table, while it still has
+                ' the ID the list compares by.
+                If item.IsNew Then Remove(item)
                 item.RejectChanges()
-                If wasNew Then Remove(item)
             Next
         Finally
             _refreshing = False

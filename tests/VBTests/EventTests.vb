@@ -39,4 +39,26 @@ Public Class EventTests
         Assert.Contains(Utils.GetDataValidationResource("ViewFilterForThisPriorityExists"), errors.Select(Function(e) e.ErrorMessage))
     End Sub
 
+    <Fact>
+    Public Sub CancellingANewPriorityDropsIt()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
+        Dim priority As Priority = site.Priorities.Create()
+
+        site.Priorities.RejectChanges()
+
+        Assert.DoesNotContain(site.Priorities, Function(p) p Is priority)
+    End Sub
+
+    <Fact>
+    Public Sub AnAlarmWatchIsSaved()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-AlarmWatch"))
+        TestData.Execute("INSERT INTO AlarmWatch (Site_ID, Delay, Direction, ActiveOnly, NotUsedReader, IncludeReportSettings) VALUES (@Site, 0, 0, 1, 0, 0)", "@Site", site.ID)
+        Dim watch As AlarmWatch = site.AlarmWatch
+
+        watch.Delay = 5
+        watch.Save()
+
+        Assert.Equal(5, TestData.Execute("SELECT Delay FROM AlarmWatch WHERE Site_ID = @Site", "@Site", site.ID))
+    End Sub
+
 End Class
