@@ -79,4 +79,18 @@ Public Class CoreTests
         Assert.Equal(userName, right.Identity.Name)
     End Sub
 
+    <Fact>
+    Public Sub ADeletedSiteLeavesTheSiteLists()
+        Dim principal As ValvivioPrincipal = TestData.SignIn(Enums.UserType.User, "Master")
+        TestData.SeedSite(principal)
+        Dim site As Site = TestData.SeedSite(principal)
+        Dim siteID As Guid = site.ID
+
+        Assert.True(principal.EnrolledSites.Delete(site))
+
+        Assert.True(CBool(TestData.Execute("SELECT Deleted FROM Site WHERE ID = @ID", "@ID", siteID)))
+        Assert.DoesNotContain(principal.EnrolledSites, Function(s) s Is site)
+        Assert.DoesNotContain(ApplicationSettings.Sites, Function(s) s Is site)
+    End Sub
+
 End Class

@@ -69,6 +69,7 @@ Public Module TestData
         Execute("INSERT INTO Site (ID, Name, PollingSuspended, AutoUpdate, DefaultTimeZone_ID, ADAgent, ExtendedMemory, ResetAntiPassbackTime, EPlexMasterPIN, SiteCode, Deleted, Number) VALUES (@ID, @Name, 0, 1, @TimeZone, 0, 0, 0, 0, N'00004521', 0, 0)",
                 "@ID", siteID, "@Name", "Site " & siteID.ToString("N").Substring(0, 8), "@TimeZone", TimeZone.NotApplicable.ID)
         Execute("INSERT INTO ValvivioPrincipalSites (ValvivioPrincipal_ID, Site_ID) VALUES (@Principal, @Site)", "@Principal", principal.ID, "@Site", siteID)
+        principal.EnrolledSites.Refresh(False)
         Return principal.EnrolledSites.First(Function(s) s.ID = siteID)
     End Function
 
