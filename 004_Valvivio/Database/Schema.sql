@@ -5943,6 +5943,22 @@ INSERT INTO PersonType (ID, Name, IsVisitor, EPlexPersonType) VALUES ('846E966E-
 INSERT INTO PersonType (ID, Name, IsVisitor, EPlexPersonType) VALUES ('846E966E-715E-0000-0000-0000846E966E', N'Visitor', 1, -1)
 GO
 
+-- The default device images (DefaultDeviceImagesSetup; the status pages look theirs up by
+-- type) and the device status images (DeviceStatusImagesSetup), one row per device type
+-- (Enums.DeviceType) and status image (Enums.DeviceStatusImages) the screens show. A row holds
+-- no picture until one is attached; until then the client shows its built-in one.
+INSERT INTO DefaultDeviceImage (ID, Type) VALUES
+    (NEWID(), 1), (NEWID(), 2), (NEWID(), 3), (NEWID(), 4), (NEWID(), 6), (NEWID(), 7), (NEWID(), 9),
+    (NEWID(), 11), (NEWID(), 12), (NEWID(), 13), (NEWID(), 14), (NEWID(), 16), (NEWID(), 17), (NEWID(), 18)
+GO
+
+INSERT INTO DeviceStatusImage (ID, Status) VALUES
+    (NEWID(), 0), (NEWID(), 1), (NEWID(), 2), (NEWID(), 3), (NEWID(), 4), (NEWID(), 5), (NEWID(), 6),
+    (NEWID(), 7), (NEWID(), 8), (NEWID(), 9), (NEWID(), 10), (NEWID(), 11), (NEWID(), 12), (NEWID(), 13),
+    (NEWID(), 14), (NEWID(), 15), (NEWID(), 16), (NEWID(), 17), (NEWID(), 18), (NEWID(), 19), (NEWID(), 20),
+    (NEWID(), 21), (NEWID(), 22)
+GO
+
 -- The schema's version, for CheckDatabaseVersion and DatabaseMaintenance.DatabaseVersion.
 INSERT INTO DatabaseVersion (Version) VALUES (N'1.0.0.0')
 GO

@@ -165,4 +165,17 @@ Public Class HardwareTests
                                               "@ID", acu.ID, "@Type", CInt(Enums.SystemTransactionType.Upload))))
     End Sub
 
+    <Fact>
+    Public Sub TheDeviceImageScreensFindARowForEachDeviceTypeAndStatus()
+        Dim types As Enums.DeviceType() = {Enums.DeviceType.Door, Enums.DeviceType.Reader, Enums.DeviceType.AuxiliaryOutput, Enums.DeviceType.Input, Enums.DeviceType.IOCBInput,
+                                           Enums.DeviceType.IOCBOutput, Enums.DeviceType.Floor, Enums.DeviceType.IntrusionPartition, Enums.DeviceType.IntrusionZone,
+                                           Enums.DeviceType.Camera, Enums.DeviceType.Panel, Enums.DeviceType.IntrusionArea, Enums.DeviceType.EPlexDoor, Enums.DeviceType.Gateway}
+
+        Assert.Equal(types, ApplicationSettings.DefaultDeviceImages.Select(Function(i) i.Type).ToArray)
+        For Each status As Enums.DeviceStatusImages In [Enum].GetValues(GetType(Enums.DeviceStatusImages))
+            Assert.Equal(status, ApplicationSettings.DeviceStatusImages(status).Status)
+        Next
+        Assert.Equal(23, ApplicationSettings.DeviceStatusImages.Count)
+    End Sub
+
 End Class
