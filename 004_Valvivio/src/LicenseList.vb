@@ -140,7 +140,8 @@ Public Class LicenseList
 
     ''' <summary>
     ''' Drops every pending change: added licences leave, removed ones come back, edits and unlock
-    ''' codes are undone.
+    ''' codes are undone. A licence unchanged since its save keeps the unlock code typed for it, so
+    ''' the reload after the save that registering begins with leaves it for the check.
     ''' </summary>
     Public Sub RejectChanges()
         For Each item As License In _addedItems
@@ -156,7 +157,7 @@ Public Class LicenseList
         _addedItems.Clear()
         _deletedItems.Clear()
         For Each item As License In Items
-            item.RejectChanges()
+            If item.WasModified Then item.RejectChanges()
         Next
     End Sub
 

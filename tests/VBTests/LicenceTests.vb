@@ -29,4 +29,18 @@ Public Class LicenceTests
         Assert.Equal(value, licence.LicenseValue)
     End Sub
 
+    <Fact>
+    Public Sub RegisteringChecksTheTypedUnlockCode()
+        TestData.SignIn(Enums.UserType.User, "Master")
+        Assert.NotNull(SoftwareRegistration.AdditionalLicenses)   ' the registration page lists both
+        Dim basic As License = SoftwareRegistration.Licenses.Single(Function(l) l.Type = Enums.LicenseType.Basic)
+        basic.UnlockCode = "MADEUP-0001"
+        Dim errors As New List(Of ValvivioValidationError)
+
+        Assert.Equal(Enums.SoftwareTypeRegistered.NoLicenseRegistered, SoftwareRegistration.Register(errors))
+
+        Assert.Contains(Utils.GetDataValidationResource("InvalidLicense"), errors.Select(Function(e) e.ErrorMessage))
+        Assert.False(CBool(TestData.Execute("SELECT IsRegistered FROM License WHERE ID = @ID", "@ID", basic.ID)))
+    End Sub
+
 End Class
