@@ -238,7 +238,8 @@ Public MustInherit Class ChildList(Of T As UniqueBase)
     End Sub
 
     Private Sub ReaderItemChanged(ByVal sender As Object)
-        If Not _isRefreshing Then RaiseEvent ItemChanged(sender)
+        If _isRefreshing OrElse DirectCast(sender, Base).IsRefreshing Then Return
+        RaiseEvent ItemChanged(sender)
     End Sub
 
 #End Region
