@@ -17,6 +17,38 @@ Public Class HardwareTests
         Return site.Panels.OfType(Of ACU).Single.Doors.Single
     End Function
 
+    ''' <summary>
+    ''' Seeds reader number 1 of the door's ACU, assigned to the door, with Present3 settings not used
+    ''' and the access level of a new group of the site in No Access, and returns the reader as the
+    ''' ACU loads it.
+    ''' </summary>
+    Private Shared Function SeedReader(ByVal door As Door) As Reader
+        Dim acu As ACU = DirectCast(door.Parent, ACU)
+        Dim site As Site = DirectCast(acu.Parent, Site)
+        Dim readerID As Guid = Guid.NewGuid
+        Dim present3ID As Guid = Guid.NewGuid
+        Dim groupID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO Present3 (ID, Mode) VALUES (@ID, 0)", "@ID", present3ID)
+        TestData.Execute("INSERT INTO Reader (ID, Panel_ID, Number, Name, Direction, Present3_ID, Deleted) VALUES (@ID, @Panel, 1, N'Entry', 0, @Present3, 0)",
+                         "@ID", readerID, "@Panel", acu.ID, "@Present3", present3ID)
+        TestData.Execute("INSERT INTO DoorReaders (Door_ID, Reader_ID) VALUES (@Door, @Reader)", "@Door", door.ID, "@Reader", readerID)
+        TestData.Execute("INSERT INTO [Group] (ID, Number, Name, Deleted) VALUES (@ID, 1, N'Staff', 0)", "@ID", groupID)
+        TestData.Execute("INSERT INTO SiteGroups (Site_ID, Group_ID) VALUES (@Site, @ID)", "@Site", site.ID, "@ID", groupID)
+        TestData.Execute("INSERT INTO DoorGroupAccessLevel (Site_ID, Group_ID, Reader_ID, TimeZone_ID) VALUES (@Site, @Group, @Reader, @TimeZone)",
+                         "@Site", site.ID, "@Group", groupID, "@Reader", readerID, "@TimeZone", TimeZone.NotApplicable.ID)
+        Return acu.Readers.Single
+    End Function
+
+    ''' <summary>
+    ''' Seeds a communication server and returns it as the program lists it.
+    ''' </summary>
+    Private Shared Function SeedCommunicationServer() As CommunicationServer
+        Dim serverID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO CommunicationServers (ID, Name) VALUES (@ID, @Name)", "@ID", serverID, "@Name", "Comms " & serverID.ToString("N").Substring(0, 8))
+        ApplicationSettings.CommunicationServers.Refresh()
+        Return ApplicationSettings.CommunicationServers.Single(Function(s) s.ID = serverID)
+    End Function
+
     <Fact>
     Public Sub DoorCommandsQueueTheirPackageAtTheDoorsMemoryLocation()
         Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "CanDisarm", "CanTimed"))
@@ -76,6 +108,74 @@ Public Class HardwareTests
         Assert.Contains(Utils.GetDataValidationResource("RequiredIORuleInput"), messages)
         Assert.Contains(Utils.GetDataValidationResource("RequiredIORuleOutputPanel"), messages)
         Assert.Contains(Utils.GetDataValidationResource("RequiredIORuleOutput"), messages)
+    End Sub
+
+    <Fact>
+    Public Sub ANewVideoDeviceIsSaved()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
+        Dim device As New VideoDevice(site, Enums.VideoDeviceManufacturerEnum.Exacq)
+        site.VideoDevices.Add(device)
+        device.Host = "192.0.2.10"
+
+        device.Save()
+
+        Assert.Equal(1, CInt(TestData.Execute("SELECT COUNT(*) FROM VideoDevice JOIN SiteVideoDevices ON VideoDevice_ID = ID WHERE ID = @ID AND Site_ID = @Site AND Deleted = 0", "@ID", device.ID, "@Site", site.ID)))
+    End Sub
+
+    <Fact>
+    Public Sub ADoorAccessLevelIsSaved()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-GroupAccessLevels"))
+        Dim reader As Reader = SeedReader(SeedDoor(site))
+        Dim level As DoorGroupAccessLevel = site.DoorGroupAccessLevels.Single
+
+        level.TimeZone = TimeZone.AllDay
+        site.SaveGroupAccessLevels()
+
+        Assert.Equal(TimeZone.AllDay.ID, TestData.Execute("SELECT TimeZone_ID FROM DoorGroupAccessLevel WHERE Reader_ID = @Reader", "@Reader", reader.ID))
+    End Sub
+
+    <Fact>
+    Public Sub APresent3EditIsSavedWithItsACU()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
+        Dim reader As Reader = SeedReader(SeedDoor(site))
+        Dim acu As ACU = DirectCast(reader.Parent, ACU)
+
+        reader.Present3.Mode = Enums.Present3Mode.DoorToggle
+        Assert.True(acu.WasModified)
+        acu.SerialNumber = "BAA0003"
+        acu.Communication.CommsLocation = SeedCommunicationServer()
+        acu.Save()
+
+        Assert.Equal(CInt(Enums.Present3Mode.DoorToggle), TestData.Execute("SELECT Mode FROM Present3 WHERE ID = @ID", "@ID", reader.Present3.ID))
+    End Sub
+
+    <Fact>
+    Public Sub ANewACUIsUploaded()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Master"))
+        Dim acu As New ACU(site, Enums.PanelType.CA4000)
+        site.Panels.Add(acu)
+        acu.SerialNumber = "BAA0002"
+        acu.Communication.Type = Enums.PanelCommunicationType.Serial
+        acu.Communication.CommsLocation = SeedCommunicationServer()
+        acu.Save()
+
+        acu.PanelUpload(Enums.UploadType.HardwareSettingsUpload)
+
+        Assert.Equal(1, CInt(TestData.Execute("SELECT COUNT(*) FROM SystemTransaction t JOIN SystemTransactionItems i ON i.SystemTransaction_ID = t.ID WHERE i.ObjectID = @ID AND t.Type = @Type",
+                                              "@ID", acu.ID, "@Type", CInt(Enums.SystemTransactionType.Upload))))
+    End Sub
+
+    <Fact>
+    Public Sub TheDeviceImageScreensFindARowForEachDeviceTypeAndStatus()
+        Dim types As Enums.DeviceType() = {Enums.DeviceType.Door, Enums.DeviceType.Reader, Enums.DeviceType.AuxiliaryOutput, Enums.DeviceType.Input, Enums.DeviceType.IOCBInput,
+                                           Enums.DeviceType.IOCBOutput, Enums.DeviceType.Floor, Enums.DeviceType.IntrusionPartition, Enums.DeviceType.IntrusionZone,
+                                           Enums.DeviceType.Camera, Enums.DeviceType.Panel, Enums.DeviceType.IntrusionArea, Enums.DeviceType.EPlexDoor, Enums.DeviceType.Gateway}
+
+        Assert.Equal(types, ApplicationSettings.DefaultDeviceImages.Select(Function(i) i.Type).ToArray)
+        For Each status As Enums.DeviceStatusImages In [Enum].GetValues(GetType(Enums.DeviceStatusImages))
+            Assert.Equal(status, ApplicationSettings.DeviceStatusImages(status).Status)
+        Next
+        Assert.Equal(23, ApplicationSettings.DeviceStatusImages.Count)
     End Sub
 
 End Class
