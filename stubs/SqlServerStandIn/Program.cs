@@ -1,6 +1,7 @@
 // Stand-in for Microsoft SQL Server for tries and tests. It listens for TDS on 127.0.0.1, takes the
-// logins of System.Data.SqlClient without encryption, answers SQL batches, RPC calls (sp_executesql,
-// stored procedures, table-valued parameters) and transaction requests, and keeps the data in SQLite.
+// logins of System.Data.SqlClient without encryption (with MARS, over SMP, when asked), answers SQL batches,
+// RPC calls (sp_executesql, stored procedures, table-valued parameters) and transaction requests, and keeps
+// the data in SQLite.
 // Start: dotnet run --project stubs/SqlServerStandIn -- --port 14330 --schema 004_Valvivio/Database/Schema.sql
 using System.Net;
 using System.Net.Sockets;
@@ -84,7 +85,7 @@ sealed partial class Session
         {
             while (true)
             {
-                var (type, payload, reset) = ReadMessage(stream);
+                var (type, payload, reset) = session.ReadMessage(stream);
                 if (payload == null) break;
                 if (reset) session.Reset();
                 session.Handle(type, payload);
@@ -100,29 +101,61 @@ sealed partial class Session
         }
     }
 
-    /// <summary>One message; reset tells that SqlClient took the connection from its pool (RESETCONNECTION).</summary>
-    static (byte, byte[], bool) ReadMessage(Stream s)
+    readonly Dictionary<ushort, (MemoryStream Data, bool Reset)> _partial = new();
+
+    /// <summary>One message; reset tells that SqlClient took the connection from its pool (RESETCONNECTION).
+    /// Under MARS the packets come in SMP frames, and the message is answered on the session it came on.</summary>
+    (byte, byte[], bool) ReadMessage(Stream s)
     {
-        var ms = new MemoryStream();
-        byte type = 0;
-        bool reset = false;
-        var header = new byte[8];
         while (true)
         {
-            if (!ReadExactly(s, header)) return (0, null, false);
-            type = header[0];
-            reset |= (header[1] & 0x18) != 0;
-            int len = (header[2] << 8) | header[3];
-            var body = new byte[len - 8];
-            if (!ReadExactly(s, body)) return (0, null, false);
-            ms.Write(body);
-            if ((header[1] & 1) != 0) return (type, ms.ToArray(), reset);
+            var (sid, packet) = W.Smp ? ReadFrame(s) : ReadPacket(s);
+            if (packet == null) return (0, null, false);
+            if (packet.Length == 0) continue;
+            var (data, reset) = _partial.TryGetValue(sid, out var part) ? part : (new MemoryStream(), false);
+            data.Write(packet, 8, packet.Length - 8);
+            reset |= (packet[1] & 0x18) != 0;
+            if ((packet[1] & 1) == 0)
+            {
+                _partial[sid] = (data, reset);
+                if (W.Smp) { W.SmpFrame(0x02, sid, Array.Empty<byte>(), 0, 0); s.Flush(); }   // ACK: room for the rest of the message
+                continue;
+            }
+            _partial.Remove(sid);
+            W.Sid = sid;
+            return (packet[0], data.ToArray(), reset);
         }
     }
 
-    static bool ReadExactly(Stream s, byte[] buf)
+    static (ushort, byte[]) ReadPacket(Stream s)
     {
-        int pos = 0;
+        var header = new byte[8];
+        if (!ReadExactly(s, header)) return (0, null);
+        var packet = new byte[(header[2] << 8) | header[3]];
+        header.CopyTo(packet, 0);
+        return (0, ReadExactly(s, packet, 8) ? packet : null);
+    }
+
+    /// <summary>One SMP frame: DATA gives its packet; SYN (a session opens), ACK (the client's window) and FIN (a session
+    /// closes) give an empty one.</summary>
+    (ushort, byte[]) ReadFrame(Stream s)
+    {
+        var header = new byte[16];
+        if (!ReadExactly(s, header)) return (0, null);
+        ushort sid = BitConverter.ToUInt16(header, 2);
+        var body = new byte[BitConverter.ToInt32(header, 4) - 16];
+        if (!ReadExactly(s, body)) return (0, null);
+        if (header[1] == 0x08)
+        {
+            W.Sessions[sid] = (W.Sessions.GetValueOrDefault(sid).Sent, BitConverter.ToUInt32(header, 8));
+            return (sid, body);
+        }
+        if (header[1] == 0x04) { W.Sessions.Remove(sid); _partial.Remove(sid); }
+        return (sid, Array.Empty<byte>());
+    }
+
+    static bool ReadExactly(Stream s, byte[] buf, int pos = 0)
+    {
         while (pos < buf.Length)
         {
             int n = s.Read(buf, pos, buf.Length - pos);
@@ -136,7 +169,7 @@ sealed partial class Session
     {
         switch (type)
         {
-            case 0x12: PreLogin(); break;
+            case 0x12: PreLogin(payload); break;
             case 0x10: Login(payload); break;
             case 0x01: Request(() => Batch(payload), true); break;
             case 0x03: Request(() => Rpc(payload), true); break;
@@ -146,12 +179,17 @@ sealed partial class Session
         }
     }
 
-    void PreLogin()
+    bool _mars;
+
+    void PreLogin(byte[] p)
     {
+        // MARS as the client asks for it: its option 4.
+        for (int i = 0; i + 4 < p.Length && p[i] != 0xFF; i += 5)
+            if (p[i] == 4 && p[i + 4] > 0) _mars = p[(p[i + 1] << 8) | p[i + 2]] == 1;
         // VERSION, ENCRYPTION (not supported: no TLS at all), INSTOPT, THREADID, MARS, terminator.
         var opts = new (byte Token, byte[] Data)[]
         {
-            (0, new byte[] { 11, 0, 0x17, 0x70, 0, 0 }), (1, new byte[] { 2 }), (2, new byte[] { 0 }), (3, new byte[4]), (4, new byte[] { 0 })
+            (0, new byte[] { 11, 0, 0x17, 0x70, 0, 0 }), (1, new byte[] { 2 }), (2, new byte[] { 0 }), (3, new byte[4]), (4, new byte[] { (byte)(_mars ? 1 : 0) })
         };
         int offset = opts.Length * 5 + 1;
         foreach (var o in opts)
@@ -186,6 +224,7 @@ sealed partial class Session
         W.Done(0xFD, 0, 0, 0);
         W.Flush();
         if (packetSize >= 512 && packetSize <= 32767) W.PacketSize = packetSize;
+        W.Smp = _mars;   // with MARS, SMP frames from here on
     }
 
     /// <summary>One request under the database lock, then the transaction state the client must learn and the last DONE.

@@ -332,6 +332,28 @@ sealed class TdsWriter
 
     public TdsWriter(Stream stream) { _stream = stream; }
 
+    /// <summary>MARS: once the login asked for it, every packet travels in a frame of the Session Multiplex Protocol
+    /// (SMP) of one session of the connection; Sid is the session whose request is answered.</summary>
+    public bool Smp;
+    public ushort Sid;
+    /// <summary>Per session: DATA frames sent, and the sequence number of the last DATA frame received.</summary>
+    public readonly Dictionary<ushort, (uint Sent, uint Received)> Sessions = new();
+
+    /// <summary>Writes one SMP frame (0x08 DATA, 0x02 ACK); its window lets the client send four frames past the last one received.</summary>
+    public void SmpFrame(byte flags, ushort sid, byte[] data, int offset, int count)
+    {
+        var (sent, received) = Sessions.GetValueOrDefault(sid);
+        if (flags == 0x08) Sessions[sid] = (++sent, received);
+        var h = new byte[16];
+        h[0] = 0x53; h[1] = flags;
+        BitConverter.TryWriteBytes(h.AsSpan(2), sid);
+        BitConverter.TryWriteBytes(h.AsSpan(4), 16 + count);
+        BitConverter.TryWriteBytes(h.AsSpan(8), sent);
+        BitConverter.TryWriteBytes(h.AsSpan(12), received + 4);
+        _stream.Write(h);
+        _stream.Write(data, offset, count);
+    }
+
     public void Byte(byte b) => _buf.WriteByte(b);
     public void Bytes(byte[] b) => _buf.Write(b);
     public void UShort(int v) => _buf.Write(BitConverter.GetBytes((ushort)v));
@@ -355,8 +377,18 @@ sealed class TdsWriter
             header[1] = (byte)(pos + n >= data.Length ? 1 : 0);
             header[2] = (byte)((n + 8) >> 8); header[3] = (byte)(n + 8);
             header[6] = id++;
-            _stream.Write(header);
-            _stream.Write(data, pos, n);
+            if (Smp)
+            {
+                var packet = new byte[n + 8];
+                header.CopyTo(packet, 0);
+                Array.Copy(data, pos, packet, 8, n);
+                SmpFrame(0x08, Sid, packet, 0, packet.Length);
+            }
+            else
+            {
+                _stream.Write(header);
+                _stream.Write(data, pos, n);
+            }
             pos += n;
         } while (pos < data.Length);
         _stream.Flush();
