@@ -48,7 +48,7 @@ sealed class ProcInfo
     public SqlType ReturnType;          // scalar functions
 }
 
-sealed class Database
+sealed partial class Database
 {
     public readonly SqliteConnection Conn;
     public readonly Dictionary<string, TableInfo> Tables = new(StringComparer.OrdinalIgnoreCase);
@@ -79,6 +79,7 @@ sealed class Database
             return id == null ? DBNull.Value : Scalar($"SELECT MAX({Translator.Q(id.Name)}) FROM {Translator.Q(t.SqliteName)}") ?? DBNull.Value;
         });
         Conn.CreateFunction("UDF", (object[] args) => Current.CallFunction((string)args[0], args.Skip(1).ToArray()));
+        CreateMsdb();
     }
 
     /// <summary>Waits for the database; a session holding an open transaction keeps it for a while, but not
@@ -137,7 +138,7 @@ sealed class Database
         if (name is not string s) return DBNull.Value;
         var n = Unquote(s);
         bool exists = Find(n) != null || Views.ContainsKey(n) || Procs.ContainsKey(n) || Functions.ContainsKey(n) || TableTypes.ContainsKey(n);
-        return exists ? (object)(long)(StringComparer.OrdinalIgnoreCase.GetHashCode(n) & 0x7FFFFFFF) : DBNull.Value;
+        return exists ? IdOf(n) : DBNull.Value;
     }
 
     public string ScalarFunctionCall(string name, string args) =>

@@ -67,8 +67,11 @@ sealed partial class Session
         var name = n.BaseIdentifier.Value;
         if (name.StartsWith('#'))
             return Translator.Q(TempTable(name)?.SqliteName ?? throw new SqlError(208, $"Invalid object name '{name}'."));
-        if (n.SchemaIdentifier?.Value.Equals("sys", StringComparison.OrdinalIgnoreCase) == true
-            || n.SchemaIdentifier?.Value.Equals("INFORMATION_SCHEMA", StringComparison.OrdinalIgnoreCase) == true)
+        if (n.DatabaseIdentifier?.Value.Equals("msdb", StringComparison.OrdinalIgnoreCase) == true)
+            return "`msdb`." + Translator.Q(name);
+        if (n.SchemaIdentifier?.Value.Equals("sys", StringComparison.OrdinalIgnoreCase) == true)
+            return CatalogView(name);
+        if (n.SchemaIdentifier?.Value.Equals("INFORMATION_SCHEMA", StringComparison.OrdinalIgnoreCase) == true)
             throw new SqlError(40000, $"The SQL Server stand-in has no catalog view {n.SchemaIdentifier.Value}.{name}.");
         return Translator.Q(Db.Tables.TryGetValue(name, out var t) ? t.SqliteName : name);
     }
@@ -396,6 +399,9 @@ sealed partial class Session
                 NonQuery("DELETE FROM " + TableName(t.TableName, sc));
                 return Flow.Next;
             case UseStatement u: DatabaseName = u.DatabaseName.Value; return Flow.Next;
+            case BackupDatabaseStatement b: Backup(b, sc); return Flow.Next;
+            case RestoreStatement r: Restore(r, sc); return Flow.Next;
+            case DbccStatement { Command: DbccCommand.ShrinkDatabase or DbccCommand.ShrinkFile }: NonQuery("VACUUM main"); return Flow.Next;
             case SetIdentityInsertStatement or SetTransactionIsolationLevelStatement or SetOnOffStatement
                 or SetCommandStatement or SetErrorLevelStatement or SetRowCountStatement:
                 return Flow.Next;

@@ -71,6 +71,7 @@ static class Functions
             if (st < 0 || st > t.Length) return DBNull.Value;
             return (object)(t[..st] + (Null(repl) ? "" : Str(repl)) + t[Math.Min(t.Length, st + l)..]);
         });
+        c.CreateFunction("QUOTENAME", (object s) => Null(s) ? DBNull.Value : (object)("[" + Str(s).Replace("]", "]]") + "]"));
         c.CreateFunction("SPACE", (object n) => Null(n) ? DBNull.Value : (object)new string(' ', (int)System.Convert.ToInt64(n)));
         c.CreateFunction("REPLICATE", (object s, object n) => Null(s) || Null(n) ? DBNull.Value : (object)string.Concat(Enumerable.Repeat(Str(s), (int)System.Convert.ToInt64(n))));
         c.CreateFunction("REVERSE", (object s) => Null(s) ? DBNull.Value : (object)new string(Str(s).Reverse().ToArray()));

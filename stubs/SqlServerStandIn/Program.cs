@@ -19,23 +19,26 @@ static class Program
     {
         int port = 14330;
         var schemas = new List<string>();
+        string backup = null;
         for (int i = 0; i < args.Length; i++)
         {
             switch (args[i])
             {
                 case "--port": port = int.Parse(args[++i]); break;
                 case "--schema": schemas.Add(args[++i]); break;
+                case "--backup": backup = args[++i]; break;
                 case "--verbose": Verbose = true; break;
                 default:
-                    Console.Error.WriteLine("usage: SqlServerStandIn [--port N] [--schema FILE.sql]... [--verbose]");
+                    Console.Error.WriteLine("usage: SqlServerStandIn [--port N] [--schema FILE.sql]... [--backup FOLDER] [--verbose]");
                     return 2;
             }
         }
-        var db = new Database();
+        var db = new Database { BackupFolder = Path.GetFullPath(backup ?? Path.Combine(Path.GetTempPath(), $"SqlServerStandIn-{port}", "Backup")) };
+        Directory.CreateDirectory(db.BackupFolder);
         foreach (var file in schemas) RunSchema(db, file);
         var listener = new TcpListener(IPAddress.Loopback, port);
         listener.Start();
-        Console.WriteLine($"SQL Server stand-in listening on 127.0.0.1:{port}");
+        Console.WriteLine($"SQL Server stand-in listening on 127.0.0.1:{port}; backups go to {db.BackupFolder}");
         int spid = 51;
         while (true)
         {

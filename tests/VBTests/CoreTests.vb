@@ -79,4 +79,20 @@ Public Class CoreTests
         Assert.Equal(userName, right.Identity.Name)
     End Sub
 
+    <Fact>
+    Public Sub RestoringTheBackupBringsBackARowDeletedSinceThen()
+        Dim holidayID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO Holiday (ID, Name, Deleted) VALUES (@ID, N'Backed up', 0)", "@ID", holidayID)
+        Dim maintenance As New DatabaseMaintenance
+        Dim folder As String = Nothing, fileName As String = Nothing
+
+        maintenance.Backup(folder, fileName, False)
+        TestData.Execute("DELETE FROM Holiday WHERE ID = @ID", "@ID", holidayID)
+
+        Dim backupFile As String = IO.Path.Combine(folder, fileName)
+        Assert.True(IO.File.Exists(backupFile))
+        Assert.True(maintenance.Restore(backupFile))
+        Assert.Equal(1, CInt(TestData.Execute("SELECT COUNT(*) FROM Holiday WHERE ID = @ID", "@ID", holidayID)))
+    End Sub
+
 End Class
