@@ -14,7 +14,7 @@ Public MustInherit Class Base
 
     Protected Friend _row As DataRow
     Protected Friend _propertyHistory As New PropertyHistoryList
-    Protected Friend _validationErrors As List(Of ValvivioValidationError)
+    Protected Friend _validationErrors As New List(Of ValvivioValidationError)
     Protected disposedValue As Boolean
 
     Private _parent As Object

@@ -357,7 +357,6 @@ Public Class TransactionSettings
             Throw New SecurityException()
         End If
 
-        If _validationErrors Is Nothing Then _validationErrors = New List(Of ValvivioValidationError)
         If Not Validate(_validationErrors) Then
             Throw New ValvivioValidationException(_validationErrors)
         End If

@@ -541,7 +541,6 @@ Partial Public Class ValvivioPrincipal
     ''' transaction, and accepts the changes after the commit.
     ''' </summary>
     Public Overloads Sub Save()
-        If _validationErrors Is Nothing Then _validationErrors = New List(Of ValvivioValidationError)
         _validationErrors.Clear()
         If Not Validate(_validationErrors) Then Throw New ValvivioValidationException(_validationErrors)
         If Not DAL.DbExtensions.DatabaseState.CanConnect Then Exit Sub

@@ -123,6 +123,15 @@ Public Class HardwareTests
     End Sub
 
     <Fact>
+    Public Sub SavingAVideoDeviceWithoutItsHostGivesTheValidationError()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
+        Dim device As New VideoDevice(site, Enums.VideoDeviceManufacturerEnum.Exacq)
+        site.VideoDevices.Add(device)
+
+        Assert.Throws(Of ValvivioValidationException)(Sub() device.Save())
+    End Sub
+
+    <Fact>
     Public Sub ADoorAccessLevelIsSaved()
         Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-GroupAccessLevels"))
         Dim reader As Reader = SeedReader(SeedDoor(site))
