@@ -121,7 +121,8 @@ Friend Class ACUViewModel
 
     Private Sub IORulesCollectionChanged(ByVal sender As Object, ByVal e As NotifyCollectionChangedEventArgs)
         ' Only Add and Remove are mirrored. Reset, Replace and Move leave the view-model list
-        ' unchanged.
+        ' unchanged. A list not yet read is built from the panel's rules when it is.
+        If _ioRules Is Nothing Then Return
         If e.Action = NotifyCollectionChangedAction.Add Then
             For Each newRule In e.NewItems
                 _ioRules.Add(New IORuleViewModel(newRule, Me))

@@ -1,12 +1,17 @@
+Imports System.Collections.ObjectModel
+Imports System.Collections.Specialized
 Imports System.ComponentModel
 
 ''' <summary>
-''' The hardware setup's add list: the kinds of hardware a site can be given, and adding one.
+''' The hardware setup's add list: the kinds of hardware a site can be given, and adding one; and
+''' the site's ACUs and ICUs that its ACUs and intrusion tabs pick from.
 ''' </summary>
 Partial Public Class SiteViewModel
 
     Private _hardwareDictionary As Dictionary(Of String, Object)
     Private _newHardwareType As KeyValuePair(Of String, Object)
+    Private _acuViewModels As ObservableCollection(Of ACUViewModel)
+    Private _icus As ObservableCollection(Of ICU)
 
     ''' <summary>
     ''' Display name of each kind of hardware that can be added, with the kind: a PanelType for
@@ -60,6 +65,56 @@ Partial Public Class SiteViewModel
         ElseIf Equals(kind, GetType(DoorGroup)) Then
             _site.DoorGroups.Add(New DoorGroup(_site))
         End If
+    End Sub
+
+    ''' <summary>
+    ''' The site's ACUs, each wrapped once in the ACUViewModel that the ACUs tab's details read.
+    ''' </summary>
+    Public ReadOnly Property ACUViewModels As IList
+        Get
+            WatchPanels()
+            Return _acuViewModels
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The site's intrusion panels.
+    ''' </summary>
+    Public ReadOnly Property ICUs As ObservableCollection(Of ICU)
+        Get
+            WatchPanels()
+            Return _icus
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' On first use fills ACUViewModels and ICUs from the site's panels, then follows the panel
+    ''' list: a panel added, deleted or dropped by a refresh joins or leaves them, and an ACU that
+    ''' stays keeps its view model.
+    ''' </summary>
+    Private Sub WatchPanels()
+        If _acuViewModels IsNot Nothing OrElse _site Is Nothing Then Return
+        _acuViewModels = New ObservableCollection(Of ACUViewModel)
+        _icus = New ObservableCollection(Of ICU)
+        AddHandler _site.Panels.CollectionChanged, AddressOf PanelsChanged
+        PanelsChanged(Nothing, Nothing)
+    End Sub
+
+    ''' <summary>
+    ''' Panels are matched by reference: a deleted panel's row can no longer be compared.
+    ''' </summary>
+    Private Sub PanelsChanged(ByVal sender As Object, ByVal e As NotifyCollectionChangedEventArgs)
+        Dim panels = _site.Panels.ToList
+        For Each vm In _acuViewModels.Where(Function(v) Not panels.Any(Function(p) p Is v.ACU)).ToList
+            _acuViewModels.Remove(vm)
+        Next
+        For Each gone In _icus.Where(Function(i) Not panels.Any(Function(p) p Is i)).ToList
+            _icus.Remove(gone)
+        Next
+        For Each item In panels
+            If TypeOf item Is ACU AndAlso Not _acuViewModels.Any(Function(v) v.ACU Is item) Then _acuViewModels.Add(New ACUViewModel(item, Me))
+            If TypeOf item Is ICU AndAlso Not _icus.Any(Function(i) i Is item) Then _icus.Add(item)
+        Next
     End Sub
 
     Private Shared Function IsACUType(ByVal type As Enums.PanelType) As Boolean
