@@ -49,7 +49,7 @@ Partial Public Class ValvivioPrincipal
 #Region "Constructors"
     ''' <summary>
     ''' A principal over its row, signed in with the given identity. Principals loaded for the
-    ''' user list have no identity of their own.
+    ''' user list read theirs when Identity is first asked for.
     ''' </summary>
     Protected Friend Sub New(ByVal row As DataRow, Optional ByVal identity As IIdentity = Nothing)
         MyBase.New(row)
@@ -60,6 +60,12 @@ Partial Public Class ValvivioPrincipal
 #Region "Properties"
     Public ReadOnly Property Identity As IIdentity Implements IPrincipal.Identity
         Get
+            ' An existing user of a Valvivio login gets his stored identity (the user page sets or
+            ' resets its password); a Windows account's user keeps the SID path.
+            If _identity Is Nothing AndAlso Not IsNew AndAlso IdentityType = Enums.IdentityType.Valvivio Then
+                Dim row As DataRow = DAL.ValvivioIdentity.GetUser(Identity_Name)
+                If row IsNot Nothing Then _identity = New ValvivioIdentity(row)
+            End If
             If _identity Is Nothing Then _identity = New ValvivioInvalidIdentity(Identity_Name)
             Return _identity
         End Get
@@ -286,16 +292,17 @@ Partial Public Class ValvivioPrincipal
     End Property
 
     ''' <summary>
-    ''' True when the user is signed in and either is of the named user type or holds the named
-    ''' role. A principal that still has to change its password holds no role.
+    ''' True when the user is of the named user type or holds the named role; the user page asks
+    ''' this of the user it edits. The thread's principal holds no role until its sign-in is done
+    ''' (while it still has to change its password).
     ''' </summary>
     Public Function IsInRole(ByVal role As String) As Boolean Implements IPrincipal.IsInRole
-        If _identity Is Nothing OrElse Not _identity.IsAuthenticated Then Return False
+        If Me Is Thread.CurrentPrincipal AndAlso Not Identity.IsAuthenticated Then Return False
         Return HasRole(role)
     End Function
 
     ''' <summary>
-    ''' The same test without the sign-in condition, for principals edited in the user list.
+    ''' The same test without the sign-in condition.
     ''' </summary>
     Public Function HasRole(ByVal role As String) As Boolean
         If String.Equals(role, Type.ToString, StringComparison.OrdinalIgnoreCase) Then Return True
@@ -537,7 +544,7 @@ Partial Public Class ValvivioPrincipal
     End Function
 
     ''' <summary>
-    ''' Validates and writes the user, his new identity, his roles and his site assignments in one
+    ''' Validates and writes the user, his identity, his roles and his site assignments in one
     ''' transaction, and accepts the changes after the commit.
     ''' </summary>
     Public Overloads Sub Save()
@@ -571,7 +578,7 @@ Partial Public Class ValvivioPrincipal
                                                                               New List(Of Object) From {Me}, _propertyHistory, Nothing, String.Empty, Name)
         End If
         PreSave()
-        If IsNew AndAlso IdentityType = Enums.IdentityType.Valvivio AndAlso TypeOf _identity Is ValvivioIdentity Then DirectCast(_identity, ValvivioIdentity).Save(transaction)
+        If IdentityType = Enums.IdentityType.Valvivio AndAlso TypeOf _identity Is ValvivioIdentity Then DirectCast(_identity, ValvivioIdentity).Save(transaction)
         DAL.ValvivioPrincipals.Save(_row, transaction)
         If _addedRoles.Count > 0 OrElse _removedRoles.Count > 0 Then
             DAL.ValvivioPrincipalRoles.Save(_addedRoles.Values.Concat(_removedRoles.Values).ToList, transaction)
@@ -625,7 +632,11 @@ Partial Public Class ValvivioPrincipal
         Next
         _addedRoles.Clear()
         _removedRoles.Clear()
-        If TypeOf _identity Is ValvivioIdentity Then DirectCast(_identity, ValvivioIdentity).AcceptChanges()
+        If TypeOf _identity Is ValvivioIdentity Then
+            ' The password was written after the row, so the identity rereads its row version.
+            DirectCast(_identity, ValvivioIdentity).AcceptChanges()
+            DirectCast(_identity, ValvivioIdentity).Refresh()
+        End If
         AcceptSiteAssignments()
         If _savedSystemTransaction IsNot Nothing Then
             _savedSystemTransaction.AcceptChanges()
@@ -651,9 +662,9 @@ Partial Public Class ValvivioPrincipal
         _removedRoles.Clear()
         _roles = Nothing
         _photo = Nothing
-        If wasNew AndAlso TypeOf _identity Is ValvivioIdentity Then
+        If TypeOf _identity Is ValvivioIdentity Then
             DirectCast(_identity, ValvivioIdentity).RejectChanges()
-            _identity = Nothing
+            If wasNew Then _identity = Nothing
         End If
         RejectSiteAssignments()
         If _savedSystemTransaction IsNot Nothing Then

@@ -104,6 +104,23 @@ Public Class CoreTests
     End Sub
 
     <Fact>
+    Public Sub AnExistingUserWhosePasswordTheUserPageChangesSignsInWithIt()
+        Dim master As ValvivioPrincipal = TestData.SignIn(Enums.UserType.Master, "Edit-Users")
+        TestData.AddTrialSeat()
+        Dim userName As String = TestData.SeedUser(Enums.UserType.User, "Secret#1")
+
+        ' As UserPage does for a user chosen from the list: its change-forgotten-password box and Save.
+        Dim user As ValvivioPrincipal = master.Principals.First(Function(p) p.Identity_Name = userName)
+        user.Refresh(False)
+        Dim ident As ValvivioIdentity = TryCast(user.Identity, ValvivioIdentity)
+        If ident IsNot Nothing Then ident.Password = "Secret#3"
+        user.Save()
+
+        Dim signedIn As ValvivioPrincipal = Assert.IsType(Of ValvivioPrincipal)(ValvivioPrincipal.Login(userName, "Secret#3"))
+        Assert.True(signedIn.PasswordChangeRequired)
+    End Sub
+
+    <Fact>
     Public Sub SavingAUserWithoutNamesGivesTheValidationError()
         Dim master As ValvivioPrincipal = TestData.SignIn(Enums.UserType.Master, "Add-Users")
         Dim user As ValvivioPrincipal = master.Principals.Create()
