@@ -139,12 +139,20 @@ namespace Telerik.Reporting.Expressions
                     Type[] types;
                     try { types = assembly.GetTypes(); }
                     catch (ReflectionTypeLoadException e) { types = e.Types.Where(t => t != null).ToArray(); }
-                    foreach (var method in types.SelectMany(t => t.GetMethods(BindingFlags.Public | BindingFlags.Static)))
+                    foreach (var type in types)
                     {
-                        var attr = method.GetCustomAttribute<FunctionAttribute>();
-                        if (attr == null) continue;
-                        var key = string.IsNullOrEmpty(attr.Namespace) ? method.Name : attr.Namespace + "." + method.Name;
-                        if (!UserFunctions.ContainsKey(key)) UserFunctions[key] = method;
+                        // Under Mono the types handed back may still fail on use (a WPF base class that is not there); those are left out.
+                        try
+                        {
+                            foreach (var method in type.GetMethods(BindingFlags.Public | BindingFlags.Static))
+                            {
+                                var attr = method.GetCustomAttribute<FunctionAttribute>();
+                                if (attr == null) continue;
+                                var key = string.IsNullOrEmpty(attr.Namespace) ? method.Name : attr.Namespace + "." + method.Name;
+                                if (!UserFunctions.ContainsKey(key)) UserFunctions[key] = method;
+                            }
+                        }
+                        catch (Exception e) when (e is TypeLoadException || e is System.IO.FileNotFoundException || e is System.IO.FileLoadException) { }
                     }
                 }
                 UserFunctions.TryGetValue(name, out found);
