@@ -46,4 +46,24 @@ Public Class ReportTests
         Assert.Equal(3, stored.Filters.Count)
     End Sub
 
+    ''' <summary>
+    ''' The export of the transaction report page: each event row names its site, panel and
+    ''' transaction.
+    ''' </summary>
+    <Fact>
+    Public Sub TheTransactionReportExportNamesTheSitePanelAndTransactionOfEachEvent()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "CanRunReports"))
+        Dim panelID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO Panel (ID, Site_ID, Name, Deleted) VALUES (@ID, @Site, N'Lobby ACU', 0)", "@ID", panelID, "@Site", site.ID)
+        TestData.Execute("INSERT INTO Alarm (ID, Type, Site_ID, Panel_ID, TransType, [DateTime], Location) VALUES (@ID, 1, @Site, @Panel, @Type, @Time, N'Front')",
+                         "@ID", Guid.NewGuid, "@Site", site.ID, "@Panel", panelID, "@Type", CInt(Enums.TransactionType.AccessGranted), "@Time", Date.UtcNow)
+        Dim report As New TransactionReport With {.Name = "Lobby", .FromDate = Date.Now.AddHours(-1), .ToDate = Date.Now.AddHours(1)}
+        report.AddFilter(Enums.ReportFilterType.Site, site.ID, Nothing)
+        report.AddFilter(Enums.ReportFilterType.Transaction, Nothing, Enums.TransactionType.AccessGranted)
+
+        Dim export As DataRow = report.MakeCsvReport(False).Rows.Cast(Of DataRow).Single
+
+        Assert.Equal({site.Name, "Lobby ACU", "Front", Utils.GetEnumResource("AccessGranted")}, {export("Site"), export("Panel"), export("Device"), export("Transaction")})
+    End Sub
+
 End Class

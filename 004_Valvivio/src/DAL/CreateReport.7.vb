@@ -302,7 +302,7 @@ Partial Class CreateReport
                 ' ElementAtOrDefault(0) returns Nothing when no row matches. An unknown site then
                 ' shows as an empty entry in the joined list.
                 Dim selectedSiteName = (From row In dt_Sites
-                                        Where CType(row("Site_ID"), Guid) = siteID Select row("Name")).ElementAtOrDefault(0)
+                                        Where CType(row("ID"), Guid) = siteID Select row("Name")).ElementAtOrDefault(0)
 
                 selectedSiteNameList.Add(selectedSiteName)
             Next
@@ -372,7 +372,7 @@ Partial Class CreateReport
 
                     For Each selectedTransaction In transactionTypes
                         Dim selectedTransactionText = (From row In dt_Transactions
-                                                       Where CType(row("Transaction_ID"), TransactionType) = selectedTransaction Select row("Name")).ElementAtOrDefault(0)
+                                                       Where CType(row("Value"), TransactionType) = selectedTransaction Select row("Description")).ElementAtOrDefault(0)
 
                         selectedTransactionList.Add(selectedTransactionText)
                     Next
@@ -462,7 +462,7 @@ Partial Class CreateReport
 
                     For Each selectedAcuID In panelIDs
                         Dim selectedAcuName = (From row In dt_Panels
-                                               Where CType(row("Panel_ID"), Guid) = selectedAcuID Select row("Name")).ElementAtOrDefault(0)
+                                               Where CType(row("ID"), Guid) = selectedAcuID Select row("Name")).ElementAtOrDefault(0)
 
                         selectedAccessControlUnitNames.Add(selectedAcuName)
                     Next
@@ -600,10 +600,8 @@ Partial Class CreateReport
                     Dim selectedScheduleNames As New List(Of String)
 
                     For Each selectedScheduleID In scheduleIDs
-                        ' Schedules are looked up in dt_Devices by its Schedule_ID column, not by
-                        ' ID.
                         Dim selectedScheduleName = (From row In dt_Devices
-                                                    Where CType(row("Schedule_ID"), Guid) = selectedScheduleID Select row("Name")).ElementAtOrDefault(0)
+                                                    Where CType(row("ID"), Guid) = selectedScheduleID Select row("Name")).ElementAtOrDefault(0)
 
                         selectedScheduleNames.Add(selectedScheduleName)
                     Next
@@ -816,10 +814,10 @@ Partial Class CreateReport
             dr_NewRow = dt_TransactionData.NewRow
 
             dr_NewRow("Site") = (From dtRow In dt_Sites
-                                 Where CType(dtRow("Site_ID"), Guid) = CType(row("Site_ID"), Guid) Select dtRow("Name")).ElementAtOrDefault(0)
+                                 Where CType(dtRow("ID"), Guid) = CType(row("Site_ID"), Guid) Select dtRow("Name")).ElementAtOrDefault(0)
 
             dr_NewRow("Panel") = (From dtRow In dt_Panels
-                                  Where CType(dtRow("Panel_ID"), Guid) = CType(row("Panel_ID"), Guid) Select dtRow("Name")).ElementAtOrDefault(0)
+                                  Where CType(dtRow("ID"), Guid) = CType(row("Panel_ID"), Guid) Select dtRow("Name")).ElementAtOrDefault(0)
 
             ' Location text takes priority. The lookup by AccessType_ID is used only when Location
             ' is NULL.
@@ -827,17 +825,16 @@ Partial Class CreateReport
                 If IsDBNull(row("AccessType_ID")) Then
                     dr_NewRow("Device") = String.Empty
                 Else
-                    ' The device name is looked up in dt_Panels by its ID column.
-                    dr_NewRow("Device") = (From dtRow In dt_Panels
+                    dr_NewRow("Device") = (From dtRow In dt_Devices
                                            Where CType(dtRow("ID"), Guid) = CType(row("AccessType_ID"), Guid) Select dtRow("Name")).ElementAtOrDefault(0)
                 End If
             Else
                 dr_NewRow("Device") = row("Location")
             End If
 
-            ' TransType is matched against Transaction_ID as an integer to get the display name.
+            ' TransType is matched against the enum's Value as an integer to get the display name.
             dr_NewRow("Transaction") = (From dtRow In dt_Transactions
-                                        Where CType(dtRow("Transaction_ID"), Integer) = CInt(row("TransType")) Select dtRow("Name")).ElementAtOrDefault(0)
+                                        Where CType(dtRow("Value"), Integer) = CInt(row("TransType")) Select dtRow("Description")).ElementAtOrDefault(0)
 
             ' If either the given name or the surname is missing, the person is shown blank.
             If IsDBNull(row("GivenName")) OrElse IsDBNull(row("Surname")) Then
