@@ -66,4 +66,32 @@ Public Class ReportTests
         Assert.Equal({site.Name, "Lobby ACU", "Front", Utils.GetEnumResource("AccessGranted")}, {export("Site"), export("Panel"), export("Device"), export("Transaction")})
     End Sub
 
+    ''' <summary>
+    ''' The cumulative hours page's export: a line for the person's stay from the in reader to the
+    ''' out reader.
+    ''' </summary>
+    <Fact>
+    Public Sub TheCumulativeHoursExportListsEachStayOfThePeople()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "CanRunReports"))
+        Dim personID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO Person (ID, GivenName, Surname, Deleted) VALUES (@ID, N'Ann', N'Lee', 0)", "@ID", personID)
+        Dim readerIn As Guid = Guid.NewGuid
+        Dim readerOut As Guid = Guid.NewGuid
+        Dim arrived As Date = Date.Now.AddHours(-3)
+        For Each reader In {New With {.ID = readerIn, .Direction = Enums.Direction.In, .Time = arrived}, New With {.ID = readerOut, .Direction = Enums.Direction.Out, .Time = arrived.AddMinutes(90)}}
+            TestData.Execute("INSERT INTO Reader (ID, Direction, Deleted) VALUES (@ID, @Direction, 0)", "@ID", reader.ID, "@Direction", CInt(reader.Direction))
+            TestData.Execute("INSERT INTO Alarm (ID, Site_ID, TransType, [DateTime], AccessType_ID, Person_ID) VALUES (@ID, @Site, @Type, @Time, @Reader, @Person)",
+                             "@ID", Guid.NewGuid, "@Site", site.ID, "@Type", CInt(Enums.TransactionType.AccessGranted), "@Time", Utils.ConvertDateToUTCDate(reader.Time), "@Reader", reader.ID, "@Person", personID)
+        Next
+        Dim export As New IO.StringWriter
+
+        Dim hours As DataSet = DAL.CreateReport.CumulativeHours({site.ID}.ToList, {personID}.ToList, {readerIn, readerOut}.ToList, arrived.AddHours(-1), Date.Now)
+        DataTableWriter.WriteDataTable(hours.Tables("CumulativeHours"), export, True)
+
+        Dim lines() As String = export.ToString.Split({Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(2, lines.Length)
+        Assert.StartsWith("""Ann Lee""", lines(1))
+        Assert.Contains("""01:30""", lines(1))
+    End Sub
+
 End Class

@@ -404,9 +404,10 @@ Namespace DAL
         ''' PersonName, DateTime in UTC and Direction). An in with no out after it, or an out with
         ''' no in before it, stands alone and counts no time. The tables: Person (PersonID,
         ''' PersonName), DayDetails (PersonID, CurrentDate, InTime, OutTime, TotalTime), DayTotals
-        ''' (PersonID, CurrentDate, TotalTime) and Totals (PersonID, TotalTime). PersonID is the ID
-        ''' as text, as the subreports filter on it; times are local, and a stay counts to the day
-        ''' it began.
+        ''' (PersonID, CurrentDate, TotalTime), Totals (PersonID, TotalTime) and, for the export,
+        ''' CumulativeHours (PersonName, InTime, OutTime, and TotalTime as hh:mm: the day details by
+        ''' name, the columns whose headers DataTableWriter writes). PersonID is the ID as text, as
+        ''' the subreports filter on it; times are local, and a stay counts to the day it began.
         ''' </summary>
         Friend Shared Function CumulativeHoursFrom(ByVal transactions As DataTable) As DataSet
             Dim ds As New DataSet
@@ -426,6 +427,11 @@ Namespace DAL
             Dim totals As DataTable = ds.Tables.Add("Totals")
             totals.Columns.Add("PersonID", GetType(String))
             totals.Columns.Add("TotalTime", GetType(TimeSpan))
+            Dim hours As DataTable = ds.Tables.Add("CumulativeHours")
+            hours.Columns.Add("PersonName", GetType(String))
+            hours.Columns.Add("InTime", GetType(Date))
+            hours.Columns.Add("OutTime", GetType(Date))
+            hours.Columns.Add("TotalTime", GetType(String))
 
             For Each person In transactions.Rows.Cast(Of DataRow).GroupBy(Function(r) CType(r("Person_ID"), Guid))
                 Dim personID As String = person.Key.ToString
@@ -452,6 +458,10 @@ Namespace DAL
                     days.Rows.Add(personID, dayRows.Key, New TimeSpan(dayRows.Sum(Function(r) CType(r("TotalTime"), TimeSpan).Ticks)))
                 Next
                 totals.Rows.Add(personID, New TimeSpan(personDetails.Sum(Function(r) CType(r("TotalTime"), TimeSpan).Ticks)))
+                For Each detail In personDetails
+                    Dim time As TimeSpan = CType(detail("TotalTime"), TimeSpan)
+                    hours.Rows.Add(person.First()("PersonName"), detail("InTime"), detail("OutTime"), String.Format("{0:00}:{1:00}", Math.Floor(time.TotalHours), time.Minutes))
+                Next
             Next
             Return ds
         End Function
