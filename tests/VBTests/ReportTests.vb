@@ -94,4 +94,39 @@ Public Class ReportTests
         Assert.Contains("""01:30""", lines(1))
     End Sub
 
+    ''' <summary>
+    ''' The people information page's export: a line for each person, with the person's
+    ''' credential numbers.
+    ''' </summary>
+    <Fact>
+    Public Sub ThePeopleInformationExportListsEachPersonWithCredentials()
+        TestData.SignIn(Enums.UserType.User, "CanRunReports")
+        Dim personID As Guid = SeedPersonWithCredential("Bo", "Berg", "10042")
+
+        Dim people As DataSet = DAL.CreateReport.PeopleList({personID}.ToList, True, Guid.Empty)
+        Dim export As New IO.StringWriter
+        DataTableWriter.WriteDataTable(people.Tables("PeopleInformation"), export, True)
+
+        Dim lines() As String = export.ToString.Split({Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(2, lines.Length)
+        Assert.Contains("""Bo Berg""", lines(1))
+        Assert.Contains("""10042""", lines(1))
+    End Sub
+
+    ''' <summary>
+    ''' An active person of a new person type, with no site settings, holding an active credential
+    ''' of the number; returns the person's ID.
+    ''' </summary>
+    Private Shared Function SeedPersonWithCredential(ByVal givenName As String, ByVal surname As String, ByVal number As String) As Guid
+        Dim personID As Guid = Guid.NewGuid
+        Dim typeID As Guid = Guid.NewGuid
+        Dim credentialID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO PersonType (ID, Name) VALUES (@ID, N'Staff')", "@ID", typeID)
+        TestData.Execute("INSERT INTO Person (ID, GivenName, Surname, PersonType_ID, IsActive, Deleted) VALUES (@ID, @Given, @Surname, @Type, 1, 0)",
+                         "@ID", personID, "@Given", givenName, "@Surname", surname, "@Type", typeID)
+        TestData.Execute("INSERT INTO [Credential] (ID, Number, Type, IsActive, Deleted) VALUES (@ID, @Number, 0, 1, 0)", "@ID", credentialID, "@Number", number)
+        TestData.Execute("INSERT INTO PersonCredentials (Person_ID, Credential_ID) VALUES (@Person, @Credential)", "@Person", personID, "@Credential", credentialID)
+        Return personID
+    End Function
+
 End Class

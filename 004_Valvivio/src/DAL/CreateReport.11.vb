@@ -605,13 +605,32 @@ Namespace DAL
 
         ''' <summary>
         ''' The people list report of the given people (tables People and Credentials; see
-        ''' PeopleList1000), for the current user's session and the middle-name setting. Returns
+        ''' PeopleList1000), for the current user's session and the middle-name setting, and for the
+        ''' export PeopleInformation (PersonName, PersonType, SiteName, CredentialNumber,
+        ''' CredentialType, the columns whose headers DataTableWriter writes): a row for each of the
+        ''' person's credentials of the site of each People row, or one without a credential. Returns
         ''' Nothing when the database can't be reached or no user is logged in.
         ''' </summary>
         Friend Shared Function PeopleList(ByVal peopleIDs As List(Of Guid), ByVal noSite As Boolean, ByVal siteID As Guid) As DataSet
             Dim principal As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
             If principal Is Nothing Then Return Nothing
-            Return PeopleList1000(peopleIDs, noSite, siteID, principal.ID, principal.SessionID, ApplicationSettings.AppSettings.MiddleNameEnabled)
+            Dim ds As DataSet = PeopleList1000(peopleIDs, noSite, siteID, principal.ID, principal.SessionID, ApplicationSettings.AppSettings.MiddleNameEnabled)
+            If ds Is Nothing Then Return Nothing
+
+            Dim information As DataTable = ds.Tables.Add("PeopleInformation")
+            For Each column In {"PersonName", "PersonType", "SiteName", "CredentialNumber", "CredentialType"}
+                information.Columns.Add(column, GetType(String))
+            Next
+            For Each person As DataRow In ds.Tables("People").Rows
+                Dim credentials = (From credential In ds.Tables("Credentials").Rows.Cast(Of DataRow)
+                                   Where Equals(credential("PersonID"), person("PersonID")) AndAlso Equals(credential("SiteID"), person("SiteID"))).ToList
+                If credentials.Count = 0 Then information.Rows.Add(person("PersonName"), person("PersonType"), person("SiteName"))
+                For Each credential In credentials
+                    information.Rows.Add(person("PersonName"), person("PersonType"), person("SiteName"), credential("Number"),
+                                         If(IsDBNull(credential("Type")), String.Empty, Utils.GetEnumResource(CType(CInt(credential("Type")), CredentialType))))
+                Next
+            Next
+            Return ds
         End Function
 
 #End Region
