@@ -40,8 +40,8 @@ Partial Public Class PeopleList
         Dim detailSection As Telerik.Reporting.Processing.DetailSection = TryCast(sender, Telerik.Reporting.Processing.DetailSection)
         If detailSection Is Nothing OrElse Credentials Is Nothing Then Return
 
-        Dim personID As Guid = detailSection.DataObject.RawData.Row("ID")
-        CredentialTable.DataSource = Credentials.Select(String.Format("ID = '{0}'", personID))
+        Dim personID As Guid = detailSection.DataObject.RawData.Row("PersonID")
+        CredentialTable.DataSource = Credentials.Select(String.Format("PersonID = '{0}'", personID))
     End Sub
 
 End Class

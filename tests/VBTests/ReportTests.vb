@@ -114,6 +114,27 @@ Public Class ReportTests
     End Sub
 
     ''' <summary>
+    ''' The people information page's short report (not detailed) as the report viewer renders it:
+    ''' each person with the numbers of his credentials.
+    ''' </summary>
+    <Fact>
+    Public Sub ThePeopleListReportShowsEachPersonsCredentials()
+        TestData.SignIn(Enums.UserType.User, "CanRunReports")
+        Dim personID As Guid = SeedPersonWithCredential("Cy", "Dahl", "20077")
+        Dim people As DataSet = DAL.CreateReport.PeopleList({personID}.ToList, True, Guid.Empty)
+        Dim report As New PeopleList
+        report.DataSource = people.Tables("People")
+        report.Credentials = people.Tables("Credentials")
+
+        Dim pdf As Byte() = New Telerik.Reporting.Processing.ReportProcessor().RenderReport("PDF", New Telerik.Reporting.InstanceReportSource With {.ReportDocument = report}, Nothing).DocumentBytes
+
+        Dim rendered As String = System.Text.Encoding.ASCII.GetString(pdf)
+        Assert.Contains("(Cy Dahl)", rendered)
+        Assert.Contains("(20077)", rendered)
+        Assert.DoesNotContain("#ERROR#", rendered)
+    End Sub
+
+    ''' <summary>
     ''' An active person of a new person type, with no site settings, holding an active credential
     ''' of the number; returns the person's ID.
     ''' </summary>
