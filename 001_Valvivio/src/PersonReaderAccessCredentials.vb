@@ -91,7 +91,7 @@ Public Class PersonReaderAccessCredentials
         '
         'PersonReaderAccessCredential
         '
-        Me.Filters.Add(New Telerik.Reporting.Filter("Fields.SiteID", Telerik.Reporting.FilterOperator.Equal, "=Parameters.SiteID.Value"))
+        Me.Filters.Add(New Telerik.Reporting.Filter("=Fields.SiteID", Telerik.Reporting.FilterOperator.Equal, "=Parameters.SiteID.Value"))
         '
         'group3
         '
