@@ -386,7 +386,7 @@ Partial Friend Class CreateReport
                       "Format(Reader.Number,'#00')+'  '+(SELECT Door.Name FROM Door INNER JOIN DoorReaders " &
                       "ON DoorReaders.Door_ID = Door.ID INNER JOIN Reader ON Reader.ID = DoorReaders.Reader_ID " &
                       "WHERE Reader.ID = DGAL.Reader_ID) AS Reader " &
-                      "FROM DoorGroupAccessLevel DGAL INNER JOIN [Site] on [Site].ID = Site_ID " &
+                      "FROM DoorGroupAccessLevel DGAL INNER JOIN [Site] on [Site].ID = DGAL.Site_ID " &
                       "INNER JOIN Reader ON Reader.ID = DGAL.Reader_ID " &
                       "INNER JOIN Panel ON Panel.ID =  Reader.Panel_ID " &
                       "INNER JOIN [Group] on [Group].ID = Group_ID " &
