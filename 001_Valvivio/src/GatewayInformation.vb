@@ -5,7 +5,7 @@ Imports Valvivio.ReportItems
 ''' <summary>
 ''' Each gateway with its network settings, its routers and the E-Plex doors it serves.
 ''' DataSource is the "Gateway" table of CreateReport.GatewayReport; RouterDT and EPlexDoorDT are
-''' its "Router" and "EPlexDoor" tables, rows keyed by Gateway_ID.
+''' its "Router" and "EPlexDoor" tables, rows keyed by the parent gateway's GatewayID.
 ''' </summary>
 Partial Public Class GatewayInformation
     Inherits Telerik.Reporting.Report
@@ -43,8 +43,8 @@ Partial Public Class GatewayInformation
         If detailSection Is Nothing Then Return
 
         Dim gatewayID As Guid = detailSection.DataObject.RawData.Row("ID")
-        If RouterDT IsNot Nothing Then RouterTable.DataSource = RouterDT.Select(String.Format("Gateway_ID = '{0}'", gatewayID))
-        If EPlexDoorDT IsNot Nothing Then EPlexDoorTable.DataSource = EPlexDoorDT.Select(String.Format("Gateway_ID = '{0}'", gatewayID))
+        If RouterDT IsNot Nothing Then RouterTable.DataSource = RouterDT.Select(String.Format("GatewayID = '{0}'", gatewayID))
+        If EPlexDoorDT IsNot Nothing Then EPlexDoorTable.DataSource = EPlexDoorDT.Select(String.Format("GatewayID = '{0}'", gatewayID))
     End Sub
 
 End Class
