@@ -103,7 +103,7 @@ Partial Class CumulativeHoursDays
         '
         'CumulativeHoursDays
         '
-        Me.Filters.Add(New Telerik.Reporting.Filter("PersonID", Telerik.Reporting.FilterOperator.Equal, "=Parameters.PersonID.Value"))
+        Me.Filters.Add(New Telerik.Reporting.Filter("=Fields.PersonID", Telerik.Reporting.FilterOperator.Equal, "=Parameters.PersonID.Value"))
         group1.GroupFooter = Me.GroupFooter
         group1.GroupHeader = Me.GroupHeader
         group1.Name = "labelsGroup"
