@@ -180,9 +180,9 @@ Public NotInheritable Class ReportFunctions
     Public Shared Function PersonInformationGroupTableFilter(ByVal dataObject As Telerik.Reporting.Processing.DataItem, ByVal filter As String) As String
         Select Case filter
             Case "Site"
-                Return CStr(dataObject("SiteID"))
+                Return Convert.ToString(dataObject("SiteID"))
             Case Else
-                Return CStr(dataObject("CredentialID"))
+                Return Convert.ToString(dataObject("CredentialID"))
         End Select
     End Function
 #End Region
@@ -250,7 +250,11 @@ Public NotInheritable Class ReportFunctions
 
     <FunctionAttribute(Category:="My Functions", Namespace:="My", Description:="Returns localized object type")>
     Public Shared Function ObjectType(ByVal field As Object) As String
-        Return EnumText(GetType(Enums.ObjectType), field)
+        ' The log keeps the member's name (ObjectType.ToString), as the system log search compares it.
+        If IsEmptyField(field) Then Return String.Empty
+        Dim value As Enums.ObjectType
+        If [Enum].TryParse(CStr(field), value) Then Return Utils.GetEnumResource(value)
+        Return CStr(field)
     End Function
 
     <FunctionAttribute(Category:="My Functions", Namespace:="My", Description:="Returns localized panel communication type")>
