@@ -70,4 +70,108 @@ Public Class ReportTests
         Assert.Equal(3, stored.Filters.Count)
     End Sub
 
+    ''' <summary>
+    ''' The export of the transaction report page: each event row names its site, panel and
+    ''' transaction.
+    ''' </summary>
+    <Fact>
+    Public Sub TheTransactionReportExportNamesTheSitePanelAndTransactionOfEachEvent()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "CanRunReports"))
+        Dim panelID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO Panel (ID, Site_ID, Name, Deleted) VALUES (@ID, @Site, N'Lobby ACU', 0)", "@ID", panelID, "@Site", site.ID)
+        TestData.Execute("INSERT INTO Alarm (ID, Type, Site_ID, Panel_ID, TransType, [DateTime], Location) VALUES (@ID, 1, @Site, @Panel, @Type, @Time, N'Front')",
+                         "@ID", Guid.NewGuid, "@Site", site.ID, "@Panel", panelID, "@Type", CInt(Enums.TransactionType.AccessGranted), "@Time", Date.UtcNow)
+        Dim report As New TransactionReport With {.Name = "Lobby", .FromDate = Date.Now.AddHours(-1), .ToDate = Date.Now.AddHours(1)}
+        report.AddFilter(Enums.ReportFilterType.Site, site.ID, Nothing)
+        report.AddFilter(Enums.ReportFilterType.Transaction, Nothing, Enums.TransactionType.AccessGranted)
+
+        Dim export As DataRow = report.MakeCsvReport(False).Rows.Cast(Of DataRow).Single
+
+        Assert.Equal({site.Name, "Lobby ACU", "Front", Utils.GetEnumResource("AccessGranted")}, {export("Site"), export("Panel"), export("Device"), export("Transaction")})
+    End Sub
+
+    ''' <summary>
+    ''' The cumulative hours page's export: a line for the person's stay from the in reader to the
+    ''' out reader.
+    ''' </summary>
+    <Fact>
+    Public Sub TheCumulativeHoursExportListsEachStayOfThePeople()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "CanRunReports"))
+        Dim personID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO Person (ID, GivenName, Surname, Deleted) VALUES (@ID, N'Ann', N'Lee', 0)", "@ID", personID)
+        Dim readerIn As Guid = Guid.NewGuid
+        Dim readerOut As Guid = Guid.NewGuid
+        Dim arrived As Date = Date.Now.AddHours(-3)
+        For Each reader In {New With {.ID = readerIn, .Direction = Enums.Direction.In, .Time = arrived}, New With {.ID = readerOut, .Direction = Enums.Direction.Out, .Time = arrived.AddMinutes(90)}}
+            TestData.Execute("INSERT INTO Reader (ID, Direction, Deleted) VALUES (@ID, @Direction, 0)", "@ID", reader.ID, "@Direction", CInt(reader.Direction))
+            TestData.Execute("INSERT INTO Alarm (ID, Site_ID, TransType, [DateTime], AccessType_ID, Person_ID) VALUES (@ID, @Site, @Type, @Time, @Reader, @Person)",
+                             "@ID", Guid.NewGuid, "@Site", site.ID, "@Type", CInt(Enums.TransactionType.AccessGranted), "@Time", Utils.ConvertDateToUTCDate(reader.Time), "@Reader", reader.ID, "@Person", personID)
+        Next
+        Dim export As New IO.StringWriter
+
+        Dim hours As DataSet = DAL.CreateReport.CumulativeHours({site.ID}.ToList, {personID}.ToList, {readerIn, readerOut}.ToList, arrived.AddHours(-1), Date.Now)
+        DataTableWriter.WriteDataTable(hours.Tables("CumulativeHours"), export, True)
+
+        Dim lines() As String = export.ToString.Split({Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(2, lines.Length)
+        Assert.StartsWith("""Ann Lee""", lines(1))
+        Assert.Contains("""01:30""", lines(1))
+    End Sub
+
+    ''' <summary>
+    ''' The people information page's export: a line for each person, with the person's
+    ''' credential numbers.
+    ''' </summary>
+    <Fact>
+    Public Sub ThePeopleInformationExportListsEachPersonWithCredentials()
+        TestData.SignIn(Enums.UserType.User, "CanRunReports")
+        Dim personID As Guid = SeedPersonWithCredential("Bo", "Berg", "10042")
+
+        Dim people As DataSet = DAL.CreateReport.PeopleList({personID}.ToList, True, Guid.Empty)
+        Dim export As New IO.StringWriter
+        DataTableWriter.WriteDataTable(people.Tables("PeopleInformation"), export, True)
+
+        Dim lines() As String = export.ToString.Split({Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(2, lines.Length)
+        Assert.Contains("""Bo Berg""", lines(1))
+        Assert.Contains("""10042""", lines(1))
+    End Sub
+
+    ''' <summary>
+    ''' The people information page's short report (not detailed) as the report viewer renders it:
+    ''' each person with the numbers of his credentials.
+    ''' </summary>
+    <Fact>
+    Public Sub ThePeopleListReportShowsEachPersonsCredentials()
+        TestData.SignIn(Enums.UserType.User, "CanRunReports")
+        Dim personID As Guid = SeedPersonWithCredential("Cy", "Dahl", "20077")
+        Dim people As DataSet = DAL.CreateReport.PeopleList({personID}.ToList, True, Guid.Empty)
+        Dim report As New PeopleList
+        report.DataSource = people.Tables("People")
+        report.Credentials = people.Tables("Credentials")
+
+        Dim pdf As Byte() = New Telerik.Reporting.Processing.ReportProcessor().RenderReport("PDF", New Telerik.Reporting.InstanceReportSource With {.ReportDocument = report}, Nothing).DocumentBytes
+
+        Dim rendered As String = System.Text.Encoding.ASCII.GetString(pdf)
+        Assert.Contains("(Cy Dahl)", rendered)
+        Assert.Contains("(20077)", rendered)
+        Assert.DoesNotContain("#ERROR#", rendered)
+    End Sub
+
+    ''' <summary>
+    ''' An active person of a new person type, with no site settings, holding an active credential
+    ''' of the number; returns the person's ID.
+    ''' </summary>
+    Private Shared Function SeedPersonWithCredential(ByVal givenName As String, ByVal surname As String, ByVal number As String) As Guid
+        Dim personID As Guid = Guid.NewGuid
+        Dim typeID As Guid = Guid.NewGuid
+        Dim credentialID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO PersonType (ID, Name) VALUES (@ID, N'Staff')", "@ID", typeID)
+        TestData.Execute("INSERT INTO Person (ID, GivenName, Surname, PersonType_ID, IsActive, Deleted) VALUES (@ID, @Given, @Surname, @Type, 1, 0)",
+                         "@ID", personID, "@Given", givenName, "@Surname", surname, "@Type", typeID)
+        TestData.Execute("INSERT INTO [Credential] (ID, Number, Type, IsActive, Deleted) VALUES (@ID, @Number, 0, 1, 0)", "@ID", credentialID, "@Number", number)
+        TestData.Execute("INSERT INTO PersonCredentials (Person_ID, Credential_ID) VALUES (@Person, @Credential)", "@Person", personID, "@Credential", credentialID)
+        Return personID
+    End Function
+
 End Class

@@ -404,9 +404,10 @@ Namespace DAL
         ''' PersonName, DateTime in UTC and Direction). An in with no out after it, or an out with
         ''' no in before it, stands alone and counts no time. The tables: Person (PersonID,
         ''' PersonName), DayDetails (PersonID, CurrentDate, InTime, OutTime, TotalTime), DayTotals
-        ''' (PersonID, CurrentDate, TotalTime) and Totals (PersonID, TotalTime). PersonID is the ID
-        ''' as text, as the subreports filter on it; times are local, and a stay counts to the day
-        ''' it began.
+        ''' (PersonID, CurrentDate, TotalTime), Totals (PersonID, TotalTime) and, for the export,
+        ''' CumulativeHours (PersonName, InTime, OutTime, and TotalTime as hh:mm: the day details by
+        ''' name, the columns whose headers DataTableWriter writes). PersonID is the ID as text, as
+        ''' the subreports filter on it; times are local, and a stay counts to the day it began.
         ''' </summary>
         Friend Shared Function CumulativeHoursFrom(ByVal transactions As DataTable) As DataSet
             Dim ds As New DataSet
@@ -426,6 +427,11 @@ Namespace DAL
             Dim totals As DataTable = ds.Tables.Add("Totals")
             totals.Columns.Add("PersonID", GetType(String))
             totals.Columns.Add("TotalTime", GetType(TimeSpan))
+            Dim hours As DataTable = ds.Tables.Add("CumulativeHours")
+            hours.Columns.Add("PersonName", GetType(String))
+            hours.Columns.Add("InTime", GetType(Date))
+            hours.Columns.Add("OutTime", GetType(Date))
+            hours.Columns.Add("TotalTime", GetType(String))
 
             For Each person In transactions.Rows.Cast(Of DataRow).GroupBy(Function(r) CType(r("Person_ID"), Guid))
                 Dim personID As String = person.Key.ToString
@@ -452,6 +458,10 @@ Namespace DAL
                     days.Rows.Add(personID, dayRows.Key, New TimeSpan(dayRows.Sum(Function(r) CType(r("TotalTime"), TimeSpan).Ticks)))
                 Next
                 totals.Rows.Add(personID, New TimeSpan(personDetails.Sum(Function(r) CType(r("TotalTime"), TimeSpan).Ticks)))
+                For Each detail In personDetails
+                    Dim time As TimeSpan = CType(detail("TotalTime"), TimeSpan)
+                    hours.Rows.Add(person.First()("PersonName"), detail("InTime"), detail("OutTime"), String.Format("{0:00}:{1:00}", Math.Floor(time.TotalHours), time.Minutes))
+                Next
             Next
             Return ds
         End Function
@@ -595,13 +605,32 @@ Namespace DAL
 
         ''' <summary>
         ''' The people list report of the given people (tables People and Credentials; see
-        ''' PeopleList1000), for the current user's session and the middle-name setting. Returns
+        ''' PeopleList1000), for the current user's session and the middle-name setting, and for the
+        ''' export PeopleInformation (PersonName, PersonType, SiteName, CredentialNumber,
+        ''' CredentialType, the columns whose headers DataTableWriter writes): a row for each of the
+        ''' person's credentials of the site of each People row, or one without a credential. Returns
         ''' Nothing when the database can't be reached or no user is logged in.
         ''' </summary>
         Friend Shared Function PeopleList(ByVal peopleIDs As List(Of Guid), ByVal noSite As Boolean, ByVal siteID As Guid) As DataSet
             Dim principal As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
             If principal Is Nothing Then Return Nothing
-            Return PeopleList1000(peopleIDs, noSite, siteID, principal.ID, principal.SessionID, ApplicationSettings.AppSettings.MiddleNameEnabled)
+            Dim ds As DataSet = PeopleList1000(peopleIDs, noSite, siteID, principal.ID, principal.SessionID, ApplicationSettings.AppSettings.MiddleNameEnabled)
+            If ds Is Nothing Then Return Nothing
+
+            Dim information As DataTable = ds.Tables.Add("PeopleInformation")
+            For Each column In {"PersonName", "PersonType", "SiteName", "CredentialNumber", "CredentialType"}
+                information.Columns.Add(column, GetType(String))
+            Next
+            For Each person As DataRow In ds.Tables("People").Rows
+                Dim credentials = (From credential In ds.Tables("Credentials").Rows.Cast(Of DataRow)
+                                   Where Equals(credential("PersonID"), person("PersonID")) AndAlso Equals(credential("SiteID"), person("SiteID"))).ToList
+                If credentials.Count = 0 Then information.Rows.Add(person("PersonName"), person("PersonType"), person("SiteName"))
+                For Each credential In credentials
+                    information.Rows.Add(person("PersonName"), person("PersonType"), person("SiteName"), credential("Number"),
+                                         If(IsDBNull(credential("Type")), String.Empty, Utils.GetEnumResource(CType(CInt(credential("Type")), CredentialType))))
+                Next
+            Next
+            Return ds
         End Function
 
 #End Region
