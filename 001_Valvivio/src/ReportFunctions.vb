@@ -77,8 +77,8 @@ Public NotInheritable Class ReportFunctions
     <FunctionAttribute(Category:="My Functions", Namespace:="My", Description:="Returns the user name with its identity type")>
     Public Shared Function UserName(ByVal name As String, ByVal identityType As Object) As String
         ' Aurora's own users show their name alone; directory users also show where they come from.
-        If IsEmptyField(identityType) OrElse CInt(identityType) = IdentityType.Valvivio Then Return name
-        Return String.Format("{0} ({1})", name, EnumText(GetType(IdentityType), identityType))
+        If IsEmptyField(identityType) OrElse CInt(identityType) = Enums.IdentityType.Valvivio Then Return name
+        Return String.Format("{0} ({1})", name, EnumText(GetType(Enums.IdentityType), identityType))
     End Function
 
     <FunctionAttribute(Category:="My Functions", Namespace:="My", Description:="Returns the intrusion user number, or Not Assigned")>

@@ -1736,7 +1736,7 @@ CREATE TABLE [ValvivioPrincipal] (
     [GivenName] nvarchar(50) NULL,
     [Surname] nvarchar(50) NULL,
     [Type] int NULL,
-    [IdentityType] int NULL DEFAULT 0,
+    [Identity_Type] int NULL DEFAULT 0,
     [IdentitySID] nvarchar(255) NULL,
     [Photo] varbinary(max) NULL,
     [IsActive] bit NULL DEFAULT 0,
@@ -3175,7 +3175,7 @@ CREATE PROCEDURE [InsertValvivioPrincipal]
     @LastUpdate datetime,
     @LastUpdateBy uniqueidentifier
 AS
-    INSERT INTO [ValvivioPrincipal] ([ID], [Identity_Name], [GivenName], [Surname], [Type], [IdentityType], [IdentitySID], [Photo], [IsActive], [Deleted], [LastUpdate], [LastUpdateBy])
+    INSERT INTO [ValvivioPrincipal] ([ID], [Identity_Name], [GivenName], [Surname], [Type], [Identity_Type], [IdentitySID], [Photo], [IsActive], [Deleted], [LastUpdate], [LastUpdateBy])
     VALUES (@ID, @Identity_Name, @GivenName, @Surname, @Type, @IdentityType, @IdentitySID, @Photo, @IsActive, @Deleted, @LastUpdate, @LastUpdateBy)
     SELECT [RowVersion] FROM [ValvivioPrincipal] WHERE [ID] = @ID
 GO
@@ -5251,7 +5251,7 @@ AS
         [GivenName] = @GivenName,
         [Surname] = @Surname,
         [Type] = @Type,
-        [IdentityType] = @IdentityType,
+        [Identity_Type] = @IdentityType,
         [IdentitySID] = @IdentitySID,
         [Photo] = @Photo,
         [IsActive] = @IsActive,

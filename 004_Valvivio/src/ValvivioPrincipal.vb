@@ -172,12 +172,12 @@ Partial Public Class ValvivioPrincipal
     ''' </summary>
     Public Property IdentityType As Enums.IdentityType
         Get
-            Return CType(_row("IdentityType"), Enums.IdentityType)
+            Return CType(_row("Identity_Type"), Enums.IdentityType)
         End Get
         Set(ByVal value As Enums.IdentityType)
             CheckEditPermission()
             _propertyHistory.Add("IdentityType", IdentityType, Me)
-            _row("IdentityType") = value
+            _row("Identity_Type") = value
             OnPropertyChanged(IdentityTypeEventArgs)
         End Set
     End Property
@@ -536,7 +536,7 @@ Partial Public Class ValvivioPrincipal
         copy._row("GivenName") = _row("GivenName")
         copy._row("Surname") = _row("Surname")
         copy._row("Type") = _row("Type")
-        copy._row("IdentityType") = _row("IdentityType")
+        copy._row("Identity_Type") = _row("Identity_Type")
         For Each role As String In Roles
             copy.AddRole(role)
         Next

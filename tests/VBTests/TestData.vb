@@ -43,7 +43,7 @@ Public Module TestData
         Dim principalID As Guid = Guid.NewGuid
         Execute("INSERT INTO ValvivioIdentity (ID, Name, Password, RequiresPasswordReset, Salt, PasswordLastUpdate) VALUES (@ID, @Name, @Password, 0, @Salt, @Updated)",
                 "@ID", Guid.NewGuid, "@Name", userName, "@Password", Crypto.HashPassword(password, salt), "@Salt", salt, "@Updated", Date.UtcNow)
-        Execute("INSERT INTO ValvivioPrincipal (ID, Identity_Name, GivenName, Surname, IsActive, Deleted, Type, IdentityType) VALUES (@ID, @Name, N'Test', @Name, 1, 0, @Type, 0)",
+        Execute("INSERT INTO ValvivioPrincipal (ID, Identity_Name, GivenName, Surname, IsActive, Deleted, Type, Identity_Type) VALUES (@ID, @Name, N'Test', @Name, 1, 0, @Type, 0)",
                 "@ID", principalID, "@Name", userName, "@Type", CInt(type))
         For Each role As String In roles
             Execute("INSERT INTO ValvivioPrincipalRoles (ValvivioPrincipal_ID, Role) VALUES (@ID, @Role)", "@ID", principalID, "@Role", role)

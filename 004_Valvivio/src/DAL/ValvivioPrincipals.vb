@@ -62,7 +62,7 @@ Namespace DAL
             command.Parameters.Add(CreateParameter("@GivenName", DbDataType.NVarChar, 50, "GivenName", DataRowVersion.Current, False, ParameterDirection.Input))
             command.Parameters.Add(CreateParameter("@Surname", DbDataType.NVarChar, 50, "Surname", DataRowVersion.Current, False, ParameterDirection.Input))
             command.Parameters.Add(CreateParameter("@Type", DbDataType.Int, 4, "Type", DataRowVersion.Current, False, ParameterDirection.Input))
-            command.Parameters.Add(CreateParameter("@IdentityType", DbDataType.Int, 4, "IdentityType", DataRowVersion.Current, False, ParameterDirection.Input))
+            command.Parameters.Add(CreateParameter("@IdentityType", DbDataType.Int, 4, "Identity_Type", DataRowVersion.Current, False, ParameterDirection.Input))
             command.Parameters.Add(CreateParameter("@IdentitySID", DbDataType.NVarChar, 255, "IdentitySID", DataRowVersion.Current, False, ParameterDirection.Input))
             command.Parameters.Add(CreateParameter("@Photo", DbDataType.Image, 0, "Photo", DataRowVersion.Current, False, ParameterDirection.Input))
             command.Parameters.Add(CreateParameter("@IsActive", DbDataType.Bit, 1, "IsActive", DataRowVersion.Current, False, ParameterDirection.Input))
@@ -138,7 +138,7 @@ Namespace DAL
         ''' The active principal row of a Windows account, found by the account's security ID.
         ''' </summary>
         Public Shared Function GetPrincipalRowBySID(ByVal sid As String) As DataRow
-            Return GetPrincipalRow("IdentitySID = @Value AND IdentityType <> @ValvivioType",
+            Return GetPrincipalRow("IdentitySID = @Value AND Identity_Type <> @ValvivioType",
                                    CreateParameterWithValue("@Value", DbDataType.NVarChar, 255, sid),
                                    CreateParameterWithValue("@ValvivioType", DbDataType.Int, 4, CInt(IdentityType.Valvivio)))
         End Function
@@ -192,7 +192,7 @@ Namespace DAL
             row("GivenName") = String.Empty
             row("Surname") = String.Empty
             row("Type") = UserType.User
-            row("IdentityType") = IdentityType.Valvivio
+            row("Identity_Type") = IdentityType.Valvivio
             row("IsActive") = True
             row("Deleted") = False
             table.Rows.Add(row)
