@@ -66,6 +66,14 @@ Public MustInherit Class Device
     End Property
 
     ''' <summary>
+    ''' A device reads as its name where the code joins or lists devices (the readers of the
+    ''' alarm watch and people-by-hour report settings).
+    ''' </summary>
+    Public Overrides Function ToString() As String
+        Return Name
+    End Function
+
+    ''' <summary>
     ''' The device's number on its panel (door 1, input 3...), as the panel counts them; 0 for a
     ''' row without one.
     ''' </summary>
