@@ -18,6 +18,7 @@ Public MustInherit Class Base
     Protected disposedValue As Boolean
 
     Private _parent As Object
+    Private _lastID As Guid
     Private _isRefreshing As Boolean
 
 #End Region
@@ -38,13 +39,16 @@ Public MustInherit Class Base
 #Region "Properties"
 
     ''' <summary>
-    ''' The row's ID; a deleted row gives the ID it was loaded with. A row of a table without an ID
-    ''' column (an access level, an alarm watch) has none: Guid.Empty.
+    ''' The row's ID; a deleted row gives the ID it was loaded with, and a row whose delete was
+    ''' accepted (it has left its table with no values) the ID last read. A row of a table without
+    ''' an ID column (an access level, an alarm watch) has none: Guid.Empty.
     ''' </summary>
     Public ReadOnly Property ID() As Guid
         Get
             If Not _row.Table.Columns.Contains("ID") Then Return Guid.Empty
-            Return CType(_row("ID", If(_row.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Default)), Guid)
+            If _row.RowState = DataRowState.Detached AndAlso Not _row.HasVersion(DataRowVersion.Proposed) Then Return _lastID
+            _lastID = CType(_row("ID", If(_row.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Default)), Guid)
+            Return _lastID
         End Get
     End Property
 

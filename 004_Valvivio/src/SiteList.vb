@@ -128,14 +128,8 @@ Public Class SiteList
     ''' </summary>
     Public Function Delete(ByVal site As Site) As Boolean
         site.Delete()
-        ' The committed delete takes the row out of its table, and with it the ID that Remove
-        ' compares by; both lists hold this very object.
-        Dim sharedIndex As Integer = ApplicationSettings.Sites.ToList.FindIndex(Function(s) s Is site)
-        If sharedIndex >= 0 Then ApplicationSettings.Sites.RemoveAt(sharedIndex)
-        Dim index As Integer = Items.ToList.FindIndex(Function(s) s Is site)
-        If index < 0 Then Return False
-        RemoveAt(index)
-        Return True
+        ApplicationSettings.Sites.Remove(site)
+        Return MyBase.Remove(site)
     End Function
 
     ''' <summary>
