@@ -64,3 +64,24 @@ Public Class WritePermissionChecker
     End Property
 
 End Class
+
+''' <summary>
+''' Shows the user page's password reset: the bound value is the shown account's identity. Only a
+''' Valvivio login (a ValvivioIdentity) has a password here to reset; a Windows account's user, or
+''' a new user before his login is made, gives Collapsed (False). A Valvivio login gives what
+''' RoleConverter gives for the roles in the parameter.
+''' </summary>
+Public Class ValvivioLoginRoleConverter
+    Implements IValueConverter
+
+    Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
+        Dim allowed As Boolean = TypeOf value Is ValvivioIdentity AndAlso CStr(parameter).Split("|"c).Any(Function(role) Thread.CurrentPrincipal.IsInRole(role))
+        If targetType Is GetType(Visibility) Then Return If(allowed, Visibility.Visible, Visibility.Collapsed)
+        Return allowed
+    End Function
+
+    Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
+        Return Binding.DoNothing
+    End Function
+
+End Class
