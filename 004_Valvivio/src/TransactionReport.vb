@@ -328,12 +328,25 @@ Public Class TransactionReport
     End Function
 
     ''' <summary>
-    ''' The report laid out for the viewer.
+    ''' The report laid out for the viewer: a line for each event under the column labels, the
+    ''' optional fields the table holds, and the counts per transaction type in the graph.
     ''' </summary>
     Public Function MakeReport(Optional ByVal headless As Boolean = False) As TransactionReportGenerator
         Dim reportSettings As String = String.Empty
         Dim report As New TransactionReportGenerator
-        report.DataSource = GetData(headless, reportSettings)
+        Dim data As DataSet = GetData(headless, reportSettings)
+        Dim transactions As DataTable = data.Tables("Transactions")
+        report.DataSource = transactions
+        ' The counts come only with the graph ticked and events found.
+        If data.Tables.Contains("TransactionCounter") Then
+            report.Graph1.DataSource = data.Tables("TransactionCounter")
+            report.Graph1.Visible = True
+        End If
+        For Each header As Telerik.Reporting.TextBox In {report.SiteHeader, report.ACUHeader, report.PersonHeader, report.CredentialHeader}
+            header.Visible = True
+        Next
+        report.OptionalField1TextBox.Visible = transactions.Columns.Contains("OptionalField1")
+        report.OptionalField2TextBox.Visible = transactions.Columns.Contains("OptionalField2")
         report.ReportSettingsHeader.Visible = IncludeReportSettings
         report.ReportSettings.Visible = IncludeReportSettings
         report.ReportSettings.Value = reportSettings

@@ -40,6 +40,13 @@ Partial Class TransactionReportGenerator
         Me.Detail = New Telerik.Reporting.DetailSection()
         Me.OptionalField1TextBox = New Telerik.Reporting.TextBox()
         Me.OptionalField2TextBox = New Telerik.Reporting.TextBox()
+        Me.SiteTextBox = New Telerik.Reporting.TextBox()
+        Me.PanelTextBox = New Telerik.Reporting.TextBox()
+        Me.DeviceTextBox = New Telerik.Reporting.TextBox()
+        Me.TransactionTextBox = New Telerik.Reporting.TextBox()
+        Me.PersonTextBox = New Telerik.Reporting.TextBox()
+        Me.CredentialTextBox = New Telerik.Reporting.TextBox()
+        Me.DateTextBox = New Telerik.Reporting.TextBox()
         CType(Me, System.ComponentModel.ISupportInitialize).BeginInit()
         '
         'PageHeader
@@ -324,7 +331,7 @@ Partial Class TransactionReportGenerator
         'Detail
         '
         Me.Detail.Height = New Telerik.Reporting.Drawing.Unit(0.60000002384185791R, Telerik.Reporting.Drawing.UnitType.Cm)
-        Me.Detail.Items.AddRange(New Telerik.Reporting.ReportItemBase() {Me.OptionalField1TextBox, Me.OptionalField2TextBox})
+        Me.Detail.Items.AddRange(New Telerik.Reporting.ReportItemBase() {Me.OptionalField1TextBox, Me.OptionalField2TextBox, Me.SiteTextBox, Me.PanelTextBox, Me.DeviceTextBox, Me.TransactionTextBox, Me.PersonTextBox, Me.CredentialTextBox, Me.DateTextBox})
         Me.Detail.KeepTogether = False
         Me.Detail.Name = "Detail"
         '
@@ -343,6 +350,76 @@ Partial Class TransactionReportGenerator
         Me.OptionalField2TextBox.Size = New Telerik.Reporting.Drawing.SizeU(New Telerik.Reporting.Drawing.Unit(9.0R, Telerik.Reporting.Drawing.UnitType.Cm), New Telerik.Reporting.Drawing.Unit(0.10000000149011612R, Telerik.Reporting.Drawing.UnitType.Cm))
         Me.OptionalField2TextBox.Style.Font.Size = New Telerik.Reporting.Drawing.Unit(8.0R, Telerik.Reporting.Drawing.UnitType.Point)
         Me.OptionalField2TextBox.Value = "= Fields.OptionalField2"
+        '
+        'SiteTextBox
+        '
+        Me.SiteTextBox.CanGrow = True
+        Me.SiteTextBox.Location = New Telerik.Reporting.Drawing.PointU(New Telerik.Reporting.Drawing.Unit(0.0R, Telerik.Reporting.Drawing.UnitType.Cm), New Telerik.Reporting.Drawing.Unit(0.0R, Telerik.Reporting.Drawing.UnitType.Cm))
+        Me.SiteTextBox.Name = "SiteTextBox"
+        Me.SiteTextBox.Size = New Telerik.Reporting.Drawing.SizeU(New Telerik.Reporting.Drawing.Unit(2.5R, Telerik.Reporting.Drawing.UnitType.Cm), New Telerik.Reporting.Drawing.Unit(0.5R, Telerik.Reporting.Drawing.UnitType.Cm))
+        Me.SiteTextBox.Style.TextAlign = Telerik.Reporting.Drawing.HorizontalAlign.Left
+        Me.SiteTextBox.StyleName = "Data"
+        Me.SiteTextBox.Value = "= Fields.Site"
+        '
+        'PanelTextBox
+        '
+        Me.PanelTextBox.CanGrow = True
+        Me.PanelTextBox.Location = New Telerik.Reporting.Drawing.PointU(New Telerik.Reporting.Drawing.Unit(2.5R, Telerik.Reporting.Drawing.UnitType.Cm), New Telerik.Reporting.Drawing.Unit(0.0R, Telerik.Reporting.Drawing.UnitType.Cm))
+        Me.PanelTextBox.Name = "PanelTextBox"
+        Me.PanelTextBox.Size = New Telerik.Reporting.Drawing.SizeU(New Telerik.Reporting.Drawing.Unit(2.5R, Telerik.Reporting.Drawing.UnitType.Cm), New Telerik.Reporting.Drawing.Unit(0.5R, Telerik.Reporting.Drawing.UnitType.Cm))
+        Me.PanelTextBox.Style.TextAlign = Telerik.Reporting.Drawing.HorizontalAlign.Left
+        Me.PanelTextBox.StyleName = "Data"
+        Me.PanelTextBox.Value = "= Fields.Panel"
+        '
+        'DeviceTextBox
+        '
+        Me.DeviceTextBox.CanGrow = True
+        Me.DeviceTextBox.Location = New Telerik.Reporting.Drawing.PointU(New Telerik.Reporting.Drawing.Unit(5.0R, Telerik.Reporting.Drawing.UnitType.Cm), New Telerik.Reporting.Drawing.Unit(0.0R, Telerik.Reporting.Drawing.UnitType.Cm))
+        Me.DeviceTextBox.Name = "DeviceTextBox"
+        Me.DeviceTextBox.Size = New Telerik.Reporting.Drawing.SizeU(New Telerik.Reporting.Drawing.Unit(2.5R, Telerik.Reporting.Drawing.UnitType.Cm), New Telerik.Reporting.Drawing.Unit(0.5R, Telerik.Reporting.Drawing.UnitType.Cm))
+        Me.DeviceTextBox.Style.TextAlign = Telerik.Reporting.Drawing.HorizontalAlign.Left
+        Me.DeviceTextBox.StyleName = "Data"
+        Me.DeviceTextBox.Value = "= Fields.Device"
+        '
+        'TransactionTextBox
+        '
+        Me.TransactionTextBox.CanGrow = True
+        Me.TransactionTextBox.Location = New Telerik.Reporting.Drawing.PointU(New Telerik.Reporting.Drawing.Unit(7.5R, Telerik.Reporting.Drawing.UnitType.Cm), New Telerik.Reporting.Drawing.Unit(0.0R, Telerik.Reporting.Drawing.UnitType.Cm))
+        Me.TransactionTextBox.Name = "TransactionTextBox"
+        Me.TransactionTextBox.Size = New Telerik.Reporting.Drawing.SizeU(New Telerik.Reporting.Drawing.Unit(2.5R, Telerik.Reporting.Drawing.UnitType.Cm), New Telerik.Reporting.Drawing.Unit(0.5R, Telerik.Reporting.Drawing.UnitType.Cm))
+        Me.TransactionTextBox.Style.TextAlign = Telerik.Reporting.Drawing.HorizontalAlign.Left
+        Me.TransactionTextBox.StyleName = "Data"
+        Me.TransactionTextBox.Value = "= Fields.Transaction"
+        '
+        'PersonTextBox
+        '
+        Me.PersonTextBox.CanGrow = True
+        Me.PersonTextBox.Location = New Telerik.Reporting.Drawing.PointU(New Telerik.Reporting.Drawing.Unit(10.0R, Telerik.Reporting.Drawing.UnitType.Cm), New Telerik.Reporting.Drawing.Unit(0.0R, Telerik.Reporting.Drawing.UnitType.Cm))
+        Me.PersonTextBox.Name = "PersonTextBox"
+        Me.PersonTextBox.Size = New Telerik.Reporting.Drawing.SizeU(New Telerik.Reporting.Drawing.Unit(2.5R, Telerik.Reporting.Drawing.UnitType.Cm), New Telerik.Reporting.Drawing.Unit(0.5R, Telerik.Reporting.Drawing.UnitType.Cm))
+        Me.PersonTextBox.Style.TextAlign = Telerik.Reporting.Drawing.HorizontalAlign.Left
+        Me.PersonTextBox.StyleName = "Data"
+        Me.PersonTextBox.Value = "= Fields.Person"
+        '
+        'CredentialTextBox
+        '
+        Me.CredentialTextBox.CanGrow = True
+        Me.CredentialTextBox.Location = New Telerik.Reporting.Drawing.PointU(New Telerik.Reporting.Drawing.Unit(12.5R, Telerik.Reporting.Drawing.UnitType.Cm), New Telerik.Reporting.Drawing.Unit(0.0R, Telerik.Reporting.Drawing.UnitType.Cm))
+        Me.CredentialTextBox.Name = "CredentialTextBox"
+        Me.CredentialTextBox.Size = New Telerik.Reporting.Drawing.SizeU(New Telerik.Reporting.Drawing.Unit(2.5R, Telerik.Reporting.Drawing.UnitType.Cm), New Telerik.Reporting.Drawing.Unit(0.5R, Telerik.Reporting.Drawing.UnitType.Cm))
+        Me.CredentialTextBox.Style.TextAlign = Telerik.Reporting.Drawing.HorizontalAlign.Left
+        Me.CredentialTextBox.StyleName = "Data"
+        Me.CredentialTextBox.Value = "= Fields.Credential"
+        '
+        'DateTextBox
+        '
+        Me.DateTextBox.CanGrow = True
+        Me.DateTextBox.Location = New Telerik.Reporting.Drawing.PointU(New Telerik.Reporting.Drawing.Unit(15.0R, Telerik.Reporting.Drawing.UnitType.Cm), New Telerik.Reporting.Drawing.Unit(0.0R, Telerik.Reporting.Drawing.UnitType.Cm))
+        Me.DateTextBox.Name = "DateTextBox"
+        Me.DateTextBox.Size = New Telerik.Reporting.Drawing.SizeU(New Telerik.Reporting.Drawing.Unit(2.5R, Telerik.Reporting.Drawing.UnitType.Cm), New Telerik.Reporting.Drawing.Unit(0.5R, Telerik.Reporting.Drawing.UnitType.Cm))
+        Me.DateTextBox.Style.TextAlign = Telerik.Reporting.Drawing.HorizontalAlign.Left
+        Me.DateTextBox.StyleName = "Data"
+        Me.DateTextBox.Value = "= Fields.TransactionDate"
         '
         'TransactionReportGenerator
         '
@@ -414,4 +491,11 @@ Partial Class TransactionReportGenerator
     Friend WithEvents DateHeader As Telerik.Reporting.TextBox
     Friend WithEvents OptionalField1TextBox As Telerik.Reporting.TextBox
     Friend WithEvents OptionalField2TextBox As Telerik.Reporting.TextBox
+    Friend WithEvents SiteTextBox As Telerik.Reporting.TextBox
+    Friend WithEvents PanelTextBox As Telerik.Reporting.TextBox
+    Friend WithEvents DeviceTextBox As Telerik.Reporting.TextBox
+    Friend WithEvents TransactionTextBox As Telerik.Reporting.TextBox
+    Friend WithEvents PersonTextBox As Telerik.Reporting.TextBox
+    Friend WithEvents CredentialTextBox As Telerik.Reporting.TextBox
+    Friend WithEvents DateTextBox As Telerik.Reporting.TextBox
 End Class

@@ -91,6 +91,34 @@ Public Class ReportTests
     End Sub
 
     ''' <summary>
+    ''' The transaction report page's Run: the report as the viewer renders it lists each event
+    ''' with its person and transaction.
+    ''' </summary>
+    <Fact>
+    Public Sub TheTransactionReportShowsThePersonAndTransactionOfEachEvent()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "CanRunReports"))
+        Dim panelID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO Panel (ID, Site_ID, Name, Deleted) VALUES (@ID, @Site, N'Gate ACU', 0)", "@ID", panelID, "@Site", site.ID)
+        Dim eva As New With {.ID = Guid.NewGuid, .Given = "Eva", .Surname = "Falk"}
+        Dim gus As New With {.ID = Guid.NewGuid, .Given = "Gus", .Surname = "Holm"}
+        For Each seed In {eva, eva, gus}
+            TestData.Execute("INSERT INTO Alarm (ID, Type, Site_ID, Panel_ID, TransType, [DateTime], Location, Person_ID, GivenName, Surname) VALUES (@ID, 1, @Site, @Panel, @Type, @Time, N'Gate', @Person, @Given, @Surname)",
+                             "@ID", Guid.NewGuid, "@Site", site.ID, "@Panel", panelID, "@Type", CInt(Enums.TransactionType.AccessGranted), "@Time", Date.UtcNow, "@Person", seed.ID, "@Given", seed.Given, "@Surname", seed.Surname)
+        Next
+        Dim report As New TransactionReport With {.Name = "Front desk", .FromDate = Date.Now.AddHours(-1), .ToDate = Date.Now.AddHours(1)}
+        report.AddFilter(Enums.ReportFilterType.Site, site.ID, Nothing)
+        report.AddFilter(Enums.ReportFilterType.Transaction, Nothing, Enums.TransactionType.AccessGranted)
+
+        Dim pdf As Byte() = New Telerik.Reporting.Processing.ReportProcessor().RenderReport("PDF", New Telerik.Reporting.InstanceReportSource With {.ReportDocument = report.MakeReport}, Nothing).DocumentBytes
+
+        Dim rendered As String = System.Text.Encoding.ASCII.GetString(pdf)
+        Assert.Equal(2, Text.RegularExpressions.Regex.Matches(rendered, "\(Eva Falk\)").Count)
+        Assert.Contains("(Gus Holm)", rendered)
+        Assert.Equal(3, Text.RegularExpressions.Regex.Matches(rendered, "\(" & Utils.GetEnumResource("AccessGranted") & "\)").Count)
+        Assert.DoesNotContain("#ERROR#", rendered)
+    End Sub
+
+    ''' <summary>
     ''' The cumulative hours page's export: a line for the person's stay from the in reader to the
     ''' out reader.
     ''' </summary>
