@@ -479,15 +479,17 @@ CREATE TABLE [DeviceStatusImage] (
 )
 GO
 
+-- A device's event is assigned to a setting once: DAL.DeviceTransaction finds its rows by this key.
 CREATE TABLE [DeviceTransaction] (
     [ID] uniqueidentifier NOT NULL,
-    [TransactionSettings_ID] uniqueidentifier NULL,
-    [Device_ID] uniqueidentifier NULL,
+    [TransactionSettings_ID] uniqueidentifier NOT NULL,
+    [Device_ID] uniqueidentifier NOT NULL,
     [DeviceType] int NULL,
     [Parent_ID] uniqueidentifier NULL,
-    [TransactionType] int NULL,
+    [TransactionType] int NOT NULL,
     [RowVersion] rowversion NOT NULL,
-    CONSTRAINT [PK_DeviceTransaction] PRIMARY KEY ([ID])
+    CONSTRAINT [PK_DeviceTransaction] PRIMARY KEY ([TransactionSettings_ID], [Device_ID], [TransactionType]),
+    CONSTRAINT [UQ_DeviceTransaction_ID] UNIQUE ([ID])
 )
 GO
 
@@ -1841,6 +1843,38 @@ CREATE TABLE [Visit] (
     [RowVersion] rowversion NOT NULL,
     CONSTRAINT [PK_Visit] PRIMARY KEY ([ID])
 )
+GO
+
+-- Foreign keys
+
+-- A transaction setting's device assignments, logging filter, response instruction and links to
+-- its actions, escalations and view filters go with it (TransactionSettings.Delete writes only the
+-- setting's row).
+ALTER TABLE [DeviceTransaction] ADD CONSTRAINT [FK_DeviceTransaction_TransactionSettings] FOREIGN KEY ([TransactionSettings_ID]) REFERENCES [TransactionSettings] ([ID]) ON DELETE CASCADE
+GO
+
+ALTER TABLE [LoggingFilter] ADD CONSTRAINT [FK_LoggingFilter_TransactionSettings] FOREIGN KEY ([TransactionSettings_ID]) REFERENCES [TransactionSettings] ([ID]) ON DELETE CASCADE
+GO
+
+ALTER TABLE [ResponseInstruction] ADD CONSTRAINT [FK_ResponseInstruction_TransactionSettings] FOREIGN KEY ([TransactionSettings_ID]) REFERENCES [TransactionSettings] ([ID]) ON DELETE CASCADE
+GO
+
+ALTER TABLE [TransactionSettingsCommandActions] ADD CONSTRAINT [FK_TransactionSettingsCommandActions_TransactionSettings] FOREIGN KEY ([TransactionSettings_ID]) REFERENCES [TransactionSettings] ([ID]) ON DELETE CASCADE
+GO
+
+ALTER TABLE [TransactionSettingsEmailActions] ADD CONSTRAINT [FK_TransactionSettingsEmailActions_TransactionSettings] FOREIGN KEY ([TransactionSettings_ID]) REFERENCES [TransactionSettings] ([ID]) ON DELETE CASCADE
+GO
+
+ALTER TABLE [TransactionSettingsEscalations] ADD CONSTRAINT [FK_TransactionSettingsEscalations_TransactionSettings] FOREIGN KEY ([TransactionSettings_ID]) REFERENCES [TransactionSettings] ([ID]) ON DELETE CASCADE
+GO
+
+ALTER TABLE [TransactionSettingsMapActions] ADD CONSTRAINT [FK_TransactionSettingsMapActions_TransactionSettings] FOREIGN KEY ([TransactionSettings_ID]) REFERENCES [TransactionSettings] ([ID]) ON DELETE CASCADE
+GO
+
+ALTER TABLE [TransactionSettingsVideoActions] ADD CONSTRAINT [FK_TransactionSettingsVideoActions_TransactionSettings] FOREIGN KEY ([TransactionSettings_ID]) REFERENCES [TransactionSettings] ([ID]) ON DELETE CASCADE
+GO
+
+ALTER TABLE [TransactionSettingsViewFilters] ADD CONSTRAINT [FK_TransactionSettingsViewFilters_TransactionSettings] FOREIGN KEY ([TransactionSettings_ID]) REFERENCES [TransactionSettings] ([ID]) ON DELETE CASCADE
 GO
 
 -- Views

@@ -1,6 +1,7 @@
 // Stand-in for Microsoft SQL Server for tries and tests: the shared database. One SQLite connection in
 // memory holds the data of every session; the catalog keeps what SQLite cannot (T-SQL column types,
-// identity, rowversion, keys, procedures, table types), and tables are rebuilt from it when altered.
+// identity, rowversion, keys, procedures, table types), and tables are rebuilt from it when altered; SQLite
+// checks the foreign keys and does their ON DELETE and ON UPDATE actions.
 using System.Text;
 using Microsoft.Data.Sqlite;
 using Microsoft.SqlServer.TransactSql.ScriptDom;
@@ -25,6 +26,9 @@ sealed class TableInfo
     public readonly List<string> PrimaryKey = new();
     public readonly List<List<string>> Uniques = new();
     public readonly List<(string Name, bool Unique, List<string> Columns)> Indexes = new();
+    /// <summary>FOREIGN KEY constraints: the columns, the table and columns they reference, and the SQLite
+    /// actions ON DELETE and ON UPDATE ("NO ACTION", "CASCADE", "SET NULL", "SET DEFAULT").</summary>
+    public readonly List<(List<string> Columns, string Table, List<string> Referenced, string OnDelete, string OnUpdate)> ForeignKeys = new();
 
     public ColumnInfo Col(string name) => Columns.FirstOrDefault(c => c.Name.Equals(name, StringComparison.OrdinalIgnoreCase));
     public ColumnInfo Identity => Columns.FirstOrDefault(c => c.Identity);
@@ -69,6 +73,7 @@ sealed partial class Database
         Conn = new SqliteConnection("Data Source=:memory:");
         Conn.Open();
         Run("PRAGMA legacy_alter_table = ON");
+        Run("PRAGMA foreign_keys = ON");   // FOREIGN KEY constraints are checked and their ON DELETE actions done, as SQL Server does
         SqlServerStandIn.Functions.Register(Conn);
         Conn.CreateFunction("OBJECT_ID", (object name) => ObjectId(name));
         Conn.CreateFunction("OBJECT_ID", (object name, object type) => ObjectId(name));
@@ -168,6 +173,9 @@ sealed partial class Database
         }
         if (t.PrimaryKey.Count > 0 && !rowidKey) parts.Add("PRIMARY KEY (" + string.Join(", ", t.PrimaryKey.Select(Translator.Q)) + ")");
         foreach (var u in t.Uniques) parts.Add("UNIQUE (" + string.Join(", ", u.Select(Translator.Q)) + ")");
+        foreach (var f in t.ForeignKeys)
+            parts.Add("FOREIGN KEY (" + string.Join(", ", f.Columns.Select(Translator.Q)) + ") REFERENCES " + Translator.Q(Find(f.Table)?.SqliteName ?? f.Table)
+                + (f.Referenced.Count > 0 ? " (" + string.Join(", ", f.Referenced.Select(Translator.Q)) + ")" : "") + $" ON DELETE {f.OnDelete} ON UPDATE {f.OnUpdate}");
         string temp = t.Temp ? "TEMP " : "";
         Run($"CREATE {temp}TABLE {q} (" + string.Join(", ", parts) + ")");
         if (rowidKey && pk.Seed != 1)
@@ -187,16 +195,23 @@ sealed partial class Database
         if (!t.Temp) Tables[t.Name] = t;
     }
 
-    /// <summary>Builds the table anew from its changed definition and keeps its rows.</summary>
+    /// <summary>Builds the table anew from its changed definition and keeps its rows. Foreign keys are off meanwhile
+    /// (outside a transaction; SQLite ignores the switch within one), so that dropping the old table removes no rows
+    /// that reference it.</summary>
     public void Rebuild(TableInfo t, IEnumerable<string> keptColumns)
     {
         var copy = Translator.Q(t.SqliteName + "__copy");
         var kept = string.Join(", ", keptColumns.Select(Translator.Q));
-        Run($"CREATE TEMP TABLE {copy} AS SELECT * FROM {Translator.Q(t.SqliteName)}");
-        Run($"DROP TABLE {Translator.Q(t.SqliteName)}");
-        CreateTable(t);
-        if (kept.Length > 0) Run($"INSERT INTO {Translator.Q(t.SqliteName)} ({kept}) SELECT {kept} FROM {copy}");
-        Run($"DROP TABLE {copy}");
+        Run("PRAGMA foreign_keys = OFF");
+        try
+        {
+            Run($"CREATE TEMP TABLE {copy} AS SELECT * FROM {Translator.Q(t.SqliteName)}");
+            Run($"DROP TABLE {Translator.Q(t.SqliteName)}");
+            CreateTable(t);
+            if (kept.Length > 0) Run($"INSERT INTO {Translator.Q(t.SqliteName)} ({kept}) SELECT {kept} FROM {copy}");
+            Run($"DROP TABLE {copy}");
+        }
+        finally { Run("PRAGMA foreign_keys = ON"); }
     }
 
     public void DropTable(TableInfo t)

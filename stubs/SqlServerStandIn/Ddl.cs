@@ -1,5 +1,6 @@
 // Stand-in for Microsoft SQL Server for tries and tests: CREATE, ALTER and DROP of tables, views,
-// procedures, functions, table types and indexes, kept in the catalog and mirrored in SQLite.
+// procedures, functions, table types and indexes (ALTER TABLE … ADD of columns and of primary, unique and foreign
+// keys), kept in the catalog and mirrored in SQLite.
 using Microsoft.SqlServer.TransactSql.ScriptDom;
 
 namespace SqlServerStandIn;
@@ -29,7 +30,7 @@ sealed partial class Session
                     var kept = t.Columns.Where(c => c.Computed == null).Select(c => c.Name).ToList();
                     foreach (var cd in a.Definition.ColumnDefinitions) AddColumn(t, cd, tr);
                     foreach (var k in a.Definition.TableConstraints) AddConstraint(t, k, tr);
-                    if (a.Definition.ColumnDefinitions.Count > 0 || a.Definition.TableConstraints.Any(k => k is UniqueConstraintDefinition or DefaultConstraintDefinition))
+                    if (a.Definition.ColumnDefinitions.Count > 0 || a.Definition.TableConstraints.Any(k => k is UniqueConstraintDefinition or DefaultConstraintDefinition or ForeignKeyConstraintDefinition))
                         Db.Rebuild(t, kept);
                     return;
                 }
@@ -203,6 +204,18 @@ sealed partial class Session
             case DefaultConstraintDefinition d:
                 if (t.Col(d.Column.Value) is { } col) col.Default = tr.Expr(d.Expression);
                 break;
+            case ForeignKeyConstraintDefinition f when !t.Temp:   // SQL Server does not enforce them on temporary tables
+                t.ForeignKeys.Add((f.Columns.Select(c => c.Value).ToList(), f.ReferenceTableName.BaseIdentifier.Value,
+                    f.ReferencedTableColumns.Select(c => c.Value).ToList(), Action(f.DeleteAction), Action(f.UpdateAction)));
+                break;
         }
     }
+
+    static string Action(DeleteUpdateAction a) => a switch
+    {
+        DeleteUpdateAction.Cascade => "CASCADE",
+        DeleteUpdateAction.SetNull => "SET NULL",
+        DeleteUpdateAction.SetDefault => "SET DEFAULT",
+        _ => "NO ACTION"
+    };
 }
