@@ -402,6 +402,7 @@ sealed partial class Session
             case BackupDatabaseStatement b: Backup(b, sc); return Flow.Next;
             case RestoreStatement r: Restore(r, sc); return Flow.Next;
             case DbccStatement { Command: DbccCommand.ShrinkDatabase or DbccCommand.ShrinkFile }: NonQuery("VACUUM main"); return Flow.Next;
+            case AlterIndexStatement a: AlterIndex(a); return Flow.Next;
             case SetIdentityInsertStatement or SetTransactionIsolationLevelStatement or SetOnOffStatement
                 or SetCommandStatement or SetErrorLevelStatement or SetRowCountStatement:
                 return Flow.Next;
@@ -480,9 +481,13 @@ sealed partial class Session
     void SelectStatement(SelectStatement s, Scope sc)
     {
         var tr = new Translator(this, sc);
-        var sql = tr.Select(s);
         var spec = s.QueryExpression as QuerySpecification;
         var elems = spec?.SelectElements;
+        var restore = new List<Action>();
+        var kinds = elems?.Select(e => e is SelectSetVariable sv ? Accumulation(sv, restore) : AssignmentKind.Equals).ToList();
+        string sql;
+        try { sql = tr.Select(s); }
+        finally { foreach (var undo in restore) undo(); }
         var types = elems != null && elems.All(e => e is not SelectStarExpression)
             ? elems.Select(e => e switch { SelectScalarExpression x => tr.StaticType(x.Expression), SelectSetVariable v => Variable(v.Variable.Name, sc).Type, _ => null }).ToList()
             : null;
@@ -490,16 +495,10 @@ sealed partial class Session
         RowCount = res.Rows.Count;
         if (elems != null && elems.Any(e => e is SelectSetVariable))
         {
-            if (res.Rows.Count > 0)
-            {
-                var last = res.Rows[^1];
+            var vars = elems.Select(e => Variable(((SelectSetVariable)e).Variable.Name, sc)).ToList();
+            foreach (var row in res.Rows)
                 for (int i = 0; i < elems.Count; i++)
-                {
-                    var sv = (SelectSetVariable)elems[i];
-                    var v = Variable(sv.Variable.Name, sc);
-                    v.Value = Coerce(Compound(sv.AssignmentKind, v.Value, last[i]), v.Type);
-                }
-            }
+                    vars[i].Value = Coerce(Compound(kinds[i], vars[i].Value, row[i]), vars[i].Type);
             return;
         }
         if (s.Into != null)
@@ -516,6 +515,22 @@ sealed partial class Session
             return;
         }
         Send(res, sc);
+    }
+
+    /// <summary>SELECT @v = @v + x … FROM: SQL Server assigns row by row, so @v gathers every row's x (as with @v += x).
+    /// The query is then to give x alone: the leading @v is taken out of the expression until restore runs.</summary>
+    static AssignmentKind Accumulation(SelectSetVariable sv, List<Action> restore)
+    {
+        if (sv.AssignmentKind != AssignmentKind.Equals) return sv.AssignmentKind;
+        if (sv.Expression is not BinaryExpression { BinaryExpressionType: BinaryExpressionType.Add } b) return AssignmentKind.Equals;
+        BinaryExpression parent = null;
+        while (b.FirstExpression is BinaryExpression { BinaryExpressionType: BinaryExpressionType.Add } inner) { parent = b; b = inner; }
+        if (b.FirstExpression is not VariableReference v || !v.Name.Equals(sv.Variable.Name, StringComparison.OrdinalIgnoreCase))
+            return AssignmentKind.Equals;
+        var leading = b;
+        if (parent == null) { sv.Expression = leading.SecondExpression; restore.Add(() => sv.Expression = leading); }
+        else { parent.FirstExpression = leading.SecondExpression; restore.Add(() => parent.FirstExpression = leading); }
+        return AssignmentKind.AddEquals;
     }
 
     void InsertRows(TableInfo t, List<string> cols, List<object[]> rows)

@@ -1,6 +1,7 @@
 // Stand-in for Microsoft SQL Server for tries and tests: BACKUP DATABASE and RESTORE of disk files (a backup file
-// is a copy of the SQLite store), msdb's backup history, DBCC SHRINKDATABASE/SHRINKFILE (VACUUM), and the catalog
-// views sys.tables, sys.partitions, sys.allocation_units and sys.database_files with the store's own figures.
+// is a copy of the SQLite store), msdb's backup history, DBCC SHRINKDATABASE/SHRINKFILE (VACUUM), ALTER INDEX …
+// REBUILD and REORGANIZE (REINDEX), and the catalog views sys.tables, sys.partitions, sys.allocation_units and
+// sys.database_files with the store's own figures.
 using Microsoft.Data.Sqlite;
 using Microsoft.SqlServer.TransactSql.ScriptDom;
 
@@ -88,6 +89,20 @@ sealed partial class Session
         using var r = cmd.ExecuteReader();
         while (r.Read()) names.Add(r.GetString(0));
         return names;
+    }
+
+    /// <summary>ALTER INDEX ALL (or one index) ON a table REBUILD or REORGANIZE: SQLite builds the table's indexes, or
+    /// that one, anew (REINDEX).</summary>
+    void AlterIndex(AlterIndexStatement a)
+    {
+        var name = a.OnName.BaseIdentifier.Value;
+        var t = Db.Find(name) ?? throw new SqlError(1088, $"Cannot find the object \"{name}\" because it does not exist or you do not have permissions.");
+        if (a.AlterIndexType is not (AlterIndexType.Rebuild or AlterIndexType.Reorganize))
+            throw new SqlError(40000, $"The SQL Server stand-in does not support ALTER INDEX … {a.AlterIndexType}.");
+        var index = a.All ? t.SqliteName
+            : t.Indexes.Where(x => x.Name.Equals(a.Name.Value, StringComparison.OrdinalIgnoreCase)).Select(x => t.SqliteName + "__" + x.Name).FirstOrDefault()
+              ?? throw new SqlError(2727, $"Cannot find index '{a.Name.Value}'.");
+        NonQuery("REINDEX " + Translator.Q(index));
     }
 
     /// <summary>The full path of the first DISK device.</summary>

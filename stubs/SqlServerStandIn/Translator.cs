@@ -283,6 +283,7 @@ sealed class Translator
             case "ERROR_LINE": return LitOf(_s.CaughtError?.Line);
             case "ERROR_PROCEDURE": return LitOf(_s.CaughtError?.Procedure);
             case "DB_NAME": return Lit(_s.DatabaseName);
+            case "SCHEMA_NAME": return args.Count == 0 ? Lit("dbo") : "(CASE " + A(0) + " WHEN 1 THEN 'dbo' WHEN 2 THEN 'guest' WHEN 3 THEN 'INFORMATION_SCHEMA' WHEN 4 THEN 'sys' END)";
             case "SUSER_SNAME": case "SUSER_NAME": case "USER_NAME": case "SYSTEM_USER": return Lit(_s.UserName);
             case "HOST_NAME": return Lit(Environment.MachineName);
             case "APP_NAME": return Lit("");
@@ -405,6 +406,7 @@ sealed class Translator
                     case "UPPER": case "LOWER": case "LTRIM": case "RTRIM": case "TRIM": case "SUBSTRING": case "REPLACE": case "STUFF":
                     case "CONCAT": case "DATENAME": case "ERROR_MESSAGE": case "REPLICATE": case "SPACE": case "STR": case "DB_NAME":
                     case "SUSER_SNAME": case "STRING_AGG": return SqlType.Of("nvarchar", 4000);
+                    case "SCHEMA_NAME": return SqlType.Of("nvarchar", 128);
                 }
                 if (_s.Db.Functions.TryGetValue(f.FunctionName.Value.ToUpperInvariant(), out var fn)) return fn.ReturnType;
                 return null;
