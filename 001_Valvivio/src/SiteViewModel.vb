@@ -27,6 +27,16 @@ Partial Public Class SiteViewModel
     End Property
 
     ''' <summary>
+    ''' The shown site's ID (Nothing while no site is shown), which AuroraSetupPageManager looks up
+    ''' among the user's sites when another site is chosen.
+    ''' </summary>
+    Public ReadOnly Property ID As Guid?
+        Get
+            Return _site?.ID
+        End Get
+    End Property
+
+    ''' <summary>
     ''' Shows another site (or none); everything read from the site is announced again.
     ''' </summary>
     Friend Sub SetSite(ByVal site As Site)
