@@ -17,7 +17,7 @@ Partial Public Class PersonSearch
     Inherits Page
     Public Shared RemovePersonCommand As RoutedCommand = New RoutedCommand()
 
-    Friend Property AddPersonCommand As Commands.RelayCommand
+    Public Property AddPersonCommand As Commands.RelayCommand
     Private _personPage As Page
 
     ''' <summary>
@@ -27,6 +27,16 @@ Partial Public Class PersonSearch
     Sub New(ByVal personPage As Page)
         Me.InitializeComponent()
         _personPage = personPage
+        ' The "+" button binds AddPersonCommand on the page, and the sort reads the page's criteria.
+        AddPersonCommand = New Commands.RelayCommand(Sub(parameter) AddPerson())
+        Me.DataContext = Me
+        _pageSearchCriteria = TryCast(Me.FindResource("SearchCriteria"), PersonSearchCriteria)
+        ' The list shows the principal's people that PersonFilter finds in the lookup table, so the
+        ' table is filled before the filter first runs.
+        PrepareLookupTable()
+        Dim peopleCVS As CollectionViewSource = CType(Me.FindResource("FilteredPeopleCVS"), CollectionViewSource)
+        peopleCVS.Source = CType(Thread.CurrentPrincipal, ValvivioPrincipal).People
+        peopleCVS.View.Filter = AddressOf PersonFilter
     End Sub
 
     Private _peopleInGrid As ObservableCollection(Of Guid)
