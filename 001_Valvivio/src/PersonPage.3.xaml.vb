@@ -241,6 +241,7 @@ Partial Public Class PersonPage
 #End Region
 
     Private Sub CredentialInfoSection_DataContextChanged(sender As Object, e As System.Windows.DependencyPropertyChangedEventArgs)
+        CredentialSettingsBySiteItemsControl.ItemsSource = CredentialSiteEnrollmentPossibilities
         ChangeSelectedSite()
     End Sub
 
