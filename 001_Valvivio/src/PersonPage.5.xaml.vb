@@ -466,10 +466,9 @@ Partial Public Class PersonPage
                             If tabControls(i).isfocused = True Or (tabControls(i).GetType Is GetType(DataGrid) AndAlso tabControls(i).iskeyboardfocuswithin) Then
                                 If i + 1 < tabControls.Count Then
                                     DelayedFocus(tabControls(i + 1))
-                                    ' Entering the grid selects its first row and focuses that
-                                    ' row's container, so the grid needs at least one row when Tab
-                                    ' reaches it.
-                                    If tabControls(i + 1).GetType Is GetType(DataGrid) Then
+                                    ' Entering a grid that has rows selects its first row and
+                                    ' focuses that row's container; an empty grid keeps the focus.
+                                    If tabControls(i + 1).GetType Is GetType(DataGrid) AndAlso transactionGrid.HasItems Then
                                         tabControls(i + 1).selectedindex = 0
                                         DelayedFocus(transactionGrid.ItemContainerGenerator.ContainerFromIndex(0))
                                     End If
