@@ -926,11 +926,11 @@ Partial Public Class GroupAccessLevelsSetup
 
     ''' <summary>
     ''' Accepts only time zones that appear among the selected door group's schedules, and never
-    ''' Always.
+    ''' Always; with the "All" entry (a ComboBoxItem) or nothing chosen, none.
     ''' </summary>
     Private Sub EPlexFilteredTimeZonesCVS_Filter(sender As Object, e As System.Windows.Data.FilterEventArgs)
         'If DoorGroup doesn't have schedules hence always, don't allow to paste the access into door group
-        If DoorGroupOptions.SelectedItem IsNot Nothing AndAlso TryCast(DoorGroupOptions.SelectedItem, DoorGroup).Schedules.FirstOrDefault(Function(x) x.TimeZone.Equals(CType(e.Item, TimeZoneSettingsBySite).TimeZone)) IsNot Nothing Then
+        If TypeOf (DoorGroupOptions.SelectedItem) IsNot ComboBoxItem AndAlso DoorGroupOptions.SelectedItem IsNot Nothing AndAlso TryCast(DoorGroupOptions.SelectedItem, DoorGroup).Schedules.FirstOrDefault(Function(x) x.TimeZone.Equals(CType(e.Item, TimeZoneSettingsBySite).TimeZone)) IsNot Nothing Then
             If Not CType(e.Item, TimeZoneSettingsBySite).TimeZone.Equals(TimeZone.Always) Then
                 e.Accepted = True
             Else
