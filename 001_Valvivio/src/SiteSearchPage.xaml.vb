@@ -18,7 +18,7 @@ Partial Public Class SiteSearchPage
     ''' installs.
     ''' </summary>
     Private _setupControl As IAuroraSetupControl
-    Private _complexFilter As ComplexFilter
+    Private _complexFilter As New ComplexFilter
     Private _InactivePanelsOnly As Boolean
 
 #End Region
@@ -60,9 +60,10 @@ Partial Public Class SiteSearchPage
         Me.RefreshFilter()
     End Sub
     Private Sub RefreshFilter()
-        ' Refresh re-runs every filter over every site, once per keystroke in the text boxes.
+        ' Refresh re-runs every filter over every site, once per keystroke in the text boxes. The
+        ' view is the one of the user's sites, which the list shows once loaded.
         Using New WaitCursor()
-            CollectionViewSource.GetDefaultView(Me.SiteSearchRadGridView.ItemsSource).Refresh()
+            CollectionViewSource.GetDefaultView(DirectCast(Thread.CurrentPrincipal, ValvivioPrincipal).Sites).Refresh()
         End Using
     End Sub
     Private Function CustomIDFilter(ByVal obj As Object) As Boolean
@@ -550,6 +551,7 @@ Partial Public Class SiteSearchPage
         ' With no sites the ItemsSource is left as it was.
         If principalSites.Count > 0 Then
             Me.SiteSearchRadGridView.ItemsSource = principalSites
+            CollectionViewSource.GetDefaultView(principalSites).Filter = AddressOf Me._complexFilter.Filter
         End If
         ' InactivePanelsOnly is a one-shot request. It preselects the Inactive status and opens
         ' the advanced filters on this load, then is cleared so the next load starts from the
