@@ -144,9 +144,9 @@ Public Class SiteInformation : Inherits Page : Implements IAuroraSetupControl
                             (Thread.CurrentPrincipal.IsInRole("Master") AndAlso currSite.IsNew) Then
                     Dim win As ValvivioDialogWindow
                     Dim imageEditor As ImageEditorUI
-                    ' The button inherits the page's view model as DataContext. The editor
-                    ' opens in add mode, not edit mode.
-                    imageEditor = New ImageEditorUI With {.DataContext = CType(sender, FrameworkElement).DataContext,
+                    ' The editor stores the photo on the site it is given, not on the page's
+                    ' view model. It opens in add mode, not edit mode.
+                    imageEditor = New ImageEditorUI With {.DataContext = currSite,
                                                           .IsEditing = False}
 
                     win = New ValvivioDialogWindow
