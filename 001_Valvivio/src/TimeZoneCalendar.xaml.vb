@@ -70,11 +70,14 @@ Partial Public Class TimeZoneCalendar
         '-------------------------------
         'set days available for selection
         '-------------------------------
-        If TypeOf DataContext Is TimeZoneViewModel Then
+        ' TimeZoneSetup first hands down the schedule's TimeZone (its tab's binding), then sets its
+        ' own view model, or Nothing, as this control's DataContext: the details follow that one.
+        If DataContext Is Nothing OrElse TypeOf DataContext Is TimeZoneViewModel Then
             Dim vMod As TimeZoneViewModel = TryCast(DataContext, TimeZoneViewModel)
             If vMod IsNot Nothing Then
                 AddHandler vMod.PropertyChanged, AddressOf TimeZoneVMPropertyChanged
             End If
+            TZDetails.DataContext = vMod
         ElseIf TypeOf DataContext Is TimeZone Then
             Dim tz As TimeZone = TryCast(DataContext, TimeZone)
             Dim vMod As New TimeZoneViewModel(tz)
