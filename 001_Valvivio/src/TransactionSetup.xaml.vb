@@ -71,7 +71,7 @@ Public Class TransactionSetup
     Private Sub TransactionSettingsListBox_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles TransactionSettingsListBox.SelectionChanged
         If Not Equals(e.OriginalSource, TransactionSettingsListBox) Then Return
         Dim previous = TryCast(e.RemovedItems.Cast(Of Object).FirstOrDefault, TransactionSettings)
-        If previous IsNot Nothing AndAlso Not ConfirmLeaving(previous.Name, previous.WasModified, Function() SaveSettings(previous), AddressOf previous.RejectChanges) Then
+        If previous IsNot Nothing AndAlso previous.WasModified AndAlso Not ConfirmLeaving(previous.Name, previous.WasModified, Function() SaveSettings(previous), AddressOf previous.RejectChanges) Then
             TransactionSettingsListBox.SelectedItem = previous
             Return
         End If
@@ -108,6 +108,9 @@ Public Class TransactionSetup
                 Using New WaitCursor
                     selected.Delete()
                 End Using
+                ' Found by reference: the deleted setting's row is gone, so it can no longer be compared.
+                Dim index = CurrentSite.TransactionSettings.Cast(Of Object).ToList.FindIndex(Function(x) x Is selected)
+                If index >= 0 Then CurrentSite.TransactionSettings.RemoveAt(index)
             Catch ex As Security.SecurityException
                 MessageBox.Show(String.Format(CStr(GetResource("NoPermissionToEdit", Nothing)), selected.Name), CStr(GetResource("EventSetup", Nothing)), MessageBoxButton.OK, MessageBoxImage.Error)
             End Try
