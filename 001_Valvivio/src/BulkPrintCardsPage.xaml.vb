@@ -316,11 +316,11 @@ Partial Public Class BulkPrintCardsPage
         ' other column's state.
         If e.NewSortingState = Telerik.Windows.Controls.SortingState.None Then
             If String.Compare(e.Column.Name, "CredentialColumn", True) = 0 Then
-                If CredentialsGridView.Columns(2).SortingState = Telerik.Windows.Controls.SortingState.None Then
+                If CredentialsGridView.Columns(1).SortingState = Telerik.Windows.Controls.SortingState.None Then
                     e.NewSortingState = Telerik.Windows.Controls.SortingState.Ascending
                 End If
             Else ' We sorting PersonColumn
-                If CredentialsGridView.Columns(1).SortingState = Telerik.Windows.Controls.SortingState.None Then
+                If CredentialsGridView.Columns(0).SortingState = Telerik.Windows.Controls.SortingState.None Then
                     e.NewSortingState = Telerik.Windows.Controls.SortingState.Ascending
                 End If
             End If
