@@ -314,12 +314,12 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub theIcon_MouseEnter(sender As System.Object, e As System.Windows.Input.MouseEventArgs)
-        ' Feature details show only on the home page with the submenu closed. Otherwise they are
-        ' cleared so text from an earlier item does not linger.
+        ' Feature details show only on the home page with the submenu closed, and only for the
+        ' bubble-bar items (the working-sites icon's DataContext is no BubbleBarMenuItem).
+        ' Otherwise they are cleared so text from an earlier item does not linger.
         If Equals(ContentFrame.NavigationService.Content, mainPage) AndAlso
+            TypeOf sender.DataContext Is BubbleBarMenuItem AndAlso
             Not CType(sender, System.Windows.Controls.MenuItem).IsSubmenuOpen Then
-            ' sender is late bound here; its DataContext must be a BubbleBarMenuItem or the cast
-            ' throws.
             Me.HighlightedItemFeature.Text = CType(sender.Datacontext, BubbleBarMenuItem).Details
             Me.HighlightedItemDetails.Text = CType(sender.Datacontext, BubbleBarMenuItem).MoreDetails
         Else
