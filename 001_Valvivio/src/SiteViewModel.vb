@@ -84,6 +84,16 @@ Partial Public Class SiteViewModel
     End Property
 
     ''' <summary>
+    ''' The memory banks of a panel, 0 to 255, that the memory viewer reads from; the banks above
+    ''' 127 are a panel's extended memory.
+    ''' </summary>
+    Public ReadOnly Property Banks As List(Of Integer)
+        Get
+            Return Enumerable.Range(0, 256).ToList
+        End Get
+    End Property
+
+    ''' <summary>
     ''' Holds the validation error of the E-Plex master credential entry.
     ''' </summary>
     Public ReadOnly Property EPlexMasterCredentialBindingGroup As BindingGroup
