@@ -84,10 +84,28 @@ Friend MustInherit Class SitePanelStatusViewModel
             _selectedSite = value
             _selectedPanel = Nothing
             OnPropertyChanged("SelectedSite")
+            OnPropertyChanged("Panels")
             OnPropertyChanged("SelectedPanel")
         End Set
     End Property
     Private _selectedSite As Site
+
+    ''' <summary>
+    ''' The selected site's panels that the widget serves, for its panel selector.
+    ''' </summary>
+    Public ReadOnly Property Panels As List(Of Panel)
+        Get
+            If _selectedSite Is Nothing OrElse _selectedSite.Panels Is Nothing Then Return Nothing
+            Return _selectedSite.Panels.Where(AddressOf Serves).ToList
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Whether the widget can show the panel: every panel, unless the widget says otherwise.
+    ''' </summary>
+    Protected Overridable Function Serves(ByVal panel As Panel) As Boolean
+        Return True
+    End Function
 
     Public Property SelectedPanel() As Panel
         Get
@@ -117,6 +135,13 @@ End Class
 Friend Class PanelCardCountViewModel
     Inherits SitePanelStatusViewModel
 
+    ''' <summary>
+    ''' Intrusion panels keep no card counts and refuse a card count refresh or person upload.
+    ''' </summary>
+    Protected Overrides Function Serves(panel As Panel) As Boolean
+        Return Not TypeOf panel Is ICU
+    End Function
+
     Protected Overrides Sub PanelSelected(value As Panel)
         value.RefreshCardCount()
     End Sub
@@ -139,6 +164,13 @@ Friend Class ReaderDiagViewModel
         End Set
     End Property
     Private _selectedFormat As String
+
+    ''' <summary>
+    ''' Intrusion panels refuse to start or delete reader diagnostics.
+    ''' </summary>
+    Protected Overrides Function Serves(panel As Panel) As Boolean
+        Return Not TypeOf panel Is ICU
+    End Function
 
     Protected Overrides Sub PanelSelected(value As Panel)
         value.RefreshChildren(True)
@@ -177,8 +209,15 @@ Friend Class ZoneStatusViewModel
     End Property
     Private _textMode As Boolean
 
+    ''' <summary>
+    ''' Only intrusion panels have zones.
+    ''' </summary>
+    Protected Overrides Function Serves(panel As Panel) As Boolean
+        Return TypeOf panel Is ICU
+    End Function
+
     Protected Overrides Sub PanelSelected(value As Panel)
-        ' Every assigned panel must be an ICU or the cast throws, as in the partition view.
+        ' The panel selector offers ICUs only (Serves), so the cast holds.
         DirectCast(value, ICU).RefreshChildren(True)
         DirectCast(value, ICU).RefreshZoneStatus()
     End Sub

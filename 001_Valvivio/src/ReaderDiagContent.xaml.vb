@@ -61,7 +61,7 @@ Partial Public Class ReaderDiagContent
 
     Private Sub SendPackage(sender As Object, e As EventArgs)
         If DataContext.selectedPanel IsNot Nothing Then
-            DataContext.SelectedPanel.StartReaderDiagonostics(True)
+            DataContext.SelectedPanel.StartReaderDiagonostics()
         End If
     End Sub
 
@@ -84,7 +84,7 @@ Partial Public Class ReaderDiagContent
         If DataContext.selectedPanel IsNot Nothing Then
             Try
                 ' Failures are swallowed so unloading never throws.
-                DataContext.selectedPanel.DeleteReaderDiagnostics(True)
+                DataContext.selectedPanel.DeleteReaderDiagnostics()
             Catch ex As Exception
             End Try
         End If
@@ -98,7 +98,7 @@ Partial Public Class ReaderDiagContent
             SendPackageTimer.Stop()
             ' Any failure is ignored, so the timers below are always restarted.
             Try
-                DataContext.selectedPanel.DeleteReaderDiagnostics(True)
+                DataContext.selectedPanel.DeleteReaderDiagnostics()
                 ReaderDiagGridView.ItemsSource = DataContext.SelectedPanel.ReaderDiagnostics
             Catch ex As Exception
             End Try

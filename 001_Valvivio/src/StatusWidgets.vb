@@ -90,7 +90,7 @@ End Class
 
 Friend Class PanelCardCountWidget : Inherits StatusWidget(Of PanelCardCountViewModel, PanelCardCountContent)
     Public Sub New(title As Object)
-        MyBase.New(title, "SitePanelStatusWidgetTitleTemplate")
+        MyBase.New(title, "SiteServedPanelStatusWidgetTitleTemplate")
     End Sub
 End Class
 
@@ -108,7 +108,7 @@ End Class
 
 Friend Class ReaderDiagWidget : Inherits StatusWidget(Of ReaderDiagViewModel, ReaderDiagContent)
     Public Sub New(title As Object)
-        MyBase.New(title, "SitePanelStatusWidgetTitleTemplate")
+        MyBase.New(title, "SiteServedPanelStatusWidgetTitleTemplate")
     End Sub
 End Class
 
@@ -126,7 +126,7 @@ End Class
 
 Friend Class ZoneStatusWidget : Inherits StatusWidget(Of ZoneStatusViewModel, ZoneStatusContent)
     Public Sub New(title As Object)
-        MyBase.New(title, "SitePanelStatusWidgetTitleTemplate")
+        MyBase.New(title, "SiteServedPanelStatusWidgetTitleTemplate")
     End Sub
 End Class
 
