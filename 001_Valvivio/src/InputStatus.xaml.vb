@@ -63,6 +63,8 @@ Public Class InputStatus
     End Sub
 
     Private Sub InputStatus_Unloaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
-        RemoveHandler CType(Me.DataContext, Input).PropertyChanged, AddressOf PropertyHasChanged
+        ' A tile whose input left the pane has WPF's disconnected-item placeholder as DataContext
+        ' by now; the base stopped listening to the input when the DataContext changed.
+        If TypeOf Me.DataContext Is Input Then RemoveHandler CType(Me.DataContext, Input).PropertyChanged, AddressOf PropertyHasChanged
     End Sub
 End Class

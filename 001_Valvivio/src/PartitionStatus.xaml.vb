@@ -76,8 +76,10 @@ Public Class PartitionStatus
 
     Private Sub PartitionStatus_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
 
-        ' Detaches from the bound partition so an unloaded tile stops reacting to its status.
-        RemoveHandler DirectCast(DataContext, UniqueBase).PropertyChanged, AddressOf PropertyHasChanged
+        ' Detaches from the bound partition so an unloaded tile stops reacting to its status. A tile
+        ' whose partition left the pane has WPF's disconnected-item placeholder as DataContext by
+        ' now; the base stopped listening to the partition when the DataContext changed.
+        If TypeOf DataContext Is UniqueBase Then RemoveHandler DirectCast(DataContext, UniqueBase).PropertyChanged, AddressOf PropertyHasChanged
 
     End Sub
 

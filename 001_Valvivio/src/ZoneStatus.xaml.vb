@@ -54,7 +54,9 @@ Partial Public Class ZoneStatus
 
 
     Private Sub ZoneStatus_Unloaded(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
-        RemoveHandler DirectCast(Me.DataContext, IntrusionZone).PropertyChanged, AddressOf PropertyHasChanged
+        ' A tile whose zone left the pane has WPF's disconnected-item placeholder as DataContext by
+        ' now; the base stopped listening to the zone when the DataContext changed.
+        If TypeOf Me.DataContext Is IntrusionZone Then RemoveHandler DirectCast(Me.DataContext, IntrusionZone).PropertyChanged, AddressOf PropertyHasChanged
     End Sub
 
 End Class
