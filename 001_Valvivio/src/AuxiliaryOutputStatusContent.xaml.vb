@@ -45,10 +45,10 @@ Partial Public Class AuxiliaryOutputStatusContent
 
     Private Sub AllOff_Click(sender As Object, e As RoutedEventArgs) Handles AllOff.Click
         Try
-            ' The button's DataContext is late-bound and must convert to ACU. A value that does
-            ' not convert ends in the generic error message. This handler passes False, and
-            ' AllOn_Click passes True.
-            CType(sender.datacontext, ACU).FlipAuxOutputRelayAll(False)
+            ' The button's DataContext is the pane's view model (late-bound), whose selected panel
+            ' is an ACU; with none selected the call ends in the generic error message. This
+            ' handler passes False, and AllOn_Click passes True.
+            CType(sender.datacontext.SelectedPanel, ACU).FlipAuxOutputRelayAll(False)
         Catch ex As SecurityException
             Dim caption As String = LocalizationExtension.GetResource("ToggleAllOff", Nothing)
             MessageBox.Show(String.Format(LocalizationExtension.GetResource("NoPermission", Nothing), caption), caption, MessageBoxButton.OK, MessageBoxImage.Error)
@@ -60,7 +60,7 @@ Partial Public Class AuxiliaryOutputStatusContent
 
     Private Sub AllOn_Click(sender As Object, e As RoutedEventArgs) Handles AllOn.Click
         Try
-            CType(sender.datacontext, ACU).FlipAuxOutputRelayAll(True)
+            CType(sender.datacontext.SelectedPanel, ACU).FlipAuxOutputRelayAll(True)
         Catch ex As SecurityException
             Dim caption As String = LocalizationExtension.GetResource("ToggleAllOn", Nothing)
             MessageBox.Show(String.Format(LocalizationExtension.GetResource("NoPermission", Nothing), caption), caption, MessageBoxButton.OK, MessageBoxImage.Error)

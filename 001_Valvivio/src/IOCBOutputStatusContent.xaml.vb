@@ -50,9 +50,9 @@ Public Class IOCBOutputStatusContent
         ' A SecurityException means the operator lacks the right and gets the permission message.
         ' Any other failure gets a generic one.
         Try
-            ' The button's DataContext must be the ACU. The second argument True turns every
-            ' output on; AllOff passes False.
-            DirectCast(sender.datacontext, ACU).IOCBToggleAll(True, True)
+            ' The button's DataContext is the pane's view model; its selected panel is the ACU. The
+            ' second argument True turns every output on; AllOff passes False.
+            DirectCast(sender.datacontext.SelectedPanel, ACU).IOCBToggleAll(True, True)
         Catch ex As Security.SecurityException
             Dim caption As String = GetResource("ToggleAllOn", Nothing)
             Dim message As String = String.Format(GetResource("NoPermission", Nothing), caption)
@@ -65,7 +65,7 @@ Public Class IOCBOutputStatusContent
 
     Private Sub AllOff_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles AllOff.Click
         Try
-            DirectCast(sender.datacontext, ACU).IOCBToggleAll(True, False)
+            DirectCast(sender.datacontext.SelectedPanel, ACU).IOCBToggleAll(True, False)
         Catch ex As Security.SecurityException
             Dim caption As String = GetResource("ToggleAllOff", Nothing)
             Dim message As String = String.Format(GetResource("NoPermission", Nothing), caption)
