@@ -13,12 +13,26 @@ Partial Public Class ResetAntiPassbackContent
     End Sub
 
     Private Sub AntiPassbackAlarmGridView_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles AntiPassbackAlarmGridView.DataContextChanged
+        ' The site is mostly chosen after the view model is set, so the list is built again each
+        ' time the view model's site changes.
+        If TypeOf e.OldValue Is ResetAntiPassbackViewModel Then RemoveHandler DirectCast(e.OldValue, ResetAntiPassbackViewModel).PropertyChanged, AddressOf ViewModel_PropertyChanged
+        If TypeOf e.NewValue Is ResetAntiPassbackViewModel Then AddHandler DirectCast(e.NewValue, ResetAntiPassbackViewModel).PropertyChanged, AddressOf ViewModel_PropertyChanged
+        FillAlarms()
+    End Sub
+
+    Private Sub ViewModel_PropertyChanged(sender As Object, e As ComponentModel.PropertyChangedEventArgs)
+        If e.PropertyName = "SelectedSite" Then FillAlarms()
+    End Sub
+
+    Private Sub FillAlarms()
         ' SelectedSite is late-bound. When it is not a Site, TryCast gives Nothing and the
         ' previous list stays bound.
         Dim mySite = TryCast(DataContext.SelectedSite, Site)
 
         If mySite IsNot Nothing Then
-            ' A new list is built on every data-context change rather than reused.
+            ' A new list is built for every site rather than reused; the one it replaces stops
+            ' refreshing.
+            If _AntiPassbackAlarms IsNot Nothing Then _AntiPassbackAlarms.Dispose()
             _AntiPassbackAlarms = New TransactionList(mySite, True)
             AntiPassbackAlarmGridView.ItemsSource = _AntiPassbackAlarms
         End If
