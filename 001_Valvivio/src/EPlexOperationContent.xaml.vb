@@ -88,11 +88,12 @@ Partial Public Class EPlexOperationContent : Inherits UserControl
 
     ''' <summary>
     ''' Only the clicked column is sorted, and a second click on it flips the direction. Setting
-    ''' Handled stops the grid's own sorting.
+    ''' Handled stops the grid's own sorting. Before a gateway is chosen the grid has no
+    ''' operations (ItemsSource is Nothing) and the grid's own sorting is left to run.
     ''' </summary>
     Private Sub OperationGridView_Sorting(sender As System.Object, e As System.Windows.Controls.DataGridSortingEventArgs)
         Dim dataGrid = TryCast(sender, DataGrid)
-        If dataGrid IsNot Nothing Then
+        If dataGrid IsNot Nothing AndAlso dataGrid.ItemsSource IsNot Nothing Then
 
             ' Left unset, this stays Ascending, the default value, so the first click on a
             ' column sorts ascending.
