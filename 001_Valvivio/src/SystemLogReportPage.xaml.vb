@@ -26,6 +26,13 @@ Public Class SystemLogReportPage
         ' set include logs across sites checkbox to checked
         Me.IncludeLogsAcrossSites.IsChecked = True
 
+        ' the actions offered are the system transaction types, the first one chosen
+        If Me.SystemLogTypes Is Nothing Then
+            Me.SystemLogTypes = (From value As SystemTransactionType In [Enum].GetValues(GetType(SystemTransactionType)) Select New SystemLogType(value)).ToList
+            Me.ActionComboBox.ItemsSource = Me.SystemLogTypes
+            Me.ActionComboBox.SelectedIndex = 0
+        End If
+
         ' clear search criteria
         Me.ClearSearchCriteria()
 
