@@ -294,7 +294,9 @@ Public NotInheritable Class ReportFunctions
 
     <FunctionAttribute(Category:="My Functions", Namespace:="My", Description:="Returns localized user type")>
     Public Shared Function UserType(ByVal field As Object) As String
-        Return EnumText(GetType(Enums.UserType), field)
+        ' The site setup report passes each user's role name (Master, Administrator) or no value.
+        If IsEmptyField(field) Then Return String.Empty
+        Return Utils.GetEnumResource(CType([Enum].Parse(GetType(Enums.UserType), CStr(field)), [Enum]))
     End Function
 
     <FunctionAttribute(Category:="My Functions", Namespace:="My", Description:="Returns localized visit status")>

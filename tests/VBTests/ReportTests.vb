@@ -187,6 +187,24 @@ Public Class ReportTests
     End Sub
 
     ''' <summary>
+    ''' The site setup report's users subreport as the viewer renders it: an administrator's type
+    ''' shows as Administrator.
+    ''' </summary>
+    <Fact>
+    Public Sub TheSiteSetupReportShowsTheTypeOfEachUser()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.Administrator, "Administrator", "CanRunReports"))
+        Dim setup As DataSet = DAL.CreateReport.SiteSetup(site.ID, True, False, False, False, False, False, False, False, False, False, False, False,
+                                                          False, False, False, False, False, False, False, False, False, False, False, False)
+        Dim report As New SiteUsers With {.DataSource = setup.Tables("Users")}
+
+        Dim pdf As Byte() = New Telerik.Reporting.Processing.ReportProcessor().RenderReport("PDF", New Telerik.Reporting.InstanceReportSource With {.ReportDocument = report}, Nothing).DocumentBytes
+
+        Dim rendered As String = System.Text.Encoding.ASCII.GetString(pdf)
+        Assert.Contains("(" & Utils.GetEnumResource("Administrator") & ")", rendered)
+        Assert.DoesNotContain("#ERROR#", rendered)
+    End Sub
+
+    ''' <summary>
     ''' An active person of a new person type, with no site settings, holding an active credential
     ''' of the number; returns the person's ID.
     ''' </summary>
