@@ -209,8 +209,14 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub HealthProblemsSoftwareRegistrationStackPanel_MouseLeftButtonUp(ByVal sender As System.Object, ByVal e As System.Windows.Input.MouseButtonEventArgs)
-        ContentFrame.Navigate(softwareRegistrationPage)
-        HideUpdateControls()
+        ' The page opens only for users in the Master role, as the menu's registration entry.
+        If Thread.CurrentPrincipal.IsInRole("Master") Then
+            ContentFrame.Navigate(softwareRegistrationPage)
+            HideUpdateControls()
+        Else
+            Dim title As String = LocalizationExtension.GetResource("SoftwareRegistration", Nothing)
+            HelperFunctions.DisplayErrorMessage(String.Format(LocalizationExtension.GetResource("NoPermissionToView", Nothing), title), title)
+        End If
     End Sub
 
     ''' <summary>
