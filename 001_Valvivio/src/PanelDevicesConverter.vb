@@ -19,10 +19,10 @@ Public Class PanelDevicesConverter
             Dim acu = DirectCast(panel, ACU)
             devices.AddRange(acu.Doors)
             devices.AddRange(acu.Readers)
-            devices.AddRange(acu.Inputs)
-            devices.AddRange(acu.AuxiliaryOutputs)
-            devices.AddRange(acu.IOCBInputs)
-            devices.AddRange(acu.IOCBOutputs)
+            If acu.Inputs IsNot Nothing Then devices.AddRange(acu.Inputs)
+            If acu.AuxiliaryOutputs IsNot Nothing Then devices.AddRange(acu.AuxiliaryOutputs)
+            If acu.IOCBInputs IsNot Nothing Then devices.AddRange(acu.IOCBInputs)
+            If acu.IOCBOutputs IsNot Nothing Then devices.AddRange(acu.IOCBOutputs)
         ElseIf TypeOf panel Is ECU Then
             devices.AddRange(DirectCast(panel, ECU).Readers)
         ElseIf TypeOf panel Is ICU Then
