@@ -87,7 +87,7 @@ Namespace DAL
                         End If
                     End If
                     If searchByTransactionType Then
-                        query += "AND Type = @TransactionType "
+                        query += "AND SystemTransaction.Type = @TransactionType "
                         Command.Parameters.Add(CreateParameterCheckValue("@TransactionType", DbDataType.Int, transactionType))
                     End If
                     If searchByObjectType Then
