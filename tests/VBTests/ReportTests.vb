@@ -205,6 +205,20 @@ Public Class ReportTests
     End Sub
 
     ''' <summary>
+    ''' The system log report filtered by action lists only entries of that action.
+    ''' </summary>
+    <Fact>
+    Public Sub TheSystemLogReportFilteredByActionListsOnlyThatAction()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.Master))
+
+        Dim log As DataTable = DAL.CreateReport.SystemLog({site.ID}.ToList, True, False, False, False, True, False, False, False, 100,
+                                                          transactionType:=CInt(Enums.SystemTransactionType.LogIn))
+
+        Assert.NotEmpty(log.Rows)
+        Assert.All(log.Rows.Cast(Of DataRow), Sub(row) Assert.Equal(CInt(Enums.SystemTransactionType.LogIn), CInt(row("Type"))))
+    End Sub
+
+    ''' <summary>
     ''' An active person of a new person type, with no site settings, holding an active credential
     ''' of the number; returns the person's ID.
     ''' </summary>
