@@ -55,7 +55,7 @@ Public Class AreaStatus
     End Sub
 
     Private Sub AreaStatus_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
-        RemoveHandler CType(DataContext, UniqueBase).PropertyChanged, AddressOf Me.PropertyHasChanged
+        If TypeOf DataContext Is UniqueBase Then RemoveHandler CType(DataContext, UniqueBase).PropertyChanged, AddressOf Me.PropertyHasChanged
     End Sub
 
     Private Sub Arm(sender As Object, e As RoutedEventArgs)

@@ -81,7 +81,7 @@ Partial Public Class AuxiliaryOutputStatus
 
     Private Sub AuxiliaryOutputStatus_Unloaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
         ' Detaches the status handler from the current data context.
-        RemoveHandler CType(CType(Me.DataContext, AuxiliaryOutput), UniqueBase).PropertyChanged, AddressOf PropertyHasChanged
+        If TypeOf Me.DataContext Is AuxiliaryOutput Then RemoveHandler CType(CType(Me.DataContext, AuxiliaryOutput), UniqueBase).PropertyChanged, AddressOf PropertyHasChanged
     End Sub
 
 End Class

@@ -173,7 +173,7 @@ Partial Public Class DoorStatus
 #Region " Unwire Events "
 
     Private Sub DoorStatus_Unloaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
-        RemoveHandler CType(Me.DataContext, Door).PropertyChanged, AddressOf Me.PropertyHasChanged
+        If TypeOf Me.DataContext Is Door Then RemoveHandler CType(Me.DataContext, Door).PropertyChanged, AddressOf Me.PropertyHasChanged
     End Sub
 
 #End Region

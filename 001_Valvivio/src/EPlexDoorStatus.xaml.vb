@@ -184,8 +184,7 @@ Public Class EPlexDoorStatus
 
     Private Sub EPlexDoorStatus_Unloaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
         ' Detaching PropertyHasChanged stops an unloaded tile from playing sounds for its door.
-        ' DataContext must still be a UniqueBase here or DirectCast throws.
-        RemoveHandler DirectCast(Me.DataContext, UniqueBase).PropertyChanged, AddressOf PropertyHasChanged
+        If TypeOf Me.DataContext Is UniqueBase Then RemoveHandler DirectCast(Me.DataContext, UniqueBase).PropertyChanged, AddressOf PropertyHasChanged
     End Sub
 
     Private Sub RootElement_PreviewMouseDown(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)

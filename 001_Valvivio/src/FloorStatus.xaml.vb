@@ -121,6 +121,6 @@ Public Class FloorStatus
     End Sub
 
     Private Sub FloorStatus_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
-        RemoveHandler DirectCast(DataContext, Floor).PropertyChanged, AddressOf PropertyHasChanged
+        If TypeOf DataContext Is Floor Then RemoveHandler DirectCast(DataContext, Floor).PropertyChanged, AddressOf PropertyHasChanged
     End Sub
 End Class
