@@ -38,14 +38,14 @@ Partial Public Class HardwareSetup
                 Dim gridView As Telerik.Windows.Controls.RadGridView = e.OriginalSource.Column.DataControl
                 For Each element As Button In gridView.ChildrenOfType(Of Button)()
                     ' Only a button whose enclosing cell holds keyboard focus triggers a
-                    ' delete. e.Handled is left unset, so the key keeps routing after the
+                    ' delete; a button outside the cells (row details, the grid's own) is
+                    ' passed over. e.Handled is left unset, so the key keeps routing after the
                     ' delete.
-                    If Telerik.Windows.Controls.ParentOfTypeExtensions.ParentOfType(Of Telerik.Windows.Controls.GridView.GridViewCell)(element).IsKeyboardFocusWithin Then
-                        ' The row's data context is late-bound: its parent member must return
-                        ' the ACUViewModel, and the row object itself is passed to
-                        ' DeleteSelectedIORule.
-                        Dim control As ACUViewModel = element.DataContext.parent
-                        control.DeleteSelectedIORule(element.DataContext)
+                    If Telerik.Windows.Controls.ParentOfTypeExtensions.ParentOfType(Of Telerik.Windows.Controls.GridView.GridViewCell)(element)?.IsKeyboardFocusWithin Then
+                        ' The key presses the button: its command runs with the row as its
+                        ' CommandParameter (DeleteHardwareCommand on the All tab's grids, the
+                        ' grid's DeleteIORule on an I/O rule row).
+                        element.Command.Execute(element.CommandParameter)
                     End If
                 Next
             End If
@@ -126,26 +126,25 @@ Partial Public Class HardwareSetup
                 End If
             End If
         End If
-        ' Enter or Space on a Button raises the routed Click event directly on it. Click
-        ' handlers run, but a Command bound to the button is not run by this, since that
-        ' happens only in the button's own OnClick.
+        ' Enter or Space on a Button raises the routed Click event directly on it and runs the
+        ' Command bound to it, as the button's own OnClick does.
         If e.OriginalSource.GetType = GetType(Button) Then
             If e.Key = Key.Enter Or e.Key = Key.Space Then
                 Dim btn As Button = CType(e.OriginalSource, Button)
                 Dim evnt = ButtonBase.ClickEvent
                 Dim clickevent = New RoutedEventArgs(evnt, btn)
                 btn.RaiseEvent(clickevent)
-                ' Only the raised click's arguments are marked handled; e itself stays
-                ' unhandled, so the key keeps routing to the button.
-                clickevent.Handled = True
+                If btn.Command IsNot Nothing Then btn.Command.Execute(btn.CommandParameter)
+                ' e is marked handled, so the button does not click a second time on the key.
+                e.Handled = True
             End If
         End If
 
-        ' Tab and Shift+Tab are handled per setup tab index: 0 panel, 1 doors and readers, 2
-        ' outputs, 3 inputs, 4 I/O boards, 5 rules, 6 panel information. The elevators branch
-        ' tests PanelTabs instead, and is reached only when ACUSetupTab's index is none of 0
-        ' to 6.
-        If e.Key = Key.Tab Then
+        ' Tab and Shift+Tab are handled only while the ACUs tab shows, per setup tab index: 0
+        ' panel, 1 doors and readers, 2 outputs, 3 inputs, 4 I/O boards, 5 rules, 6 panel
+        ' information. The elevators branch tests PanelTabs index 2, the Door Group tab, so it
+        ' is never reached.
+        If e.Key = Key.Tab AndAlso PanelTabs.SelectedItem Is ACUsTab Then
             If ACUSetupTab.SelectedIndex = 0 Then 'Panel setup
                 ' Focus order is the seven common fields followed by the fields of the
                 ' selected communication type. With TCP selected it holds 7 + 4 = 11 entries,
@@ -279,8 +278,8 @@ Partial Public Class HardwareSetup
                 End If
 
             ElseIf ACUSetupTab.SelectedIndex = 1 Then 'Doors setup
-                ' The active door is the first expander that is expanded or focused. The code
-                ' relies on one existing: with none, expander stays Nothing.
+                ' The active door is the first expander that is expanded or focused. With none
+                ' (no doors, or all collapsed) the key is left to WPF.
                 Dim doorExpanders = doorsSetup.ChildrenOfType(Of Expander)()
                 Dim expander As Expander = Nothing
                 For Each Item As Expander In doorExpanders
@@ -289,6 +288,7 @@ Partial Public Class HardwareSetup
                         Exit For
                     End If
                 Next
+                If expander Is Nothing Then Exit Sub
 
                 ' A collapsed expander's content cannot take focus, so the active door is
                 ' opened before focus is moved into it.
@@ -658,7 +658,7 @@ Partial Public Class HardwareSetup
             ElseIf ACUSetupTab.SelectedIndex = 2 Then 'Auxiliary outputs
                 ' Tab order is the grid's editable cells in visual order. Only cells now in
                 ' the visual tree are found, so rows the grid has not realized are not in the
-                ' order.
+                ' order. With no cell the key is left to WPF.
                 Dim auxOutputs As AuxiliaryOutputsSetup = auxiliaryOutputsSetup
                 Dim AuxOutputGrid = CType(auxOutputs.FindName("AuxiliaryOutputsSetupGrid"), Telerik.Windows.Controls.RadGridView)
                 Dim AuxOutputCells = New ObservableCollection(Of Telerik.Windows.Controls.GridView.GridViewCell)
@@ -667,6 +667,7 @@ Partial Public Class HardwareSetup
                         AuxOutputCells.Add(cell)
                     End If
                 Next
+                If AuxOutputCells.Count = 0 Then Exit Sub
 
                 If Keyboard.Modifiers And ModifierKeys.Shift Then
                     Dim AuxCellsReversed = New ObservableCollection(Of Telerik.Windows.Controls.GridView.GridViewCell)
@@ -691,7 +692,7 @@ Partial Public Class HardwareSetup
                     Next
                 ElseIf e.Key = Key.Tab Then
                     ' Tab on the Outputs header focuses the first editable cell and opens it
-                    ' for editing; at least one editable cell must exist.
+                    ' for editing.
                     If ACUSetupTab.Items(2).IsFocused = True Then
                         AuxOutputCells(0).focus()
                         AuxOutputCells.Item(0).IsInEditMode = True
@@ -732,6 +733,7 @@ Partial Public Class HardwareSetup
                         InputCells.Add(cell)
                     End If
                 Next
+                If InputCells.Count = 0 Then Exit Sub
 
                 If Keyboard.Modifiers And ModifierKeys.Shift Then
 
@@ -754,7 +756,7 @@ Partial Public Class HardwareSetup
                     Next
                 ElseIf e.Key = Key.Tab Then
                     ' Tab on the Inputs header focuses the first editable cell and opens it
-                    ' for editing; at least one editable cell must exist.
+                    ' for editing.
                     If ACUSetupTab.Items(3).IsFocused = True Then
                         CType(InputCells(0), Telerik.Windows.Controls.GridView.GridViewCell).focus()
                         InputCells.Item(0).IsInEditMode = True
@@ -780,7 +782,8 @@ Partial Public Class HardwareSetup
 
             ElseIf ACUSetupTab.SelectedIndex = 4 Then 'IOCBs
                 ' The I/O board tab has three inner tabs: 0 inputs grid, 1 outputs grid, 2
-                ' rules grid.
+                ' rules grid. Tab on an inner tab header goes to its grid's first editable cell;
+                ' with none the key is left to WPF.
                 Dim iocbIOCells As New ObservableCollection(Of Telerik.Windows.Controls.GridView.GridViewCell)
                 Dim iocbs As IOCBsSetup = iocbsSetup
                 Dim iocbTabControl = iocbs.FindChildByType(Of TabControl)()
@@ -798,6 +801,7 @@ Partial Public Class HardwareSetup
                                 iocbIOCells.Add(cell)
                             End If
                         Next
+                        If iocbIOCells.Count = 0 Then Exit Sub
                         DelayedFocus(iocbIOCells(0))
                     End If
                     e.Handled = True
@@ -810,6 +814,7 @@ Partial Public Class HardwareSetup
                                 iocbIOCells.Add(cell)
                             End If
                         Next
+                        If iocbIOCells.Count = 0 Then Exit Sub
                         DelayedFocus(iocbIOCells(0))
                     End If
                     e.Handled = True
@@ -826,6 +831,7 @@ Partial Public Class HardwareSetup
                                 iocbIOCells.Add(cell)
                             End If
                         Next
+                        If iocbIOCells.Count = 0 Then Exit Sub
                         DelayedFocus(iocbIOCells(0))
                     End If
                     e.Handled = True
@@ -915,7 +921,7 @@ Partial Public Class HardwareSetup
                         For Each item In ACUrules.Reverse().Where(Function(t) (t.isEnabled = True AndAlso t.visibility = Visibility.Visible))
                             reverseCollection.Add(item)
                         Next
-                        For x As Integer = 0 To reverseCollection.Count Step 1
+                        For x As Integer = 0 To reverseCollection.Count - 1 Step 1
                             If reverseCollection(x).isFocused = True AndAlso (x + 1) < reverseCollection.Count Then
                                 DelayedFocus(reverseCollection(x + 1))
                                 e.Handled = True
