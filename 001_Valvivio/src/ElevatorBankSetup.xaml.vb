@@ -79,6 +79,14 @@ Public Class ElevatorBankSetup
         End If
     End Sub
 
+    ''' <summary>
+    ''' The details follow the controller chosen in the list. While another bank's controllers
+    ''' load, the list's selection clears and the details keep the one ShowPanel gave them.
+    ''' </summary>
+    Private Sub ElevatorPanelsListing_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles ElevatorPanelsListing.SelectionChanged
+        If SelectedECU IsNot Nothing Then UnitDetails.DataContext = SelectedECU
+    End Sub
+
     Private Sub ecuSetup_Loaded(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles ecuSetup.Loaded
         ' Quite a bit of this works better if we have a reference to the parent panel of the tab that we're viewing
         ecuSetup.ParentGrid = ElevatorsTabContent

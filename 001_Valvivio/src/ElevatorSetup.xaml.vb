@@ -38,8 +38,8 @@ Partial Public Class ElevatorSetup
     End Sub
 
     ''' <summary>
-    ''' A data context that is not an ECU leaves the event subscription and the button state as they
-    ''' were.
+    ''' A data context that is not an ECU leaves the event subscription, the jumper boxes and the
+    ''' button state as they were.
     ''' </summary>
     Private Sub ElevatorSetup_DataContextChanged(sender As Object, e As System.Windows.DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
         'only need to check for being the same ECU
@@ -49,6 +49,8 @@ Partial Public Class ElevatorSetup
             If _tempECU IsNot Nothing Then RemoveHandler _tempECU.ModifiedMaskDeleted, AddressOf ModifiedMaskDeleted
             _tempECU = DirectCast(Me.DataContext, ECU)
             If _tempECU IsNot Nothing Then AddHandler _tempECU.ModifiedMaskDeleted, AddressOf ModifiedMaskDeleted
+            ' The jumper boxes read Panel.*, so they get the ECU wrapped as PanelSetup wraps it.
+            jmprSetup.DataContext = New PanelViewModel(_tempECU)
 
 
             'change if we are trying to enable bank button if its a new ECU
