@@ -31,6 +31,8 @@ Partial Public Class PersonSearch
         AddPersonCommand = New Commands.RelayCommand(Sub(parameter) AddPerson())
         Me.DataContext = Me
         _pageSearchCriteria = TryCast(Me.FindResource("SearchCriteria"), PersonSearchCriteria)
+        ' A criterion typed or chosen refreshes the list once the changes pause.
+        AddHandler _pageSearchCriteria.PropertyChanged, AddressOf FilterPropertyChanged
         ' The list shows the principal's people that PersonFilter finds in the lookup table, so the
         ' table is filled before the filter first runs.
         PrepareLookupTable()
