@@ -566,6 +566,7 @@ Partial Public Class MainWindow
         _activeMapSetup = Nothing
         _transactionSetup = Nothing
         _groupStatusReportPage = Nothing
+        _groupAccessReport = Nothing
         _deletedPeopleReportPage = Nothing
         _peopleInformationReport = Nothing
         _visitorInformationReport = Nothing

@@ -306,6 +306,8 @@ Partial Public Class PersonPage
                 '-------------------------------------------------------------------
                 If OptionalFieldsTab.IsSelected Then
                     If e.Key = Key.Tab = True Then
+                        ' With no common optional field (only site fields, or none) the key is left to WPF.
+                        If CommonOptionalFieldsItemsControl.ItemContainerGenerator.ContainerFromIndex(0) Is Nothing Then Exit Sub
                         If OptionalFieldsTab.IsFocused = True Then
                             ' Gets the datatemplate from the first custom field
                             Dim fieldPresenter As ContentPresenter = CommonOptionalFieldsItemsControl.ItemContainerGenerator.ContainerFromIndex(0)

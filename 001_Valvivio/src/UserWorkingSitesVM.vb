@@ -695,9 +695,12 @@ Friend Class UserWorkingSitesVM
                 AddHandler _associatedUser.Sites.CollectionChanged, AddressOf EnrolledSitesCollectionChanged
             End If
         ElseIf _associatedUser IsNot Nothing Then
-            ' Logged out: the user's sites leave the lists.
+            ' Logged out: the user's sites leave the lists, and the forced working-sites
+            ' collection and its view go, so the next user's are built from his sites.
             RemoveHandler _associatedUser.Sites.CollectionChanged, AddressOf EnrolledSitesCollectionChanged
             _associatedUser = Nothing
+            _workingSitesCollection = Nothing
+            _forcedWorkingSitesView = Nothing
             ResetWorkingOptions(True)
             RaisePropertyChangedEvent(Me, New PropertyChangedEventArgs("UserLoggedIn"))
             RaisePropertyChangedEvent(Me, New PropertyChangedEventArgs("UserLoggedInVisibility"))
@@ -826,7 +829,7 @@ Friend Class UserWorkingSitesVM
     Public ReadOnly Property WorkingSitesCollection As MTObservableCollection(Of Site)
         Get
             ' The collection is Shared, so it is built once from whichever principal is
-            ' current at the first read. Later instances and principals reuse it.
+            ' current at the first read. Later instances reuse it until log out drops it.
             If _workingSitesCollection Is Nothing AndAlso TypeOf Thread.CurrentPrincipal Is ValvivioPrincipal Then
                 Dim siteUser As ValvivioPrincipal = DirectCast(Thread.CurrentPrincipal, ValvivioPrincipal)
                 _workingSitesCollection = New MTObservableCollection(Of Site)(siteUser.EnrolledSites)
