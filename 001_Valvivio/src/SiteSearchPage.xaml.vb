@@ -20,6 +20,7 @@ Partial Public Class SiteSearchPage
     Private _setupControl As IAuroraSetupControl
     Private _complexFilter As New ComplexFilter
     Private _InactivePanelsOnly As Boolean
+    Private _siteView As ListCollectionView
 
 #End Region
 
@@ -61,9 +62,9 @@ Partial Public Class SiteSearchPage
     End Sub
     Private Sub RefreshFilter()
         ' Refresh re-runs every filter over every site, once per keystroke in the text boxes. The
-        ' view is the one of the user's sites, which the list shows once loaded.
+        ' view is the list's own view of the user's sites, made once loaded.
         Using New WaitCursor()
-            CollectionViewSource.GetDefaultView(DirectCast(Thread.CurrentPrincipal, ValvivioPrincipal).Sites).Refresh()
+            Me._siteView?.Refresh()
         End Using
     End Sub
     Private Function CustomIDFilter(ByVal obj As Object) As Boolean
@@ -364,8 +365,9 @@ Partial Public Class SiteSearchPage
                 Return True
             Else
                 Dim selectedDay As DayOfWeek = Me.ScheduleOnDuringDayFilter.SelectedItem
-                Dim selectedTime As TimeSpan = Me.ScheduleOnDuringTimeFilter.SelectedTime
-                'use the zero length default time period, this may not find a match
+                Dim selectedTime As TimeSpan = New TimeSpan(selectedDay, 0, 0, 0) + Me.ScheduleOnDuringTimeFilter.SelectedTime
+                ' A zero-length period at the time on the day; its Days part is the day, as in the
+                ' schedule's periods.
                 Dim applicableTimes As New TimePeriod(selectedDay, selectedTime, selectedTime)
                 For Each timeZoneSetting In target.TimeZones
                     ' NotApplicable, AllDay and Always schedules are skipped, so a site whose only
@@ -548,10 +550,11 @@ Partial Public Class SiteSearchPage
     Private Sub SiteSearchRadGridView_Loaded(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles SiteSearchRadGridView.Loaded
         Me.SiteSearchRadGridView.SelectedItem = Nothing
         Dim principalSites = DirectCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites
-        ' With no sites the ItemsSource is left as it was.
+        ' With no sites the ItemsSource is left as it was. The list filters a view of its own: the
+        ' default view of the user's sites is shared by every page bound to them.
         If principalSites.Count > 0 Then
-            Me.SiteSearchRadGridView.ItemsSource = principalSites
-            CollectionViewSource.GetDefaultView(principalSites).Filter = AddressOf Me._complexFilter.Filter
+            If Me._siteView Is Nothing OrElse Me._siteView.SourceCollection IsNot principalSites Then Me._siteView = New ListCollectionView(principalSites) With {.Filter = AddressOf Me._complexFilter.Filter}
+            Me.SiteSearchRadGridView.ItemsSource = Me._siteView
         End If
         ' InactivePanelsOnly is a one-shot request. It preselects the Inactive status and opens
         ' the advanced filters on this load, then is cleared so the next load starts from the
