@@ -120,7 +120,7 @@ End Class
 
 Friend Class PartitionStatusWidget : Inherits StatusWidget(Of PartitionStatusViewModel, PartitionStatusContent)
     Public Sub New(title As Object)
-        MyBase.New(title, "SitePanelStatusWidgetTitleTemplate")
+        MyBase.New(title, "SiteServedPanelStatusWidgetTitleTemplate")
     End Sub
 End Class
 
@@ -132,7 +132,7 @@ End Class
 
 Friend Class AreaStatusWidget : Inherits StatusWidget(Of AreaStatusViewModel, AreaStatusContent)
     Public Sub New(title As Object)
-        MyBase.New(title, "SitePanelStatusWidgetTitleTemplate")
+        MyBase.New(title, "SiteServedPanelStatusWidgetTitleTemplate")
     End Sub
 End Class
 

@@ -63,8 +63,10 @@ Public Class SystemLogReportPage
     Private Sub ClearSearchCriteria()
 
         ' Setting False runs the matching Unchecked handler, which resets that filter's input,
-        ' only when the box was checked before.
+        ' only when the box was checked before. The dates are reset here as well, since the search
+        ' passes them even while the box is unchecked, as it is when the page first loads.
         Me.DateRangeCheckBox.IsChecked = False
+        Me.DateRangeCheckBox_Unchecked(Me.DateRangeCheckBox, Nothing)
         Me.UpdatedByCheckBox.IsChecked = False
         Me.WorkstationCheckBox.IsChecked = False
         Me.ActionCheckBox.IsChecked = False

@@ -187,4 +187,23 @@ Public Class HardwareTests
         Assert.Equal(23, ApplicationSettings.DeviceStatusImages.Count)
     End Sub
 
+    ''' <summary>
+    ''' The partition and area panes offer a site's intrusion panels only: they cast the panel to an ICU.
+    ''' </summary>
+    <Fact>
+    Public Sub ThePartitionAndAreaPanesOfferOnlyTheSitesIntrusionPanels()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
+        TestData.Execute("INSERT INTO Panel (ID, Site_ID, Type, Name, Number, Password, OldPassword, SerialNumber, CommsType, CommsBaudRate, CommsPort, ReaderJumpers, IOCBComms, CardCountdown, LockdownLED, ReaderLED, ExtendedEntryRelay, CardLockoutSkip, SupervisionMode, ExtendedMemory, Deleted) " &
+                         "VALUES (@ID, @Site, @Type, N'ICU', 2, N'VALVIVIO', N'VALVIVIO', N'', @Serial, 0, 2, 0, 0, 0, 0, 1, 0, 0, 0, 0, 0)",
+                         "@ID", Guid.NewGuid, "@Site", site.ID, "@Type", CInt(Enums.PanelType.DSCPC1864), "@Serial", CInt(Enums.PanelCommunicationType.Serial))
+        SeedDoor(site)
+
+        ' Built without the StatusViewModel constructor, whose site pick names a view model that needs WPF.
+        For Each pane As SitePanelStatusViewModel In {Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(PartitionStatusViewModel)),
+                                                      Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(AreaStatusViewModel))}
+            pane.SelectedSite = site
+            Assert.Equal({"ICU"}, pane.Panels.Select(Function(p) p.Name).ToArray)
+        Next
+    End Sub
+
 End Class
