@@ -8,22 +8,60 @@ Imports Valvivio.Enums
 #Region "Partitions"
 
 Friend Class PartitionStatusViewModel
-    Inherits SitePanelStatusViewModel
+    Inherits StatusViewModel
 
 #Region "Fields"
 
-    ''' <summary>
-    ''' Only intrusion panels have partitions.
-    ''' </summary>
-    Protected Overrides Function Serves(panel As Panel) As Boolean
-        Return TypeOf panel Is ICU
-    End Function
+    Private _selectedSite As Site
+    Private _selectedPanel As Panel
 
-    Protected Overrides Sub PanelSelected(value As Panel)
-        ' The panel selector offers ICUs only (Serves), so the cast holds. The children refresh
-        ' on every assignment, including re-selecting the same panel.
-        DirectCast(value, ICU).RefreshChildren(True)
-    End Sub
+    ''' <summary>
+    ''' Declared without a type, so Title holds Object.
+    ''' </summary>
+    Public Property Title
+
+    Public Property SelectedSite As Site
+        Get
+            Return _selectedSite
+        End Get
+        Set(value As Site)
+            ' The panel belongs to the old site, so it is cleared through the field, and both
+            ' notifications tell bindings to drop it.
+            _selectedSite = value
+            ' reset the selected panel when the site changes
+            _selectedPanel = Nothing
+            OnPropertyChanged("SelectedSite")
+            OnPropertyChanged("Panels")
+            OnPropertyChanged("SelectedPanel")
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The selected site's intrusion panels, the only ones the panel selector offers.
+    ''' </summary>
+    Public ReadOnly Property Panels As List(Of Panel)
+        Get
+            If _selectedSite Is Nothing OrElse _selectedSite.Panels Is Nothing Then Return Nothing
+            Return _selectedSite.Panels.Where(Function(p) TypeOf p Is ICU).ToList
+        End Get
+    End Property
+
+    Public Property SelectedPanel As Panel
+        Get
+            Return _selectedPanel
+        End Get
+        Set(value As Panel)
+            ' A Nothing value keeps the current panel. The notification still fires, so a
+            ' bound selector re-reads the panel that was kept.
+            If value IsNot Nothing Then
+                _selectedPanel = value
+                ' The selector offers ICUs only (Panels), so the cast holds. The children refresh
+                ' on every assignment, including re-selecting the same panel.
+                DirectCast(value, ICU).RefreshChildren(True)
+            End If
+            OnPropertyChanged("SelectedPanel")
+        End Set
+    End Property
 
     Private _textMode As Boolean
 
@@ -50,23 +88,55 @@ End Class
 #Region "Areas"
 
 Friend Class AreaStatusViewModel
-    Inherits SitePanelStatusViewModel
+    Inherits StatusViewModel
 
 #Region "Fields"
 
-    ''' <summary>
-    ''' Only intrusion panels have areas.
-    ''' </summary>
-    Protected Overrides Function Serves(panel As Panel) As Boolean
-        Return TypeOf panel Is ICU
-    End Function
+    Private _selectedSite As Site
+    Private _selectedPanel As Panel
 
-    Protected Overrides Sub PanelSelected(value As Panel)
-        ' The panel selector offers ICUs only (Serves), so the cast holds. Children refresh
-        ' before the area status does.
-        DirectCast(value, ICU).RefreshChildren(True)
-        DirectCast(value, ICU).RefreshAreaStatus()
-    End Sub
+    Public Property Title
+
+    Public Property SelectedSite As Site
+        Get
+            Return _selectedSite
+        End Get
+        Set(value As Site)
+            _selectedSite = value
+            ' reset the selected panel when the site changes
+            _selectedPanel = Nothing
+            OnPropertyChanged("SelectedSite")
+            OnPropertyChanged("Panels")
+            OnPropertyChanged("SelectedPanel")
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The selected site's intrusion panels, the only ones the panel selector offers.
+    ''' </summary>
+    Public ReadOnly Property Panels As List(Of Panel)
+        Get
+            If _selectedSite Is Nothing OrElse _selectedSite.Panels Is Nothing Then Return Nothing
+            Return _selectedSite.Panels.Where(Function(p) TypeOf p Is ICU).ToList
+        End Get
+    End Property
+
+    Public Property SelectedPanel As Panel
+        Get
+            Return _selectedPanel
+        End Get
+        Set(value As Panel)
+            ' As in the partition view, a Nothing value keeps the current panel.
+            If value IsNot Nothing Then
+                _selectedPanel = value
+                DirectCast(value, ICU).RefreshChildren(True)
+                ' Reached only after the DirectCast above succeeded, so the TryCast result is
+                ' never Nothing here. Children refresh before the area status does.
+                TryCast(value, ICU).RefreshAreaStatus()
+            End If
+            OnPropertyChanged("SelectedPanel")
+        End Set
+    End Property
 
     Private _textMode As Boolean
 

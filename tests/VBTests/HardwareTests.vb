@@ -199,11 +199,13 @@ Public Class HardwareTests
         SeedDoor(site)
 
         ' Built without the StatusViewModel constructor, whose site pick names a view model that needs WPF.
-        For Each pane As SitePanelStatusViewModel In {Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(PartitionStatusViewModel)),
-                                                      Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(AreaStatusViewModel))}
-            pane.SelectedSite = site
-            Assert.Equal({"ICU"}, pane.Panels.Select(Function(p) p.Name).ToArray)
-        Next
+        Dim partitions As PartitionStatusViewModel = DirectCast(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(PartitionStatusViewModel)), PartitionStatusViewModel)
+        Dim areas As AreaStatusViewModel = DirectCast(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(AreaStatusViewModel)), AreaStatusViewModel)
+        partitions.SelectedSite = site
+        areas.SelectedSite = site
+
+        Assert.Equal({"ICU"}, partitions.Panels.Select(Function(p) p.Name).ToArray)
+        Assert.Equal({"ICU"}, areas.Panels.Select(Function(p) p.Name).ToArray)
     End Sub
 
 End Class
