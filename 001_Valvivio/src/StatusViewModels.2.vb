@@ -31,8 +31,19 @@ Friend Class PartitionStatusViewModel
             ' reset the selected panel when the site changes
             _selectedPanel = Nothing
             OnPropertyChanged("SelectedSite")
+            OnPropertyChanged("Panels")
             OnPropertyChanged("SelectedPanel")
         End Set
+    End Property
+
+    ''' <summary>
+    ''' The selected site's intrusion panels, the only ones the panel selector offers.
+    ''' </summary>
+    Public ReadOnly Property Panels As List(Of Panel)
+        Get
+            If _selectedSite Is Nothing OrElse _selectedSite.Panels Is Nothing Then Return Nothing
+            Return _selectedSite.Panels.Where(Function(p) TypeOf p Is ICU).ToList
+        End Get
     End Property
 
     Public Property SelectedPanel As Panel
@@ -44,7 +55,7 @@ Friend Class PartitionStatusViewModel
             ' bound selector re-reads the panel that was kept.
             If value IsNot Nothing Then
                 _selectedPanel = value
-                ' Every assigned panel must be an ICU or the cast throws. The children refresh
+                ' The selector offers ICUs only (Panels), so the cast holds. The children refresh
                 ' on every assignment, including re-selecting the same panel.
                 DirectCast(value, ICU).RefreshChildren(True)
             End If
@@ -95,8 +106,19 @@ Friend Class AreaStatusViewModel
             ' reset the selected panel when the site changes
             _selectedPanel = Nothing
             OnPropertyChanged("SelectedSite")
+            OnPropertyChanged("Panels")
             OnPropertyChanged("SelectedPanel")
         End Set
+    End Property
+
+    ''' <summary>
+    ''' The selected site's intrusion panels, the only ones the panel selector offers.
+    ''' </summary>
+    Public ReadOnly Property Panels As List(Of Panel)
+        Get
+            If _selectedSite Is Nothing OrElse _selectedSite.Panels Is Nothing Then Return Nothing
+            Return _selectedSite.Panels.Where(Function(p) TypeOf p Is ICU).ToList
+        End Get
     End Property
 
     Public Property SelectedPanel As Panel
