@@ -106,7 +106,11 @@ Public Class TransactionSetup
         If HelperFunctions.ConfirmDeleteType(selected.Name, CStr(GetResource("EventSetup", Nothing))) Then
             Try
                 Using New WaitCursor
-                    selected.Delete()
+                    If selected.IsNew Then
+                        selected.RejectChanges()
+                    Else
+                        selected.Delete()
+                    End If
                 End Using
                 ' Found by reference: the deleted setting's row is gone, so it can no longer be compared.
                 Dim index = CurrentSite.TransactionSettings.Cast(Of Object).ToList.FindIndex(Function(x) x Is selected)
