@@ -83,4 +83,28 @@ Public Class EventTests
         Assert.Equal(Guid.Empty, DAL.DeviceTransaction.CheckIfDeviceTransactionExists(door, Enums.DoorTransactions.AccessDenied))
     End Sub
 
+    <Fact>
+    Public Sub AnEscalationSavedWithItsSettingSetsItsOutputOnceTheAlarmIsLeftOpenLongEnough()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-EventSettings"))
+        Dim door As Door = HardwareTests.SeedDoor(site)
+        TestData.Execute("INSERT INTO AuxiliaryOutput (ID, Panel_ID, Number, Name, Deleted) VALUES (@ID, @Panel, 3, N'Siren', 0)", "@ID", Guid.NewGuid, "@Panel", door.Parent.ID)
+        Dim output As AuxiliaryOutput = DirectCast(door.Parent, ACU).AuxiliaryOutputs.Single
+        Dim settings As TransactionSettings = site.TransactionSettings.Create()
+        settings.Name = "Front door"
+        settings.Active = True
+        settings.DeviceTransactions.Create(door, Enums.DoorTransactions.AccessDenied)
+        Dim escalation As Escalation = settings.Escalations.Create()
+        escalation.TimeZone = TimeZone.AllDay
+        escalation.AuxiliaryOutputTime = 5
+        escalation.AuxiliaryOutputs.Add(output)
+        settings.Save()
+        TestData.Execute("INSERT INTO Alarm (ID, Site_ID, Panel_ID, TransType, DateTime, Status, DeviceType, AccessType_ID) VALUES (@ID, @Site, @Panel, @Type, @Time, N'N', @Device, @Door)",
+                         "@ID", Guid.NewGuid, "@Site", site.ID, "@Panel", door.Parent.ID, "@Type", CInt(Enums.DoorTransactions.AccessDenied), "@Time", Date.UtcNow.AddMinutes(-6), "@Device", CInt(Enums.DeviceType.Door), "@Door", door.ID)
+
+        DAL.Agent.HasNewEscalations()
+
+        Assert.Equal(1, CInt(TestData.Execute("SELECT COUNT(*) FROM ServerPackage WHERE AccessType_ID = @ID AND RequestedAction = 7", "@ID", output.ID)))
+        Assert.IsType(Of Date)(TestData.Execute("SELECT AuxiliaryOutputLastSend FROM EscalationStatus WHERE Escalation_ID = @ID", "@ID", escalation.ID))
+    End Sub
+
 End Class

@@ -7,7 +7,7 @@ Public Class HardwareTests
     ''' Seeds a serial CA4000 ACU of the site with its door number 2, and returns the door as the
     ''' site's panel list loads it.
     ''' </summary>
-    Private Shared Function SeedDoor(ByVal site As Site) As Door
+    Friend Shared Function SeedDoor(ByVal site As Site) As Door
         Dim panelID As Guid = Guid.NewGuid
         TestData.Execute("INSERT INTO Panel (ID, Site_ID, Type, Name, Number, Password, OldPassword, SerialNumber, CommsType, CommsBaudRate, CommsPort, ReaderJumpers, IOCBComms, CardCountdown, LockdownLED, ReaderLED, ExtendedEntryRelay, CardLockoutSkip, SupervisionMode, ExtendedMemory, Deleted) " &
                          "VALUES (@ID, @Site, @Type, N'ACU', 1, N'VALVIVIO', N'VALVIVIO', N'BAA0001', @Serial, 0, 1, 0, 0, 0, 0, 1, 0, 0, 0, 0, 0)",

@@ -27,7 +27,7 @@ Friend Class Escalation
 
         ' The inserted and updated rows read their new RowVersion back.
         Dim insertCommand As DbCommand = GetNewCommand(CommandTimeoutValue.Insert)
-        insertCommand.CommandText = "INSERT INTO [Escalation] ([ID], [TimeZone_ID], [DuringTimeZone], [AuxiliaryOutputTime], [EmailTime], [Email]) VALUES (@ID, @TimeZone_ID, @DuringTimeZone, @AuxiliaryOutputTime, @EmailTime, @Email); SELECT [RowVersion] FROM [Escalation] WHERE ID = @ID"
+        insertCommand.CommandText = "INSERT INTO [Escalation] ([ID], [TimeZone_ID], [DuringTimeZone], [AuxiliaryOutputTime], [EmailTime], [Email]) VALUES (@ID, @TimeZone_ID, @DuringTimeZone, @AuxiliaryOutputTime, @EmailTime, @Email); INSERT INTO [EscalationStatus] ([Escalation_ID]) VALUES (@ID); SELECT [RowVersion] FROM [Escalation] WHERE ID = @ID"
         insertCommand.Parameters.Add(CreateParameter("@ID", DbDataType.UniqueIdentifier, 16, "ID", DataRowVersion.Current, False, ParameterDirection.Input))
         insertCommand.Parameters.Add(CreateParameter("@TimeZone_ID", DbDataType.UniqueIdentifier, 16, "TimeZone_ID", DataRowVersion.Current, True, ParameterDirection.Input))
         insertCommand.Parameters.Add(CreateParameter("@DuringTimeZone", DbDataType.Bit, 1, "DuringTimeZone", DataRowVersion.Current, True, ParameterDirection.Input))
