@@ -64,13 +64,7 @@ Public Class EventTests
     <Fact>
     Public Sub ASettingIsSavedWithItsDoorAndFreesItWhenDeleted()
         Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-EventSettings"))
-        Dim panelID As Guid = Guid.NewGuid
-        TestData.Execute("INSERT INTO Panel (ID, Site_ID, Type, Name, Number, Password, OldPassword, SerialNumber, CommsType, CommsBaudRate, CommsPort, ReaderJumpers, IOCBComms, CardCountdown, LockdownLED, ReaderLED, ExtendedEntryRelay, CardLockoutSkip, SupervisionMode, ExtendedMemory, Deleted) " &
-                         "VALUES (@ID, @Site, @Type, N'ACU', 1, N'VALVIVIO', N'VALVIVIO', N'BAA0001', @Serial, 0, 1, 0, 0, 0, 0, 1, 0, 0, 0, 0, 0)",
-                         "@ID", panelID, "@Site", site.ID, "@Type", CInt(Enums.PanelType.CA4000), "@Serial", CInt(Enums.PanelCommunicationType.Serial))
-        TestData.Execute("INSERT INTO ACU (Panel_ID) VALUES (@ID)", "@ID", panelID)
-        TestData.Execute("INSERT INTO Door (ID, Panel_ID, Number, Name, Deleted) VALUES (@ID, @Panel, 2, N'Front', 0)", "@ID", Guid.NewGuid, "@Panel", panelID)
-        Dim door As Door = site.Panels.OfType(Of ACU).Single.Doors.Single
+        Dim door As Door = HardwareTests.SeedDoor(site)
         Dim settings As TransactionSettings = site.TransactionSettings.Create()
         settings.Name = "Front door"
         settings.DeviceTransactions.Create(door, Enums.DoorTransactions.AccessDenied)
