@@ -370,7 +370,6 @@ Friend Class Agent
                                                     End Using
 
                                                     If sent Then
-                                                        success = sent
                                                         ' alarmTimeZone holds the send time here. It is the
                                                         ' value written back to EscalationStatus below.
                                                         alarmTimeZone = DateTime.UtcNow
@@ -390,8 +389,7 @@ Friend Class Agent
                                                     If DateDiff(DateInterval.Second, escalationTime, utcNow) >= (escalationResult("EmailTime") * 60) Then
                                                         Try
                                                             ' send email here.
-                                                            sent = SendEscalation(escalationResult("Email"), returnCommand("Site_ID"), returnCommand("Panel_ID"), returnCommand("DeviceType"), returnCommand("AccessType_ID"), returnCommand("TransactionType"), returnCommand("DateTime"), connection)
-                                                            success = sent
+                                                            success = SendEscalation(escalationResult("Email"), returnCommand("Site_ID"), returnCommand("Panel_ID"), returnCommand("DeviceType"), returnCommand("AccessType_ID"), returnCommand("TransactionType"), returnCommand("DateTime"), connection)
                                                             alarmTimeZone = DateTime.UtcNow
                                                         Catch ex As Exception
 
