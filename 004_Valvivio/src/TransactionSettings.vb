@@ -810,7 +810,8 @@ Public Class TransactionSettings
     Public Overrides Sub RejectChanges()
         ' A row that is Detached before the base reject is treated as a negated delete. One that
         ' becomes Detached after it is treated as a negated insert. In both cases listeners are
-        ' told so they can drop this object.
+        ' told so they can drop this object, by then unmodified, so leaving it offers no save.
+        _wasModified = False
         If _row.RowState = DataRowState.Detached Then ' Negating Delete
             RaiseEvent TransactionSettingsRejectedEvent(Me)
         Else
