@@ -3,8 +3,8 @@ Imports System.Collections.Specialized
 Imports System.ComponentModel
 
 ''' <summary>
-''' An action that mails the event, with the person's picture when asked, to the addresses typed in
-''' and to the chosen people, during or outside its time zone.
+''' An action that mails the event, with the person's picture when asked, to the addresses typed in,
+''' during or outside its time zone; with people chosen, a credential's event only when it is theirs.
 ''' </summary>
 Public Class EmailAction
     Inherits EventAction
@@ -65,8 +65,8 @@ Public Class EmailAction
     End Property
 
     ''' <summary>
-    ''' The people the e-mail also goes to, among those the user may see. Changes are written with
-    ''' the next save.
+    ''' The people whose credentials' events are mailed, among those the user may see. Changes are
+    ''' written with the next save.
     ''' </summary>
     Public ReadOnly Property People() As ObservableCollection(Of Person)
         Get
@@ -92,8 +92,8 @@ Public Class EmailAction
 #Region "Validation"
 
     ''' <summary>
-    ''' Besides the rules of the properties: the e-mail needs a recipient, an address or a person,
-    ''' and every address typed in must be a valid one.
+    ''' Besides the rules of the properties: the e-mail needs an address, whatever the people (they
+    ''' are not mailed), and every address typed in must be a valid one.
     ''' </summary>
     Public Overrides Function Validate(ByVal validationErrors As List(Of ValvivioValidationError)) As Boolean
         If validationErrors Is Nothing Then validationErrors = New List(Of ValvivioValidationError)
@@ -104,7 +104,7 @@ Public Class EmailAction
         Dim addresses As String() = If(Email, String.Empty).Split(New Char() {","c, ";"c}, StringSplitOptions.RemoveEmptyEntries).
             Select(Function(x) x.Trim).Where(Function(x) x.Length > 0).ToArray()
 
-        If addresses.Length = 0 AndAlso People.Count = 0 Then
+        If addresses.Length = 0 Then
             validationErrors.Add(New ValvivioValidationError(Me, New String() {"Email"}, Utils.GetDataValidationResource("ProvideEmailTo")))
         ElseIf addresses.Any(Function(x) Not IsValidAddress(x)) Then
             validationErrors.Add(New ValvivioValidationError(Me, New String() {"Email"}, Utils.GetDataValidationResource("ProvideValidEmails")))

@@ -1325,6 +1325,9 @@ Friend Class Agent
 
                         While getAWResults.Read
 
+                            ' A site left on its default alarm watch has no input, panel or e-mail to report with.
+                            If IsDBNull(getAWResults("Input_ID")) Then Continue While
+
                             ' if we get to here then somewhere in the results table they've timed out and we should run the report regardless...
                             Dim atAlarmTransTimeZone As Boolean = False
 
