@@ -17,6 +17,7 @@ Public Class CommandAction
     Protected Friend Sub New(ByVal parentTransactionSettings As TransactionSettings)
         MyBase.New(DAL.CommandAction.Create(), parentTransactionSettings)
         _row("DuringTimeZone") = True
+        _row("TimeZone_ID") = DAL.TimeZone.AllDayTimeZoneID
     End Sub
 
     <Required(ErrorMessageResourceType:=GetType(My.Resources.DataValidation), ErrorMessageResourceName:="RequiredCommand")>

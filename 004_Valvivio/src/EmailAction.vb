@@ -23,6 +23,7 @@ Public Class EmailAction
     Protected Friend Sub New(ByVal parentTransactionSettings As TransactionSettings)
         MyBase.New(DAL.EmailAction.Create(), parentTransactionSettings)
         _row("DuringTimeZone") = True
+        _row("TimeZone_ID") = DAL.TimeZone.AllDayTimeZoneID
         _row("SendPicture") = False
     End Sub
 

@@ -33,6 +33,7 @@ Public Class Escalation
     Protected Friend Sub New(ByVal parentTransactionSettings As TransactionSettings)
         MyBase.New(DAL.Escalation.Create(), parentTransactionSettings)
         _row("DuringTimeZone") = True
+        _row("TimeZone_ID") = DAL.TimeZone.AllDayTimeZoneID
     End Sub
 
 #Region "Properties"

@@ -88,7 +88,6 @@ Public Class EventTests
         settings.Active = True
         settings.DeviceTransactions.Create(door, Enums.DoorTransactions.AccessDenied)
         Dim escalation As Escalation = settings.Escalations.Create()
-        escalation.TimeZone = TimeZone.AllDay
         escalation.AuxiliaryOutputTime = 5
         escalation.AuxiliaryOutputs.Add(output)
         settings.Save()
