@@ -61,24 +61,27 @@ namespace EVVETIA.GEN.GCPublisherSubscriberManager
 
             _dispatcher.Add((MarshalByRefObject)iMessageReceiver);
 
-            bool bAdd = true;
-            for (int i = 0; i < ALNickName.Count; i++)
+            lock (ALNickName)
             {
-                if (ALNickName[i].ToString() == nickname)
+                bool bAdd = true;
+                for (int i = 0; i < ALNickName.Count; i++)
                 {
-                    bAdd = false;
-                    ALReceiverURI[i] = strReceiverUri;
-                    string strKey1 = RemotingServices.GetObjectUri((MarshalByRefObject)iMessageReceiverx).ToString();
-                    ALStrKey[i] = strKey1;
-                    break;
+                    if (ALNickName[i].ToString() == nickname)
+                    {
+                        bAdd = false;
+                        ALReceiverURI[i] = strReceiverUri;
+                        string strKey1 = RemotingServices.GetObjectUri((MarshalByRefObject)iMessageReceiverx).ToString();
+                        ALStrKey[i] = strKey1;
+                        break;
+                    }
                 }
-            }
-            if (bAdd == true)
-            {
-                ALNickName.Add(nickname);
-                ALReceiverURI.Add(strReceiverUri);
-                string strKey2 = RemotingServices.GetObjectUri((MarshalByRefObject)iMessageReceiverx).ToString();
-                ALStrKey.Add(strKey2);
+                if (bAdd == true)
+                {
+                    ALNickName.Add(nickname);
+                    ALReceiverURI.Add(strReceiverUri);
+                    string strKey2 = RemotingServices.GetObjectUri((MarshalByRefObject)iMessageReceiverx).ToString();
+                    ALStrKey.Add(strKey2);
+                }
             }
 
             Monitor.Enter(_clients);
@@ -104,6 +107,7 @@ namespace EVVETIA.GEN.GCPublisherSubscriberManager
 
             _dispatcher.Remove((MarshalByRefObject)iMessageReceiver);
 
+            lock (ALNickName)
             for (int i = 0; i < ALNickName.Count; i++)
             {
                 if (ALNickName[i].ToString() == nickname)
@@ -143,6 +147,8 @@ namespace EVVETIA.GEN.GCPublisherSubscriberManager
         {
             try
             {
+                lock (ALNickName)
+                lock (_clients)
                 for (int i = 0; i < ALNickName.Count; i++)
                 {
                     string strReceiverUri = ALStrKey[i].ToString();
@@ -166,7 +172,8 @@ namespace EVVETIA.GEN.GCPublisherSubscriberManager
                                 ALStrKey.Remove(strKey2);
                                 string strKey3 = ALNickName[i].ToString();
                                 ALNickName.Remove(strKey3);
-                                throw ex;
+                                i--;
+                                m_EventLog.LogError("SendEventToClient failed: ", ex);
                             }
                             break;
                         }
@@ -183,6 +190,8 @@ namespace EVVETIA.GEN.GCPublisherSubscriberManager
         {
             try
             {
+                lock (ALNickName)
+                lock (_clients)
                 for (int i = 0; i < ALNickName.Count; i++)
                 {
                     if (ALNickName[i].ToString().ToUpper() == ClientComputerName.ToUpper())
@@ -213,6 +222,8 @@ namespace EVVETIA.GEN.GCPublisherSubscriberManager
         {
             try
             {
+                lock (ALNickName)
+                lock (_clients)
                 for (int i = 0; i < ALNickName.Count; i++)
                 {
                     string strReceiverUri = ALStrKey[i].ToString();
@@ -236,7 +247,8 @@ namespace EVVETIA.GEN.GCPublisherSubscriberManager
                                 ALStrKey.Remove(strKey2);
                                 string strKey3 = ALNickName[i].ToString();
                                 ALNickName.Remove(strKey3);
-                                throw ex;
+                                i--;
+                                m_EventLog.LogError("SendEventToClient failed: ", ex);
                             }
                             break;
                         }
