@@ -107,12 +107,11 @@ namespace EVVETIA.MESSENGERNET.BLayer.MESSENGERNETTools
                             for (int i = 0; i < 6; i++) TmpXDHSP.GatewayUniqueID[i] = 0xFF;
                         }
                         TmpXDHSP.MessageTime = this.dtMsgTimestamp;
-                        // The TTL in minutes uses only the Hours and Minutes parts of the span, so
-                        // whole days and leftover seconds do not count. For example, an expiry 1 h
-                        // 30 min 45 s after the timestamp gives 90, and one of 2 days 10 min gives
-                        // 10.
+                        // The TTL in minutes uses the whole span, days included, and leftover
+                        // seconds do not count. For example, an expiry 1 h 30 min 45 s after the
+                        // timestamp gives 90, and one of 2 days 10 min gives 2890.
                         TimeSpan TmpMsgTimespan = TimeSpan.FromTicks(this.dtMsgExpiryTimestamp.Ticks - this.dtMsgTimestamp.Ticks);
-                        int TmpTTL = (TmpMsgTimespan.Hours * 60) + TmpMsgTimespan.Minutes;
+                        int TmpTTL = (int)TmpMsgTimespan.TotalMinutes;
                         if (TmpTTL == 0) { TmpTTL = 1; } // The serialized message would force it to 1 minute anyway. This prevents problems if the events that are generated are processed by devices or other services.
                         // Convert.ToByte throws for values over 255 or below 0. For example, a 5
                         // hour span gives 300, which is caught below and reported as
