@@ -20,10 +20,11 @@ Namespace Enums
 
     ''' <summary>
     ''' Memory addresses of the ACU configuration blocks that Comms writes with RequestedAction 24
-    ''' (IOCB settings) and 26 (anti-passback). AcuTimers is the IOCB timer block Comms.3 writes
-    ''' at 6912 (64 output then 64 input timers). The code names no address for the other blocks:
-    ''' the IOCB rule blocks follow the timers, 128 bytes each, and the anti-passback bytes (mode,
-    ''' exception time, two executive groups) sit below the Present3 settings at 1077.
+    ''' (IOCB settings) and 26 (anti-passback). AcuTimers is the IOCB timer block
+    ''' Comms.CreateIOCBTimerPackage writes at 6912 (64 output then 64 input timers). The code names
+    ''' no address for the other blocks: the IOCB rule blocks follow the timers, 128 bytes each, and
+    ''' the anti-passback bytes (mode, exception time, two executive groups) sit below the Present3
+    ''' settings at 1077.
     ''' </summary>
     Public Enum PackageSubType
         AcuTimers = 6912
