@@ -164,7 +164,7 @@ Friend Class Site
 
         ' The copy is taken before the merge so the comparison below still sees the RowVersion
         ' values held before this call.
-        Dim frobbleTable As DataTable = DirectCast(table.Copy, DataTable)
+        Dim originalTable As DataTable = DirectCast(table.Copy, DataTable)
 
         SyncLock table
             'Merge in the changes that were read from the database.
@@ -174,7 +174,7 @@ Friend Class Site
         ' Only rows present both locally before the merge and in the fetched result are compared,
         ' so a site that is new from the database is not reported. A local row counts as changed
         ' when it had no RowVersion yet or its RowVersion differs from the fetched one.
-        Dim updatedRowIDs As IEnumerable(Of Guid) = From orow In frobbleTable.Rows.Cast(Of DataRow)
+        Dim updatedRowIDs As IEnumerable(Of Guid) = From orow In originalTable.Rows.Cast(Of DataRow)
                                                     Join dbrow In dbtable.Rows.Cast(Of DataRow)
                                                       On orow("ID") Equals dbrow("ID")
                                                     Where IsDBNull(orow("RowVersion")) _
@@ -659,14 +659,14 @@ Friend Class Site
         End Using
 
         'Get a copy of the table so we know exactly what is changing.
-        Dim frobbleTable As DataTable = DirectCast(table.Copy, DataTable)
+        Dim originalTable As DataTable = DirectCast(table.Copy, DataTable)
 
         SyncLock table
             'Merge in the changes that were read from the database.
             table.Merge(ds, False, MissingSchemaAction.Ignore)
         End SyncLock
 
-        Dim updatedRowIDs As IEnumerable(Of Guid) = From orow In frobbleTable.Rows.Cast(Of DataRow)
+        Dim updatedRowIDs As IEnumerable(Of Guid) = From orow In originalTable.Rows.Cast(Of DataRow)
                                                     Join dbrow In ds.Rows.Cast(Of DataRow)
                                                       On orow("ID") Equals dbrow("ID")
                                                     Where IsDBNull(orow("RowVersion")) _
@@ -678,7 +678,7 @@ Friend Class Site
         For Each dsrow As DataRow In ds.Rows
             ' Rows.Find needs a primary key on ID. Clone and Copy carry the key of table, so table
             ' must have one.
-            If frobbleTable.Rows.Find(dsrow("ID")) Is Nothing Then
+            If originalTable.Rows.Find(dsrow("ID")) Is Nothing Then
                 Dim orow As DataRow = table.Rows.Find(dsrow("ID"))
                 If orow IsNot Nothing Then
                     StoredSites.Add(orow)
@@ -688,7 +688,7 @@ Friend Class Site
 
         Dim NewSites As New List(Of DataRow)
 
-        For Each orow As DataRow In frobbleTable.Rows
+        For Each orow As DataRow In originalTable.Rows
             If ds.Rows.Find(orow("ID")) Is Nothing Then
                 Dim row As DataRow = table.Rows.Find(orow("ID"))
 
@@ -708,7 +708,7 @@ Friend Class Site
                                               Select New Valvivio.Site(r))
         End If
 
-        If frobbleTable.Rows.Count > 0 Then
+        If originalTable.Rows.Count > 0 Then
             added = New List(Of Valvivio.Site)(From r As DataRow In NewSites
                                               Select New Valvivio.Site(r))
         End If
