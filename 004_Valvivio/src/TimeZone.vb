@@ -190,9 +190,9 @@ Public Class TimeZone
         Get
             Dim returnList As New List(Of List(Of TimePeriod))
             If _holidayTimePeriods Is Nothing Then InitializeHolidayTimePeriods()
-            Dim hoursAndJource As SortedList(Of TimeSpan, TimePeriod)
-            For Each hoursAndJource In _holidayTimePeriods 'For each holiday
-                returnList.Add(New List(Of TimePeriod)(hoursAndJource.Values)) 'get all the timeperiods for that holiday
+            Dim holidayPeriods As SortedList(Of TimeSpan, TimePeriod)
+            For Each holidayPeriods In _holidayTimePeriods 'For each holiday
+                returnList.Add(New List(Of TimePeriod)(holidayPeriods.Values)) 'get all the timeperiods for that holiday
             Next
             Return returnList
         End Get
