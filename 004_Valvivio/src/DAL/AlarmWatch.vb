@@ -154,8 +154,8 @@ Namespace DAL
             Populate(s.ID)
             If table.Columns.Count = 0 Then Return Nothing
 
-            Dim overddu = From a As DataRow In ds.Tables(tableName) Where a("Site_ID") = s.ID Select New Valvivio.AlarmWatch(a, s)
-            Return overddu.ElementAtOrDefault(0)
+            Dim alarmWatches = From a As DataRow In ds.Tables(tableName) Where a("Site_ID") = s.ID Select New Valvivio.AlarmWatch(a, s)
+            Return alarmWatches.ElementAtOrDefault(0)
         End Function
 
         Public Shared Function Create(ByVal Site_ID As Guid) As DataRow
