@@ -1448,7 +1448,7 @@ Friend Class ADAgent
         ' Example: the third field read uses @ID_3 and @Value_3.
         Dim optionalFieldCounter As Integer = 0
         Dim sb As String
-        Dim vithsb As StringBuilder = New StringBuilder
+        Dim changeLog As StringBuilder = New StringBuilder
 
         Using cn As DbConnection = Common.GetNewConnection()
             cn.Open()
@@ -1540,7 +1540,7 @@ Friend Class ADAgent
                                             End If
 
                                             sb = "Common Optional Field: {0}{1}{2}{3}{5}{1}{2}{4}{6}"
-                                            vithsb.AppendLine(String.Format(sb, fieldName, Environment.NewLine, "   ", "Old Value: ", "New Value: ", dbValue, WorkNumber))
+                                            changeLog.AppendLine(String.Format(sb, fieldName, Environment.NewLine, "   ", "Old Value: ", "New Value: ", dbValue, WorkNumber))
                                         End If
                                     End If
                                 Case "street address", "address"
@@ -1580,7 +1580,7 @@ Friend Class ADAgent
                                             End If
 
                                             sb = "Common Optional Field: {0}{1}{2}{3}{5}{1}{2}{4}{6}"
-                                            vithsb.AppendLine(String.Format(sb, fieldName, Environment.NewLine, "   ", "Old Value: ", "New Value: ", dbValue, StreetAddress))
+                                            changeLog.AppendLine(String.Format(sb, fieldName, Environment.NewLine, "   ", "Old Value: ", "New Value: ", dbValue, StreetAddress))
 
                                         End If
                                     End If
@@ -1622,7 +1622,7 @@ Friend Class ADAgent
                                             End If
 
                                             sb = "Common Optional Field: {0}{1}{2}{3}{5}{1}{2}{4}{6}"
-                                            vithsb.AppendLine(String.Format(sb, fieldName, Environment.NewLine, "   ", "Old Value: ", "New Value: ", dbValue, City))
+                                            changeLog.AppendLine(String.Format(sb, fieldName, Environment.NewLine, "   ", "Old Value: ", "New Value: ", dbValue, City))
 
                                         End If
                                     End If
@@ -1660,7 +1660,7 @@ Friend Class ADAgent
                                             End If
 
                                             sb = "Common Optional Field: {0}{1}{2}{3}{5}{1}{2}{4}{6}"
-                                            vithsb.AppendLine(String.Format(sb, fieldName, Environment.NewLine, "   ", "Old Value: ", "New Value: ", dbValue, Province))
+                                            changeLog.AppendLine(String.Format(sb, fieldName, Environment.NewLine, "   ", "Old Value: ", "New Value: ", dbValue, Province))
 
                                         End If
                                     End If
@@ -1698,7 +1698,7 @@ Friend Class ADAgent
                                             End If
 
                                             sb = "Common Optional Field: {0}{1}{2}{3}{5}{1}{2}{4}{6}"
-                                            vithsb.AppendLine(String.Format(sb, fieldName, Environment.NewLine, "   ", "Old Value: ", "New Value: ", dbValue, PC_ZC))
+                                            changeLog.AppendLine(String.Format(sb, fieldName, Environment.NewLine, "   ", "Old Value: ", "New Value: ", dbValue, PC_ZC))
 
                                         End If
                                     End If
@@ -1737,7 +1737,7 @@ Friend Class ADAgent
                                             End If
 
                                             sb = "Common Optional Field: {0}{1}{2}{3}{5}{1}{2}{4}{6}"
-                                            vithsb.AppendLine(String.Format(sb, fieldName, Environment.NewLine, "   ", "Old Value: ", "New Value: ", dbValue, Country))
+                                            changeLog.AppendLine(String.Format(sb, fieldName, Environment.NewLine, "   ", "Old Value: ", "New Value: ", dbValue, Country))
 
                                         End If
                                     End If
@@ -1774,7 +1774,7 @@ Friend Class ADAgent
                                             End If
 
                                             sb = "Common Optional Field: {0}{1}{2}{3}{5}{1}{2}{4}{6}"
-                                            vithsb.AppendLine(String.Format(sb, fieldName, Environment.NewLine, "   ", "Old Value: ", "New Value: ", dbValue, Cell))
+                                            changeLog.AppendLine(String.Format(sb, fieldName, Environment.NewLine, "   ", "Old Value: ", "New Value: ", dbValue, Cell))
 
                                         End If
                                     End If
@@ -1820,7 +1820,7 @@ Friend Class ADAgent
                                                 End If
 
                                                 sb = "Common Optional Field: {0}{1}{2}{3}{5}{1}{2}{4}{6}"
-                                                vithsb.AppendLine(String.Format(sb, fieldName, Environment.NewLine, "   ", "Old Value: ", "New Value: ", dbValue, Custom))
+                                                changeLog.AppendLine(String.Format(sb, fieldName, Environment.NewLine, "   ", "Old Value: ", "New Value: ", dbValue, Custom))
 
                                             End If
                                         End If
@@ -1850,7 +1850,7 @@ Friend Class ADAgent
                     fieldUpdated = True
                     SystemTransaction.InsertNew(SystemTransaction.CategoryName.UserChanges, Enums.ObjectType.ADPeople, Guid.Empty,
                                                 Guid.Empty, DateTime.MinValue, Guid.Empty, Nothing,
-                                                vithsb.ToString, agent.GetPropertyInfo(Enums.ADAgentProperties.FullName, User))
+                                                changeLog.ToString, agent.GetPropertyInfo(Enums.ADAgentProperties.FullName, User))
                 End If
 
                 cmd.Dispose()
