@@ -78,7 +78,7 @@ Friend Class IntrusionPartition
         Dim rowsToMerge As New List(Of Data.DataRow)(From r As Data.DataRow In newtable Where TimestampOperators.Compare(r("RowVersion"), maxVersion) > 0)
 
         Dim tmp As Data.DataTable = ds.Tables(tableName).Clone
-        Dim keepodatedRows As Data.DataTable = ds.Tables(tableName).Clone
+        Dim unchangedRows As Data.DataTable = ds.Tables(tableName).Clone
         For Each row As Data.DataRow In rowsToMerge.ToArray
             Dim originalrow As Data.DataRow = (From x As Data.DataRow In rows Where Object.Equals(x("ID"), row("ID"))).FirstOrDefault
             ' A row not yet cached is always merged through tmp.
@@ -86,7 +86,7 @@ Friend Class IntrusionPartition
                 tmp.ImportRow(row)
                 rowsToMerge.Remove(row)
             ElseIf keepChanges AndAlso originalrow.RowState = Data.DataRowState.Unchanged Then
-                keepodatedRows.ImportRow(row)
+                unchangedRows.ImportRow(row)
             Else
                 ' Edited cached rows merge with preserveChanges = keepChanges, so local edits
                 ' survive only when keepChanges is True.
@@ -94,8 +94,8 @@ Friend Class IntrusionPartition
             End If
         Next
         SyncLock ds.Tables(tableName)
-            If keepodatedRows.Rows.Count > 0 Then
-                ds.Tables(tableName).Merge(keepodatedRows, False, Data.MissingSchemaAction.Ignore)
+            If unchangedRows.Rows.Count > 0 Then
+                ds.Tables(tableName).Merge(unchangedRows, False, Data.MissingSchemaAction.Ignore)
             End If
             If tmp.Rows.Count > 0 Then
                 ds.Tables(tableName).Merge(tmp, keepChanges, Data.MissingSchemaAction.Ignore)
