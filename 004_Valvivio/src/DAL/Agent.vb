@@ -1969,13 +1969,13 @@ Friend Class Agent
             Dim endDate As DateTime
             Dim ds As New DataSet
 
-            Dim parkIDs As New List(Of Guid)
+            Dim readerIDs As New List(Of Guid)
 
             Dim reportSettingsString As String = String.Empty
 
-            ' The report gets an empty park list and a default endDate. The period shown is the
+            ' The report gets an empty reader list and a default endDate. The period shown is the
             ' local time now.
-            rep.DataSource = CreateReport.TotalPeopleByHour(siteID, String.Empty, parkIDs, Nothing, endDate, True, reportSettingsString)
+            rep.DataSource = CreateReport.TotalPeopleByHour(siteID, String.Empty, readerIDs, Nothing, endDate, True, reportSettingsString)
             rep.ReportPeriod.Value = Now
             rep.ReportSettings.Value = reportSettingsString
             instanceReportSource.ReportDocument = rep
