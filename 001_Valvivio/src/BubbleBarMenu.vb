@@ -142,9 +142,9 @@ Class BubbleBarMenuItem
     ''' </summary>
     Private Sub MapChanged(ByVal sender As Object, ByVal e As PropertyChangedEventArgs)
         If e.PropertyName.Contains("Name") Then
-            Dim Device As Map = CType(DataContext, Map)
-            DetailsKey = Device.Name
-            Details = Device.Name
+            Dim map As Map = CType(DataContext, Map)
+            DetailsKey = map.Name
+            Details = map.Name
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Details"))
         End If
     End Sub

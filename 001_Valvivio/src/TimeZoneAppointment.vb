@@ -81,21 +81,21 @@ Partial Class TimeZoneAppointment
 
                 ' Create start and end times on the current week
                 ' This is necessary because the week date is arbitrary
-                Dim timeZone As DateTime = Now
-                ' Despite its name, this local holds the period's start. It is moved onto the
+                Dim periodEnd As DateTime = Now
+                ' This local holds the period's start. It is moved onto the
                 ' matching weekday of the current week. Example: if Now is Wednesday (3) and the
                 ' period starts Monday (1), it adds 1 - 3 = -2 days.
-                Dim endTime As New DateTime(Now.Year, Now.Month, Now.Day, _timePeriod.StartTime.Hours, _timePeriod.StartTime.Minutes, _timePeriod.StartTime.Seconds)
+                Dim periodStart As New DateTime(Now.Year, Now.Month, Now.Day, _timePeriod.StartTime.Hours, _timePeriod.StartTime.Minutes, _timePeriod.StartTime.Seconds)
                 If Now.DayOfWeek <> _timePeriod.Day Then
-                    endTime = endTime.AddDays(CInt(_timePeriod.Day) - CInt(Now.DayOfWeek))
+                    periodStart = periodStart.AddDays(CInt(_timePeriod.Day) - CInt(Now.DayOfWeek))
                 End If
-                timeZone = New DateTime(Now.Year, Now.Month, timeZone.Day, _timePeriod.EndTime.Hours, _timePeriod.EndTime.Minutes, _timePeriod.EndTime.Seconds)
+                periodEnd = New DateTime(Now.Year, Now.Month, periodEnd.Day, _timePeriod.EndTime.Hours, _timePeriod.EndTime.Minutes, _timePeriod.EndTime.Seconds)
                 If Now.DayOfWeek <> TimePeriod.EndDay Then
-                    timeZone = timeZone.AddDays(CInt(TimePeriod.EndDay) - CInt(Now.DayOfWeek))
+                    periodEnd = periodEnd.AddDays(CInt(TimePeriod.EndDay) - CInt(Now.DayOfWeek))
                 End If
                 ' Check if we need to change the week by a day to match the specified day
                 If _timePeriod.Day > TimePeriod.EndDay Or _timePeriod.Day = TimePeriod.EndDay And _timePeriod.StartTime > _timePeriod.EndTime Then
-                    endTime = endTime.AddDays(-7)
+                    periodStart = periodStart.AddDays(-7)
                 End If
 
                 ' Set start and end time
@@ -105,14 +105,14 @@ Partial Class TimeZoneAppointment
                 ' Start and End back into the period. The caller's value is restored afterwards.
                 FreezeTimes = True
 
-                MyBase.Start = endTime
-                MyBase.End = timeZone
+                MyBase.Start = periodStart
+                MyBase.End = periodEnd
 
 
-                _startTime = endTime
-                _endTime = timeZone
-                _startDay = endTime
-                _endDay = timeZone
+                _startTime = periodStart
+                _endTime = periodEnd
+                _startDay = periodStart
+                _endDay = periodEnd
                 FreezeTimes = tmp
 
                 ' The title depends on Start and End, so it is rebuilt only after they are placed.
