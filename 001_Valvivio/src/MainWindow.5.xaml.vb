@@ -27,16 +27,16 @@ Partial Public Class MainWindow
         AddHandler _bubbleBar.MenuChanged, AddressOf RebuildMenuBar
 
         For Each item In _bubbleBar.MenuItems
-            Dim foo As New MenuItem()
-            foo.DataContext = item
+            Dim rootMenuItem As New MenuItem()
+            rootMenuItem.DataContext = item
             ' The group shows its text, as the entries below it do, with its picture beside it.
-            foo.Header = item.Details
-            foo.Icon = New Image With {.Source = item.Image}
+            rootMenuItem.Header = item.Details
+            rootMenuItem.Icon = New Image With {.Source = item.Image}
             ' The automation id comes from DetailsKey, so UI automation can find each top-level
             ' item by key.
-            foo.SetValue(AutomationProperties.AutomationIdProperty, item.DetailsKey)
-            AddHandler foo.MouseEnter, AddressOf theIcon_MouseEnter
-            AddHandler foo.MouseLeave, AddressOf MenuItemRoot_MouseLeave
+            rootMenuItem.SetValue(AutomationProperties.AutomationIdProperty, item.DetailsKey)
+            AddHandler rootMenuItem.MouseEnter, AddressOf theIcon_MouseEnter
+            AddHandler rootMenuItem.MouseLeave, AddressOf MenuItemRoot_MouseLeave
 
 
             ' The DVR entry is built three levels deep. Only its third-level items get a Click
@@ -44,33 +44,33 @@ Partial Public Class MainWindow
             ' entries are built two levels deep.
             If item.DetailsKey = "DVR" Then
                 For Each subitem In item.SubMenu
-                    Dim foo2 As New MenuItem
-                    foo2.DataContext = subitem
-                    foo2.Header = subitem.Details
+                    Dim subMenuItem As New MenuItem
+                    subMenuItem.DataContext = subitem
+                    subMenuItem.Header = subitem.Details
                     For Each subsubitem In subitem.SubMenu
-                        Dim foo3 As New MenuItem
-                        foo3.DataContext = subsubitem
-                        foo3.Header = subsubitem.Details
-                        foo3.SetValue(AutomationProperties.AutomationIdProperty, subsubitem.DetailsKey)
-                        AddHandler foo3.Click, AddressOf BubbleBarMenuItem_Click
-                        AddHandler foo3.MouseEnter, AddressOf MenuItemRoot_MouseLeave
-                        foo2.Items.Add(foo3)
+                        Dim subSubMenuItem As New MenuItem
+                        subSubMenuItem.DataContext = subsubitem
+                        subSubMenuItem.Header = subsubitem.Details
+                        subSubMenuItem.SetValue(AutomationProperties.AutomationIdProperty, subsubitem.DetailsKey)
+                        AddHandler subSubMenuItem.Click, AddressOf BubbleBarMenuItem_Click
+                        AddHandler subSubMenuItem.MouseEnter, AddressOf MenuItemRoot_MouseLeave
+                        subMenuItem.Items.Add(subSubMenuItem)
                     Next
-                    foo.Items.Add(foo2)
+                    rootMenuItem.Items.Add(subMenuItem)
                 Next
             Else
                 For Each subitem In item.SubMenu
-                    Dim foo2 As New MenuItem
-                    foo2.DataContext = subitem
-                    foo2.Header = subitem.Details
-                    foo2.SetValue(AutomationProperties.AutomationIdProperty, subitem.DetailsKey)
-                    AddHandler foo2.Click, AddressOf BubbleBarMenuItem_Click
-                    AddHandler foo2.MouseEnter, AddressOf MenuItemRoot_MouseLeave
-                    foo.Items.Add(foo2)
+                    Dim subMenuItem As New MenuItem
+                    subMenuItem.DataContext = subitem
+                    subMenuItem.Header = subitem.Details
+                    subMenuItem.SetValue(AutomationProperties.AutomationIdProperty, subitem.DetailsKey)
+                    AddHandler subMenuItem.Click, AddressOf BubbleBarMenuItem_Click
+                    AddHandler subMenuItem.MouseEnter, AddressOf MenuItemRoot_MouseLeave
+                    rootMenuItem.Items.Add(subMenuItem)
                 Next
             End If
 
-            newItemsSource.Add(foo)
+            newItemsSource.Add(rootMenuItem)
 
         Next
 

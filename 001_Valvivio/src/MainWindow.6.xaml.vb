@@ -62,8 +62,8 @@ Partial Public Class MainWindow
 
     Private Sub ValvivioWindowClosed(ByVal sender As Object, ByVal e As EventArgs)
         ' Clearing Content lets the closed window release the page it was showing.
-        Dim test As ValvivioDialogWindow = CType(CType(sender, System.Windows.Window), ValvivioDialogWindow)
-        test.Content = Nothing
+        Dim closedWindow As ValvivioDialogWindow = CType(CType(sender, System.Windows.Window), ValvivioDialogWindow)
+        closedWindow.Content = Nothing
 
     End Sub
 

@@ -52,10 +52,10 @@ Public Class HolidayTimesCountConverter
         If TypeOf value Is List(Of List(Of TimePeriod)) And valid Then
             Dim periods As List(Of List(Of TimePeriod)) = DirectCast(value, List(Of List(Of TimePeriod)))
             If index >= 0 AndAlso index < periods.Count Then
-                Dim test As List(Of TimePeriod) = periods(index)
+                Dim periodsAtIndex As List(Of TimePeriod) = periods(index)
                 ' A missing inner list counts as zero periods.
-                If Not test Is Nothing Then
-                    Return test.Count
+                If Not periodsAtIndex Is Nothing Then
+                    Return periodsAtIndex.Count
                 End If
             End If
         End If
