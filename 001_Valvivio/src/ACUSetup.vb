@@ -758,7 +758,7 @@ Partial Public Class HardwareSetup
                     ' Tab on the Inputs header focuses the first editable cell and opens it
                     ' for editing.
                     If ACUSetupTab.Items(3).IsFocused = True Then
-                        CType(InputCells(0), Telerik.Windows.Controls.GridView.GridViewCell).focus()
+                        InputCells(0).focus()
                         InputCells.Item(0).IsInEditMode = True
                         e.Handled = True
                         Exit Sub

@@ -1388,7 +1388,7 @@ Partial Public MustInherit Class AuroraTemplate
         ' Shared fields. The next device placed in any template instance starts from them.
         If Me.Layer = EditorLayer.Device And _mainpulatorsContainer.Children.Count = 1 Then
             'set previous device height/width to last selected value
-            Dim mi = TryCast((TryCast(_mainpulatorsContainer.Children(0), PlaceableMapItem)), PlaceableMapItem)
+            Dim mi = TryCast(_mainpulatorsContainer.Children(0), PlaceableMapItem)
             If mi.SelectedItem IsNot Nothing AndAlso mi.SelectedItem.GetType().IsSubclassOf(GetType(AuroraDeviceStatus)) Then
                 _previousDeviceHeight = mi.Height
                 _previousDeviceWidth = mi.Width

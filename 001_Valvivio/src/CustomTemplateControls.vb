@@ -26,11 +26,11 @@ Public Class PersonImage
                     Dim cmChangeImage As New MenuItem()
 
                     cmHideItem.Name = "HideImage"
-                    cmHideItem.Header = DirectCast(ResourceTools.LocalizationExtension.GetResource("HideImage", Nothing), Object)
+                    cmHideItem.Header = ResourceTools.LocalizationExtension.GetResource("HideImage", Nothing)
                     AddHandler cmHideItem.Click, AddressOf Me.ContextMenu_HideItem_Click
 
                     cmChangeImage.Name = "ChangeImage"
-                    cmChangeImage.Header = DirectCast(ResourceTools.LocalizationExtension.GetResource("ChangeImage", Nothing), Object)
+                    cmChangeImage.Header = ResourceTools.LocalizationExtension.GetResource("ChangeImage", Nothing)
                     AddHandler cmChangeImage.Click, AddressOf Me.ContextMenu_ChangeImage_Click
 
                     ContextMenu.Items.Add(cmHideItem)

@@ -106,7 +106,7 @@ Public Class DeviceImageBitmapConverter
         ' resolved yet, and that case returns no image.
         If (values.Count() = 2 And (values(1) IsNot Nothing AndAlso values(1) IsNot DependencyProperty.UnsetValue)) Then
             ' An unresolved Photo binding is handled the same way as having no photo.
-            imageObj = CType(If(values(0) IsNot DependencyProperty.UnsetValue, CType(values(0), ValvivioImage), Nothing), ValvivioImage)
+            imageObj = If(values(0) IsNot DependencyProperty.UnsetValue, CType(values(0), ValvivioImage), Nothing)
             bindingObj = values(1)
             Dim tempType As Type = bindingObj.GetType()
             If (imageObj IsNot Nothing AndAlso bindingObj.GetType() Is GetType(DefaultDeviceImage)) Then

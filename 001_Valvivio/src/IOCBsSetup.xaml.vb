@@ -23,7 +23,7 @@ Public Class IOCBsSetup
     Private Sub UpdatePermissionBindings()
         ' If ItemsSource is unset or not enumerable, TryCast gives Nothing and this grid is
         ' skipped.
-        Dim enumerableCollection As IEnumerable = TryCast(DirectCast(IOCBInputsGrid, RadGridView).ItemsSource, IEnumerable)
+        Dim enumerableCollection As IEnumerable = TryCast(IOCBInputsGrid.ItemsSource, IEnumerable)
         If enumerableCollection IsNot Nothing Then
             For Each item As Object In enumerableCollection
 
@@ -38,7 +38,7 @@ Public Class IOCBsSetup
             Next
         End If
 
-        Dim enumerableCollectionOP As IEnumerable = TryCast(DirectCast(IOCBOutputsGrid, RadGridView).ItemsSource, IEnumerable)
+        Dim enumerableCollectionOP As IEnumerable = TryCast(IOCBOutputsGrid.ItemsSource, IEnumerable)
         If enumerableCollectionOP IsNot Nothing Then
             For Each item As Object In enumerableCollectionOP
 
@@ -49,7 +49,7 @@ Public Class IOCBsSetup
             Next
         End If
 
-        Dim enumerableCollectionRules As IEnumerable = TryCast(DirectCast(IOCBRules, RadGridView).ItemsSource, IEnumerable)
+        Dim enumerableCollectionRules As IEnumerable = TryCast(IOCBRules.ItemsSource, IEnumerable)
         If enumerableCollectionRules IsNot Nothing Then
             For Each item As Object In enumerableCollectionRules
 

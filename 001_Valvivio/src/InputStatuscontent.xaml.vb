@@ -109,7 +109,7 @@ Partial Public Class InputStatusContent
         Try
             ' The device comes from the invoking button's DataContext, which the item template
             ' sets to one input.
-            Dim invokingElement = CType(e.OriginalSource, Object)
+            Dim invokingElement = e.OriginalSource
             Dim device As TogglableDevice = CType(invokingElement.DataContext, TogglableDevice)
             ' Arm and Disarm both land here; the device toggles its own status, so which command
             ' fired is not passed on.
@@ -134,7 +134,7 @@ Partial Public Class InputStatusContent
     ''' <param name="e">Event arguments</param>
     Private Sub RevertDevice(ByVal sender As Object, ByVal e As RoutedEventArgs)
         Try
-            Dim invokingElement = CType(e.OriginalSource, Object)
+            Dim invokingElement = e.OriginalSource
             Dim device As TogglableDevice = CType(invokingElement.DataContext, TogglableDevice)
             device.RevertToTimeZoneAssignedStatus()
         Catch ex As SecurityException
@@ -158,7 +158,7 @@ Partial Public Class InputStatusContent
         ' The button is enabled only when the current thread principal has the role and the input
         ' is not already Armed. If the DataContext is not a TogglableDevice, this check throws
         ' instead of disabling the button.
-        If Thread.CurrentPrincipal.IsInRole("CanArm") AndAlso Not Equals(CType(CType(e.OriginalSource, Object).DataContext, TogglableDevice).ArmedStatus, ArmedStatus.Armed) Then
+        If Thread.CurrentPrincipal.IsInRole("CanArm") AndAlso Not Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, ArmedStatus.Armed) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -171,7 +171,7 @@ Partial Public Class InputStatusContent
 
     Private Sub DisarmCommand_CanExecute(ByVal sender As Object, ByVal e As CanExecuteRoutedEventArgs)
         ' Same not-Armed check as Arm, but this one requires the CanDisarm role.
-        If Thread.CurrentPrincipal.IsInRole("CanDisarm") AndAlso Not Equals(CType(CType(e.OriginalSource, Object).DataContext, TogglableDevice).ArmedStatus, ArmedStatus.Armed) Then
+        If Thread.CurrentPrincipal.IsInRole("CanDisarm") AndAlso Not Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, ArmedStatus.Armed) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -184,7 +184,7 @@ Partial Public Class InputStatusContent
 
     Private Sub RevertCommand_CanExecute(ByVal sender As Object, ByVal e As CanExecuteRoutedEventArgs)
         ' Same not-Armed check, but this one requires the CanRevertToSchedule role.
-        If Thread.CurrentPrincipal.IsInRole("CanRevertToSchedule") AndAlso Not Equals(CType(CType(e.OriginalSource, Object).DataContext, TogglableDevice).ArmedStatus, ArmedStatus.Armed) Then
+        If Thread.CurrentPrincipal.IsInRole("CanRevertToSchedule") AndAlso Not Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, ArmedStatus.Armed) Then
             e.CanExecute = True
         Else
             e.CanExecute = False

@@ -162,12 +162,12 @@ Partial Public Class PersonPage
         If (dataContext IsNot Nothing) Then
             ' Sync runs only when the person has no unsaved changes. Otherwise the user gets an
             ' error naming the person.
-            If Not DirectCast(dataContext, PersonSiteViewModel).Person.WasModified Then
-                For Each cred As Credential In DirectCast(dataContext, PersonSiteViewModel).Person.Credentials
-                    DirectCast(dataContext, PersonSiteViewModel).Settings.PersonSync(cred)
+            If Not dataContext.Person.WasModified Then
+                For Each cred As Credential In dataContext.Person.Credentials
+                    dataContext.Settings.PersonSync(cred)
                 Next
             Else
-                Dim message = [String].Format(ResourceTools.GetResource("PersonBeingModified"), DirectCast(dataContext, PersonSiteViewModel).Person.GivenName, DirectCast(dataContext, PersonSiteViewModel).Person.Surname)
+                Dim message = [String].Format(ResourceTools.GetResource("PersonBeingModified"), dataContext.Person.GivenName, dataContext.Person.Surname)
                 MessageBox.Show(message, ResourceTools.GetResource("PersonSiteSync"), MessageBoxButton.OK, MessageBoxImage.Error)
             End If
         End If

@@ -277,9 +277,9 @@ Partial Public Class PlaceableMapItem
             ElseIf (TypeOf Me.SelectedItem Is MapLink) Then
                 Dim link As Windows.Controls.ContentControl = DirectCast(Me.SelectedItem, Windows.Controls.ContentControl)
                 Dim lineShape As Windows.Shapes.Shape = DirectCast(link.Content, Windows.Shapes.Shape)
-                eventArgs.Color1 = DirectCast(lineShape, Windows.Shapes.Shape).Stroke
-                eventArgs.Color2 = DirectCast(lineShape, Windows.Shapes.Shape).Fill
-                eventArgs.LineThickness = DirectCast(lineShape, Windows.Shapes.Shape).StrokeThickness
+                eventArgs.Color1 = lineShape.Stroke
+                eventArgs.Color2 = lineShape.Fill
+                eventArgs.LineThickness = lineShape.StrokeThickness
 
             ElseIf TypeOf Me.SelectedItem Is Windows.Controls.ContentControl Then
                 eventArgs.Color1 = DirectCast(Me.SelectedItem, Windows.Controls.ContentControl).Foreground

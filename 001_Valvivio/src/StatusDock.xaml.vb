@@ -75,7 +75,7 @@ Public Class StatusDock
         If Not DatabaseState.CanConnect Then
             parent.Close()
 
-            MessageBox.Show(CType(Utils.GetResource("DatabaseNotFoundMessage"), String), FileAttributes.AssemblyTitle, MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(Utils.GetResource("DatabaseNotFoundMessage"), FileAttributes.AssemblyTitle, MessageBoxButton.OK, MessageBoxImage.Error)
         End If
     End Sub
 

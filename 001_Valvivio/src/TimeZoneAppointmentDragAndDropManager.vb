@@ -61,7 +61,7 @@ Friend Class TimeZoneAppointmentDragAndDropManager
                         timeZoneAppointment.TimePeriod.ResetTimePeriod(New TimePeriod(CType(proposedTimespan_start.Days, DayOfWeek), proposedTimespan_start, proposedTimespan_end, CType(proposedTimespan_end.Days, DayOfWeek)))
                     Else
                         Dim timePeriod2 As New TimePeriod(CType(proposedTimespan_start.Days, DayOfWeek), proposedTimespan_start, proposedTimespan_end, CType(proposedTimespan_end.Days, DayOfWeek))
-                        Dim timePeriodtoRemove As TimePeriod = tz.TimeZoneTimePeriods.Find(Function(x) CBool(x.Equals(timeZoneAppointment.TimePeriod)))
+                        Dim timePeriodtoRemove As TimePeriod = tz.TimeZoneTimePeriods.Find(Function(x) x.Equals(timeZoneAppointment.TimePeriod))
                         tz.RemoveTimePeriod(timePeriodtoRemove)
                         tz.AddTimePeriod(timePeriod2)
                         timeZoneAppointment.TimePeriod = timePeriod2

@@ -68,18 +68,18 @@ Partial Public Class TimeZoneAssignmentReport
         Dim reportSite As Site = DirectCast(Me.SiteComboBox.SelectedItem, Site)
 
         If reportSite Is Nothing Then
-            HelperFunctions.DisplayErrorMessage(DirectCast(Utils.GetResource("PleaseSelectSite"), String), Me.Title)
+            HelperFunctions.DisplayErrorMessage(Utils.GetResource("PleaseSelectSite"), Me.Title)
             Return
         End If
 
         ' Exactly one time zone must be selected. None and several show the same message.
         If Me.TimeZoneGridView.SelectedItems.Count = 0 Then
-            HelperFunctions.DisplayErrorMessage(DirectCast(Utils.GetResource("PleaseSelectTimeZone"), String), Me.Title)
+            HelperFunctions.DisplayErrorMessage(Utils.GetResource("PleaseSelectTimeZone"), Me.Title)
             Return
         End If
 
         If Me.TimeZoneGridView.SelectedItems.Count > 1 Then
-            HelperFunctions.DisplayErrorMessage(DirectCast(Utils.GetResource("PleaseSelectTimeZone"), String), Me.Title)
+            HelperFunctions.DisplayErrorMessage(Utils.GetResource("PleaseSelectTimeZone"), Me.Title)
             Return
         End If
 

@@ -130,10 +130,10 @@ Partial Public Class TimeZoneCalendar
         Dim AppointmentBeingEdited As TimeZoneAppointment = e.Appointment
         ' The period is built from apoInQuestion before either appointment is deleted, because its
         ' times are read here.
-        If CType(Me.schv, RadScheduleView).EditedOccurrence IsNot Nothing AndAlso CType(Me.schv, RadScheduleView).EditedOccurrence IsNot e.Appointment Then
+        If Me.schv.EditedOccurrence IsNot Nothing AndAlso Me.schv.EditedOccurrence IsNot e.Appointment Then
             'this means that two appointments were created while the dragging is occuring in the day/weekview
             'the other appointment is the one that we want to keep and change therefore deleting the current one.
-            Dim apoInQuestion As TimeZoneAppointment = CType(CType(Me.schv, RadScheduleView).EditedOccurrence, Occurrence).Appointment
+            Dim apoInQuestion As TimeZoneAppointment = CType(Me.schv.EditedOccurrence, Occurrence).Appointment
 
             Dim vMod As TimeZoneViewModel = TryCast(Me.DataContext, TimeZoneViewModel)
             If vMod IsNot Nothing Then
@@ -508,13 +508,13 @@ Partial Public Class TimeZoneCalendar
                 End If
             Else
                 Dim newPasteTimePeriodsList As New List(Of TimePeriod)
-                Dim vModHoliday As HolidayAppointmentViewModel = TryCast(CType(sView, ScheduleViewBase).DataContext, HolidayAppointmentViewModel)
+                Dim vModHoliday As HolidayAppointmentViewModel = TryCast(sView.DataContext, HolidayAppointmentViewModel)
                 If vModHoliday IsNot Nothing AndAlso copiedAppointments.Count > 0 Then
                     Dim holidayDayOfWeek As DayOfWeek = vModHoliday.HolidayDayOfWeek
 
                     ' After this block the days part always equals holidayDayOfWeek, whatever date
                     ' the slot has. Only the slot's time of day carries over.
-                    Dim proposedStartTime As TimeSpan = New TimeSpan(CType(slot, Slot).Start.Day, CType(slot, Slot).Start.Hour, CType(slot, Slot).Start.Minute, CType(slot, Slot).Start.Second)
+                    Dim proposedStartTime As TimeSpan = New TimeSpan(slot.Start.Day, slot.Start.Hour, slot.Start.Minute, slot.Start.Second)
 
                     If proposedStartTime.Days <> holidayDayOfWeek Then
                         proposedStartTime = proposedStartTime.Subtract(New TimeSpan(proposedStartTime.Days, 0, 0, 0, 0))
@@ -666,7 +666,7 @@ Partial Public Class TimeZoneCalendar
             Else
                 ' Holiday target: copied times are kept, and only the day moves to this view's
                 ' holiday day. No overlap or length checks are made and nothing is prompted.
-                Dim vModHoliday As HolidayAppointmentViewModel = TryCast(CType(sView, ScheduleViewBase).DataContext, HolidayAppointmentViewModel)
+                Dim vModHoliday As HolidayAppointmentViewModel = TryCast(sView.DataContext, HolidayAppointmentViewModel)
                 Dim holidayDayOfWeek As DayOfWeek = vModHoliday.HolidayDayOfWeek
 
 

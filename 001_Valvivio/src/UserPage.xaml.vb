@@ -481,7 +481,7 @@ Public Class UserPage
                 If errPWLayer.GetAdorners(CType(password, Windows.UIElement)) Is Nothing Then
                     errPWLayer.Add(New InvalidAdorner(password))
                     Dim pwTools As New System.Windows.Controls.ToolTip
-                    pwTools.Content = CType(valvivioVMerrors(0), ValvivioValidationError).ErrorMessage
+                    pwTools.Content = valvivioVMerrors(0).ErrorMessage
                     password.ToolTip = pwTools
                 End If
             End If

@@ -62,7 +62,7 @@ Partial Public Class HardwareSetup
                     ' Exit Function returns the function's default value, False, which is the same
                     ' result as Return isSaved.
                     If spc Is Nothing OrElse Not TypeOf spc Is ACU Then Exit Function
-                    Dim dev As ACU = DirectCast(spc, ACU)
+                    Dim dev As ACU = spc
 
                     ' Or rather than OrElse makes dev.Validate run even when the binding check
                     ' already failed, so valErrors is filled and the message lists both kinds of
