@@ -575,13 +575,13 @@ Partial Public Class ImportPeopleSetup
             End If
             RowIndex += 1
         Next
-        If Not ImportHasError AndAlso ImportedPeople.FirstOrDefault(Function(x) Not x.PersonType.EPlexPersonType = -1) IsNot Nothing Then
-            If (From ip In ImportedPeople.Where(Function(p) Not p.PersonType.EPlexPersonType = -1) _
+        If Not ImportHasError AndAlso ImportedPeople.FirstOrDefault(Function(x) Not x.PersonType.EPlexPersonType = EPlexPersonTypes.NotUsed) IsNot Nothing Then
+            If (From ip In ImportedPeople.Where(Function(p) Not p.PersonType.EPlexPersonType = EPlexPersonTypes.NotUsed) _
                             From cred In ip.Credentials
                             From CredSiteGrps In cred.CredentialSiteGroups
                             Where (CredSiteGrps.AssignedGroups.FirstOrDefault(Function(ag) ag.IsEPlex) IsNot Nothing)
                           Select cred).FirstOrDefault IsNot Nothing Then
-                For Each EPlexSiteGroups In (From ip In ImportedPeople.Where(Function(p) Not p.PersonType.EPlexPersonType = -1)
+                For Each EPlexSiteGroups In (From ip In ImportedPeople.Where(Function(p) Not p.PersonType.EPlexPersonType = EPlexPersonTypes.NotUsed)
                                From cred In ip.Credentials
                                From credSiteGrps In cred.CredentialSiteGroups
                                From grps In credSiteGrps.AssignedGroups
@@ -590,7 +590,7 @@ Partial Public Class ImportPeopleSetup
 
                     Dim Errors = ImportCredential.CheckIfLocksWillGoOver(EPlexSiteGroups.Site,
                                                                          (From grps In EPlexSiteGroups.AssignedGroups.Where(Function(x) x.IsEPlex) Select grps).ToList,
-                                                                         (From ip In ImportedPeople.Where(Function(p) Not p.PersonType.EPlexPersonType = -1)
+                                                                         (From ip In ImportedPeople.Where(Function(p) Not p.PersonType.EPlexPersonType = EPlexPersonTypes.NotUsed)
                                                                                              From cred In ip.Credentials
                                                                                              From CredSiteGrps In cred.CredentialSiteGroups
                                                                                              Where (CredSiteGrps.Site.ID = EPlexSiteGroups.Site.ID AndAlso
