@@ -113,10 +113,10 @@ Partial Public Class TimeZoneCalendar
             ' warning can show. Exactly 510 right after a new block gives the reached-limit
             ' message; any count above 510 warns that the settings will not be saved.
             Dim drawingNewBlock As Boolean = currentNumberOfSchedules <> DirectCast(vMod.TimeZoneSettingsBySite.Parent, Site).TimeZones.NumberOfSchedules
-            If drawingNewBlock AndAlso DirectCast(vMod.TimeZoneSettingsBySite.Parent, Site).TimeZones.NumberOfSchedules = 510 Then
+            If drawingNewBlock AndAlso DirectCast(vMod.TimeZoneSettingsBySite.Parent, Site).TimeZones.NumberOfSchedules = TimeZoneSettingsBySiteList.MaxSchedules Then
                 'We just added a new schedule and have 510
                 MessageBox.Show(ResourceTools.GetResource("ReachedMaxTimeZones"), ResourceTools.GetResource("TimeZone"), MessageBoxButton.OK, MessageBoxImage.Error)
-            ElseIf DirectCast(vMod.TimeZoneSettingsBySite.Parent, Site).TimeZones.NumberOfSchedules > 510 Then
+            ElseIf DirectCast(vMod.TimeZoneSettingsBySite.Parent, Site).TimeZones.NumberOfSchedules > TimeZoneSettingsBySiteList.MaxSchedules Then
                 MessageBox.Show(ResourceTools.GetResource("ReachedMaxSchedules") & Environment.NewLine & ResourceTools.GetResource("CurrentTimeZoneSettingsWillNotBeSaved"), ResourceTools.GetResource("TimeZone"), MessageBoxButton.OK, MessageBoxImage.Error)
             End If
 
@@ -262,10 +262,10 @@ Partial Public Class TimeZoneCalendar
             vMod.TimeZoneSettingsBySite.TimeZone.AddHolidayTimePeriod(newTimePeriod, e.CreatedAppointment.Start.DayOfWeek)
 
             Dim drawingNewBlock As Boolean = currentNumberOfSchedules <> DirectCast(vMod.TimeZoneSettingsBySite.Parent, Site).TimeZones.NumberOfSchedules
-            If drawingNewBlock AndAlso DirectCast(vMod.TimeZoneSettingsBySite.Parent, Site).TimeZones.NumberOfSchedules = 510 Then
+            If drawingNewBlock AndAlso DirectCast(vMod.TimeZoneSettingsBySite.Parent, Site).TimeZones.NumberOfSchedules = TimeZoneSettingsBySiteList.MaxSchedules Then
                 'We just added a new schedule and have 510
                 MessageBox.Show(ResourceTools.GetResource("ReachedMaxTimeZones"), ResourceTools.GetResource("TimeZone"), MessageBoxButton.OK, MessageBoxImage.Error)
-            ElseIf DirectCast(vMod.TimeZoneSettingsBySite.Parent, Site).TimeZones.NumberOfSchedules > 510 Then
+            ElseIf DirectCast(vMod.TimeZoneSettingsBySite.Parent, Site).TimeZones.NumberOfSchedules > TimeZoneSettingsBySiteList.MaxSchedules Then
                 MessageBox.Show(ResourceTools.GetResource("ReachedMaxSchedules") & Environment.NewLine & ResourceTools.GetResource("CurrentTimeZoneSettingsWillNotBeSaved"), ResourceTools.GetResource("TimeZone"), MessageBoxButton.OK, MessageBoxImage.Error)
             End If
 
