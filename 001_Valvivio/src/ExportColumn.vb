@@ -182,7 +182,7 @@ Public Class ExportColumn
 
         ' The optional field Guid is kept only for export types 2 and 3. For every other type it
         ' stays Guid.Empty.
-        If ExportType = 2 OrElse ExportType = 3 Then
+        If ExportType = Enums.HeaderType.CommonOptionalFields OrElse ExportType = Enums.HeaderType.SiteOptionalFields Then
             If fieldID <> Guid.Empty Then
                 OptionalField_ID = fieldID
             End If
