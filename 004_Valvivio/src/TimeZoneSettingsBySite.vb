@@ -207,7 +207,7 @@ Public Class TimeZoneSettingsBySite
                 If nextTimeZoneNumber > 0 Then
                     _row("TimeZoneNumber") = nextTimeZoneNumber
                 Else
-                    Throw New ArgumentOutOfRangeException(Nothing, String.Format("{0} ({1})", Utils.GetResource("ReachedMaxSchedules"), 510))
+                    Throw New ArgumentOutOfRangeException(Nothing, String.Format("{0} ({1})", Utils.GetResource("ReachedMaxSchedules"), TimeZoneSettingsBySiteList.MaxSchedules))
                 End If
             End If
 
