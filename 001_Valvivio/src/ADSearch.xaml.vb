@@ -29,10 +29,11 @@ Partial Public Class ADSearch
         Try
             ' Cleared first so a failed or over-limit search leaves no earlier results on screen.
             ADUserList.Items.Clear()
+            SearchInfo.Text = String.Empty
             ' User mode queries the domain; any other mode queries the local machine's accounts.
             Using activeDirectoryADContext As New PrincipalContext(If(SearchMode = IdentityType.User, ContextType.Domain, ContextType.Machine))
-                Dim ADQueryFilter As New UserPrincipal(activeDirectoryADContext)
-                Dim ADUserSearcher = New PrincipalSearcher(ADQueryFilter)
+                Using ADQueryFilter As New UserPrincipal(activeDirectoryADContext)
+                Using ADUserSearcher As New PrincipalSearcher(ADQueryFilter)
 
                 If SearchMode = IdentityType.User Then
                     ' Blank fields stay unset and do not narrow the match; with all fields blank,
@@ -69,7 +70,7 @@ Partial Public Class ADSearch
                 End If
 
 
-                Dim ADSearchResult = ADUserSearcher.FindAll
+                Using ADSearchResult = ADUserSearcher.FindAll
 
                 ' All or nothing: over the limit, nothing is listed, only the message.
                 If ADSearchResult.Count <= MaximumFoundPrincipal Then
@@ -81,6 +82,9 @@ Partial Public Class ADSearch
                 Else
                     SearchInfo.Text = LocalizationExtension.GetResource("TooManyUsersMatchingSearchCriteria", Nothing)
                 End If
+                End Using
+                End Using
+                End Using
             End Using
         Catch ex As PrincipalServerDownException
             SearchInfo.Text = LocalizationExtension.GetResource("PrincipalServerNotConnected", Nothing)
