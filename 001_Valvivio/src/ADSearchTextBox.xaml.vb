@@ -121,6 +121,8 @@ Partial Public Class ADSearchTextBox
 #Region "Methods"
 
     Private Sub ADSearcher_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
+        Person = Nothing
+        ValvivioPrincipal = Nothing
         If DataContext Is Nothing Then Return
         ' GetType matching is exact, so subclasses of Person or ValvivioPrincipal are ignored.
         Select Case DataContext.GetType()
@@ -159,8 +161,9 @@ Partial Public Class ADSearchTextBox
                     End If
                 End Using
             Catch ex As Exception
-                ' Lookup failures are logged and swallowed, and User keeps its previous value.
+                ' Lookup failures are logged and swallowed, and User is cleared.
                 ErrorManagement.LogError(ex.ToString())
+                User = Nothing
             End Try
         Else
             If UserName IsNot Nothing Then
