@@ -373,7 +373,7 @@ Partial Public Class ActiveMapTemplateEditor
     End Sub
 
     Private Sub EPlexWirelessCVS_Filter(ByVal sender As Object, ByVal e As System.Windows.Data.FilterEventArgs)
-        Dim _item As EPlexDoor = TryCast(sender, EPlexDoor)
+        Dim _item As EPlexDoor = TryCast(e.Item, EPlexDoor)
         If _item IsNot Nothing AndAlso _item.IsWireless Then
             e.Accepted = True
         Else
