@@ -65,6 +65,7 @@ Class AlarmWatchReadersViewModel
     Public Sub New(ByVal site As Site)
         Me.New()
         _site = site
+        AddHandler _site.Panels.CollectionChanged, AddressOf PanelsCollectionChanged
         ConfigureForSite(site)
     End Sub
 
@@ -104,6 +105,8 @@ Class AlarmWatchReadersViewModel
     Private Sub PanelsCollectionChanged(ByVal sender As Object, ByVal e As Collections.Specialized.NotifyCollectionChangedEventArgs)
         Dim i As Integer
         Select Case e.Action
+            Case Collections.Specialized.NotifyCollectionChangedAction.Reset
+                ConfigureForSite(Me.Site)
             Case Collections.Specialized.NotifyCollectionChangedAction.Add
                 For i = 0 To e.NewItems.Count - 1
                     Dim p As Panel = e.NewItems.Item(i)
