@@ -13,6 +13,11 @@ Public Class AssignDevicesAndTransactions
     ''' </summary>
     Private addingTransactions As Boolean = False
 
+    ''' <summary>
+    ''' Set while the boxes are unticked because another device was picked, so no assignment is removed.
+    ''' </summary>
+    Private clearingTransactions As Boolean = False
+
 #End Region
 
     ''' <summary>
@@ -145,8 +150,8 @@ Public Class AssignDevicesAndTransactions
                         Next
                     Next
                     addingTransactions = False
-                    ' In this branch only the group is added. The ticked type itself is created
-                    ' only if its name matches the filter.
+                    ' In this branch the group is added, then the ticked type itself.
+                    tempTransactionSettings.DeviceTransactions.Create(tempDevice, item.TheEnum)
                     Exit Sub
 
                 ElseIf Object.Equals(item.TheEnum, Valvivio.Enums.DoorTransactions.AccessDeniedLockoutFailedAccessAttempts) Then
@@ -166,6 +171,7 @@ Public Class AssignDevicesAndTransactions
                         Next
                     Next
                     addingTransactions = False
+                    tempTransactionSettings.DeviceTransactions.Create(tempDevice, item.TheEnum)
                     Exit Sub
                 Else
                     ' Any other door type is added on its own.
@@ -185,6 +191,9 @@ Public Class AssignDevicesAndTransactions
 
     Private Sub TransactionCheckBox_Unchecked(sender As System.Object, e As System.Windows.RoutedEventArgs)
         If Not AddToggleButton.IsChecked Then
+            Exit Sub
+        End If
+        If clearingTransactions Then
             Exit Sub
         End If
 
@@ -238,7 +247,9 @@ Public Class AssignDevicesAndTransactions
     End Sub
 
     Private Sub DeviceComboBox_SelectionChanged(sender As System.Object, e As System.Windows.Controls.SelectionChangedEventArgs) Handles DeviceComboBox.SelectionChanged
+        clearingTransactions = True
         ClearTransactions()
+        clearingTransactions = False
     End Sub
 
     Private Sub PanelComboBox_SelectionChanged(sender As System.Object, e As System.Windows.Controls.SelectionChangedEventArgs) Handles PanelComboBox.SelectionChanged
