@@ -146,6 +146,7 @@ Public Class AuroraCardViewModel
     ''' </summary>
     Public Property CardOrientation As Enums.CardTemplateOrientation
         Get
+            If _auroraCardTemplate Is Nothing Then Return Enums.CardTemplateOrientation.Other
             If Template.CardWidth = 3.375 And Template.CardHeight = 2.125 Then Return Enums.CardTemplateOrientation.LandscapeCr
             If Template.CardHeight = 3.375 And Template.CardWidth = 2.125 Then Return Enums.CardTemplateOrientation.PortraitCr
             If Template.CardHeight = 3.303 And Template.CardWidth = 2.051 Then Return Enums.CardTemplateOrientation.PortraitHid
@@ -192,6 +193,7 @@ Public Class AuroraCardViewModel
 
     Public Property CardTemplateType As Enums.CardTemplateType
         Get
+            If _auroraCardTemplate Is Nothing Then Return Nothing
             Return Template.CardTemplateType
         End Get
         Set(ByVal value As Enums.CardTemplateType)
