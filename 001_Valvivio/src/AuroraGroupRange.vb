@@ -44,9 +44,9 @@ Class AuroraGroupRange
         Set(value As Boolean)
             _isRequired = value
             ' Both sides are re-validated because the required checks on each side depend on
-            ' this flag.
-            Validate("BeginningGroup")
-            Validate("EndingGroup")
+            ' this flag. The beginning side is checked only when the ending side passes, since
+            ' each call clears the errors found by the one before.
+            If Validate("EndingGroup") Then Validate("BeginningGroup")
         End Set
     End Property
 #End Region
