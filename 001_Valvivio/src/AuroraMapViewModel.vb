@@ -58,12 +58,12 @@ Public Class AuroraMapViewModel
 
 
     Public Sub New(ByVal map As AuroraMap)
-        _auroraMapTemplate = map
+        Template = map
     End Sub
 
     Public Property MapHeight As Double
         Get
-            Return Template.MapHeight
+            Return If(Template Is Nothing, 0, Template.MapHeight)
         End Get
         Set(value As Double)
             If Template IsNot Nothing AndAlso TypeOf Template Is AuroraMap Then
@@ -74,7 +74,7 @@ Public Class AuroraMapViewModel
     End Property
     Public Property MapWidth As Double
         Get
-            Return Template.MapWidth
+            Return If(Template Is Nothing, 0, Template.MapWidth)
         End Get
         Set(value As Double)
             If Template IsNot Nothing AndAlso TypeOf Template Is AuroraMap Then
@@ -123,7 +123,7 @@ Public Class AuroraMapViewModel
     ''' model.
     ''' </summary>
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
-        If disposing Then
+        If disposing AndAlso _auroraMapTemplate IsNot Nothing Then
             If _auroraMapTemplate.Map IsNot Nothing Then
                 RemoveHandler DirectCast(_auroraMapTemplate.Map, UniqueBase).PropertyChanged, AddressOf mapTemplatePropertyChanged
             End If
