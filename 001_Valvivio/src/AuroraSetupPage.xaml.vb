@@ -318,8 +318,8 @@ Partial Public Class HardwareSetup
             ' These checks compare exact runtime types, so subclasses of TabControl or ComboBox do
             ' not match. The member calls on OriginalSource are late-bound.
             If e.OriginalSource.GetType = GetType(TabControl) Then
-                If e.OriginalSource.SelectedIndex + 1 > e.OriginalSource.Items.Count Then
-                    e.OriginalSource.selectedindex = e.OriginalSource.items.count + 1
+                If e.OriginalSource.SelectedIndex + 1 >= e.OriginalSource.Items.Count Then
+                    e.OriginalSource.selectedindex = e.OriginalSource.items.count - 1
                     e.Handled = True
                 Else
                     e.OriginalSource.SelectedIndex += 1
