@@ -65,6 +65,7 @@ Public Class AuroraSetupPageManager
                             ' Changing the index back is going to re-run this code so we'll exit out instead
 
                             SitesComboBox.SelectedIndex = _previousSiteIndex
+                            e.Handled = True
                             Exit Sub
                         End If
                     End If
