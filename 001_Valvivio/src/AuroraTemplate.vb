@@ -753,14 +753,6 @@ Partial Public MustInherit Class AuroraTemplate
                             End Using
 
 
-                            'only resize gifs
-                            If imageFormat Is System.Drawing.Imaging.ImageFormat.Gif AndAlso
-                            (source.Width > au._root.Width Or source.Height > au._root.Height) Then
-                                ti.Height = au._root.Height
-                                ti.Width = au._root.Width
-
-                            End If
-
                             'set control values
                             ti.Source = source
                             ti.Stretch = Stretch.Fill
@@ -768,6 +760,14 @@ Partial Public MustInherit Class AuroraTemplate
                             'set width and height on object, this will trigger the resize to adjust and fit to the background automatically
                             ti.Height = source.Height
                             ti.Width = source.Width
+
+                            'only resize gifs
+                            If imageFormat Is System.Drawing.Imaging.ImageFormat.Gif AndAlso
+                            (source.Width > au._root.Width Or source.Height > au._root.Height) Then
+                                ti.Height = au._root.Height
+                                ti.Width = au._root.Width
+
+                            End If
                             ' The photo becomes the item that BeginDrag and ResizeCurrentItem act
                             ' on.
                             au._itemBeingResized = ti
