@@ -382,8 +382,8 @@ Friend Class BarcodeOptionsViewModel
 
     ''' <summary>
     ''' The stored value is divided by the modifier for the current Unit. Example: in Millimeters
-    ''' the modifier is 0.3937, so setting Height to 10 stores 3.937, and WPFHeight then reads
-    ''' 377.952.
+    ''' the modifier is 0.03937, so setting Height to 10 stores 0.3937, and WPFHeight then reads
+    ''' 37.7952.
     ''' </summary>
     Public Property Height As Double
         Get
@@ -431,8 +431,8 @@ Friend Class BarcodeOptionsViewModel
                 Case Enums.MeasurementUnit.ThousandthInches
 
                 Case Enums.MeasurementUnit.Millimeters
-                    ' 10 times the inch factor, which is 0.3937.
-                    modifier = inchModifier * 10.0
+                    ' The inch factor per millimetre, which is 0.03937.
+                    modifier = inchModifier
 
             End Select
 
@@ -472,8 +472,8 @@ Friend Class BarcodeOptionsViewModel
             Message = LocalizationExtension.GetResource("BarcodeTypeMissing", Nothing)
             OKToClose = False
         ElseIf (Barcode IsNot Nothing AndAlso String.IsNullOrWhiteSpace(Barcode.OptionalFieldIDs)) OrElse
-               (BarcodePDF417 IsNot Nothing AndAlso String.IsNullOrWhiteSpace(BarcodePDF417.Text)) OrElse
-               (BarcodeQR IsNot Nothing AndAlso String.IsNullOrWhiteSpace(BarcodeQR.Text)) Then
+               (BarcodePDF417 IsNot Nothing AndAlso String.IsNullOrWhiteSpace(BarcodePDF417.Text.Substring(BarcodePDF417.Text.IndexOf("~"c) + 1))) OrElse
+               (BarcodeQR IsNot Nothing AndAlso String.IsNullOrWhiteSpace(BarcodeQR.Text.Substring(BarcodeQR.Text.IndexOf("~"c) + 1))) Then
             Message = LocalizationExtension.GetResource("BarcodeOptionalFieldMissing", Nothing)
             OKToClose = False
         End If
