@@ -238,18 +238,20 @@ Partial Public Class BulkPrintCardsPage
     End Sub
 
     ''' <summary>
-    ''' Timers.Timer raises Elapsed on a thread-pool thread, so the search is marshalled to the UI
-    ''' thread. The timer is disposed and cleared so the next edit builds a fresh one.
+    ''' Timers.Timer raises Elapsed on a thread-pool thread, so the timer cleanup and the search
+    ''' are marshalled to the UI thread. The timer is disposed and cleared so the next edit builds a fresh one.
     ''' </summary>
     Private Sub WaitTimerElapsed(sender As Object, e As System.Timers.ElapsedEventArgs)
-        If waitTimer IsNot Nothing Then
-            waitTimer.Stop()
-            RemoveHandler waitTimer.Elapsed, New System.Timers.ElapsedEventHandler(AddressOf WaitTimerElapsed)
-            waitTimer.Close()
-            waitTimer.Dispose()
-            waitTimer = Nothing
-            Me.Dispatcher.BeginInvoke(Sub() SearchCredentials())
-        End If
+        Me.Dispatcher.BeginInvoke(Sub()
+                                      If waitTimer IsNot Nothing Then
+                                          waitTimer.Stop()
+                                          RemoveHandler waitTimer.Elapsed, New System.Timers.ElapsedEventHandler(AddressOf WaitTimerElapsed)
+                                          waitTimer.Close()
+                                          waitTimer.Dispose()
+                                          waitTimer = Nothing
+                                          SearchCredentials()
+                                      End If
+                                  End Sub)
     End Sub
 
     ''' <summary>
@@ -423,7 +425,7 @@ Partial Public Class BulkPrintCardsPage
                 newRow("card_number") = item.CardNumber
                 newRow("card_active") = item.IsActive
                 newRow("card_type") = item.CredentialType
-                newRow("owner_givenName") = item.OwnerName
+                newRow("owner_givenName") = item.OwernGivenName
                 newRow("owner_surname") = item.OwnerSurname
                 newRow("owner_middleName") = item.OwnerMiddleName
                 newRow("OrderNumber") = item.OrderNumber
