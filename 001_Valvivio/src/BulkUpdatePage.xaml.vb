@@ -433,13 +433,17 @@ Partial Public Class BulkUpdatePage
     ''' dispatcher. The timer is thrown away so the next change creates a new one.
     ''' </summary>
     Private Sub WaitTimerElapsed(sender As Object, e As System.Timers.ElapsedEventArgs)
-        waitTimer.Stop()
-        RemoveHandler waitTimer.Elapsed, AddressOf WaitTimerElapsed
-        waitTimer.Close()
-        waitTimer.Dispose()
-        waitTimer = Nothing
+        Me.Dispatcher.BeginInvoke(Sub()
+                                      If waitTimer IsNot Nothing AndAlso waitTimer Is sender Then
+                                          waitTimer.Stop()
+                                          RemoveHandler waitTimer.Elapsed, AddressOf WaitTimerElapsed
+                                          waitTimer.Close()
+                                          waitTimer.Dispose()
+                                          waitTimer = Nothing
+                                      End If
 
-        Me.Dispatcher.BeginInvoke(Sub() SearchPeople())
+                                      SearchPeople()
+                                  End Sub)
     End Sub
 
     Private Function PersonFilter(obj As Object) As Boolean
@@ -817,7 +821,9 @@ ExitLabel:
                     ClearFields = True
                 End If
 
-                ' Entries are appended to the page-level lists the update reads.
+                ' The page-level lists the update reads are emptied, then filled.
+                CommonOptionalFieldSettings.Clear()
+                SiteOptionalFieldSettings.Clear()
                 For Each ValueItem As BulkUpdateOptionalFieldViewModel In CommonOptionalFieldsItemsControl.Items
                     If ValueItem.Selected Then
                         CommonOptionalFieldSettings.Add(New OptionalFieldsUpdateSettings(ValueItem.OptionalField.ID,
