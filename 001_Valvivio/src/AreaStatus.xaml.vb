@@ -13,7 +13,7 @@ Public Class AreaStatus
         Me.Initialize(Me.RootElement, Me.DeviceImage)
 
         ' First throws if no default image is configured for TogglableArea.
-        AddHandler CType(ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.TogglableArea), UniqueBase).PropertyChanged, AddressOf Me.DefaultImageHasChanged
+        Me.ListenToDefaultImage(ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.TogglableArea))
 
     End Sub
 

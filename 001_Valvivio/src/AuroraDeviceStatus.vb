@@ -38,11 +38,25 @@ Public MustInherit Class AuroraDeviceStatus
     Protected MustOverride Sub PropertyHasChanged(ByVal sender As Object, ByVal e As PropertyChangedEventArgs)
 
     ''' <summary>
-    ''' Handler for the PropertyChanged of the tile type's DefaultDeviceImage (wired by each tile).
+    ''' Handler for the PropertyChanged of the tile type's DefaultDeviceImage (wired by each tile
+    ''' through ListenToDefaultImage).
     ''' </summary>
     Protected Sub DefaultImageHasChanged(ByVal sender As Object, ByVal e As PropertyChangedEventArgs)
         _defaultImage = TryCast(sender, DefaultDeviceImage)
         ShowImage()
+    End Sub
+
+    ''' <summary>
+    ''' The default pictures live as long as the settings, so the tile listens to its type's one
+    ''' only while loaded; an unloaded tile is then not kept alive by them.
+    ''' </summary>
+    Protected Sub ListenToDefaultImage(ByVal defaultImage As INotifyPropertyChanged)
+        AddHandler defaultImage.PropertyChanged, AddressOf DefaultImageHasChanged
+        AddHandler Unloaded, Sub(s, e) RemoveHandler defaultImage.PropertyChanged, AddressOf DefaultImageHasChanged
+        AddHandler Loaded, Sub(s, e)
+                               RemoveHandler defaultImage.PropertyChanged, AddressOf DefaultImageHasChanged
+                               AddHandler defaultImage.PropertyChanged, AddressOf DefaultImageHasChanged
+                           End Sub
     End Sub
 
     Private Sub DeviceChanged(ByVal sender As Object, ByVal e As DependencyPropertyChangedEventArgs)

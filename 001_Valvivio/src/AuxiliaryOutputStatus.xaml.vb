@@ -10,7 +10,7 @@ Partial Public Class AuxiliaryOutputStatus
 
         Initialize(RootElement, DeviceImage)
         ' First throws if no default image of type AuxiliaryOutput is configured.
-        AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.AuxiliaryOutput).PropertyChanged, AddressOf DefaultImageHasChanged 'Update default image when relay image is updated
+        ListenToDefaultImage(ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.AuxiliaryOutput)) 'Update default image when relay image is updated
     End Sub
 
 #Region "ContextMenu"

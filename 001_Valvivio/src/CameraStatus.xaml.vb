@@ -11,7 +11,7 @@ Partial Public Class CameraStatus
         ' Sets the default image for the control
         Dim defaultImage = ApplicationSettings.DefaultDeviceImages.First(Function(dt) dt.Type = DeviceType.Camera)
         ' First throws InvalidOperationException if no default image has type Camera.
-        AddHandler defaultImage.PropertyChanged, AddressOf DefaultImageHasChanged
+        ListenToDefaultImage(defaultImage)
 
         ' Add any initialization after the InitializeComponent() call.
 

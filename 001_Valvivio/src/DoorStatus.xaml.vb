@@ -22,7 +22,7 @@ Partial Public Class DoorStatus
         MyBase.Initialize(RootElement, DeviceImage)
 
         ' First throws if the settings hold no Door default image.
-        AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.Door).PropertyChanged, AddressOf DefaultImageHasChanged
+        ListenToDefaultImage(ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.Door))
     End Sub
 
 #End Region

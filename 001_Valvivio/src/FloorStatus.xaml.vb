@@ -19,7 +19,7 @@ Public Class FloorStatus
         ' This call is required by the designer.
         InitializeComponent()
         Initialize(RootElement, DeviceImage)
-        AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.Floor).PropertyChanged, AddressOf DefaultImageHasChanged
+        ListenToDefaultImage(ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.Floor))
         ' Add any initialization after the InitializeComponent() call.
     End Sub
 

@@ -23,7 +23,7 @@ Partial Public Class GatewayStatus
         MyBase.Initialize(RootElement, DeviceImage)
 
         '*** Initialize Default Image PropertyChanged
-        AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.Gateway).PropertyChanged, AddressOf DefaultImageHasChanged
+        ListenToDefaultImage(ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.Gateway))
 
     End Sub
 #End Region

@@ -15,7 +15,7 @@ Public Class InputStatus
     Public Sub New()
         InitializeComponent()
         MyBase.Initialize(Me.RootElement, DeviceImage)
-        AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.Alarm_Input_Device).PropertyChanged, AddressOf DefaultImageHasChanged
+        ListenToDefaultImage(ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.Alarm_Input_Device))
     End Sub
 
     Private Sub ToggleDevice(ByVal sender As Object, ByVal e As RoutedEventArgs)

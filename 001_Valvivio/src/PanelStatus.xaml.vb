@@ -4,7 +4,7 @@ Partial Public Class PanelStatus
         InitializeComponent()
 
         ' First throws if the settings hold no Panel default image.
-        AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.Panel).PropertyChanged, AddressOf DefaultImageHasChanged
+        ListenToDefaultImage(ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.Panel))
     End Sub
 
     Protected Overrides Sub PropertyHasChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)

@@ -15,7 +15,7 @@ Public Class PartitionStatus
 
         ' Every tile subscribes to the shared default image for the intrusion partition type.
         ' First throws if no default image of that type is configured.
-        AddHandler DirectCast(ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.IntrusionPartition), UniqueBase).PropertyChanged, AddressOf DefaultImageHasChanged
+        ListenToDefaultImage(ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.IntrusionPartition))
 
     End Sub
 

@@ -16,7 +16,7 @@ Partial Public Class ZoneStatus
         ' Add any initialization after the InitializeComponent() call.
         Initialize(RootElement, DeviceImage)
         ' First throws if no default image of type IntrusionZone exists.
-        AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.IntrusionZone).PropertyChanged, AddressOf DefaultImageHasChanged
+        ListenToDefaultImage(ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.IntrusionZone))
     End Sub
 
     ''' <summary>
