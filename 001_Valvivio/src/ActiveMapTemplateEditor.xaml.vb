@@ -151,7 +151,7 @@ Partial Public Class ActiveMapTemplateEditor
 
     'used for items that were obtained via binding
     Private Sub DeviceItem_PreviewMouseMove(sender As Object, e As System.Windows.Input.MouseEventArgs)
-        If e.LeftButton = System.Windows.Input.MouseButtonState.Pressed Then
+        If e.LeftButton = System.Windows.Input.MouseButtonState.Pressed And _itemBeingDragged IsNot Nothing Then
             Dim dragSource As FrameworkElement = TryCast(e.OriginalSource, FrameworkElement)
             ' The drop side must read the same "deviceFormat" key to get the device back.
             Dim data As New DataObject("deviceFormat", _itemBeingDragged)

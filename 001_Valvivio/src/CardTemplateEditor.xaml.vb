@@ -76,8 +76,9 @@ Public Partial Class CardTemplateEditor : Inherits System.Windows.Controls.Page
                     stream.Read(contents, 0, stream.Length)
 
                     'Get extension
-                    Dim extension As String = System.IO.Path.GetExtension(filename).ToLower().Substring(1, System.IO.Path.GetExtension(filename).Length - 1)
+                    Dim extension As String = System.IO.Path.GetExtension(filename).TrimStart("."c).ToLower()
                     Dim backgroundExtension As ImageExtension
+                    [Enum].TryParse(extension, True, backgroundExtension)
 
                     'Add photo to CardTemplate
                     Me.theCardTemplate.ChangeTemplateBackground(contents, backgroundExtension)
@@ -388,7 +389,7 @@ Public Partial Class CardTemplateEditor : Inherits System.Windows.Controls.Page
     End Sub
 
     Private Sub VisitFieldLabelItem_PreviewMouseMove(sender As Object, e As MouseEventArgs)
-        If e.LeftButton = MouseButtonState.Pressed Then
+        If e.LeftButton = MouseButtonState.Pressed And Me._itemBeingDragged IsNot Nothing Then
             Dim currentFrameworkElement As FrameworkElement = TryCast(e.OriginalSource, FrameworkElement)
             ' Label drags carry the localized text for the field name, while field drags carry the
             ' raw name. The drop side must query this same format string.
@@ -418,7 +419,7 @@ Public Partial Class CardTemplateEditor : Inherits System.Windows.Controls.Page
     End Sub
 
     Private Sub PersonFieldLabelItem_PreviewMouseMove(sender As Object, e As MouseEventArgs)
-        If e.LeftButton = MouseButtonState.Pressed Then
+        If e.LeftButton = MouseButtonState.Pressed And Me._itemBeingDragged IsNot Nothing Then
             Dim currentFrameworkElement As FrameworkElement = TryCast(e.OriginalSource, FrameworkElement)
             Dim accessor As New DataObject("personFieldLabelFormat", CStr(GetResource(CStr(_itemBeingDragged), Nothing)))
 
@@ -431,7 +432,7 @@ Public Partial Class CardTemplateEditor : Inherits System.Windows.Controls.Page
     End Sub
 
     Private Sub OptionalFieldItem_PreviewMouseMove(sender As Object, e As MouseEventArgs)
-        If e.LeftButton = MouseButtonState.Pressed Then
+        If e.LeftButton = MouseButtonState.Pressed And Me._itemBeingDragged IsNot Nothing Then
             Dim currentFrameworkElement As FrameworkElement = TryCast(e.OriginalSource, FrameworkElement)
             Dim accessor As New DataObject("optionalFieldFormat", _itemBeingDragged)
 
@@ -444,7 +445,7 @@ Public Partial Class CardTemplateEditor : Inherits System.Windows.Controls.Page
     End Sub
 
     Private Sub OptionalFieldLabel_PreviewMouseMove(sender As Object, e As MouseEventArgs)
-        If e.LeftButton = MouseButtonState.Pressed Then
+        If e.LeftButton = MouseButtonState.Pressed And Me._itemBeingDragged IsNot Nothing Then
             Dim currentFrameworkElement As FrameworkElement = TryCast(e.OriginalSource, FrameworkElement)
             Dim accessor As New DataObject("optionalFieldLabelFormat", _itemBeingDragged)
 
@@ -457,7 +458,7 @@ Public Partial Class CardTemplateEditor : Inherits System.Windows.Controls.Page
     End Sub
 
     Private Sub SiteOptionalFieldItem_PreviewMouseMove(sender As Object, e As MouseEventArgs)
-        If e.LeftButton = MouseButtonState.Pressed Then
+        If e.LeftButton = MouseButtonState.Pressed And Me._itemBeingDragged IsNot Nothing Then
             Dim currentFrameworkElement As FrameworkElement = TryCast(e.OriginalSource, FrameworkElement)
             Dim accessor As New DataObject("siteOptionalFieldFormat", _itemBeingDragged)
 
@@ -470,7 +471,7 @@ Public Partial Class CardTemplateEditor : Inherits System.Windows.Controls.Page
     End Sub
 
     Private Sub SiteOptionalFieldLabel_PreviewMouseMove(sender As Object, e As MouseEventArgs)
-        If e.LeftButton = MouseButtonState.Pressed Then
+        If e.LeftButton = MouseButtonState.Pressed And Me._itemBeingDragged IsNot Nothing Then
             Dim currentFrameworkElement As FrameworkElement = TryCast(e.OriginalSource, FrameworkElement)
             Dim accessor As New DataObject("siteOptionalFieldLabelFormat", _itemBeingDragged)
 
@@ -501,7 +502,7 @@ Public Partial Class CardTemplateEditor : Inherits System.Windows.Controls.Page
     End Sub
 
     Private Sub CredentialFieldLabelItem_PreviewMouseMove(sender As Object, e As MouseEventArgs)
-        If e.LeftButton = MouseButtonState.Pressed Then
+        If e.LeftButton = MouseButtonState.Pressed And Me._itemBeingDragged IsNot Nothing Then
             Dim currentFrameworkElement As FrameworkElement = TryCast(e.OriginalSource, FrameworkElement)
             Dim accessor As New DataObject("CredentialFieldLabelFormat", CStr(GetResource(CStr(_itemBeingDragged), Nothing)))
 
@@ -636,6 +637,9 @@ Public Partial Class CardTemplateEditor : Inherits System.Windows.Controls.Page
                 Dim previousType As CardTemplateType = CType(EditorVM.Template, AuroraCardTemplate).CardTemplateType
                 CType(EditorVM.Template, AuroraCardTemplate).CardTemplateType = CType(CType(sender, ComboBox).SelectedItem, CardTemplateType)
                 CType(EditorVM.Template, AuroraCardTemplate).CleanupTemplateType(previousType)
+            Else
+                ' SetCurrentValue keeps the combo's one-way binding to the template's type.
+                CType(sender, ComboBox).SetCurrentValue(ComboBox.SelectedItemProperty, CType(EditorVM.Template, AuroraCardTemplate).CardTemplateType)
             End If
         End If
     End Sub
