@@ -17,7 +17,7 @@ Public Class CredentialTransactionPhotosContent : Implements IDisposable
 	End Sub
 
 	Private Sub OnlineTransactionsContent_Initialized(sender As Object, e As EventArgs) Handles Me.Initialized
-		If DirectCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).People Is Nothing AndAlso DirectCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).People IsNot Nothing Then
+		If TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal AndAlso DirectCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).People IsNot Nothing Then
 			DirectCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).People.Refresh(False)
 		End If
 
