@@ -143,15 +143,17 @@ Public Class CumulativeHoursReport
     ''' The timer is disposed and cleared here, so the next filter change creates a fresh one.
     ''' </summary>
     Private Sub WaitTimerElapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
-        WaitTimer.Stop()
-        RemoveHandler WaitTimer.Elapsed, AddressOf WaitTimerElapsed
-        WaitTimer.Close()
-        WaitTimer.Dispose()
-        WaitTimer = Nothing
-
-        ' Timers.Timer raises Elapsed on a thread-pool thread, so the search that touches the
-        ' grids is marshalled to the UI thread.
+        ' Timers.Timer raises Elapsed on a thread-pool thread, so the timer cleanup and the
+        ' search that touches the grids are marshalled to the UI thread.
         Dispatcher.BeginInvoke(Sub()
+                                   If WaitTimer IsNot Nothing Then
+                                       WaitTimer.Stop()
+                                       RemoveHandler WaitTimer.Elapsed, AddressOf WaitTimerElapsed
+                                       WaitTimer.Close()
+                                       WaitTimer.Dispose()
+                                       WaitTimer = Nothing
+                                   End If
+
                                    SearchPeople()
                                End Sub)
     End Sub
@@ -226,21 +228,23 @@ Public Class CumulativeHoursReport
 
     ''' <summary>
     ''' Strips non-digits and keeps the caret in place. For example, in "1a2" with the caret at 3,
-    ''' the 'a' is skipped while one digit is kept, and 3 &gt; 1, so the text becomes "12" with the
+    ''' the 'a' at index 1 is before the caret (3 &gt; 1), so the text becomes "12" with the
     ''' caret at 2.
     ''' </summary>
     Private Sub DayPicker_TextChanged(ByVal sender As System.Object, ByVal e As System.Windows.Controls.TextChangedEventArgs) Handles DayPicker.TextChanged
 
         Dim AllowedText As New Text.StringBuilder
         Dim CursorPosition As Integer = DayPicker.SelectionStart
+        Dim CharacterIndex As Integer = 0
         For Each TextCharactor As Char In DayPicker.Text
             If Char.IsDigit(TextCharactor) Then
                 AllowedText.Append(TextCharactor)
             Else
-                If DayPicker.SelectionStart > AllowedText.Length Then
+                If DayPicker.SelectionStart > CharacterIndex Then
                     CursorPosition -= 1
                 End If
             End If
+            CharacterIndex += 1
         Next
 
         ' Text is assigned only when something was stripped. The assignment raises TextChanged

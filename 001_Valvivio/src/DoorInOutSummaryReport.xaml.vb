@@ -87,14 +87,16 @@ Public Class DoorInOutSummaryReport
     Private Sub DayPicker_TextChanged(ByVal sender As System.Object, ByVal e As System.Windows.Controls.TextChangedEventArgs) Handles DayPicker.TextChanged
         Dim editedText As Text.StringBuilder = New Text.StringBuilder()
         Dim selectionStart As Integer = DayPicker.SelectionStart
+        Dim charIndex As Integer = 0
 
         For Each charEntered As Char In DayPicker.Text
             If Char.IsDigit(charEntered) Then
                 editedText.Append(charEntered)
-            ElseIf DayPicker.SelectionStart > editedText.Length Then
+            ElseIf DayPicker.SelectionStart > charIndex Then
                 ' Moves the cursor behind the digit that was auto-removed.
                 selectionStart = selectionStart - 1
             End If
+            charIndex += 1
         Next
 
         If Not (editedText.ToString = DayPicker.Text) Then
