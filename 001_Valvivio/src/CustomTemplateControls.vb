@@ -170,6 +170,9 @@ Public Class ValvivioBarcode
         Set(ByVal value As Telerik.Windows.Controls.Barcode.BarcodeBase)
             _barcode = value
             MyBase.Content = value
+            If _hideBarCodeText AndAlso value IsNot Nothing Then
+                CType(value, System.Windows.FrameworkElement).Resources(GetType(Windows.Controls.Viewbox)) = _stylesDictionary("hiddenBarcodeTextStyle")
+            End If
         End Set
     End Property
     Public Property OptionalFieldIDs As String
@@ -186,9 +189,11 @@ Public Class ValvivioBarcode
         End Get
         Set(ByVal value As Boolean)
             _hideBarCodeText = value
-            If _hideBarCodeText Then
+            If Barcode Is Nothing Then
+                ' A barcode set later gets the style from the Barcode setter.
+            ElseIf _hideBarCodeText Then
                 ' The key is the Viewbox type, so the style applies as an implicit style to
-                ' Viewboxes inside the barcode. Barcode must be set, and adding the same key twice
+                ' Viewboxes inside the barcode. Adding the same key twice
                 ' throws, so this may only run while the style is absent.
                 CType(Barcode, System.Windows.FrameworkElement).Resources.Add(GetType(Windows.Controls.Viewbox), _stylesDictionary("hiddenBarcodeTextStyle"))
             Else
@@ -218,7 +223,7 @@ Public Class ValvivioBarcode
     End Sub
 
     Public Sub New(ByVal isSiteOptionalFields As Boolean, ByVal ids As String, ByVal bcode As Telerik.Windows.Controls.Barcode.BarcodeBase)
-        ' The parameterless constructor skips this load, so style lookups then return Nothing.
+        ' The parameterless constructor loads the same dictionary.
         _stylesDictionary.Source = New Uri("pack://application:,,,/Resources/Styles/TemplateEditorResources.xaml")
         _hideBarCodeText = False
         _optionalFieldIDs = ids
@@ -228,7 +233,7 @@ Public Class ValvivioBarcode
     End Sub
 
     Public Sub New()
-
+        _stylesDictionary.Source = New Uri("pack://application:,,,/Resources/Styles/TemplateEditorResources.xaml")
     End Sub
 #End Region
 
