@@ -41,6 +41,13 @@ Public Class CustomTransactionNameSetup
         End If
     End Sub
 
+    Private Sub CustomTransactionNameSetup_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        ' When the page unloads, unsubscribe from the CustomTransactionNameList CollectionChanged event.
+        If ApplicationSettings.CustomTransactionNames IsNot Nothing Then
+            RemoveHandler ApplicationSettings.CustomTransactionNames.CollectionChanged, AddressOf CustomTransactionNameListChanged
+        End If
+    End Sub
+
     ''' <summary>
     ''' Filters the list of device types.
     ''' </summary>
@@ -297,7 +304,7 @@ Public Class CustomTransactionNameSetup
         Dim selectedDevice As DeviceType = CType(DeviceComboBox.SelectedItem, DeviceType)
 
         ' If nothing is selected, let the user know the problem.
-        If selectedDevice = -1 Then
+        If DeviceComboBox.SelectedItem Is Nothing OrElse selectedDevice = -1 Then
             MessageBox.Show(GetResource("SelectDevice"), Title, MessageBoxButton.OK, MessageBoxImage.Error)
             Exit Sub
         End If
