@@ -254,7 +254,8 @@ Public Class DatabaseMaintenanceSetup
                             Try
                                 ' wait for agent to complete backup
                                 Do
-                                Loop Until (Me.BackupStatus >= 2)
+                                    Thread.Sleep(100)
+                                Loop Until (Thread.VolatileRead(Me.BackupStatus) >= 2)
                                 dbTimer.Stop()
 
                                 ' show result
@@ -265,7 +266,7 @@ Public Class DatabaseMaintenanceSetup
                                 End If
 
                                 'update the latest back up date
-                                LastBackupLabel.Content = String.Format(LocalizationExtension.GetResource("LastManualBackup"), Now)
+                                If Me.BackupStatus = 2 Then LastBackupLabel.Content = String.Format(LocalizationExtension.GetResource("LastManualBackup"), Now)
 
                                 ' The backup folder can be opened only on a local server, and only
                                 ' after a manual backup completes here.
@@ -644,7 +645,7 @@ Public Class DatabaseMaintenanceSetup
                     ValidationHelper.RevalidateBindings(ScheduledDatabaseBackupGrid, ex.InvalidPropertyErrors)
                     MessageBox.Show(ex.Message)
                 Catch ex As ValvivioConcurrencyException
-                    Dim answer As MessageBoxResult = MessageBox.Show(LocalizationExtension.GetResource("ConcurrencyExceptionTitle"), LocalizationExtension.GetResource("ConcurrencyExceptionMessage"), MessageBoxButton.YesNo, MessageBoxImage.Exclamation)
+                    Dim answer As MessageBoxResult = MessageBox.Show(LocalizationExtension.GetResource("ConcurrencyExceptionMessage"), LocalizationExtension.GetResource("ConcurrencyExceptionTitle"), MessageBoxButton.YesNo, MessageBoxImage.Exclamation)
 
                     If answer = MessageBoxResult.No Then
                         ApplicationSettings.ScheduledTasks.Refresh(False)

@@ -415,7 +415,8 @@ Partial Public Class PanelStatusContent
                             dbTimer.Start()
                             Try
                                 ' Wait until the manual backup finishes OR it times out
-                                While BackupStatus < 2
+                                While Thread.VolatileRead(BackupStatus) < 2
+                                    Thread.Sleep(100)
                                 End While
                                 dbTimer.Stop()
 
