@@ -98,6 +98,10 @@ End Class
 Public Class DeviceImageBitmapConverter
     Implements IMultiValueConverter
 
+    <System.Runtime.InteropServices.DllImport("gdi32.dll")>
+    Private Shared Function DeleteObject(hObject As IntPtr) As Boolean
+    End Function
+
     Public Function Convert(values() As Object, targetType As Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IMultiValueConverter.Convert
         Dim result As New BitmapImage()
         Dim imageObj As ValvivioImage
@@ -167,7 +171,12 @@ Public Class DeviceImageBitmapConverter
                     ' HBITMAP to become a WPF source.
                     Dim bitmap As System.Drawing.Bitmap = TryCast(val, System.Drawing.Bitmap)
                     Dim hbitmap As IntPtr = bitmap.GetHbitmap()
-                    Dim source As BitmapSource = Imaging.CreateBitmapSourceFromHBitmap(hbitmap, IntPtr.Zero, Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions())
+                    Dim source As BitmapSource
+                    Try
+                        source = Imaging.CreateBitmapSourceFromHBitmap(hbitmap, IntPtr.Zero, Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions())
+                    Finally
+                        DeleteObject(hbitmap)
+                    End Try
                     ' Freezing makes the source read-only so it can be shared across threads.
                     source.Freeze()
                     Return source
