@@ -64,17 +64,21 @@ Partial Public Class DeletedPeopleReportPage
    End Sub
 
    Private Sub WaitTimerElapsed(ByVal sender As Object, ByVal e As ElapsedEventArgs)
-      WaitTimer.Stop()
-      RemoveHandler WaitTimer.Elapsed, AddressOf WaitTimerElapsed
-      WaitTimer.Close()
-      WaitTimer.Dispose()
-      ' Cleared so the next filter change builds a fresh timer instead of restarting a disposed
-      ' one.
-      WaitTimer = Nothing
+      ' Elapsed is raised on a thread-pool thread, but the timer is restarted on the UI thread and
+      ' SearchPeople reads resources and sets the grid's ItemsSource, so the teardown and the
+      ' search are queued onto the page's UI thread.
+      Me.Dispatcher.BeginInvoke(Sub()
+                                   If WaitTimer Is Nothing OrElse sender IsNot WaitTimer Then Return
+                                   WaitTimer.Stop()
+                                   RemoveHandler WaitTimer.Elapsed, AddressOf WaitTimerElapsed
+                                   WaitTimer.Close()
+                                   WaitTimer.Dispose()
+                                   ' Cleared so the next filter change builds a fresh timer instead of restarting a disposed
+                                   ' one.
+                                   WaitTimer = Nothing
 
-      ' Elapsed is raised on a thread-pool thread, but SearchPeople reads resources and sets the
-      ' grid's ItemsSource, so it is queued onto the page's UI thread.
-      Me.Dispatcher.BeginInvoke(Sub() SearchPeople())
+                                   SearchPeople()
+                                End Sub)
    End Sub
 
    Private Sub SearchPeople()
@@ -133,7 +137,7 @@ Partial Public Class DeletedPeopleReportPage
       Dim principal As ValvivioPrincipal = TryCast(Thread.CurrentPrincipal, ValvivioPrincipal)
 
       ' Both roles are required; the non-short-circuit And evaluates both checks.
-      If Not (principal.IsInRole("CanRunReports") And principal.IsInRole("View-People")) Then
+      If principal Is Nothing OrElse Not (principal.IsInRole("CanRunReports") And principal.IsInRole("View-People")) Then
          MessageBox.Show(String.Format(CStr(LocalizationExtension.GetResource("NoPermissionToRunReport", Nothing)), Title), Title, MessageBoxButton.OK, MessageBoxImage.Hand)
          Return
       End If
