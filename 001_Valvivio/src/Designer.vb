@@ -587,7 +587,10 @@ Public Class TemplateItem
                 Dim fld As OptionalField = TryCast(ctl.DataContext, OptionalField)
                 Me.OptFieldID = fld.ID
                 Me.ContentType = fld.GetType().Name
-                Me.Foreground = CType(DirectCast(initialData, ContentControl).Foreground, SolidColorBrush).Color
+                Dim fldBrush As SolidColorBrush = TryCast(DirectCast(initialData, ContentControl).Foreground, SolidColorBrush)
+                If fldBrush IsNot Nothing Then
+                    Me.Foreground = fldBrush.Color
+                End If
                 Me.FontSize = DirectCast(initialData, ContentControl).FontSize
                 ' A global field keeps the default TargetCardTemplateType, and only a non-global
                 ' one is tied to the reader layout.
@@ -634,7 +637,7 @@ Public Class TemplateItem
             Me.FontWeight = ConvertWeight(ctl)
             Me.FontStyle = ConvertFontStyle(ctl)
 
-            Dim scb As SolidColorBrush = CType(ctl.Foreground, SolidColorBrush)
+            Dim scb As SolidColorBrush = TryCast(ctl.Foreground, SolidColorBrush)
             If scb IsNot Nothing Then
                 Me.Foreground = scb.Color
             End If
