@@ -92,6 +92,8 @@ End Class
 Partial Public Class CombinedBitmapConverter
     Implements IMultiValueConverter
 
+    Private Declare Function DeleteObject Lib "gdi32" (ByVal hObject As IntPtr) As Boolean
+
     ''' <summary>
     ''' Expects exactly two values: the custom photo, which may be unset, and the status item. An
     ''' optional parameter gives the decode height in pixels.
@@ -192,8 +194,12 @@ Partial Public Class CombinedBitmapConverter
                     End Select
 
                     Dim iconHandle As IntPtr = iconBmp.GetHbitmap()
-                    ' Int32Rect.Empty takes the whole bitmap, and IntPtr.Zero means no palette.
-                    ImageToDisplay = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(iconHandle, IntPtr.Zero, Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions())
+                    Try
+                        ' Int32Rect.Empty takes the whole bitmap, and IntPtr.Zero means no palette.
+                        ImageToDisplay = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(iconHandle, IntPtr.Zero, Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions())
+                    Finally
+                        DeleteObject(iconHandle)
+                    End Try
                     ' Freezing makes the bitmap read-only, so WPF can share it and skip change
                     ' tracking.
                     ImageToDisplay.Freeze()
