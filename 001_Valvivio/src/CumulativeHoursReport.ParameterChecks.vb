@@ -58,7 +58,7 @@ Partial Public Class CumulativeHoursReport
                 End If
             Case LastDaysRadioButton.IsChecked
                 Dim days As Integer
-                If Not Integer.TryParse(DayPicker.Text, days) Then
+                If Not Integer.TryParse(DayPicker.Text, days) OrElse days > (Date.Today - Date.MinValue).Days Then
                     DisplayErrorMessage(Utils.GetResource("PleaseEnterNumberOfDays"), Title)
                     Return False
                 End If

@@ -211,7 +211,12 @@ Public Class DoorInOutSummaryReport
                     End If
 
                     'Get the From Date
-                    Dim LastXDaysDate = Now.AddDays(-CType(DayPicker.Text, Integer))
+                    Dim dayCount As Integer
+                    If Not Integer.TryParse(DayPicker.Text, dayCount) OrElse dayCount > (Now - Date.MinValue).Days Then
+                        DisplayErrorMessage(Utils.GetResource("PleaseEnterNumberOfDays"), Me.Title)
+                        Exit Sub
+                    End If
+                    Dim LastXDaysDate = Now.AddDays(-dayCount)
                     dtFrom = New Date(LastXDaysDate.Year, LastXDaysDate.Month, LastXDaysDate.Day, _
                                       FromTime.SelectedTime.Value.Hours, FromTime.SelectedTime.Value.Minutes, FromTime.SelectedTime.Value.Seconds)
 

@@ -103,7 +103,7 @@ Partial Public Class TransactionReportPage
         If CurrentReport Is Nothing Then Exit Sub
 
         Dim days As Integer
-        If Not Integer.TryParse(DayPicker.Text, days) OrElse days < 1 Then Exit Sub
+        If Not Integer.TryParse(DayPicker.Text, days) OrElse days < 1 OrElse days > (Date.Today - Date.MinValue).Days Then Exit Sub
 
         LastDaysRadioButton.IsChecked = True
         UpdatingDates = True
