@@ -41,7 +41,7 @@ Public Class EPlexDoorStatus
 
         ' First throws InvalidOperationException when ApplicationSettings has no default image of
         ' type eDoor, so the tile cannot be built without that entry.
-        AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.eDoor).PropertyChanged, AddressOf DefaultImageHasChanged
+        ListenToDefaultImage(ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.eDoor))
 
     End Sub
 

@@ -11,9 +11,7 @@ Partial Public Class GatewayStatus
 #Region " Initialize "
     ''' <summary>
     ''' First throws InvalidOperationException when ApplicationSettings.DefaultDeviceImages has
-    ''' no Gateway entry, so that entry must exist before any tile is created. The handler is
-    ''' attached to a shared settings object and is not removed here, so that object keeps a
-    ''' reference to every tile constructed.
+    ''' no Gateway entry, so that entry must exist before any tile is created.
     ''' </summary>
     Public Sub New()
 
