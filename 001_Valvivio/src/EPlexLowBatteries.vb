@@ -26,7 +26,7 @@ Partial Public Class EPlexLowBatteries
         If InfoDT IsNot Nothing AndAlso DG_ID <> Guid.Empty Then
             ' This runs once per door-group row, so each nested lock table shows only that group's
             ' locks.
-            LockTable.DataSource = InfoDT.Select(String.Format("DG_ID = '{0}'", DG_ID))
+            table.DataSource = InfoDT.Select(String.Format("DG_ID = '{0}'", DG_ID))
         End If
     End Sub
 

@@ -30,6 +30,13 @@ namespace Telerik.Reporting.Processing
     /// <summary>A table instance; its DataObject is the row of the section or cell the table sits in.</summary>
     public class Table : ProcessingElement
     {
-        internal Table(Telerik.Reporting.Table definition, object row) : base(definition, row) { }
+        internal Table(Telerik.Reporting.Table definition, object row) : base(definition, row) { DataSource = definition.DataSource; }
+
+        /// <summary>
+        /// The rows this instance shows: the definition's DataSource as it is when the instance is made (before its
+        /// ItemDataBinding), or what an ItemDataBinding handler sets here; a later change to the definition reaches
+        /// only the instances made after it.
+        /// </summary>
+        public object DataSource { get; set; }
     }
 }

@@ -261,7 +261,8 @@ namespace Telerik.Reporting.Processing
 
         private Block RenderItem(ReportItem item, object row, double width)
         {
-            item.OnItemDataBinding(item is Telerik.Reporting.Table table ? new Table(table, row) : new ProcessingElement(item, row));
+            var instance = item is Telerik.Reporting.Table table ? new Table(table, row) : new ProcessingElement(item, row);
+            item.OnItemDataBinding(instance);
             if (!IsVisible(item, row)) return null;
             switch (item)
             {
@@ -276,7 +277,7 @@ namespace Telerik.Reporting.Processing
                 case SubReport sub:
                     return RenderSubReport(sub, row);
                 case Telerik.Reporting.Table grid:
-                    return RenderTable(grid, row);
+                    return RenderTable(grid, row, ((Table)instance).DataSource);
                 default:
                     // Pictures, shapes and graphs keep their room; the stand-in renders text only.
                     return new Block { Height = item.Size.Height.Points };
@@ -370,9 +371,9 @@ namespace Telerik.Reporting.Processing
         /// The header row from the column groups' items, then the body rows: leaf row groups take the body rows
         /// in order, and a group with groupings repeats its rows once per data row.
         /// </summary>
-        private Block RenderTable(Telerik.Reporting.Table table, object row)
+        private Block RenderTable(Telerik.Reporting.Table table, object row, object dataSource)
         {
-            var rows = ReportEngine.RowsOf(table.DataSource)
+            var rows = ReportEngine.RowsOf(dataSource)
                 .Where(r => table.Filters.All(f => ExpressionEvaluator.FilterHolds(f, At(r, row)))).ToList();
             var columnX = new List<double> { 0 };
             foreach (var column in table.Body.Columns) columnX.Add(columnX[columnX.Count - 1] + column.Width.Points);
