@@ -66,9 +66,11 @@ Public Class EmailActionSetup
     End Sub
 
     Private Sub PersonTextBox_TextChanged(sender As Object, e As TextChangedEventArgs) Handles PersonTextBox.TextChanged
-        PeopleFilter.FilterDescriptors.Clear()
-        ' Replaces every descriptor, including the per-person exclusions added when a person is
-        ' added, with one name match.
+        For Each nameDescriptor In PeopleFilter.FilterDescriptors.OfType(Of FilterDescriptor)().Where(Function(f) f.Operator = FilterOperator.Contains).ToList()
+            PeopleFilter.FilterDescriptors.Remove(nameDescriptor)
+        Next
+        ' Replaces the name match, keeping the per-person exclusions added when a person is
+        ' added.
         PeopleFilter.FilterDescriptors.Add(New FilterDescriptor("Name", FilterOperator.Contains, DirectCast(e.OriginalSource, TextBox).Text))
     End Sub
 
