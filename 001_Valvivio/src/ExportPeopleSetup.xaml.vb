@@ -21,6 +21,7 @@ Partial Public Class ExportPeopleSetup
 	Dim PhotoFolder As String
 
 	Private IsLoading As Boolean
+	Private ReadOnly waitTimerLock As New Object
 
 #Region "Public Properties"
 	Private Property PersonColumns As ObservableCollection(Of ExportColumn)
@@ -182,8 +183,9 @@ Partial Public Class ExportPeopleSetup
 				exportPerson.Photos.Add(New ValvivioImage(exportPerson, imgbytes, ImageType.Photo, ext))
 			End Using
 		Catch ex As IO.IOException
+			ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Export Photo", Environment.NewLine, ex.ToString, ex.StackTrace))
 		Catch ex As Exception
-			' do nothing
+			ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Export Photo", Environment.NewLine, ex.ToString, ex.StackTrace))
 		End Try
 
 	End Sub
@@ -357,27 +359,31 @@ Partial Public Class ExportPeopleSetup
 
 		' Debounces filter edits: each change restarts a 400 ms one-shot countdown, so a search
 		' runs only after typing pauses.
-		If waitTimer Is Nothing Then
-			waitTimer = New System.Timers.Timer(400)
-			AddHandler waitTimer.Elapsed, AddressOf WaitTimerElapsed
-			Me.waitTimer.BeginInit()
-			' AutoReset False makes the timer fire once; the elapsed handler then disposes it, and
-			' the next change builds a new one.
-			Me.waitTimer.AutoReset = False
-			Me.waitTimer.Enabled = True
-			Me.waitTimer.EndInit()
-		Else
-			waitTimer.Stop()
-			waitTimer.Start()
-		End If
+		SyncLock waitTimerLock
+			If waitTimer Is Nothing Then
+				waitTimer = New System.Timers.Timer(400)
+				AddHandler waitTimer.Elapsed, AddressOf WaitTimerElapsed
+				Me.waitTimer.BeginInit()
+				' AutoReset False makes the timer fire once; the elapsed handler then disposes it, and
+				' the next change builds a new one.
+				Me.waitTimer.AutoReset = False
+				Me.waitTimer.Enabled = True
+				Me.waitTimer.EndInit()
+			Else
+				waitTimer.Stop()
+				waitTimer.Start()
+			End If
+		End SyncLock
 	End Sub
 
 	Private Sub WaitTimerElapsed(sender As Object, e As System.Timers.ElapsedEventArgs)
-		waitTimer.Stop()
-		RemoveHandler waitTimer.Elapsed, AddressOf WaitTimerElapsed
-		waitTimer.Close()
-		waitTimer.Dispose()
-		waitTimer = Nothing
+		SyncLock waitTimerLock
+			waitTimer.Stop()
+			RemoveHandler waitTimer.Elapsed, AddressOf WaitTimerElapsed
+			waitTimer.Close()
+			waitTimer.Dispose()
+			waitTimer = Nothing
+		End SyncLock
 
 		' Elapsed runs on a thread-pool thread, so the search is marshalled back to the UI thread
 		' before it touches the grid.
