@@ -73,6 +73,9 @@ Partial Public Class FirstPersonInSetup
     Private Sub FirstPersonInSetup_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles _
         Me.DataContextChanged
 
+        Dim previousSite As Site = TryCast(e.OldValue, Site)
+        If previousSite IsNot Nothing Then RemoveHandler previousSite.Panels.CollectionChanged, AddressOf PanelsCollectionChanged
+
         'check the db connection 
         If Not DAL.DbExtensions.DatabaseState.CanConnect Then
             MessageBox.Show(CStr(LocalizationExtension.GetResource("DatabaseConnectionDeleteFail", Nothing)),
@@ -102,10 +105,11 @@ Partial Public Class FirstPersonInSetup
             Next
 
             'gather the available readers
+            _availableReadersSource.Clear()
             If _timeZone IsNot Nothing Then
                 'Get the TimeZoneSettings
                 _timeZoneSettings = currentSite.TimeZones.FirstOrDefault(Function(tzs) tzs.TimeZone = _timeZone)
-                If _timeZoneSettings IsNot Nothing Then
+                If _timeZoneSettings IsNot Nothing AndAlso _timeZoneSettings.FirstPersonIn IsNot Nothing Then
                     For Each availableReader In (From r In _siteReaders Select r Where Not _timeZoneSettings.FirstPersonIn.Contains(r))
                         _availableReadersSource.Add(availableReader)
                     Next
@@ -118,7 +122,7 @@ Partial Public Class FirstPersonInSetup
             AvailableReaders.ItemsSource = _availableReadersSource
 
             'finally bind the current fpi readers
-            If _timeZoneSettings IsNot Nothing Then CurrentFPI.ItemsSource = _timeZoneSettings.FirstPersonIn
+            CurrentFPI.ItemsSource = If(_timeZoneSettings Is Nothing, Nothing, _timeZoneSettings.FirstPersonIn)
 
         Catch ex As Exception
 
