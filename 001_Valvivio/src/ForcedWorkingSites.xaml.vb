@@ -107,10 +107,10 @@ Public Class ForcedWorkingSites
         Dim principal As ValvivioPrincipal = TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
 
         If principal IsNot Nothing AndAlso sites IsNot Nothing AndAlso sites.Count > 0 Then
-            ' Sign-in goes ahead only when fewer sites are chosen than the principal is enrolled
-            ' in. For example, with 5 enrolled sites, choosing 4 signs in, but choosing all 5
+            ' Sign-in goes ahead only when no more sites are chosen than the principal is enrolled
+            ' in. For example, with 5 enrolled sites, choosing 4 or all 5 signs in, but choosing 6
             ' shows the limited-sites message instead.
-            If sites.Count < principal.EnrolledSites.Count Then
+            If sites.Count <= principal.EnrolledSites.Count Then
                 Dim workingSitesOptions As UserWorkingSitesVM = CType(FindResource("UserWorkingSitesVM"), UserWorkingSitesVM)
                 workingSitesOptions.SetWorkingSites(sites, redirectToMainPage)
                 ' This call relies on the view model's MainWindowReference, which the page's
@@ -141,7 +141,7 @@ Public Class ForcedWorkingSites
         Dim workingSitesVM As UserWorkingSitesVM = TryCast(FindResource("UserWorkingSitesVM"), UserWorkingSitesVM)
 
         Dim currentPrincipal As ValvivioPrincipal = TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
-        Dim isMasterOrAdministratorPrincipal As Boolean = currentPrincipal.IsInRole("Master") OrElse currentPrincipal.IsInRole("Administrator")
+        Dim isMasterOrAdministratorPrincipal As Boolean = currentPrincipal IsNot Nothing AndAlso (currentPrincipal.IsInRole("Master") OrElse currentPrincipal.IsInRole("Administrator"))
 
         ' Users who are neither master nor administrator have their current sites reset to an
         ' empty list before the view model checks the login.
@@ -189,7 +189,7 @@ Public Class ForcedWorkingSites
 
     Private Sub SetupPageControls()
         Dim currentPrincipal As ValvivioPrincipal = TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
-        Dim isMasterOrAdministratorPrincipal As Boolean = currentPrincipal.IsInRole("Master") OrElse currentPrincipal.IsInRole("Administrator")
+        Dim isMasterOrAdministratorPrincipal As Boolean = currentPrincipal IsNot Nothing AndAlso (currentPrincipal.IsInRole("Master") OrElse currentPrincipal.IsInRole("Administrator"))
 
         CustomSiteIDLabel.Visibility = Visibility.Collapsed
         CustomSiteIDFilterTextBox.Visibility = Visibility.Collapsed
