@@ -33,12 +33,11 @@ Class FrameworkElementPaginator
     ''' <summary>
     ''' Return the current page based on the current page index
     ''' </summary>
-    Private ReadOnly Property CurrentPage() As Border
+    Private ReadOnly Property CurrentPage() As FrameworkElement
         Get
-            ' Every page element must be a Border, or the cast throws InvalidCastException when
-            ' that page is requested. Gives Nothing for an empty list or an index past the end.
+            ' Gives Nothing for an empty list or an index past the end.
             If _pageList.Count > 0 AndAlso _pageList.Count > _currentPageIndex Then
-                Return DirectCast(_pageList(_currentPageIndex), Border)
+                Return _pageList(_currentPageIndex)
             Else
                 Return Nothing
             End If
