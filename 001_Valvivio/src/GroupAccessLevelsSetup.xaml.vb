@@ -529,12 +529,14 @@ Partial Public Class GroupAccessLevelsSetup
                 ' again.
                 Dim result As MessageBoxResult = MessageBox.Show(ErrorMessage, caption, MessageBoxButton.YesNo, MessageBoxImage.Warning)
                 If result = MessageBoxResult.No Then
-                    ' Only the door and elevator collections are refreshed in this handler.
+                    ' The door, elevator and E-Plex collections are refreshed in this handler.
                     viewModel.Site.DoorGroupAccessLevels.Refresh(False)
                     viewModel.Site.ElevatorGroupAccessLevels.Refresh(False)
+                    viewModel.Site.EPlexGroupAccessLevels.Refresh(False)
                 Else
                     viewModel.Site.DoorGroupAccessLevels.Refresh(True)
                     viewModel.Site.ElevatorGroupAccessLevels.Refresh(True)
+                    viewModel.Site.EPlexGroupAccessLevels.Refresh(True)
                     success = Save()
                 End If
             Catch dclEx As ValvivioDatabaseConnectionLostException
@@ -619,7 +621,7 @@ Partial Public Class GroupAccessLevelsSetup
             ' rows.
             Me.BasicViewReaders.SelectedItems.Clear()
             Me.GroupAccessLevelsGrid.SelectedItems.Clear()
-            Me.BasicViewElevatorGroups.SelectedItems.Clear()
+            Me.BasicViewFloors.SelectedItems.Clear()
             Me.ElevatorGroupAccessLevelsGrid.SelectedItems.Clear()
             Me.BasicViewEPlexDoors.SelectedItems.Clear()
             Me.EPlexGroupAccessLevelsGrid.SelectedItems.Clear()
@@ -993,15 +995,20 @@ Partial Public Class GroupAccessLevelsSetup
 
             Dim groupActiveFilter As New FilterDescriptor()
             groupActiveFilter.Member = "Group.Active"
-            groupActiveFilter.Member = "Group.IsEPlex"
             groupActiveFilter.Operator = FilterOperator.IsEqualTo
             groupActiveFilter.Value = True
+
+            Dim groupEPlexFilter As New FilterDescriptor()
+            groupEPlexFilter.Member = "Group.IsEPlex"
+            groupEPlexFilter.Operator = FilterOperator.IsEqualTo
+            groupEPlexFilter.Value = True
 
             BasicViewEPlexDoors.FilterDescriptors.Clear()
             BasicViewEPlexDoors.FilterDescriptors.Add(filter)
 
             EPlexGroupAccessLevelsGrid.FilterDescriptors.Clear()
             EPlexGroupAccessLevelsGrid.FilterDescriptors.Add(groupActiveFilter)
+            EPlexGroupAccessLevelsGrid.FilterDescriptors.Add(groupEPlexFilter)
 
             If TypeOf (DoorGroupOptions.SelectedItem) IsNot ComboBoxItem AndAlso DoorGroupOptions.SelectedItem IsNot Nothing Then
 
