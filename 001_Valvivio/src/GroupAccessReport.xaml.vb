@@ -10,6 +10,7 @@ Public Class GroupAccessReport
 
     Private ReportSite As Site
     Private ReportOptionalField As OptionalField
+    Private _optionalFieldsHandlerSite As Site
     Private _optionalFieldOptions As New ObservableCollection(Of OptionalField)
 
     Public ReadOnly Property OptionalFieldOptions As ObservableCollection(Of OptionalField)
@@ -18,6 +19,7 @@ Public Class GroupAccessReport
             ' handler mirrors later adds and removes in the common fields into it.
             If _optionalFieldOptions.Count = 0 Then
                 _optionalFieldOptions = New ObservableCollection(Of OptionalField)(ApplicationSettings.CommonOptionalFields)
+                RemoveHandler ApplicationSettings.CommonOptionalFields.CollectionChanged, AddressOf OptionalFieldsCollectionChanged
                 AddHandler ApplicationSettings.CommonOptionalFields.CollectionChanged, AddressOf OptionalFieldsCollectionChanged
             End If
             Return _optionalFieldOptions
@@ -74,6 +76,10 @@ Public Class GroupAccessReport
         OptionalFieldsGridView.ItemsSource = OptionalFieldOptions
         ' Later adds and removes in this site's field list are mirrored into the options through
         ' OptionalFieldsCollectionChanged.
+        If _optionalFieldsHandlerSite IsNot Nothing Then
+            RemoveHandler _optionalFieldsHandlerSite.OptionalFields.CollectionChanged, AddressOf OptionalFieldsCollectionChanged
+        End If
+        _optionalFieldsHandlerSite = ReportSite
         AddHandler ReportSite.OptionalFields.CollectionChanged, AddressOf OptionalFieldsCollectionChanged
 
     End Sub
@@ -217,9 +223,9 @@ Public Class GroupAccessReport
         Dim selectedGroupIDs As New List(Of Guid)
 
         allGroups = False
-        ' Here the selection is compared with the rows in the grid. When all are selected, the ID
+        ' Here the selection is compared with the site's active groups. When all are selected, the ID
         ' list stays empty and allGroups is passed instead.
-        If GroupGridView.SelectedItems.Count = GroupGridView.Items.Count Then
+        If GroupGridView.SelectedItems.Count = DirectCast(DataContext, SiteViewModel).ActiveGroups.Count Then
             allGroups = True
         Else
             For Each selectedItem In GroupGridView.SelectedItems
