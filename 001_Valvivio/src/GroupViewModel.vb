@@ -35,7 +35,7 @@ Class GroupViewModel
     Public Overloads Function Equals(ByVal other As GroupViewModel) As Boolean Implements IEquatable(Of GroupViewModel).Equals
         ' Two view models are equal when their ID values are equal. Object.Equals also treats
         ' two Nothing IDs as equal.
-        Return Object.Equals(Me.ID, other.ID)
+        Return other IsNot Nothing AndAlso Object.Equals(Me.ID, other.ID)
     End Function
     ''' <summary>
     ''' No rules apply, so validation always succeeds.
