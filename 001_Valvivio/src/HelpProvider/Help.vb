@@ -34,9 +34,9 @@ Public NotInheritable Class Help
     End Sub
 
     ''' <summary>
-    ''' Climbs the visual tree to the nearest element with a Keyword. VB's &lt;&gt; treats an empty
-    ''' string like Nothing, so an empty Keyword keeps climbing. Returns Nothing when no ancestor
-    ''' has one.
+    ''' Climbs the visual tree (the logical tree for content elements) to the nearest element with
+    ''' a Keyword. VB's &lt;&gt; treats an empty string like Nothing, so an empty Keyword keeps
+    ''' climbing. Returns Nothing when no ancestor has one.
     ''' </summary>
     Public Shared Function GetKeyword(ByVal d As DependencyObject) As String
         Dim helptxt As String = Nothing
@@ -47,7 +47,11 @@ Public NotInheritable Class Help
 
             If helptxt <> Nothing Then Exit While
 
-            d = VisualTreeHelper.GetParent(d)
+            If TypeOf d Is Visual OrElse TypeOf d Is System.Windows.Media.Media3D.Visual3D Then
+                d = VisualTreeHelper.GetParent(d)
+            Else
+                d = LogicalTreeHelper.GetParent(d)
+            End If
         End While
 
         Return helptxt
