@@ -95,7 +95,7 @@ Module HelperFunctions
         If title Is Nothing Then title = type
         If toLower Then type = type.ToLower()
         Dim result = MessageBox.Show( _
-            String.Format(String.Format(Utils.GetResource("ConfirmDeletionOfTypeAndName"), type, name)), title, _
+            String.Format(Utils.GetResource("ConfirmDeletionOfTypeAndName"), type, name), title, _
             MessageBoxButton.YesNo, MessageBoxImage.Exclamation, MessageBoxResult.No)
 
         If result = MessageBoxResult.Yes Then Return True
