@@ -168,7 +168,7 @@ Partial Public Class ImageEditorUI
             ImageExtension = Path.GetExtension(dlg.SafeFileName).ToLower.Substring(1, Path.GetExtension(dlg.SafeFileName).Length - 1)
 
             Dim imageExtensionValue As Enums.ImageExtension = -1
-            System.Enum.TryParse(ImageExtension, imageExtensionValue)
+            If Not System.Enum.TryParse(ImageExtension, imageExtensionValue) Then imageExtensionValue = -1
 
             Dim imageFormat As ImageFormat = Nothing
             If imageExtensionValue > -1 Then
@@ -228,6 +228,7 @@ Partial Public Class ImageEditorUI
                     Catch ex As Exception
                         ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Unable to open image for editing", Environment.NewLine, ex.ToString, ex.StackTrace))
                         HelperFunctions.DisplayErrorMessage(LocalizationManager.GetString("ImageEditor_TheFileCannotBeOpened"), ResourceTools.LocalizationExtension.GetResource("ImageEditor", Nothing))
+                        Exit Sub
                     End Try
 
                 Else
@@ -503,6 +504,7 @@ Partial Public Class ImageEditorUI
         End If
 
         'Let's define our live job.
+        If _job IsNot Nothing Then _job.Dispose()
         _job = New LiveJob()
 
         ' create the live device source from your live job.
@@ -552,6 +554,10 @@ Partial Public Class ImageEditorUI
             If disposing Then
                 Me.TelerikImageEditorUI.Image = Nothing
                 Me.TelerikImageEditorUI = Nothing
+                If _job IsNot Nothing Then
+                    _job.Dispose()
+                    _job = Nothing
+                End If
             End If
 
         End If
