@@ -448,6 +448,7 @@ Partial Public Class ImportPeopleSetup
 
         If ImportHasError Then
             MessageBox.Show(Utils.GetResource("PleaseCheckLogFile"), Title, MessageBoxButton.OK, MessageBoxImage.Error)
+            LogWriter.Close()
             Process.Start(LogFile)
         Else
             Using ShowWaitCursor = New WaitCursor
