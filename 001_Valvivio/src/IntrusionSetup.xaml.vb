@@ -10,9 +10,9 @@ Public Class IntrusionSetup
     Private Sub UpdatePermissionBindings()
         ' GetBindingExpression gives Nothing for an unbound property, so tabs without a visibility
         ' binding are left as they are.
-        If ICUInfoTab.GetBindingExpression(Me.IsVisibleProperty) IsNot Nothing Then ICUInfoTab.GetBindingExpression(Me.IsVisibleProperty).UpdateTarget()
+        If ICUInfoTab.GetBindingExpression(Me.VisibilityProperty) IsNot Nothing Then ICUInfoTab.GetBindingExpression(Me.VisibilityProperty).UpdateTarget()
 
-        If ICUZonesTab.GetBindingExpression(Me.IsVisibleProperty) IsNot Nothing Then ICUZonesTab.GetBindingExpression(Me.IsVisibleProperty).UpdateTarget()
+        If ICUZonesTab.GetBindingExpression(Me.VisibilityProperty) IsNot Nothing Then ICUZonesTab.GetBindingExpression(Me.VisibilityProperty).UpdateTarget()
         Dim zoneItems As IEnumerable = TryCast(ICUZonesGrid.ItemsSource, IEnumerable)
         If zoneItems IsNot Nothing Then
             For Each item As Object In zoneItems
@@ -26,7 +26,7 @@ Public Class IntrusionSetup
             Next
         End If
 
-        If ICUPartitionsTab.GetBindingExpression(Me.IsVisibleProperty) IsNot Nothing Then ICUPartitionsTab.GetBindingExpression(Me.IsVisibleProperty).UpdateTarget()
+        If ICUPartitionsTab.GetBindingExpression(Me.VisibilityProperty) IsNot Nothing Then ICUPartitionsTab.GetBindingExpression(Me.VisibilityProperty).UpdateTarget()
         Dim partitionItems As IEnumerable = TryCast(ICUPartitionsGrid.ItemsSource, IEnumerable)
         If partitionItems IsNot Nothing Then
             For Each item As Object In partitionItems
@@ -38,7 +38,7 @@ Public Class IntrusionSetup
             Next
         End If
 
-        If ICUUsersTab.GetBindingExpression(Me.IsVisibleProperty) IsNot Nothing Then ICUUsersTab.GetBindingExpression(Me.IsVisibleProperty).UpdateTarget()
+        If ICUUsersTab.GetBindingExpression(Me.VisibilityProperty) IsNot Nothing Then ICUUsersTab.GetBindingExpression(Me.VisibilityProperty).UpdateTarget()
         Dim userItems As IEnumerable = TryCast(ICUUsersGrid.ItemsSource, IEnumerable)
         If userItems IsNot Nothing Then
             For Each item As Object In userItems
