@@ -78,7 +78,7 @@ Public Class KONEGlobalMaskSetup
                 Catch ex As Security.SecurityException
                     Dim maskName As String = CStr(ResourceTools.LocalizationExtension.GetResource("KONEMask", Nothing))
                     Dim errorSource As String = String.Format(ResourceTools.LocalizationExtension.GetResource("NoPermissionToEdit", Nothing), maskName)
-                    MessageBox.Show(ex.Message, maskName, MessageBoxButton.OK, MessageBoxImage.Error)
+                    MessageBox.Show(errorSource, maskName, MessageBoxButton.OK, MessageBoxImage.Error)
 
                 Catch ex As ValvivioDatabaseConnectionLostException
                     MessageBox.Show(CStr(ResourceTools.LocalizationExtension.GetResource("DatabaseConnectionSaveFail", Nothing)), CStr(ResourceTools.LocalizationExtension.GetResource("DatabaseConnectionLost", Nothing)), MessageBoxButton.OK, MessageBoxImage.Error)
