@@ -99,10 +99,6 @@ Public Class PaneGroup
             Telerik.Windows.Controls.ProportionalStackPanel.SetRelativeSize(ReturnRadPaneGroup, New System.Windows.Size(Me.RelativeWidth, Me.RelativeHeight))
         End If
 
-        ' Clamps the saved index into the range -1 to Count - 1. For example, a saved 5 with 3
-        ' panes gives 2, and a saved -3 gives -1.
-        ReturnRadPaneGroup.SelectedIndex = Math.Max(-1, Math.Min(Me.Items.Count - 1, Me.SelectedIndex))
-
         Dim RadPane As Telerik.Windows.Controls.RadPane
         For Each Pane As Pane In Me.Items
             RadPane = Pane.GetRadPane()
@@ -114,6 +110,10 @@ Public Class PaneGroup
             End If
 
         Next
+
+        ' Clamps the saved index into the range -1 to Count - 1. For example, a saved 5 with 3
+        ' panes gives 2, and a saved -3 gives -1.
+        ReturnRadPaneGroup.SelectedIndex = Math.Max(-1, Math.Min(ReturnRadPaneGroup.Items.Count - 1, Me.SelectedIndex))
         Return ReturnRadPaneGroup
 
     End Function
