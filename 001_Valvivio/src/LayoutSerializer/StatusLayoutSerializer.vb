@@ -6,6 +6,7 @@ Imports System.ComponentModel
 Imports Telerik.Windows.Controls.Docking
 Imports Telerik.Windows.Controls.ScheduleView
 Imports System.Collections.Generic
+Imports System.Globalization
 Imports System.Windows.Controls
 
 Namespace LayoutSerializer
@@ -29,9 +30,9 @@ Namespace LayoutSerializer
 
             Dim localStatusWindow As New StatusWindow()
 
-            ' Rect.ToString separates values with ';' in cultures whose decimal separator is a
-            ' comma. For example, "256;192;512;384" becomes "256,192,512,384".
-            localStatusWindow.RestoreBounds = existingStatusDock.ParentWindow.RestoreBounds.ToString.Replace(";", ",")
+            ' The bounds are written with the invariant culture, so values are separated with ','
+            ' and use '.' as the decimal separator, for example "256,192,512,384".
+            localStatusWindow.RestoreBounds = existingStatusDock.ParentWindow.RestoreBounds.ToString(CultureInfo.InvariantCulture).Replace(";", ",")
             localStatusWindow.Docking = Docking.CreateFromRadDocking(existingStatusDock.WidgetArea)
 
             ' With no blacklisted widgets this creates an empty array, not Nothing.
@@ -97,9 +98,8 @@ Namespace LayoutSerializer
             ' Removal runs after the loop so Items is not changed while it is being enumerated.
             ' Only pane groups are detached.
             For Each r In ToBeRemovedItems
-                item = r
-                If TypeOf item Is RadPaneGroup Then
-                    DirectCast(item, RadPaneGroup).RemoveFromParent()
+                If TypeOf r Is RadPaneGroup Then
+                    DirectCast(r, RadPaneGroup).RemoveFromParent()
                 End If
             Next
 
