@@ -19,7 +19,11 @@ Friend Class ListItem
             Return _value
         End Get
         Set(ByVal newValue As Object)
+            Dim oldNotifier = TryCast(_value, INotifyPropertyChanged)
+            If oldNotifier IsNot Nothing Then RemoveHandler oldNotifier.PropertyChanged, AddressOf ValuePropertyChanged
             _value = newValue
+            Dim newNotifier = TryCast(newValue, INotifyPropertyChanged)
+            If newNotifier IsNot Nothing Then AddHandler newNotifier.PropertyChanged, AddressOf ValuePropertyChanged
             RaisePropertyChangedEvent(Me, ValuePropertyChangedEventArgs)
         End Set
     End Property
@@ -48,7 +52,7 @@ Friend Class ListItem
                 Me.Name = value.ToString
             End If
         End If
-        Me.Value = value
+        _value = value
 
         ' A value that raises PropertyChanged keeps this entry's Name in step with it.
         If value IsNot Nothing AndAlso GetType(INotifyPropertyChanged).IsAssignableFrom(value.GetType) Then
@@ -61,7 +65,7 @@ Friend Class ListItem
     ''' Name. That property must exist and be readable on Value.
     ''' </summary>
     Private Sub ValuePropertyChanged(sender As Object, e As PropertyChangedEventArgs)
-        If e.PropertyName.Contains("Name") Then
+        If e.PropertyName IsNot Nothing AndAlso e.PropertyName.Contains("Name") Then
             Dim PropertyInfo = Value.GetType.GetProperty(e.PropertyName)
             Dim thisNamePropertyInfo = Me.GetType.GetProperty("Name")
             Name = PropertyInfo.GetValue(Value, Nothing)
