@@ -55,27 +55,33 @@ Public Class LockDown
     Private Sub RefreshDevices(ByVal sender As Object, ByVal e As EventArgs)
         If Not _isRefreshing Then
             _isRefreshing = True
-            ' Every row in Panels must be a Panel, or the loop throws. The list comes from the
-            ' site query with ICU panels left out.
-            For Each currentPanel As Panel In Panels.Items
-                currentPanel.RefreshStatus()
-            Next
-            For Each doorObj In EPlexDoors.Items
-                ' Door rows are refreshed as Device.
-                CType(doorObj, Device).RefreshStatus()
-            Next
+            Try
+                ' Every row in Panels must be a Panel, or the loop throws. The list comes from the
+                ' site query with ICU panels left out.
+                For Each currentPanel As Panel In Panels.Items
+                    currentPanel.RefreshStatus()
+                Next
+                For Each doorObj In EPlexDoors.Items
+                    ' Door rows are refreshed as Device.
+                    CType(doorObj, Device).RefreshStatus()
+                Next
 
-            _isRefreshing = False
+            Finally
+                _isRefreshing = False
+            End Try
         End If
     End Sub
 
     Private Sub SendRefreshLockdownPackage(ByVal sender As Object, ByVal e As EventArgs)
         If Not _isSendingRefreshPackage Then
             _isSendingRefreshPackage = True
-            For Each currentPanel As Panel In Panels.Items
-                currentPanel.RefreshLockDownStatus()
-            Next
-            _isSendingRefreshPackage = False
+            Try
+                For Each currentPanel As Panel In Panels.Items
+                    currentPanel.RefreshLockDownStatus()
+                Next
+            Finally
+                _isSendingRefreshPackage = False
+            End Try
         End If
     End Sub
 
