@@ -295,7 +295,7 @@ Partial Public Class MainWindow
             If Not healthProblem Is Nothing AndAlso healthProblem.TransactionsHealthProblem > 0 Then
                 ' The alarm plays only for transaction problems, not for other health counts.
                 ' Background mode plays it once without blocking the UI thread.
-                If Not CType(Thread.CurrentPrincipal, ValvivioPrincipal).Preferences.HealthProblemsMuteAlarmSound Then
+                If CType(Thread.CurrentPrincipal, ValvivioPrincipal).Preferences Is Nothing OrElse Not CType(Thread.CurrentPrincipal, ValvivioPrincipal).Preferences.HealthProblemsMuteAlarmSound Then
                     My.Computer.Audio.Play(My.Resources.AuroraResources.alarm, Microsoft.VisualBasic.AudioPlayMode.Background)
                 End If
             End If
