@@ -226,7 +226,7 @@ Partial Public Class MainWindow
                 MessageBox.Show(String.Format(LocalizationExtension.GetResource("OldFirmwareWarning", Nothing), report.ToString, System.Environment.NewLine), CStr(LocalizationExtension.GetResource("OldFirmware", Nothing)), MessageBoxButton.OK, MessageBoxImage.Information)
             End If
             ' The marker is written even when no site is affected, so the scan never repeats.
-            My.Computer.Registry.CurrentUser.CreateSubKey("Valvivio Aurora")
+            My.Computer.Registry.CurrentUser.CreateSubKey("Valvivio Aurora").Close()
             My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Valvivio Aurora", "OldFirmwareCheck", "1")
         End If
     End Sub
@@ -239,7 +239,7 @@ Partial Public Class MainWindow
         If e.OriginalSource.datacontext.GetType = GetType(BubbleBarMenuItem) AndAlso e.OriginalSource.datacontext.Details = "Enterprise" Then
             ' Open dealer website
             Try
-                If ((CType(SoftwareRegistration.DealerContact, ApplicationContact).EmailAddress IsNot Nothing) Or (CType(SoftwareRegistration.DealerContact, ApplicationContact).WebSite <> "")) Then
+                If (CType(SoftwareRegistration.DealerContact, ApplicationContact).WebSite <> "") Then
                     Process.Start(CType(SoftwareRegistration.DealerContact, ApplicationContact).WebSite)
                 Else
                     HelperFunctions.DisplayErrorMessage(CStr(LocalizationExtension.GetResource("EntrpriseDealerWebsiteInfoMissing", Nothing)), FileAttributes.AssemblyTitle)
