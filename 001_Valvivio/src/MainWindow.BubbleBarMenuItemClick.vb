@@ -224,6 +224,8 @@ Partial Public Class MainWindow
                             statusWindow.Show()
                         Catch ex As Exception
                             If Not DatabaseState.CanConnect Then
+                                MessageBox.Show(Utils.GetResource("DatabaseNotFoundMessage"), AssemblyTitle, MessageBoxButton.OK, MessageBoxImage.Error)
+                                Application.Current.Properties!CurrentFeature = previousFeature
                                 Return
                             End If
                             Dim principal As ValvivioPrincipal = DirectCast(Thread.CurrentPrincipal, ValvivioPrincipal)
