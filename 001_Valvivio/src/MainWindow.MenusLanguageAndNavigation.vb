@@ -342,13 +342,11 @@ Partial Public Class MainWindow
     ''' <param name="sender">the xaml object being input</param>
     ''' <param name="e">is an instance of the language being passed </param>
     Private Sub LanguageSwitch_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
-        'first see if new page can be switched to
-        If CanExitToMainPage() Then
-            Dim mwvm As MainWindowVM = TryCast(Me.FindResource("MainWindowVM"), MainWindowVM)
-            Dim newCulture As CultureListItem = TryCast(sender.datacontext, CultureListItem)
-            If mwvm IsNot Nothing AndAlso newCulture IsNot Nothing AndAlso CanExitToMainPage() Then
-                mwvm.CurrentCulture = newCulture.Culture
-            End If
+        'the culture changed handler sees if new page can be switched to
+        Dim mwvm As MainWindowVM = TryCast(Me.FindResource("MainWindowVM"), MainWindowVM)
+        Dim newCulture As CultureListItem = TryCast(sender.datacontext, CultureListItem)
+        If mwvm IsNot Nothing AndAlso newCulture IsNot Nothing Then
+            mwvm.CurrentCulture = newCulture.Culture
         End If
     End Sub
 
