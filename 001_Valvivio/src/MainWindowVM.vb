@@ -104,7 +104,7 @@ Class MainWindowVM
                 Dim parsedCulture = Threading.Thread.CurrentThread.CurrentUICulture.ToString.Split(New Char() {"-"c})
                 If parsedCulture.Length > 0 Then
                     Dim temp As New Globalization.CultureInfo(parsedCulture(0))
-                    If Me.SupportedCultures.Contains(temp) Then
+                    If Me.SupportedCultures.Where(Function(x) x.Culture.Equals(temp)).Count > 0 Then
                         supportedCulture = temp
                     End If
                 End If
@@ -123,7 +123,7 @@ Class MainWindowVM
         Me._supportedCultures.Add(New CultureListItem(New Globalization.CultureInfo("es"), "Español"))
         Me._supportedCultures.Add(New CultureListItem(New Globalization.CultureInfo("pt"), "Português"))
         ' Only the UI culture is reset here. The formatting culture is left unchanged.
-        If Not Me.SupportedCultures.Contains(Threading.Thread.CurrentThread.CurrentUICulture) Then
+        If Me.SupportedCultures.Where(Function(x) x.Culture.Equals(Threading.Thread.CurrentThread.CurrentUICulture)).Count = 0 Then
             System.Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo("en")
         End If
         ' Records the startup culture after the check. Setting the flag to false keeps this
