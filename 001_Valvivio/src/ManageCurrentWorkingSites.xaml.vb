@@ -152,7 +152,7 @@ Partial Public Class ManageCurrentWorkingSites
 
     Private Sub RootWorkingSitesGrid_IsVisibleChanged(sender As Object, e As DependencyPropertyChangedEventArgs)
 
-        If Not CBool(e.NewValue) AndAlso RootWorkingSitesGrid.IsVisible Then
+        If Not CBool(e.NewValue) AndAlso CBool(e.OldValue) Then
             Dim wsfVM As UserWorkingSitesVM = TryCast(Me.FindResource("UserWorkingSitesVM"), UserWorkingSitesVM)
             If wsfVM IsNot Nothing Then
                 ' Editing ends before the options are reset and the lists are re-read.
@@ -314,7 +314,7 @@ Class WorkingSitesResources
         RaisePropertyChangedEvent(Me, New System.ComponentModel.PropertyChangedEventArgs("SiteFilterText"))
         RaisePropertyChangedEvent(Me, New System.ComponentModel.PropertyChangedEventArgs("SiteSearchPage"))
         RaisePropertyChangedEvent(Me, New System.ComponentModel.PropertyChangedEventArgs("Cancel"))
-        RaisePropertyChangedEvent(Me, New System.ComponentModel.PropertyChangedEventArgs("Save"))
+        RaisePropertyChangedEvent(Me, New System.ComponentModel.PropertyChangedEventArgs("Apply"))
     End Sub
 
 
