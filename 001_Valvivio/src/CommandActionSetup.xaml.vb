@@ -21,7 +21,7 @@ Public Class CommandActionSetup
             Dim tz As TimeZone = TryCast(TimeZoneComboBox.SelectedItem.TimeZone, TimeZone)
             If tz IsNot Nothing Then
                 If tz.ID = TimeZone.AllDay.ID Then
-                    If Not DuringTimeZoneCheckBox.IsChecked Then
+                    If Not DuringTimeZoneCheckBox.IsChecked.GetValueOrDefault() Then
                         DuringTimeZoneCheckBox.IsChecked = True
                     End If
                     DuringTimeZoneCheckBox.IsEnabled = False

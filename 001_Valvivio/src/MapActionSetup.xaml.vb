@@ -28,7 +28,7 @@ Public Class MapActionSetup
                 If Object.Equals(selectedTimeZone.ID, TimeZone.AllDay.ID) Then
                     ' Both unchecked and null become True, and the TwoWay binding writes this
                     ' value to the source.
-                    If Not Me.DuringTimeZoneCheckBox.IsChecked Then Me.DuringTimeZoneCheckBox.IsChecked = True
+                    If Not Me.DuringTimeZoneCheckBox.IsChecked.GetValueOrDefault() Then Me.DuringTimeZoneCheckBox.IsChecked = True
                     Me.DuringTimeZoneCheckBox.IsEnabled = False
                 Else
                     ' Re-enabling keeps the current checked value.

@@ -38,9 +38,7 @@ Public Class VideoActionSetup
             Dim zone = TryCast(TimeZoneComboBox.SelectedItem.TimeZone, TimeZone)
             If zone IsNot Nothing Then
                 If Equals(zone.ID, TimeZone.AllDay.ID) Then
-                    ' IsChecked is nullable. When it is Nothing, this condition is not met and it
-                    ' stays Nothing.
-                    If Not DuringTimeZoneCheckBox.IsChecked Then
+                    If Not DuringTimeZoneCheckBox.IsChecked.GetValueOrDefault() Then
                         DuringTimeZoneCheckBox.IsChecked = True
                     End If
                     DuringTimeZoneCheckBox.IsEnabled = False
