@@ -15,6 +15,7 @@ Public Class MasterHolidaySetup
         AddHandler Me.NavigationService.Navigating, AddressOf NavigationService_Navigating
 
         If Not ApplicationSettings.MasterHolidays Is Nothing Then
+            RemoveHandler CType(ApplicationSettings.MasterHolidays, HelperClasses.MTObservableCollection(Of MasterHoliday)).CollectionChanged, AddressOf MasterHolidayListChanged
             AddHandler CType(ApplicationSettings.MasterHolidays, HelperClasses.MTObservableCollection(Of MasterHoliday)).CollectionChanged, AddressOf MasterHolidayListChanged
         End If
 
@@ -26,6 +27,12 @@ Public Class MasterHolidaySetup
         ' again.
         If Not DatabaseState.CanConnect Then
             MessageBox.Show(Utils.GetResource("DatabaseNotFoundMessage"), FileAttributes.AssemblyTitle, MessageBoxButton.OK, MessageBoxImage.Error)
+        End If
+    End Sub
+
+    Private Sub MasterHolidaySetup_Unloaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
+        If Not ApplicationSettings.MasterHolidays Is Nothing Then
+            RemoveHandler CType(ApplicationSettings.MasterHolidays, HelperClasses.MTObservableCollection(Of MasterHoliday)).CollectionChanged, AddressOf MasterHolidayListChanged
         End If
     End Sub
 
