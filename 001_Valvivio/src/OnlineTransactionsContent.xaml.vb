@@ -19,10 +19,8 @@ Partial Public Class OnlineTransactionsContent
 
     Private Sub OnlineTransactionsContent_Initialized(sender As Object, e As EventArgs) Handles Me.Initialized
         Dim principal As ValvivioPrincipal = System.Threading.Thread.CurrentPrincipal
-        If principal.People Is Nothing Then
-            If principal.People IsNot Nothing Then
-                principal.People.Refresh(False)
-            End If
+        If principal.People IsNot Nothing Then
+            principal.People.Refresh(False)
         End If
     End Sub
 
