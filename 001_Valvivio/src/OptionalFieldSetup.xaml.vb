@@ -35,16 +35,19 @@ Partial Public Class OptionalFieldSetup : Inherits System.Windows.Controls.Page
     Private Delegate Sub RemoveItemDelegate(ByVal optField As OptionalField,
                                             ByVal list As ObservableCollection(Of OptionalField))
 
+    Private _commonListChangedHandler As System.Collections.Specialized.NotifyCollectionChangedEventHandler = AddressOf CommonOptionalFieldsListChanged
+    Private _siteListChangedHandler As System.Collections.Specialized.NotifyCollectionChangedEventHandler = AddressOf SiteOptionalFieldsListChanged
+
 #Region " Event Handlers "
 
 
     Private Sub OptionalFieldSetup_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Loaded
         If ApplicationSettings.CommonOptionalFields IsNot Nothing Then
-            AddHandler ApplicationSettings.CommonOptionalFields.CollectionChanged, AddressOf CommonOptionalFieldsListChanged
+            AddHandler ApplicationSettings.CommonOptionalFields.CollectionChanged, _commonListChangedHandler
         End If
 
         If ApplicationSettings.SiteOptionalFields IsNot Nothing Then
-            AddHandler ApplicationSettings.SiteOptionalFields.CollectionChanged, AddressOf SiteOptionalFieldsListChanged
+            AddHandler ApplicationSettings.SiteOptionalFields.CollectionChanged, _siteListChangedHandler
         End If
 
         ' This page checks every navigation away from it and can cancel it through
@@ -460,8 +463,8 @@ Partial Public Class OptionalFieldSetup : Inherits System.Windows.Controls.Page
                 'unsubscribe from event
                 RemoveHandler NavigationService.Navigating, AddressOf NavigationService_Navigating
 
-                RemoveHandler ApplicationSettings.CommonOptionalFields.CollectionChanged, Nothing
-                RemoveHandler ApplicationSettings.SiteOptionalFields.CollectionChanged, Nothing
+                RemoveHandler ApplicationSettings.CommonOptionalFields.CollectionChanged, _commonListChangedHandler
+                RemoveHandler ApplicationSettings.SiteOptionalFields.CollectionChanged, _siteListChangedHandler
             Else
                 ' Cancelling keeps the user on the page with the edits they have not saved.
                 e.Cancel = True
