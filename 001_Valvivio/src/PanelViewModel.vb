@@ -78,6 +78,8 @@ Class PanelViewModel
                 message = String.Format("{0}{1}{2}", message, Environment.NewLine, ex.Message)
             End If
             HelperFunctions.DisplayErrorMessage(message, title)
+        Finally
+            pingSender.Dispose()
         End Try
     End Sub
 
@@ -86,7 +88,7 @@ Class PanelViewModel
         Return other IsNot Nothing AndAlso Guid.Equals(ID, other.ID)
     End Function
     Public Shared Operator <>(ByVal left As PanelViewModel, ByVal right As PanelViewModel) As Boolean
-        Return Not left.Equals(right)
+        Return If(left Is Nothing, right IsNot Nothing, Not left.Equals(right))
     End Operator
     Public Shared Operator <>(ByVal left As PanelViewModel, right As Object) As Boolean
         ' Both operands must be non-Nothing. Unless both are exactly PanelViewModel, not a derived
@@ -99,7 +101,7 @@ Class PanelViewModel
         Return Not left.Equals(CType(right, Object))
     End Operator
     Public Shared Operator =(ByVal left As PanelViewModel, ByVal right As PanelViewModel) As Boolean
-        Return left.Equals(right)
+        Return If(left Is Nothing, right Is Nothing, left.Equals(right))
     End Operator
     Public Shared Operator =(ByVal left As Object, ByVal right As PanelViewModel) As Boolean
         ' An exact type match on both sides is required before Equals is consulted.
