@@ -83,7 +83,7 @@ Public Class PeopleInOutAll
         Me.GroupHeader.Height = Telerik.Reporting.Drawing.Unit.Cm(0.6000000238418579R)
         Me.GroupHeader.Items.AddRange(New Telerik.Reporting.ReportItemBase() {Me.DoorHeader, Me.TransactionDateHeader, Me.DirectionHeader, Me.PersonHeader, Me.SiteHeader})
         Me.GroupHeader.Name = "GroupHeader"
-        Me.GroupHeader.PageBreak = Telerik.Reporting.PageBreak.After
+        Me.GroupHeader.PageBreak = Telerik.Reporting.PageBreak.None
         Me.GroupHeader.PrintOnEveryPage = True
         Me.GroupHeader.Style.BorderColor.Bottom = System.Drawing.Color.Black
         Me.GroupHeader.Style.BorderStyle.Bottom = Telerik.Reporting.Drawing.BorderType.Solid
