@@ -109,15 +109,18 @@ Public Class PeopleInOutReport
     ''' to Nothing so the next filter change creates a new one.
     ''' </summary>
     Private Sub WaitTimerElapsed(sender As Object, e As System.Timers.ElapsedEventArgs)
-        WaitTimer.Stop()
-        RemoveHandler WaitTimer.Elapsed, AddressOf WaitTimerElapsed
-        WaitTimer.Close()
-        WaitTimer.Dispose()
-        WaitTimer = Nothing
-
         ' SearchPeople reads and writes WPF controls, so it must run on the UI thread through the
-        ' Dispatcher.
-        Dispatcher.BeginInvoke(Sub() SearchPeople())
+        ' Dispatcher. The timer is torn down there too, on the same thread that restarts it.
+        Dispatcher.BeginInvoke(Sub()
+                                   If WaitTimer Is Nothing OrElse WaitTimer IsNot sender Then Exit Sub
+                                   WaitTimer.Stop()
+                                   RemoveHandler WaitTimer.Elapsed, AddressOf WaitTimerElapsed
+                                   WaitTimer.Close()
+                                   WaitTimer.Dispose()
+                                   WaitTimer = Nothing
+
+                                   SearchPeople()
+                               End Sub)
     End Sub
 
     Private Sub SearchPeople()
