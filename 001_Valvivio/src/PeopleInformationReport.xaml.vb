@@ -87,15 +87,21 @@ Public Class PeopleInformationReport
     ''' Elapsed event of the timer used to delay filter refresh
     ''' </summary>
     Private Sub WaitTimerElapsed(sender As Object, e As Timers.ElapsedEventArgs)
-        ' Elapsed runs on a thread-pool thread, so the timer is torn down here and SearchPeople is
-        ' marshalled to the Dispatcher because it touches UI controls. Setting waitTimer to
-        ' Nothing makes the next filter change build a fresh timer.
-        waitTimer.Stop()
-        RemoveHandler waitTimer.Elapsed, AddressOf WaitTimerElapsed
-        waitTimer.Close()
-        waitTimer.Dispose()
-        waitTimer = Nothing
-        Me.Dispatcher.BeginInvoke(Sub() SearchPeople())
+        ' Elapsed runs on a thread-pool thread, so the timer teardown and SearchPeople are
+        ' marshalled to the Dispatcher, where filter changes also touch the timer. A countdown
+        ' restarted in the meantime leaves the timer enabled, and its own Elapsed runs the search.
+        ' Setting waitTimer to Nothing makes the next filter change build a fresh timer.
+        Dim elapsedTimer = TryCast(sender, Timers.Timer)
+        Me.Dispatcher.BeginInvoke(Sub()
+                                      If elapsedTimer IsNot Nothing AndAlso elapsedTimer Is waitTimer AndAlso Not elapsedTimer.Enabled Then
+                                          waitTimer.Stop()
+                                          RemoveHandler waitTimer.Elapsed, AddressOf WaitTimerElapsed
+                                          waitTimer.Close()
+                                          waitTimer.Dispose()
+                                          waitTimer = Nothing
+                                          SearchPeople()
+                                      End If
+                                  End Sub)
     End Sub
 
 
