@@ -22,6 +22,8 @@ Friend Class PeopleLastSeenStatusWidget
         Me.SetContent(GetType(PeopleLastSeenContent))
 
         DirectCast(Content, UserControl).DataContext = _vm
+        AddHandler Loaded, Sub(s, e) _vm.StartRefresh()
+        AddHandler Unloaded, Sub(s, e) _vm.StopRefresh()
 
     End Sub
 
@@ -39,6 +41,8 @@ Friend Class PeopleLastSeenStatusWidget
         Me.SetContent(GetType(PeopleLastSeenContent))
 
         DirectCast(Content, UserControl).DataContext = _vm
+        AddHandler Loaded, Sub(s, e) _vm.StartRefresh()
+        AddHandler Unloaded, Sub(s, e) _vm.StopRefresh()
 
     End Sub
 
@@ -65,6 +69,14 @@ Friend Class PeopleLastSeenStatusViewModel
     End Property
     Private _refreshTimer As DispatcherTimer
 
+    Friend Sub StartRefresh()
+        RefreshTimer.Start()
+    End Sub
+
+    Friend Sub StopRefresh()
+        If _refreshTimer IsNot Nothing Then _refreshTimer.Stop()
+    End Sub
+
     Public ReadOnly Property FilterCriteria As New PersonSearchCriteria
     Private _lookBackDays As Integer
     Public Property SelectedLookBackDays As Integer
@@ -74,7 +86,7 @@ Friend Class PeopleLastSeenStatusViewModel
         Set(value As Integer)
             _lookBackDays = value
             RefreshPeopleLastSeen()
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("SelectedNumberofDays"))
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("SelectedLookBackDays"))
         End Set
     End Property
 
