@@ -66,6 +66,10 @@ Partial Public Class PersonPage
     ''' process to that person's activity.
     ''' </summary>
     Private Shared _transactions As New PersonTransactionViewModel
+    ''' <summary>
+    ''' The page whose handlers keep the shared collections above current.
+    ''' </summary>
+    Private Shared _subscribedPage As PersonPage
 
     'Added for Paging Support
     Private _pagingSource As Telerik.Windows.Data.QueryableCollectionView
@@ -300,10 +304,13 @@ Partial Public Class PersonPage
 
     ''' <summary>
     ''' Subscriptions are made per page instance on collections held in shared settings and on
-    ''' the principal. Every initialised page therefore receives these changes and stays
-    ''' referenced by those collections.
+    ''' the principal. A new page (after a logout or a language switch) takes them over from the
+    ''' page it replaces, so only one page receives these changes.
     ''' </summary>
     Private Sub PersonPage_Initialized(sender As Object, e As EventArgs) Handles Me.Initialized
+        If _subscribedPage IsNot Nothing Then _subscribedPage.DetachSharedCollectionHandlers()
+        _subscribedPage = Me
+
         'Subscribe to CollectionChanged events on observable collections defined in 
         'Application Settings. Define update methods to update VMs with these changes
 
@@ -332,6 +339,21 @@ Partial Public Class PersonPage
         End If
 
         _dialogStylesDictionary.Source = New Uri("pack://application:,,,/Resources/ValvivioDialogStyles.xaml")
+    End Sub
+
+    Private Sub DetachSharedCollectionHandlers()
+        If ApplicationSettings.CommonOptionalFields IsNot Nothing Then
+            RemoveHandler ApplicationSettings.CommonOptionalFields.CollectionChanged, AddressOf UpdateCommonOptionalFields
+        End If
+        If ApplicationSettings.SiteOptionalFields IsNot Nothing Then
+            RemoveHandler ApplicationSettings.SiteOptionalFields.CollectionChanged, AddressOf UpdatePreviewOptionalFields
+        End If
+        If _currentPrincipal IsNot Nothing Then
+            If _currentPrincipal.Preferences IsNot Nothing AndAlso _currentPrincipal.Preferences.PreviewOptionalFields IsNot Nothing Then
+                RemoveHandler _currentPrincipal.Preferences.PreviewOptionalFields.CollectionChanged, AddressOf UpdatePreviewOptionalFieldVMs
+            End If
+            RemoveHandler _currentPrincipal.Sites.CollectionChanged, AddressOf PrincipalSitesCollectionChanged
+        End If
     End Sub
 
 End Class
