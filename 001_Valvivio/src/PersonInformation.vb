@@ -380,7 +380,7 @@ Public Class PersonInformation
         'CredentialValid
         '
         Me.CredentialValid.CanGrow = True
-        ConditionalFormattingObject3.Filters.Add(New Telerik.Reporting.Filter("Fields.IsTemporary", Telerik.Reporting.FilterOperator.Equal, "False"))
+        ConditionalFormattingObject3.Filters.Add(New Telerik.Reporting.Filter("=Fields.IsTemporary", Telerik.Reporting.FilterOperator.Equal, "=False"))
         ConditionalFormattingObject3.Style.Visible = False
         Me.CredentialValid.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {ConditionalFormattingObject3})
         Me.CredentialValid.Name = "CredentialValid"
@@ -394,7 +394,7 @@ Public Class PersonInformation
         'CredentialLimited
         '
         Me.CredentialLimited.CanGrow = True
-        ConditionalFormattingObject5.Filters.Add(New Telerik.Reporting.Filter("Fields.IsTemporary", Telerik.Reporting.FilterOperator.Equal, "False"))
+        ConditionalFormattingObject5.Filters.Add(New Telerik.Reporting.Filter("=Fields.IsTemporary", Telerik.Reporting.FilterOperator.Equal, "=False"))
         ConditionalFormattingObject5.Style.Visible = False
         Me.CredentialLimited.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {ConditionalFormattingObject5})
         Me.CredentialLimited.Name = "CredentialLimited"

@@ -159,7 +159,7 @@ Public Class SiteUsers
         'Active
         '
         Me.Active.CanGrow = true
-        FormattingRule1.Filters.Add(New Telerik.Reporting.Filter("Fields.IsActive", Telerik.Reporting.FilterOperator.Equal, "False"))
+        FormattingRule1.Filters.Add(New Telerik.Reporting.Filter("=Fields.IsActive", Telerik.Reporting.FilterOperator.Equal, "=False"))
         FormattingRule1.Style.Color = System.Drawing.Color.FromArgb(CType(CType(249,Byte),Integer), CType(CType(1,Byte),Integer), CType(CType(1,Byte),Integer))
         Me.Active.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {FormattingRule1})
         Me.Active.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(17.0R), Telerik.Reporting.Drawing.Unit.Cm(0.0R))
