@@ -116,8 +116,13 @@ Public Class PersonOptionalFieldViewModel
         If e.Action = Specialized.NotifyCollectionChangedAction.Add AndAlso e.NewItems.Contains(personOptField) Then
             AddHandler personOptField.PropertyChanged, AddressOf PersonOptionalField_PropertyChanged
         End If
-        If e.Action = Specialized.NotifyCollectionChangedAction.Remove AndAlso e.OldItems.Contains(personOptField) Then
-            RemoveHandler personOptField.PropertyChanged, AddressOf PersonOptionalField_PropertyChanged
+        If e.Action = Specialized.NotifyCollectionChangedAction.Remove Then
+            For Each oldItem As Object In e.OldItems
+                Dim oldOptField As PersonOptionalField = TryCast(oldItem, PersonOptionalField)
+                If oldOptField IsNot Nothing Then
+                    RemoveHandler oldOptField.PropertyChanged, AddressOf PersonOptionalField_PropertyChanged
+                End If
+            Next
         End If
         ' Raised on any change to the collection, including changes to other fields.
         RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("OptionalFieldValue"))
