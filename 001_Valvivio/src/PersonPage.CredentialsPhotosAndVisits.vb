@@ -26,8 +26,11 @@ Partial Public Class PersonPage
                 _deletingCredential = True
                 ' The flag is true only while Remove runs, so code reacting to the collection
                 ' change during the call can tell a deletion is under way.
-                Me._person.Credentials.Remove(Me.SelectedCredential)
-                _deletingCredential = False
+                Try
+                    Me._person.Credentials.Remove(Me.SelectedCredential)
+                Finally
+                    _deletingCredential = False
+                End Try
             End If
         Catch ex As Security.SecurityException
             Dim credText As String = Utils.GetResource("Credential")
@@ -58,8 +61,11 @@ Partial Public Class PersonPage
             Try
                 Me._addingCredential = True
                 ' The clone keeps the source credential's own type.
-                Me._person.Credentials.AddClone(sender.DataContext, CType(sender.DataContext, Credential).Type)
-                Me._addingCredential = False
+                Try
+                    Me._person.Credentials.AddClone(sender.DataContext, CType(sender.DataContext, Credential).Type)
+                Finally
+                    Me._addingCredential = False
+                End Try
             Catch ex As Security.SecurityException
                 Dim credentialText As String = LocalizationExtension.GetResource("Credential", Nothing)
                 Dim noPermissionText As String = String.Format(LocalizationExtension.GetResource("NoPermissionToAdd", Nothing), credentialText)
@@ -110,8 +116,11 @@ Partial Public Class PersonPage
                 Me._addingCredential = True
                 ' The new credential takes the type of the list item that was clicked, not the
                 ' type of the credential being cloned.
-                Me._person.Credentials.AddClone(sender.DataContext, CType(DirectCast(e.OriginalSource, FrameworkElement).ParentOfType(Of ListBoxItem)().DataContext, CredentialType))
-                Me._addingCredential = False
+                Try
+                    Me._person.Credentials.AddClone(sender.DataContext, CType(DirectCast(e.OriginalSource, FrameworkElement).ParentOfType(Of ListBoxItem)().DataContext, CredentialType))
+                Finally
+                    Me._addingCredential = False
+                End Try
             Catch ex As Security.SecurityException
                 Dim credentialText As String = LocalizationExtension.GetResource("Credential", Nothing)
                 Dim noPermissionText As String = String.Format(LocalizationExtension.GetResource("NoPermissionToAdd", Nothing), credentialText)
@@ -271,7 +280,7 @@ Partial Public Class PersonPage
     End Sub
 
     Private Sub EditPhoto_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles EditPhoto.Click
-        If _person Is Nothing OrElse _person.Photos.Count = 0 Then
+        If _person Is Nothing OrElse _person.Photos.Count = 0 OrElse PhotoSelector.SelectedIndex < 0 Then
             Return
         End If
 
