@@ -131,9 +131,9 @@ Partial Public Class PersonPage
     End Function
 
     Public Function Save() As Boolean
-        ' Pulls the bound PIN back into the box before validation, so the box and the rules below
+        ' Pushes the typed PIN from the box into the bound value before validation, so the box and the rules below
         ' see the same value.
-        If CardPin.GetBindingExpression(TextBox.TextProperty) IsNot Nothing Then CardPin.GetBindingExpression(TextBox.TextProperty).UpdateTarget()
+        If CardPin.GetBindingExpression(TextBox.TextProperty) IsNot Nothing Then CardPin.GetBindingExpression(TextBox.TextProperty).UpdateSource()
         Dim errorMsg As New StringBuilder()
         Dim errorList As New List(Of String)
         Dim validationErrors As New List(Of ValvivioValidationError)
