@@ -292,8 +292,8 @@ Partial Public Class DoorGroupSetup
 
     Private Sub EPlexDoorTypes_KeyDown(sender As Object, e As KeyEventArgs)
         If (e.Key = Key.Down) Then
-            If (sender.dropdowncontent.SelectedIndex + 1 > sender.dropdowncontent.Items.Count) Then
-                sender.dropdowncontent.selectedindex = sender.dropdowncontent.items.count + 1
+            If (sender.dropdowncontent.SelectedIndex + 1 >= sender.dropdowncontent.Items.Count) Then
+                sender.dropdowncontent.selectedindex = sender.dropdowncontent.items.count - 1
                 e.Handled = True
             Else
                 sender.dropdowncontent.SelectedIndex = sender.dropdowncontent.SelectedIndex + 1

@@ -316,6 +316,8 @@ Partial Public Class PersonPage
       If c IsNot Nothing Then PersonTabs.SelectedItem = CredentialsTab
     Catch vex As ValidationException
 
+      _addingCredential = False
+
       ' c is still Nothing when Create itself threw, so changes are rolled back only on a
       ' credential that was returned.
       If c IsNot Nothing Then c.RejectChanges()
@@ -335,10 +337,10 @@ Partial Public Class PersonPage
 
     If e.Key = Key.Down Then
 
-      ' SelectedIndex + 1 exceeds Count only when the index is already at or past Count, so
-      ' normally the else branch moves down one item.
-      If sender.dropdowncontent.SelectedIndex + 1 > sender.dropdowncontent.Items.Count Then
-        sender.dropdowncontent.selectedindex = sender.dropdowncontent.items.count + 1
+      ' SelectedIndex + 1 reaches Count when the last item is selected, which then stays
+      ' selected; otherwise the else branch moves down one item.
+      If sender.dropdowncontent.SelectedIndex + 1 >= sender.dropdowncontent.Items.Count Then
+        sender.dropdowncontent.selectedindex = sender.dropdowncontent.items.count - 1
         e.Handled = True
       Else
         sender.dropdowncontent.SelectedIndex = sender.dropdowncontent.SelectedIndex + 1
