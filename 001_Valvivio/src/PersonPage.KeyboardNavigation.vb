@@ -372,7 +372,7 @@ Partial Public Class PersonPage
                     If Not System.Windows.Input.Keyboard.Modifiers = ModifierKeys.None Then
 
                         For i = allVisibleCells.Count - 1 To 0 Step -1
-                            If allVisibleCells(i).IsFocused = True Or (allVisibleCells(i).IsKeyboardFocusWithin = True AndAlso i - 1 > -1) Then
+                            If (allVisibleCells(i).IsFocused = True Or allVisibleCells(i).IsKeyboardFocusWithin = True) AndAlso i - 1 > -1 Then
                                 ' Dont focus on the grid container...
                                 If CType(allVisibleCells(i - 1), ContentControl).Content.GetType = GetType(CheckBox) Then
                                     DelayedFocus(CType(allVisibleCells(i - 1), ContentControl).Content)
@@ -384,9 +384,11 @@ Partial Public Class PersonPage
                                     Exit Sub
                                 End If
                             Else
-                                DelayedFocus(SiteEnrolmentTab)
-                                e.Handled = True
-                                Exit Sub
+                                If i = 0 Then
+                                    DelayedFocus(SiteEnrolmentTab)
+                                    e.Handled = True
+                                    Exit Sub
+                                End If
                             End If
                         Next
                     ElseIf e.Key = Key.Tab Then
@@ -397,7 +399,7 @@ Partial Public Class PersonPage
                             For i = 0 To allVisibleCells.Count - 1
                                 ' A cell counts as current if focus is on it or inside its editor.
                                 ' Past the last editable cell, focus returns to the tab header.
-                                If allVisibleCells(i).IsFocused = True Or (allVisibleCells(i).IsKeyboardFocusWithin = True AndAlso i + 1 < allVisibleCells.Count) Then
+                                If (allVisibleCells(i).IsFocused = True Or allVisibleCells(i).IsKeyboardFocusWithin = True) AndAlso i + 1 < allVisibleCells.Count Then
                                     ' Dont focus on the grid container...
                                     If CType(allVisibleCells(i + 1), ContentControl).Content.GetType = GetType(CheckBox) Then
                                         DelayedFocus(CType(allVisibleCells(i + 1), ContentControl).Content)
@@ -559,7 +561,7 @@ Partial Public Class PersonPage
                                             DelayedFocus(tabControls(i + 1).content)
                                             e.Handled = True
                                             Exit Sub
-                                        ElseIf (i + 1 < tabControls.Count - 1) AndAlso tabControls(i + 1).visibility = Visibility.Visible Then
+                                        ElseIf (i + 1 < tabControls.Count) AndAlso tabControls(i + 1).visibility = Visibility.Visible Then
                                             DelayedFocus(tabControls(i + 1))
                                             e.Handled = True
                                             Exit Sub
