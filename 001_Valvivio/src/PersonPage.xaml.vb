@@ -279,8 +279,6 @@ Partial Public Class PersonPage
                 Return
             End If
 
-            _selectedCredential = value
-
             Dim cardnumbervalidationlist As New List(Of String)
             Dim validationerrors As New List(Of ValvivioValidationError)
             'need to manual validate the selected credential before switching to the next credential 
@@ -309,6 +307,7 @@ Partial Public Class PersonPage
 
             End If
             'update all the credential site view models 
+            _selectedCredential = value
             For Each credsiteVM In _credentialsiteVMs
                 credsiteVM.Credential = value
             Next
@@ -403,6 +402,8 @@ Partial Public Class PersonPage
             MessageBox.Show(message, caption, MessageBoxButton.OK, MessageBoxImage.Error)
         Catch ex As ValvivioDatabaseConnectionLostException
             MessageBox.Show(CStr(LocalizationExtension.GetResource("DatabaseConnectionAddFail", Nothing)), CStr(LocalizationExtension.GetResource("DatabaseConnectionLost", Nothing)), MessageBoxButton.OK, MessageBoxImage.Error)
+        Finally
+            _addingCredential = False
         End Try
         ' Nothing means no credential was created: there was no person or credential list, or a
         ' permission or connection error was reported.
@@ -417,7 +418,9 @@ Partial Public Class PersonPage
     Private Sub OtherCredentialTypes_PreviewMouseDown(sender As Object, e As MouseButtonEventArgs)
         ' The chosen type is stored before the click is forwarded, because AddCredential_Click
         ' reads it from AddCredential.DataContext.
-        AddCredential.DataContext = (DirectCast(e.OriginalSource, FrameworkElement)).ParentOfType(Of ListBoxItem)().DataContext
+        Dim listItem = (DirectCast(e.OriginalSource, FrameworkElement)).ParentOfType(Of ListBoxItem)()
+        If listItem Is Nothing Then Exit Sub
+        AddCredential.DataContext = listItem.DataContext
         clickSenderPopup = DirectCast(sender, FrameworkElement).ParentOfType(Of Popup)()
         ' The popup is closed before the add, so any validation or error message is not shown
         ' behind the popup.
