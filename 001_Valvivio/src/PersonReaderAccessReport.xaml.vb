@@ -16,6 +16,8 @@ Public Class PersonReaderAccessReport
 
     Protected WithEvents WaitTimer As System.Timers.Timer
 
+    Private ReadOnly WaitTimerLock As New Object
+
     ''' <summary>
     ''' Runs on each Loaded event and resets the filters, the site selection and both check boxes.
     ''' </summary>
@@ -67,32 +69,40 @@ Public Class PersonReaderAccessReport
             Exit Sub
         End If
 
-        If WaitTimer Is Nothing Then
-            ' The timer is one-shot (AutoReset False) and starts when Enabled is set.
-            WaitTimer = New System.Timers.Timer(400)
-            AddHandler WaitTimer.Elapsed, AddressOf WaitTimerElapsed
+        SyncLock WaitTimerLock
+            If WaitTimer Is Nothing Then
+                ' The timer is one-shot (AutoReset False) and starts when Enabled is set.
+                WaitTimer = New System.Timers.Timer(400)
+                AddHandler WaitTimer.Elapsed, AddressOf WaitTimerElapsed
 
-            WaitTimer.BeginInit()
-            WaitTimer.AutoReset = False
-            WaitTimer.Enabled = True
-            WaitTimer.EndInit()
-        Else
-            ' Restarting the countdown means a burst of edits searches only once, 400 ms after the
-            ' last change.
-            WaitTimer.Stop()
-            WaitTimer.Start()
-        End If
+                WaitTimer.BeginInit()
+                WaitTimer.AutoReset = False
+                WaitTimer.Enabled = True
+                WaitTimer.EndInit()
+            Else
+                ' Restarting the countdown means a burst of edits searches only once, 400 ms after the
+                ' last change.
+                WaitTimer.Stop()
+                WaitTimer.Start()
+            End If
+        End SyncLock
 
     End Sub
 
     Private Sub WaitTimerElapsed(sender As Object, e As ElapsedEventArgs)
-        WaitTimer.Stop()
+        SyncLock WaitTimerLock
+            If WaitTimer Is Nothing Then
+                Exit Sub
+            End If
 
-        ' The timer is released and set to Nothing so the next filter change creates a fresh one.
-        RemoveHandler WaitTimer.Elapsed, AddressOf WaitTimerElapsed
-        WaitTimer.Close()
-        WaitTimer.Dispose()
-        WaitTimer = Nothing
+            WaitTimer.Stop()
+
+            ' The timer is released and set to Nothing so the next filter change creates a fresh one.
+            RemoveHandler WaitTimer.Elapsed, AddressOf WaitTimerElapsed
+            WaitTimer.Close()
+            WaitTimer.Dispose()
+            WaitTimer = Nothing
+        End SyncLock
 
         ' The elapsed handler runs on a thread-pool thread, so the search is marshalled back to
         ' the UI thread, where the grids and selections can be read.
