@@ -208,13 +208,18 @@ Partial Public Class PersonSearch
 
     Private Sub WaitTimerElapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
         ' Disposes the timer and clears the field, so the next change creates a fresh timer.
-        waitTimer.[Stop]()
-        RemoveHandler waitTimer.Elapsed, AddressOf Me.WaitTimerElapsed
-        waitTimer.Close()
-        waitTimer.Dispose()
-        waitTimer = Nothing
-        ' Elapsed runs on a thread-pool thread, so the refresh is marshalled to the UI thread.
-        Me.Dispatcher.BeginInvoke(Sub() RefreshFilter())
+        ' Elapsed runs on a thread-pool thread, so the release and the refresh are marshalled to the UI thread.
+        Me.Dispatcher.BeginInvoke(Sub()
+                                      Dim t As System.Timers.Timer = CType(sender, System.Timers.Timer)
+                                      If waitTimer Is t AndAlso Not t.Enabled Then
+                                          waitTimer.[Stop]()
+                                          RemoveHandler waitTimer.Elapsed, AddressOf Me.WaitTimerElapsed
+                                          waitTimer.Close()
+                                          waitTimer.Dispose()
+                                          waitTimer = Nothing
+                                      End If
+                                      RefreshFilter()
+                                  End Sub)
     End Sub
 
     Private Sub PersistentDataChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs)
@@ -250,7 +255,7 @@ Partial Public Class PersonSearch
             End If
         End If
         Dim view As ICollectionView = CollectionViewSource.GetDefaultView(PeopleGrid.ItemsSource)
-        If view Is Nothing = False Then
+        If view Is Nothing = False AndAlso _pageSearchCriteria Is Nothing = False Then
             view.SortDescriptions.Clear()
             view.SortDescriptions.Add(New SortDescription(_pageSearchCriteria.SortOn, dir))
         End If
