@@ -84,8 +84,10 @@ Public Class PersonTransactionViewModel
             Return _transactions IsNot Nothing AndAlso _transactions.IncludeNotFoundTransactions
         End Get
         Set(ByVal value As Boolean)
-            _transactions.IncludeNotFoundTransactions = value
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("WatchForNewCredentials"))
+            If _transactions IsNot Nothing Then
+                _transactions.IncludeNotFoundTransactions = value
+            End If
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("IncludeNotFoundTransactions"))
         End Set
     End Property
 
