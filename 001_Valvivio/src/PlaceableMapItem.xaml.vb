@@ -76,12 +76,12 @@ Partial Public Class PlaceableMapItem
             End If
         End Get
         Set(ByVal value As Double)
-            If (TypeOf (Me.SelectedItem) Is System.Windows.Ink.Stroke) Then
-                Me._rotateAngle = value
-            End If
             ' The transform is always written, which raises Changed and runs
             ' AdjustStatusIndicatorControls.
             DirectCast(Me.RenderTransform, System.Windows.Media.RotateTransform).Angle = value
+            If (TypeOf (Me.SelectedItem) Is System.Windows.Ink.Stroke) Then
+                Me._rotateAngle = value
+            End If
         End Set
     End Property
 #End Region
@@ -125,6 +125,7 @@ Partial Public Class PlaceableMapItem
         If rootElement.Child IsNot Nothing AndAlso rootElement.Child.GetType() Is GetType(MapLabel) Then
             Me.ApplyTransformationsToMapLabel()
             Dim mapLabelObject As MapLabel = DirectCast(rootElement.Child, MapLabel)
+            mapLabelObject.IsHitTestVisible = Me.originalHitTestVisibility
             ' The label must leave rootElement before it can be added to the canvas.
             Me.rootElement.Child = Nothing
             Me.SelectedItemParent.Children.Add(mapLabelObject)
