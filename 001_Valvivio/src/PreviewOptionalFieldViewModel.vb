@@ -57,6 +57,9 @@ Public Class PreviewOptionalFieldViewModel
             'remove value changed event from old person
             If _person IsNot Nothing AndAlso Not Equals(value, _person) Then
                 If _previewOptionalField.Site Is Nothing Then
+                    If _person.CommonFields IsNot Nothing Then
+                        RemoveHandler _person.CommonFields.CollectionChanged, AddressOf PersonOptionalField_CollectionChanged
+                    End If
                     Dim myPOF = _person.CommonFields.GetPersonOptionalField(_previewOptionalField.OptionalField)
                     If myPOF IsNot Nothing Then
                         RemoveHandler myPOF.PropertyChanged, AddressOf PersonOptionalField_PropertyChanged
@@ -64,6 +67,7 @@ Public Class PreviewOptionalFieldViewModel
                 Else
                     Dim enrolledSite = _person.EnrolledSites.FirstOrDefault(Function(x) x.Equals(_previewOptionalField.Site))
                     If enrolledSite IsNot Nothing Then
+                        RemoveHandler enrolledSite.SiteFields.CollectionChanged, AddressOf PersonOptionalField_CollectionChanged
                         Dim myPOF = enrolledSite.SiteFields.GetPersonOptionalField(_previewOptionalField.OptionalField)
                         If myPOF IsNot Nothing Then
                             RemoveHandler myPOF.PropertyChanged, AddressOf PersonOptionalField_PropertyChanged
@@ -222,9 +226,11 @@ Public Class PreviewOptionalFieldViewModel
         If _person IsNot Nothing AndAlso _person.EnrolledSites IsNot Nothing AndAlso _previewOptionalField.Site IsNot Nothing Then
             Dim enrolledSite = _person.EnrolledSites.FirstOrDefault(Function(x) x.Equals(_previewOptionalField.Site))
             If enrolledSite IsNot Nothing AndAlso enrolledSite.SiteFields IsNot Nothing Then
+                RemoveHandler enrolledSite.SiteFields.CollectionChanged, AddressOf PersonOptionalField_CollectionChanged
                 AddHandler enrolledSite.SiteFields.CollectionChanged, AddressOf PersonOptionalField_CollectionChanged
                 Dim myPOF = enrolledSite.SiteFields.GetPersonOptionalField(_previewOptionalField.OptionalField)
                 If myPOF IsNot Nothing Then
+                    RemoveHandler myPOF.PropertyChanged, AddressOf PersonOptionalField_PropertyChanged
                     AddHandler myPOF.PropertyChanged, AddressOf PersonOptionalField_PropertyChanged
                 End If
             End If
