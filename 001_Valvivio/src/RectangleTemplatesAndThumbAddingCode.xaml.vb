@@ -83,7 +83,7 @@ Public Class ResizeThumb
 					' 5 becomes 0.
 					scaleX = Math.Round(scaleX / GridAdorner.GridIntervalValue) * GridAdorner.GridIntervalValue
 					scale = Math.Round(scale / GridAdorner.GridIntervalValue) * GridAdorner.GridIntervalValue
-					If dragItem.GetType() Is GetType(PlaceableMapItem) And DirectCast(dragItem, PlaceableMapItem).SelectedItem IsNot Nothing Then
+					If dragItem.GetType() Is GetType(PlaceableMapItem) AndAlso DirectCast(dragItem, PlaceableMapItem).SelectedItem IsNot Nothing Then
 						Dim nestedDragItem As FrameworkElement = DirectCast(dragItem, PlaceableMapItem).SelectedItem
 						Dim incrementalChangeLeft, incrementalChangeTop As Double
 						incrementalChangeLeft = 0
@@ -110,7 +110,7 @@ Public Class ResizeThumb
 				' AuroraDeviceStatus (not that type itself) or a PersonImage; all other items
 				' resize freely.
 				If Not (Keyboard.IsKeyDown(Key.RightCtrl) Or Keyboard.IsKeyDown(Key.LeftCtrl)) Then
-					If TypeOf dragItem Is PlaceableMapItem AndAlso CType(dragItem, PlaceableMapItem).SelectedItem IsNot Nothing AndAlso (CType(dragItem, PlaceableMapItem).SelectedItem.GetType.IsSubclassOf(GetType(AuroraDeviceStatus))) OrElse TypeOf CType(dragItem, PlaceableMapItem).SelectedItem Is PersonImage Then
+					If TypeOf dragItem Is PlaceableMapItem AndAlso CType(dragItem, PlaceableMapItem).SelectedItem IsNot Nothing AndAlso (CType(dragItem, PlaceableMapItem).SelectedItem.GetType.IsSubclassOf(GetType(AuroraDeviceStatus)) OrElse TypeOf CType(dragItem, PlaceableMapItem).SelectedItem Is PersonImage) Then
 						GoTo KeepAspectRatio
 					End If
 					GoTo Skip
@@ -254,8 +254,8 @@ Skip:
 					scaleX = Math.Min(-deltaWidth, itemToResize.ActualWidth - (If([Double].IsInfinity(itemToResize.MinWidth), 0, itemToResize.MinWidth)))
 					Exit Select
 			End Select
-			dragDeltaHorizontal = dragItem.ActualWidth - scaleX
-			dragDeltaVertical = dragItem.ActualHeight - scale
+			dragDeltaHorizontal = itemToResize.ActualWidth - scaleX
+			dragDeltaVertical = itemToResize.ActualHeight - scale
 			' Snapping here happens after the candidate sizes are computed, so the
 			' aspect-ratio step compares sizes built from the unsnapped amounts.
 			If snapToGrid Then
@@ -407,7 +407,7 @@ Public Class MoveThumb
 			System.Windows.Controls.Canvas.SetTop(dragItem, System.Windows.Controls.Canvas.GetTop(dragItem) + delta.Y)
 			' The nested item gets the same corrected delta so it keeps its offset from the
 			' container.
-			If dragItem.GetType() Is GetType(PlaceableMapItem) And DirectCast(dragItem, PlaceableMapItem).SelectedItem IsNot Nothing Then
+			If dragItem.GetType() Is GetType(PlaceableMapItem) AndAlso DirectCast(dragItem, PlaceableMapItem).SelectedItem IsNot Nothing Then
 				Dim originalitem As FrameworkElement = DirectCast(dragItem, PlaceableMapItem).SelectedItem
 				System.Windows.Controls.InkCanvas.SetLeft(originalitem, System.Windows.Controls.InkCanvas.GetLeft(originalitem) + delta.X)
 				System.Windows.Controls.InkCanvas.SetTop(originalitem, System.Windows.Controls.InkCanvas.GetTop(originalitem) + delta.Y)
