@@ -112,10 +112,12 @@ Public Class ResizeInkThumb
 
                 'Modify to snap to grid
                 If SnapToGrid Then
-                    ' Rounding runs after the MinWidth/MinHeight clamp. Only the Math.Max at the
-                    ' end keeps the final size at or above the minimum.
+                    ' Rounding runs after the MinWidth/MinHeight clamp, so the rounded values are
+                    ' clamped again to keep the size at or above the minimum.
                     dragdeltahorizontal = Math.Round(dragdeltahorizontal / GridAdorner.GridIntervalValue) * GridAdorner.GridIntervalValue
                     dragdeltavertical = Math.Round(dragdeltavertical / GridAdorner.GridIntervalValue) * GridAdorner.GridIntervalValue
+                    dragdeltahorizontal = Math.Min(dragdeltahorizontal, item.ActualWidth - (If(Double.IsInfinity(item.MinWidth), 0, item.MinWidth)))
+                    dragdeltavertical = Math.Min(dragdeltavertical, item.ActualHeight - (If(Double.IsInfinity(item.MinHeight), 0, item.MinHeight)))
                 End If
 
                 ' ActualWidth and ActualHeight do not change until the next layout pass, so every
@@ -138,7 +140,7 @@ Public Class ResizeInkThumb
 
                             ' The anchor is the stroke corner opposite the dragged one, and it
                             ' stays fixed while scaling. Bottom plus Left anchors at TopRight.
-                            If valign <> VerticalAlignment.Stretch And halign <> HorizontalAlignment.Stretch Then
+                            If valign <> VerticalAlignment.Stretch And valign <> VerticalAlignment.Center And halign <> HorizontalAlignment.Stretch And halign <> HorizontalAlignment.Center Then
                                 'Is not stretched out in any direction
                                 Select Case valign
                                     Case VerticalAlignment.Bottom
