@@ -10,6 +10,7 @@ Public Class ResponseInstructionSetup
     Private currentContact As Contact
     Private inEditMode As Boolean
     Private originalOptionalFields As New List(Of OptionalField)
+    Private handledSite As Site
 
     Private _optionalFieldOptions As New ObservableCollection(Of Object)
     Public ReadOnly Property OptionalFieldOptions As ObservableCollection(Of Object)
@@ -18,6 +19,7 @@ Public Class ResponseInstructionSetup
                 ' The list is filled here only while it is empty. A read before GetContacts
                 ' therefore sees the common fields but not the site's.
                 _optionalFieldOptions = New ObservableCollection(Of Object)(ApplicationSettings.CommonOptionalFields)
+                RemoveHandler ApplicationSettings.CommonOptionalFields.CollectionChanged, AddressOf OptionalFieldsCollectionChanged
                 AddHandler ApplicationSettings.CommonOptionalFields.CollectionChanged, AddressOf OptionalFieldsCollectionChanged
             End If
             Return _optionalFieldOptions
@@ -31,8 +33,21 @@ Public Class ResponseInstructionSetup
     End Sub
 
     Private Sub ResponseInstructionSetup_Loaded(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+        RemoveHandler ApplicationSettings.SiteOptionalFields.CollectionChanged, AddressOf OptionalFieldsCollectionChanged
+        AddHandler ApplicationSettings.SiteOptionalFields.CollectionChanged, AddressOf OptionalFieldsCollectionChanged
+        RemoveHandler ApplicationSettings.CommonOptionalFields.CollectionChanged, AddressOf OptionalFieldsCollectionChanged
+        AddHandler ApplicationSettings.CommonOptionalFields.CollectionChanged, AddressOf OptionalFieldsCollectionChanged
         UpdatePermissionBindings()
         GetContacts()
+    End Sub
+
+    Private Sub ResponseInstructionSetup_Unloaded(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
+        RemoveHandler ApplicationSettings.SiteOptionalFields.CollectionChanged, AddressOf OptionalFieldsCollectionChanged
+        RemoveHandler ApplicationSettings.CommonOptionalFields.CollectionChanged, AddressOf OptionalFieldsCollectionChanged
+        If handledSite IsNot Nothing Then
+            RemoveHandler handledSite.OptionalFields.CollectionChanged, AddressOf OptionalFieldsCollectionChanged
+            handledSite = Nothing
+        End If
     End Sub
 
     Private Sub UpdatePermissionBindings()
@@ -77,6 +92,8 @@ Public Class ResponseInstructionSetup
         _optionalFieldOptions.Clear()
         _optionalFieldOptions.AddRange(ApplicationSettings.CommonOptionalFields)
         _optionalFieldOptions.AddRange(currentSite.OptionalFields)
+        If handledSite IsNot Nothing Then RemoveHandler handledSite.OptionalFields.CollectionChanged, AddressOf OptionalFieldsCollectionChanged
+        handledSite = currentSite
         AddHandler currentSite.OptionalFields.CollectionChanged, AddressOf OptionalFieldsCollectionChanged
 
         Dim sites As New List(Of Guid)
@@ -136,7 +153,7 @@ Public Class ResponseInstructionSetup
     End Sub
 
     Private Sub DeleteContactButton_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
-        currentContact = TryCast(CType(sender, Button).DataContext, Contact)
+        Dim currentContact As Contact = TryCast(CType(sender, Button).DataContext, Contact)
 
         If currentContact IsNot Nothing Then
             Dim instruction As ResponseInstruction = TryCast(Me.DataContext, ResponseInstruction)
@@ -190,10 +207,9 @@ Public Class ResponseInstructionSetup
                 For Each field In e.AddedItems
                     If TypeOf field Is OptionalField AndAlso Not currentContact.OptionalFields.Contains(CType(field, OptionalField)) Then currentContact.OptionalFields.Add(CType(field, OptionalField))
                 Next
-                Exit Sub
             Catch ex As ArgumentOutOfRangeException 'prevent the user from adding more optional fields than the ResponseInstruction can handle.
                 ' The new selections are taken back out of the grid so it matches the contact
-                ' again. Removals in the same event are not applied, because both branches exit
+                ' again. Removals in the same event are not applied, because this branch exits
                 ' early.
                 MessageBox.Show(ex.Message, Utils.GetResource("ResponseInstructions"), MessageBoxButton.OK, MessageBoxImage.Error)
                 For Each field In e.AddedItems
