@@ -89,12 +89,12 @@ Public Class ResponseInstructionWindow
             ' The window takes the map's size, capped at the maximized primary screen size minus 6
             ' and both borders. For example, a height of 1040 with a border of 4 gives 1040 - 6 -
             ' 8 = 1026.
-            If m.Height < SystemParameters.MaximizedPrimaryScreenHeight Then
+            If m.Height < SystemParameters.MaximizedPrimaryScreenHeight - 6.0 - 2.0 * SystemParameters.BorderWidth Then
                 win.Height = m.Height
             Else
                 win.Height = SystemParameters.MaximizedPrimaryScreenHeight - 6.0 - 2.0 * SystemParameters.BorderWidth
             End If
-            If m.Width < SystemParameters.MaximizedPrimaryScreenWidth Then
+            If m.Width < SystemParameters.MaximizedPrimaryScreenWidth - 6.0 - 2.0 * SystemParameters.BorderWidth Then
                 win.Width = m.Width
             Else
                 win.Width = SystemParameters.MaximizedPrimaryScreenWidth - 6.0 - 2.0 * SystemParameters.BorderWidth
@@ -194,8 +194,15 @@ Public Class ResponseInstructionWindow
             If MessageBox.Show(msg, caption, MessageBoxButton.YesNo, MessageBoxImage.Exclamation) = Windows.MessageBoxResult.No Then
                 CurrentTransaction.Refresh(False)
             Else
-                CurrentTransaction.Refresh(True)
-                CurrentTransaction.Save()
+                Try
+                    CurrentTransaction.Refresh(True)
+                    CurrentTransaction.Save()
+                    OldResponse = ResponseComment.Text
+                    OldStatus = CurrentTransaction.Status
+                Catch retryEx As Exception
+                    ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Save Error", Environment.NewLine, retryEx.ToString, retryEx.StackTrace))
+                    MessageBox.Show(CStr(LocalizationExtension.GetResource("SaveError", Nothing)), Title, MessageBoxButton.OK, MessageBoxImage.Error)
+                End Try
             End If
         Catch ex As Exception
             Dim msg As String
