@@ -107,7 +107,7 @@ Public Class RotateInkThumb
         Dim element As FrameworkElement = TryCast(Me.DataContext, FrameworkElement)
         ' Exact type match, so subclasses of PlaceableMapItem are not treated as stroke
         ' holders.
-        If element.GetType Is GetType(PlaceableMapItem) And DirectCast(element, PlaceableMapItem).SelectedItem IsNot Nothing Then
+        If element.GetType Is GetType(PlaceableMapItem) AndAlso DirectCast(element, PlaceableMapItem).SelectedItem IsNot Nothing Then
             Dim stroke As Stroke = CType(DirectCast(element, PlaceableMapItem).SelectedItem, Stroke)
             Dim strokeHeight As Double
             Dim strokeWidth As Double = stroke.GetBounds.TopRight.X - stroke.GetBounds.TopLeft.X
@@ -137,7 +137,7 @@ Public Class RotateInkThumb
                 ' With an interval of 15, 52 degrees gives Round(3.47)*15 = 45.
                 angle = Math.Round(angle / GridAdorner.GridIntervalValue) * GridAdorner.GridIntervalValue
             End If
-            If element.GetType Is GetType(PlaceableMapItem) And DirectCast(element, PlaceableMapItem).SelectedItem IsNot Nothing Then
+            If element.GetType Is GetType(PlaceableMapItem) AndAlso DirectCast(element, PlaceableMapItem).SelectedItem IsNot Nothing Then
                 Dim stroke As Stroke = CType(DirectCast(element, PlaceableMapItem).SelectedItem, Stroke)
                 ' Stroke.Transform changes the points permanently. The previous total
                 ' (LastAngle) is undone before the new total is applied, so repeated deltas do
@@ -156,16 +156,20 @@ Public Class RotateInkThumb
     End Sub
 
     ''' <summary>
-    ''' Requires a PlaceableMapItem DataContext with a selected stroke. The rotation now lives
+    ''' Acts only on a PlaceableMapItem DataContext with a selected stroke; other elements keep
+    ''' their rotation. The rotation now lives
     ''' in the stroke points, so the element transform returns to 0 and the element is refitted
     ''' to the stroke's new bounds.
     ''' </summary>
     Private Sub RotateCompleted()
+        Dim element As FrameworkElement = TryCast(Me.DataContext, FrameworkElement)
+        If element Is Nothing OrElse element.GetType IsNot GetType(PlaceableMapItem) OrElse DirectCast(element, PlaceableMapItem).SelectedItem Is Nothing Then
+            Return
+        End If
         ItemAngle = 0
         RotateTransform.Angle = 0
         _LastAngle = 0
         Dim stroke As Stroke
-        Dim element As FrameworkElement = TryCast(Me.DataContext, FrameworkElement)
         stroke = CType(DirectCast(element, PlaceableMapItem).SelectedItem, Stroke)
         Canvas.SetTop(element, stroke.GetBounds.TopLeft.Y)
         Canvas.SetLeft(element, stroke.GetBounds.TopLeft.X)
