@@ -25,9 +25,9 @@ Public Class RotateThumbCursorConverter
                 cur = Cursors.SizeNS
             ElseIf parameter = "LeftLine" Or parameter = "RightLine" Then
                 cur = Cursors.SizeWE
-            ElseIf parameter = "TopRight" Or parameter = "BottomRight" Then
+            ElseIf parameter = "TopRight" Or parameter = "BottomLeft" Then
                 cur = Cursors.SizeNESW
-            ElseIf parameter = "TopLeft" Or parameter = "BottomLeft" Then
+            ElseIf parameter = "TopLeft" Or parameter = "BottomRight" Then
                 cur = Cursors.SizeNWSE
 
             End If
