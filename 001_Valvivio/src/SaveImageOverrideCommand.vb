@@ -41,9 +41,10 @@ Inherits ImageEditorCommandBase
             ' ExecuteOverride sees it too.
             If ImageEditorUI.ImageExtension Is Nothing Then ImageEditorUI.ImageExtension = "png"
             Dim imageFormatProvider As IImageFormatProvider = ImageFormatProviderManager.GetFormatProviderByExtension(ImageEditorUI.ImageExtension)
-            ' The editor is cleared before export, so it stays empty even when the export throws.
+            Dim exported As Byte() = imageFormatProvider.Export(result)
+            ' The editor is cleared after export, so it keeps the image when the export throws.
             Owner.Image = Nothing
-            Return imageFormatProvider.Export(result)
+            Return exported
         Catch ex As Exception
             HelperFunctions.DisplayErrorMessage(Telerik.Windows.Controls.LocalizationManager.GetString("ImageEditor_TheFileCannotBeOpened") + "XX", CStr(LocalizationExtension.GetResource("ImageEditor", Nothing)))
             Return Nothing
