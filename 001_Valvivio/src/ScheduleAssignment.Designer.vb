@@ -72,8 +72,8 @@ Partial Class ScheduleAssignment
         Me.AssignedTo.Action = Nothing
         Me.AssignedTo.CanGrow = True
         Me.AssignedTo.CanShrink = False
-        formattingRule1.Filters.Add(New Telerik.Reporting.Filter("Fields.RowType Mod 2", Telerik.Reporting.FilterOperator.Equal, "=1"))
-        formattingRule1.Filters.Add(New Telerik.Reporting.Filter("Len(Fields.AssignedTo)", Telerik.Reporting.FilterOperator.Like, "=0"))
+        formattingRule1.Filters.Add(New Telerik.Reporting.Filter("= Fields.RowType Mod 2", Telerik.Reporting.FilterOperator.Equal, "=1"))
+        formattingRule1.Filters.Add(New Telerik.Reporting.Filter("= Len(Fields.AssignedTo)", Telerik.Reporting.FilterOperator.GreaterThan, "=0"))
         formattingRule1.Style.Color = System.Drawing.Color.Navy
         formattingRule1.Style.Font.Bold = True
         formattingRule1.Style.Font.Size = Telerik.Reporting.Drawing.Unit.Point(12.0R)
@@ -98,7 +98,7 @@ Partial Class ScheduleAssignment
         '
         Me.DeviceName.Action = Nothing
         Me.DeviceName.CanGrow = True
-        formattingRule2.Filters.Add(New Telerik.Reporting.Filter("Fields.RowType Mod 2", Telerik.Reporting.FilterOperator.Equal, "=1"))
+        formattingRule2.Filters.Add(New Telerik.Reporting.Filter("= Fields.RowType Mod 2", Telerik.Reporting.FilterOperator.Equal, "=1"))
         formattingRule2.Style.BorderColor.Bottom = System.Drawing.Color.Black
         formattingRule2.Style.BorderStyle.Bottom = Telerik.Reporting.Drawing.BorderType.Solid
         formattingRule2.Style.BorderStyle.Default = Telerik.Reporting.Drawing.BorderType.Solid
@@ -107,7 +107,7 @@ Partial Class ScheduleAssignment
         formattingRule2.Style.Font.Size = Telerik.Reporting.Drawing.Unit.Point(10.0R)
         formattingRule2.Style.Padding.Bottom = Telerik.Reporting.Drawing.Unit.Cm(0.20000000298023224R)
         formattingRule2.Style.Padding.Top = Telerik.Reporting.Drawing.Unit.Cm(0.5R)
-        formattingRule3.Filters.Add(New Telerik.Reporting.Filter("Len(Fields.Name)", Telerik.Reporting.FilterOperator.Equal, "=0"))
+        formattingRule3.Filters.Add(New Telerik.Reporting.Filter("= Len(Fields.Name)", Telerik.Reporting.FilterOperator.Equal, "=0"))
         formattingRule3.Style.Visible = False
         Me.DeviceName.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {formattingRule2, formattingRule3})
         Me.DeviceName.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(1.5R), Telerik.Reporting.Drawing.Unit.Cm(0R))
@@ -124,14 +124,14 @@ Partial Class ScheduleAssignment
         '
         Me.OptionalField.Action = Nothing
         Me.OptionalField.CanGrow = True
-        formattingRule4.Filters.Add(New Telerik.Reporting.Filter("Fields.RowType Mod 2", Telerik.Reporting.FilterOperator.Equal, "=1"))
+        formattingRule4.Filters.Add(New Telerik.Reporting.Filter("= Fields.RowType Mod 2", Telerik.Reporting.FilterOperator.Equal, "=1"))
         formattingRule4.Style.BorderColor.Bottom = System.Drawing.Color.Black
         formattingRule4.Style.BorderStyle.Bottom = Telerik.Reporting.Drawing.BorderType.Solid
         formattingRule4.Style.Color = System.Drawing.Color.Navy
         formattingRule4.Style.Font.Bold = True
         formattingRule4.Style.Padding.Bottom = Telerik.Reporting.Drawing.Unit.Cm(0.20000000298023224R)
         formattingRule4.Style.Padding.Top = Telerik.Reporting.Drawing.Unit.Cm(0.5R)
-        formattingRule5.Filters.Add(New Telerik.Reporting.Filter("Len(Fields.Name)", Telerik.Reporting.FilterOperator.Equal, "=0"))
+        formattingRule5.Filters.Add(New Telerik.Reporting.Filter("= Len(Fields.Name)", Telerik.Reporting.FilterOperator.Equal, "=0"))
         formattingRule5.Style.Visible = False
         Me.OptionalField.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {formattingRule4, formattingRule5})
         Me.OptionalField.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(9.499998092651367R), Telerik.Reporting.Drawing.Unit.Cm(0R))

@@ -70,7 +70,7 @@ namespace Telerik.Reporting
         public SortDirection Direction { get; set; }
     }
 
-    public enum FilterOperator { Equal, NotEqual, Like }
+    public enum FilterOperator { Equal, NotEqual, Like, GreaterThan }
 
     /// <summary>Keeps a row when Expression compared with Value holds; LeftValue and RightValue name the same two sides.</summary>
     public class Filter

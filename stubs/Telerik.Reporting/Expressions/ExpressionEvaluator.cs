@@ -41,6 +41,7 @@ namespace Telerik.Reporting.Expressions
             switch (filter.Operator)
             {
                 case FilterOperator.NotEqual: return Compare(left, right) != 0;
+                case FilterOperator.GreaterThan: return Compare(left, right) > 0;
                 case FilterOperator.Like:
                     var pattern = "^" + Regex.Escape(ToText(right)).Replace("%", ".*").Replace("\\*", ".*").Replace("_", ".").Replace("\\?", ".") + "$";
                     return Regex.IsMatch(ToText(left), pattern, RegexOptions.IgnoreCase | RegexOptions.Singleline);
@@ -298,15 +299,27 @@ namespace Telerik.Reporting.Expressions
             /// <summary>"+" joins text when either side is text and adds numbers otherwise; "-" subtracts.</summary>
             private object ParseAdditive()
             {
-                var left = ParsePrimary();
+                var left = ParseMultiplicative();
                 while (true)
                 {
                     bool plus = Accept("+");
                     if (!plus && !Accept("-")) return left;
-                    var right = ParsePrimary();
+                    var right = ParseMultiplicative();
                     if (plus && (left is string || right is string)) left = ToText(left) + ToText(right);
                     else left = Add(left, right, plus ? 1 : -1);
                 }
+            }
+
+            /// <summary>"Mod" gives the remainder of whole numbers: 9 Mod 2 is 1.</summary>
+            private object ParseMultiplicative()
+            {
+                var left = ParsePrimary();
+                while (Accept("Mod"))
+                {
+                    var right = ParsePrimary();
+                    left = Convert.ToInt64(Clean(left) ?? 0, CultureInfo.CurrentCulture) % Convert.ToInt64(Clean(right) ?? 0, CultureInfo.CurrentCulture);
+                }
+                return left;
             }
 
             private static object Add(object a, object b, int sign)
