@@ -100,7 +100,7 @@ Public Class SiteDoors
         Me.RelayUnlockTime.Name = "RelayUnlockTime"
         Me.RelayUnlockTime.Size = New Telerik.Reporting.Drawing.SizeU(Telerik.Reporting.Drawing.Unit.Cm(11.5R), Telerik.Reporting.Drawing.Unit.Cm(0.60000002384185791R))
         Me.RelayUnlockTime.StyleName = "Data"
-        Me.RelayUnlockTime.Value = "=Fields.AccessibilityRelayUnlockTime"
+        Me.RelayUnlockTime.Value = "=Fields.RelayUnlockTime"
         '
         'DoorHeldOpen
         '
@@ -190,7 +190,7 @@ Public Class SiteDoors
         Me.ExtendedEntry.Name = "ExtendedEntry"
         Me.ExtendedEntry.Size = New Telerik.Reporting.Drawing.SizeU(Telerik.Reporting.Drawing.Unit.Cm(11.5R), Telerik.Reporting.Drawing.Unit.Cm(0.60000002384185791R))
         Me.ExtendedEntry.StyleName = "Data"
-        Me.ExtendedEntry.Value = "=Fields.RelayUnlockTime"
+        Me.ExtendedEntry.Value = "=Fields.AccessibilityRelayUnlockTime"
         '
         'AlarmHeldOpenHeader
         '
