@@ -16,6 +16,7 @@ Public Class GroupStatusDetails
         Dim formattingRule1 As Telerik.Reporting.Drawing.FormattingRule = New Telerik.Reporting.Drawing.FormattingRule()
         Dim formattingRule2 As Telerik.Reporting.Drawing.FormattingRule = New Telerik.Reporting.Drawing.FormattingRule()
         Dim formattingRule3 As Telerik.Reporting.Drawing.FormattingRule = New Telerik.Reporting.Drawing.FormattingRule()
+        Dim formattingRule4 As Telerik.Reporting.Drawing.FormattingRule = New Telerik.Reporting.Drawing.FormattingRule()
         Dim graphSeriesGroup1 As Telerik.Reporting.GraphGroup = New Telerik.Reporting.GraphGroup()
         Dim colorPalette1 As Telerik.Reporting.Drawing.ColorPalette = New Telerik.Reporting.Drawing.ColorPalette()
         Dim graphSeriesGroup2 As Telerik.Reporting.GraphGroup = New Telerik.Reporting.GraphGroup()
@@ -291,6 +292,9 @@ Public Class GroupStatusDetails
         'TextBox1
         '
         Me.TextBox1.CanGrow = True
+        formattingRule4.Filters.Add(New Telerik.Reporting.Filter("= My.EPlexVisible()", Telerik.Reporting.FilterOperator.Equal, "False"))
+        formattingRule4.Style.Visible = False
+        Me.TextBox1.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {formattingRule4})
         Me.TextBox1.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(11.099999427795410R), Telerik.Reporting.Drawing.Unit.Cm(0.0R))
         Me.TextBox1.Name = "TextBox1"
         Me.TextBox1.Size = New Telerik.Reporting.Drawing.SizeU(Telerik.Reporting.Drawing.Unit.Cm(2.3998000621795654R), Telerik.Reporting.Drawing.Unit.Cm(0.60000002384185791R))

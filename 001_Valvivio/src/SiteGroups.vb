@@ -13,6 +13,7 @@ Public Class SiteGroups
         Dim formattingRule1 As Telerik.Reporting.Drawing.FormattingRule = New Telerik.Reporting.Drawing.FormattingRule()
         Dim formattingRule2 As Telerik.Reporting.Drawing.FormattingRule = New Telerik.Reporting.Drawing.FormattingRule()
         Dim formattingRule3 As Telerik.Reporting.Drawing.FormattingRule = New Telerik.Reporting.Drawing.FormattingRule()
+        Dim formattingRule4 As Telerik.Reporting.Drawing.FormattingRule = New Telerik.Reporting.Drawing.FormattingRule()
         Dim tableGroup1 As Telerik.Reporting.Group = New Telerik.Reporting.Group()
         Me.GroupFooter = New Telerik.Reporting.GroupFooterSection()
         Me.GroupHeader = New Telerik.Reporting.GroupHeaderSection()
@@ -191,6 +192,9 @@ Public Class SiteGroups
         'TextBox2
         '
         Me.TextBox2.CanGrow = True
+        formattingRule4.Filters.Add(New Telerik.Reporting.Filter("= My.EPlexVisible()", Telerik.Reporting.FilterOperator.Equal, "False"))
+        formattingRule4.Style.Visible = False
+        Me.TextBox2.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {formattingRule4})
         Me.TextBox2.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(12.800000190734863R), Telerik.Reporting.Drawing.Unit.Cm(0.0R))
         Me.TextBox2.Name = "TextBox2"
         Me.TextBox2.Size = New Telerik.Reporting.Drawing.SizeU(Telerik.Reporting.Drawing.Unit.Cm(3.0999999046325684R), Telerik.Reporting.Drawing.Unit.Cm(0.60000002384185791R))
