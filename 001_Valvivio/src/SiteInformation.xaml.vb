@@ -93,6 +93,14 @@ Public Class SiteInformation : Inherits Page : Implements IAuroraSetupControl
         ' Removed again only when leaving is allowed. A cancelled navigation leaves it
         ' attached.
         AddHandler NavigationService.Navigating, AddressOf NavigationService_Navigating
+
+        ' Reattached on every load; removing first keeps a single subscription.
+        RemoveHandler DirectCast(Thread.CurrentPrincipal, ValvivioPrincipal).Sites.CollectionChanged, AddressOf SitesCollectionChanged
+        AddHandler DirectCast(Thread.CurrentPrincipal, ValvivioPrincipal).Sites.CollectionChanged, AddressOf SitesCollectionChanged
+    End Sub
+
+    Private Sub SiteInformation_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        RemoveHandler DirectCast(Thread.CurrentPrincipal, ValvivioPrincipal).Sites.CollectionChanged, AddressOf SitesCollectionChanged
     End Sub
 
     Private Sub UpdatePermissionBindings()
