@@ -162,7 +162,7 @@ Public Class SitePanels
         'AntiPassBackHeader
         '
         Me.AntiPassBackHeader.CanGrow = True
-        FormattingRule2.Filters.Add(New Telerik.Reporting.Filter("Fields.AntiPassbackMode Is Null", Telerik.Reporting.FilterOperator.Equal, "= True"))
+        FormattingRule2.Filters.Add(New Telerik.Reporting.Filter("= Fields.AntiPassbackMode Is Null", Telerik.Reporting.FilterOperator.Equal, "= True"))
         FormattingRule2.Style.Visible = False
         Me.AntiPassBackHeader.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {FormattingRule2})
         Me.AntiPassBackHeader.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(0.5R), Telerik.Reporting.Drawing.Unit.Cm(5.600000381469727R))
@@ -246,7 +246,7 @@ Public Class SitePanels
         '
         'SubReportExecutiveGroups
         '
-        FormattingRule4.Filters.Add(New Telerik.Reporting.Filter("Fields.AntiPassbackMode Is Null", Telerik.Reporting.FilterOperator.Equal, "= False"))
+        FormattingRule4.Filters.Add(New Telerik.Reporting.Filter("= Fields.AntiPassbackMode Is Null", Telerik.Reporting.FilterOperator.Equal, "= False"))
         FormattingRule4.Style.Visible = True
         Me.SubReportExecutiveGroups.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {FormattingRule4})
         Me.SubReportExecutiveGroups.KeepTogether = False
@@ -259,7 +259,7 @@ Public Class SitePanels
         '
         'AntiPassbackGlobalExecutive
         '
-        FormattingRule5.Filters.Add(New Telerik.Reporting.Filter("Fields.AntiPassbackMode Is Null", Telerik.Reporting.FilterOperator.Equal, "= False"))
+        FormattingRule5.Filters.Add(New Telerik.Reporting.Filter("= Fields.AntiPassbackMode Is Null", Telerik.Reporting.FilterOperator.Equal, "= False"))
         FormattingRule5.Style.Visible = True
         Me.AntiPassbackGlobalExecutive.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {FormattingRule5})
         Me.AntiPassbackGlobalExecutive.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(14.0R), Telerik.Reporting.Drawing.Unit.Cm(5.600001811981201R))
@@ -477,7 +477,7 @@ Public Class SitePanels
         'CommsFailoverIPHeader
         '
         Me.CommsFailoverIPHeader.CanGrow = True
-        FormattingRule15.Filters.Add(New Telerik.Reporting.Filter("Fields.CommsType", Telerik.Reporting.FilterOperator.NotEqual, "=2"))
+        FormattingRule15.Filters.Add(New Telerik.Reporting.Filter("= Fields.CommsType", Telerik.Reporting.FilterOperator.NotEqual, "=2"))
         FormattingRule15.Style.Visible = False
         Me.CommsFailoverIPHeader.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {FormattingRule15})
         Me.CommsFailoverIPHeader.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(9.0R), Telerik.Reporting.Drawing.Unit.Cm(4.199999809265137R))

@@ -202,7 +202,7 @@ Public Class SiteSchedules
         'H2Header
         '
         Me.H2Header.CanGrow = True
-        formattingRule4.Filters.Add(New Telerik.Reporting.Filter("Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
+        formattingRule4.Filters.Add(New Telerik.Reporting.Filter("=Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
         formattingRule4.Style.Visible = False
         Me.H2Header.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {formattingRule4})
         Me.H2Header.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(15.50000286102295R), Telerik.Reporting.Drawing.Unit.Cm(1.500000238418579R))
@@ -216,7 +216,7 @@ Public Class SiteSchedules
         'H3Header
         '
         Me.H3Header.CanGrow = True
-        formattingRule5.Filters.Add(New Telerik.Reporting.Filter("Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
+        formattingRule5.Filters.Add(New Telerik.Reporting.Filter("=Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
         formattingRule5.Style.Visible = False
         Me.H3Header.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {formattingRule5})
         Me.H3Header.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(17.000003814697266R), Telerik.Reporting.Drawing.Unit.Cm(1.500000238418579R))
@@ -266,7 +266,7 @@ Public Class SiteSchedules
         'H2End
         '
         Me.H2End.CanGrow = True
-        formattingRule6.Filters.Add(New Telerik.Reporting.Filter("Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
+        formattingRule6.Filters.Add(New Telerik.Reporting.Filter("=Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
         formattingRule6.Style.Visible = False
         Me.H2End.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {formattingRule6})
         Me.H2End.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(15.50000286102295R), Telerik.Reporting.Drawing.Unit.Cm(0.60000002384185791R))
@@ -279,7 +279,7 @@ Public Class SiteSchedules
         'H2Start
         '
         Me.H2Start.CanGrow = True
-        formattingRule7.Filters.Add(New Telerik.Reporting.Filter("Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
+        formattingRule7.Filters.Add(New Telerik.Reporting.Filter("=Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
         formattingRule7.Style.Visible = False
         Me.H2Start.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {formattingRule7})
         Me.H2Start.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(15.50000286102295R), Telerik.Reporting.Drawing.Unit.Cm(0.0R))
@@ -292,7 +292,7 @@ Public Class SiteSchedules
         'H1End
         '
         Me.H1End.CanGrow = True
-        formattingRule8.Filters.Add(New Telerik.Reporting.Filter("Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
+        formattingRule8.Filters.Add(New Telerik.Reporting.Filter("=Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
         formattingRule8.Style.Visible = False
         Me.H1End.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {formattingRule8})
         Me.H1End.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(14.000001907348633R), Telerik.Reporting.Drawing.Unit.Cm(0.60000002384185791R))
@@ -305,7 +305,7 @@ Public Class SiteSchedules
         'H1Start
         '
         Me.H1Start.CanGrow = True
-        formattingRule9.Filters.Add(New Telerik.Reporting.Filter("Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
+        formattingRule9.Filters.Add(New Telerik.Reporting.Filter("=Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
         formattingRule9.Style.Visible = False
         Me.H1Start.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {formattingRule9})
         Me.H1Start.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(14.000001907348633R), Telerik.Reporting.Drawing.Unit.Cm(0.0R))
@@ -338,7 +338,7 @@ Public Class SiteSchedules
         'H3End
         '
         Me.H3End.CanGrow = True
-        formattingRule10.Filters.Add(New Telerik.Reporting.Filter("Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
+        formattingRule10.Filters.Add(New Telerik.Reporting.Filter("=Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
         formattingRule10.Style.Visible = False
         Me.H3End.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {formattingRule10})
         Me.H3End.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(17.000003814697266R), Telerik.Reporting.Drawing.Unit.Cm(0.60000002384185791R))
@@ -351,7 +351,7 @@ Public Class SiteSchedules
         'H3Start
         '
         Me.H3Start.CanGrow = True
-        formattingRule11.Filters.Add(New Telerik.Reporting.Filter("Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
+        formattingRule11.Filters.Add(New Telerik.Reporting.Filter("=Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
         formattingRule11.Style.Visible = False
         Me.H3Start.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {formattingRule11})
         Me.H3Start.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(17.000003814697266R), Telerik.Reporting.Drawing.Unit.Cm(0.0R))
