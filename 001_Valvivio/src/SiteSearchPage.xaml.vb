@@ -151,19 +151,20 @@ Partial Public Class SiteSearchPage
             Else
                 Dim sitePanels = selectedSite.Panels
                 Dim selectedPanelType = CType(Me.PanelTypeFilterSelection.SelectedItem, PanelType)
+                Dim isPanelTypeSelected As Boolean = TypeOf Me.PanelTypeFilterSelection.SelectedItem Is PanelType
                 Dim flag As Boolean = False
                 'build async query based on number of panels matching a filter
                 Parallel.ForEach(sitePanels,
                     Sub(currentPanel, [loop])
-                        If currentPanel.PanelType = selectedPanelType Then
+                        If isPanelTypeSelected AndAlso currentPanel.PanelType = selectedPanelType Then
                             flag = True
                             [loop].Stop()
                         End If
                     End Sub
                 )
-                If Not flag Then
-                    ' The same selection is also tested against video-device manufacturers, so one
-                    ' choice can match a site through either a panel or a video device.
+                If Not flag AndAlso TypeOf Me.PanelTypeFilterSelection.SelectedItem Is VideoDeviceManufacturerEnum Then
+                    ' A manufacturer selection is tested against video devices, so a site matches
+                    ' through a panel or a video device according to the kind of choice.
                     Dim selectedManufacturer = CType(Me.PanelTypeFilterSelection.SelectedItem, VideoDeviceManufacturerEnum)
                     Dim siteNVTs = selectedSite.VideoDevices
                     'build async query based on number of nvt's matching a filter
