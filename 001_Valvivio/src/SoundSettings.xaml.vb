@@ -51,10 +51,22 @@ Class SoundSettings
     End Sub
 
     Private Sub SoundSettings_DataContextChanged(sender As Object, e As System.Windows.DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
+        RemoveHandler Sound.SoundStopped, AddressOf SoundStopped
+        RemoveHandler Sound.SoundStarted, AddressOf SoundStopped
         If Me.DataContext IsNot Nothing AndAlso Me.DataContext.GetType() Is GetType(Sound) Then
             AddHandler Sound.SoundStopped, AddressOf SoundStopped
             AddHandler Sound.SoundStarted, AddressOf SoundStopped
         End If
+    End Sub
+
+    Private Sub SoundSettings_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        ' Attaches again after an unload, as the data context may not change on the way back.
+        SoundSettings_DataContextChanged(Me, Nothing)
+    End Sub
+
+    Private Sub SoundSettings_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        RemoveHandler Sound.SoundStopped, AddressOf SoundStopped
+        RemoveHandler Sound.SoundStarted, AddressOf SoundStopped
     End Sub
 
     Private Sub SoundStopped()
