@@ -229,8 +229,6 @@ Public Class StatusDock
                 Me.ParentWindow.WindowState = WindowState.Normal
             End If
 
-            Runtime.InteropServices.Marshal.Release(windowHandle)
-            Runtime.InteropServices.Marshal.Release(monitor)
         End If
 
     End Sub
