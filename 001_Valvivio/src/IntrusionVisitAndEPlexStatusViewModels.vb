@@ -335,6 +335,7 @@ Friend Class EPlexDoorStatusViewModel
         Set(value As Site)
             _selectedSite = value
             ' reset the selected door group
+            If _selectedDoorGroup IsNot Nothing Then RemoveHandler _selectedDoorGroup.AssignedDoors.IsWirelessChanged, AddressOf RefreshEPlexWirelessDoorsCollection
             _selectedDoorGroup = Nothing
             OnPropertyChanged("SelectedSite")
             OnPropertyChanged("SelectedDoorGroup")
