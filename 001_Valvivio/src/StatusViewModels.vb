@@ -37,9 +37,9 @@ Class InputStatusViewModel
             Return _selectedPanel
         End Get
         Set(value As Panel)
-            ' Nothing is ignored and keeps the previous panel; only a site change clears the
-            ' selection.
-            If (value IsNot Nothing) Then
+            ' Nothing or a panel that is not an ACU is ignored and keeps the previous panel; only a
+            ' site change clears the selection.
+            If (value IsNot Nothing AndAlso TypeOf value Is ACU) Then
                 _selectedPanel = value
                 CType(value, ACU).RefreshChildren(True)
                 CType(value, ACU).RefreshInputStatus()
