@@ -322,6 +322,8 @@ Class TimePicker
 
                 'move the focus one character to the left
                 position -= 1
+                'Skip the seperator
+                If position = 2 Then position -= 1
 
                 ' Zeroes the character to the left of the caret and leaves the caret on it.
                 If provider.Replace("0"c, position) Then
@@ -330,15 +332,9 @@ Class TimePicker
             End If
 
             If length <> 0 Then
-                ' Each successful replacement also moves position one step left, stopping at 0.
+                ' Each selected index is zeroed and position stays at the selection start.
                 For i = position To endPosition
-
-                    If provider.Replace("0"c, i) Then
-
-                        If (position > 0) Then
-                            position -= 1
-                        End If
-                    End If
+                    provider.Replace("0"c, i)
                 Next i
                 Me.RefreshText(provider, position)
 
