@@ -250,9 +250,9 @@ Partial Class TimeZoneAppointment
         Get
             Dim compValue As New DateTime(1000, 1, 1)
             If _endDay = compValue And [End].Date <> compValue.Date Then
-                _endTime = [End]
+                _endDay = [End]
             End If
-            Return _endTime
+            Return _endDay
         End Get
         Set(ByVal Value As DateTime)
             Dim t As DateTime = Value.Date
@@ -396,8 +396,8 @@ Partial Class TimeZoneAppointment
             Return MyBase.Equals(other)
         End If
 
-        ' Counts as equal when either the start or the end matches. Both need not match.
-        Return StartTime = other.StartTime Or EndTime = other.EndTime
+        ' Counts as equal only when both the start and the end match.
+        Return StartTime = other.StartTime AndAlso EndTime = other.EndTime
 
     End Function
 
@@ -423,7 +423,7 @@ Partial Class TimeZoneAppointment
         End If
 
         If TypeOf other Is TimeZoneAppointment Then
-            Return StartTime = other.StartTime Or EndTime = other.EndTime
+            Return StartTime = other.StartTime AndAlso EndTime = other.EndTime
         End If
 
     End Function
