@@ -18,7 +18,7 @@ Friend Class TimeZoneAppointmentDragAndDropManager
             Dim timeZoneAppointment As Valvivio.TimeZoneAppointment = Nothing
             If state.Appointment.GetType() Is GetType(ScheduleView.Occurrence) Then
                 timeZoneAppointment = CType(CType(state.Appointment, ScheduleView.Occurrence).Appointment, Valvivio.TimeZoneAppointment)
-            ElseIf state.Appointment.GetType Is GetType(ScheduleView.Appointment) Then
+            ElseIf TypeOf state.Appointment Is Valvivio.TimeZoneAppointment Then
                 timeZoneAppointment = CType(state.Appointment, Valvivio.TimeZoneAppointment)
             End If
             If timeZoneAppointment IsNot Nothing Then
@@ -164,16 +164,37 @@ Friend Class TimeZoneAppointmentDragAndDropManager
                     Next
                 Else
                     'add the moving time periods back to the tz
-                    For Each timePeriod As TimePeriod In timeperiods
-                        ' The destination list decides where the periods land, not where they
-                        ' came from. A destination with a holiday number takes them as holiday
-                        ' periods.
-                        If holidayNumber < 0 Then
-                            tz.AddTimePeriod(timePeriod)
-                        Else
-                            tz.AddHolidayTimePeriod(timePeriod, holidayNumber)
-                        End If
-                    Next
+                    Dim addedTimePeriods As New List(Of TimePeriod)()
+                    Try
+                        For Each timePeriod As TimePeriod In timeperiods
+                            ' The destination list decides where the periods land, not where they
+                            ' came from. A destination with a holiday number takes them as holiday
+                            ' periods.
+                            If holidayNumber < 0 Then
+                                tz.AddTimePeriod(timePeriod)
+                            Else
+                                tz.AddHolidayTimePeriod(timePeriod, holidayNumber)
+                            End If
+                            addedTimePeriods.Add(timePeriod)
+                        Next
+                    Catch
+                        'take out what was added and put the original time periods back
+                        For Each timePeriod As TimePeriod In addedTimePeriods
+                            If holidayNumber < 0 Then
+                                tz.RemoveTimePeriod(timePeriod)
+                            Else
+                                tz.RemoveHolidayTimePeriod(timePeriod)
+                            End If
+                        Next
+                        For Each timePeriod As TimePeriod In timePeriodsToRemove
+                            If Not holidaydrag Then
+                                tz.AddTimePeriod(timePeriod)
+                            Else
+                                tz.AddHolidayTimePeriod(timePeriod, timePeriod.StartTime.Days)
+                            End If
+                        Next
+                        Throw
+                    End Try
                 End If
             End If
         Catch ex As Exception
