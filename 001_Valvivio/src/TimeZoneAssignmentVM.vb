@@ -288,6 +288,12 @@ Friend Class TimeZoneAssignmentVM
                 _IOCBOutputTZAssignments.Clear()
                 _IOCBOutputTZAssignments = IOCBOutputTZAssignments
             End If
+            If _ePlexDoorTZAssignments IsNot Nothing AndAlso
+                _ePlexDoorTZAssignments.Count > 0 Then
+
+                _ePlexDoorTZAssignments.Clear()
+                _ePlexDoorTZAssignments = EPlexDoorTZAssignments
+            End If
             If _floors IsNot Nothing AndAlso _floors.Count > 0 Then
                 _floors.Clear()
                 _floors = Floors
