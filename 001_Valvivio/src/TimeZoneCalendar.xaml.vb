@@ -469,15 +469,19 @@ Partial Public Class TimeZoneCalendar
 
                 For Each apo As TimeZoneAppointment In copiedAppointments
                     Dim oldTimeperiod As TimePeriod = apo.TimePeriod
-                    ' Only results of 8 or more wrap by 7, so Friday (5) + 3 = 8 becomes 1
-                    ' (Monday), while Saturday (6) + 1 = 7 stays 7.
+                    ' Results outside 0 to 6 wrap by 7, so Friday (5) + 3 = 8 becomes 1
+                    ' (Monday), and Saturday (6) + 1 = 7 becomes 0 (Sunday).
                     Dim apoStartDay As Integer = CInt(apo.StartDay.DayOfWeek) + dd.Days
-                    If apoStartDay > 7 Then
+                    If apoStartDay >= 7 Then
                         apoStartDay = apoStartDay - 7
+                    ElseIf apoStartDay < 0 Then
+                        apoStartDay = apoStartDay + 7
                     End If
                     Dim apoEndDay As Integer = CInt(apo.EndDay.DayOfWeek) + dd.Days
-                    If apoEndDay > 7 Then
+                    If apoEndDay >= 7 Then
                         apoEndDay = apoEndDay - 7
+                    ElseIf apoEndDay < 0 Then
+                        apoEndDay = apoEndDay + 7
                     End If
 
                     ' TimeSpan normalises overflowing hours and minutes into the days part. For
@@ -526,10 +530,10 @@ Partial Public Class TimeZoneCalendar
                     dd = proposedStartTime - New TimeSpan(holidayDayOfWeek, copiedAppointments(0).StartTime.Hour, copiedAppointments(0).StartTime.Minute, copiedAppointments(0).StartTime.Second)
 
                     For Each apo As TimeZoneAppointment In copiedAppointments
-                        ' The end day is counted from the day-of-month difference. For example,
+                        ' The end day is counted from the calendar-date difference. For example,
                         ' start on the 4th and end on the 5th gives 1, so the pasted end lands one
                         ' day after holidayDayOfWeek.
-                        Dim daysLaterFromAppointmentStart As Integer = apo.End.Day - apo.Start.Day
+                        Dim daysLaterFromAppointmentStart As Integer = (apo.End.Date - apo.Start.Date).Days
                         Dim oldStartTime As New TimeSpan(holidayDayOfWeek, apo.StartTime.Hour, apo.StartTime.Minute, apo.StartTime.Second)
                         Dim oldEndTime As New TimeSpan(holidayDayOfWeek + daysLaterFromAppointmentStart, apo.End.Hour, apo.End.Minute, apo.End.Second)
                         Dim newStartTime As TimeSpan = oldStartTime + dd
@@ -631,10 +635,10 @@ Partial Public Class TimeZoneCalendar
                                 End If
                             Else
                                 ' When the period crosses Saturday, the same rule applies, but the
-                                ' end day is measured against the start day plus 7.
-                                If (adjustedTimePeriod.EndDay - (adjustedTimePeriod.Day + 7)) > 1 Then
+                                ' end day plus 7 is measured against the start day.
+                                If ((adjustedTimePeriod.EndDay + 7) - adjustedTimePeriod.Day) > 1 Then
                                     hasTooLongOfTimeBlockError = True
-                                ElseIf (adjustedTimePeriod.EndDay - (adjustedTimePeriod.Day + 7)) > 0 Then
+                                ElseIf ((adjustedTimePeriod.EndDay + 7) - adjustedTimePeriod.Day) > 0 Then
                                     Dim sTimeSpan As TimeSpan = New TimeSpan(adjustedTimePeriod.StartTime.Hours, adjustedTimePeriod.StartTime.Minutes, 0)
                                     Dim eTimeSpan As TimeSpan = New TimeSpan(adjustedTimePeriod.EndTime.Hours, adjustedTimePeriod.EndTime.Minutes, 0)
                                     If sTimeSpan < eTimeSpan Then
@@ -671,7 +675,7 @@ Partial Public Class TimeZoneCalendar
 
 
                 For Each apo As TimeZoneAppointment In copiedAppointments
-                    Dim daysLaterFromAppointmentStart As Integer = apo.End.Day - apo.Start.Day
+                    Dim daysLaterFromAppointmentStart As Integer = (apo.End.Date - apo.Start.Date).Days
                     Dim oldStartTime As New TimeSpan(holidayDayOfWeek, apo.StartTime.Hour, apo.StartTime.Minute, apo.StartTime.Second)
                     Dim oldEndTime As New TimeSpan(holidayDayOfWeek + daysLaterFromAppointmentStart, apo.End.Hour, apo.End.Minute, apo.End.Second)
                     Dim newStartTime As TimeSpan = oldStartTime
