@@ -208,7 +208,7 @@ Public Class TimeZoneDefaultOffSetup
                 Dim selectedBlock As DayOfWeek = daySelector.SelectedValue
 
                 AddDefaultOffTime(selectedBlock)
-            Else
+            ElseIf daySelector.SelectedValue IsNot Nothing Then
                 Dim comboBoxItem As ComboBoxItem = daySelector.SelectedValue
                 ' Matching uses the same localization keys that fill the combo box, so it follows
                 ' the current language. The comparison ignores case, and the first key whose text
