@@ -71,15 +71,15 @@ Friend Class TimeZoneViewModel
         End Get
         Set(ByVal value As TimeZone)
             If _timeZone IsNot Nothing Then
-                RemoveHandler DirectCast(_timeZone, UniqueBase).PropertyChanged, Nothing
+                RemoveHandler DirectCast(_timeZone, UniqueBase).PropertyChanged, AddressOf SynchronizeTimePeriodsAndAppointments
             End If
             _timeZone = value
+            ' Both collections are cleared before rebuilding so appointments from the
+            ' previous time zone do not remain on the calendar.
+            _HolidayAppointments.Clear()
+            _Appointments.Clear()
             If _timeZone IsNot Nothing Then
                 Me.ID = _timeZone.ID
-                ' Both collections are cleared before rebuilding so appointments from the
-                ' previous time zone do not remain on the calendar.
-                _HolidayAppointments.Clear()
-                _Appointments.Clear()
                 'add days regular time Periods 
                 For Each TimeRange In _timeZone.TimeZoneTimePeriods
                     Appointments.Add(New TimeZoneAppointment(TimeRange, _timeZone, False))
@@ -249,7 +249,7 @@ Friend Class TimeZoneViewModel
                     For index As Integer = 0 To HolidayAppointments.Count - 1
                         holidayAppointmentsNotAssociatedWithTimePeriod.Add(New List(Of TimeZoneAppointment))
                         For Each holidayAppointment In HolidayAppointments.Item(index).Appointments
-                            Dim associatedPriorAppointment = _timeZone.HolidayTimePeriods(index).Find(Function(x) x.Equals(holidayAppointment))
+                            Dim associatedPriorAppointment = _timeZone.HolidayTimePeriods(index).Find(Function(x) x.Equals(holidayAppointment.TimePeriod))
                             If associatedPriorAppointment Is Nothing Then
                                 holidayAppointmentsNotAssociatedWithTimePeriod(index).Add(holidayAppointment)
                             End If
@@ -268,10 +268,10 @@ Friend Class TimeZoneViewModel
                     'add any timePeriods that aren't already rendered.
                     For i As Integer = 0 To _timeZone.HolidayTimePeriods.Count - 1
                         For Each period In _timeZone.HolidayTimePeriods(i)
-                            ' A holiday appointment is matched by Equals against the period
-                            ' itself. A match keeps the appointment and refreshes its
+                            ' A holiday appointment is matched when its TimePeriod equals the
+                            ' period. A match keeps the appointment and refreshes its
                             ' TimePeriod; otherwise a holiday appointment is added.
-                            Dim matchingAppointment = HolidayAppointments.Item(i).Appointments.FirstOrDefault(Function(tza) tza.Equals(period))
+                            Dim matchingAppointment = HolidayAppointments.Item(i).Appointments.FirstOrDefault(Function(tza) tza.TimePeriod IsNot Nothing AndAlso tza.TimePeriod.Equals(period))
                             If matchingAppointment Is Nothing Then
                                 HolidayAppointments.Item(i).Appointments.Add(New TimeZoneAppointment(period, _timeZone, True))
                             Else
@@ -330,7 +330,7 @@ Friend Class TimeZoneViewModel
                             ' The only action taken is for TimeZoneTimePeriods with no
                             ' original values, which clears the periods. "Deleted" and all
                             ' other names leave the object unchanged.
-                            If state.OriginalValues Is Nothing Then
+                            If originalValues Is Nothing Then
                                 affectedTimeZone.TimeZoneTimePeriods.Clear()
                             End If
 
