@@ -20,6 +20,11 @@ Partial Public Class TotalPeopleByHourReportPage
     ''' </summary>
     Dim UpdatingReaders As Boolean
 
+    ''' <summary>
+    ''' Set while the combo box is being put back to the site whose report is still open.
+    ''' </summary>
+    Dim RevertingSite As Boolean
+
     Dim ReportReaders As New ObservableCollection(Of Reader)
 
 #End Region
@@ -65,8 +70,21 @@ Partial Public Class TotalPeopleByHourReportPage
         ' Ignore if there are no items
         If SiteComboBox.SelectedItem Is Nothing Then Return
 
+        ' Ignore the change back to the site whose report is still open
+        If RevertingSite Then Return
+
         ' Check for changes
-        ConfirmExit()
+        If ConfirmExit() = False Then
+
+            ' Stay on the current site's report
+            If e.RemovedItems.Count > 0 Then
+                RevertingSite = True
+                SiteComboBox.SelectedItem = e.RemovedItems(0)
+                RevertingSite = False
+            End If
+            Return
+
+        End If
 
         ' Update content
         PopulateReaderGridView()
