@@ -519,6 +519,9 @@ Partial Public Class TransactionReportPage
 
         If DatabaseState.CanConnect Then
 
+            'Make sure a report is selected before continuing
+            If CurrentReport Is Nothing Then Exit Sub
+
             Try
                 Dim rg As TransactionReportGenerator
                 ' MakeReport can raise a validation exception, whose errors are listed one per
