@@ -1,3 +1,4 @@
+Imports System.Collections.Generic
 Imports Valvivio.ResourceTools
 
 ''' <summary>
@@ -35,6 +36,12 @@ Class TypeListItem
         End Set
     End Property
 
+    Private Shared ReadOnly _liveItems As New List(Of WeakReference)
+
+    Shared Sub New()
+        AddHandler LocalizationExtension.CurrentCultureChanged, AddressOf ReloadLiveItems
+    End Sub
+
     Public Sub New(ByVal nameResourceKey As String, ByVal type As Type)
         ' The key is kept so the name can be reloaded when the culture changes.
         _nameResourceKey = nameResourceKey
@@ -42,7 +49,10 @@ Class TypeListItem
         ValueType = type
         ' Reloading Name on a culture change raises Name, so bound text switches language without
         ' rebuilding the list.
-        AddHandler LocalizationExtension.CurrentCultureChanged, AddressOf CultureChanged
+        SyncLock _liveItems
+            _liveItems.RemoveAll(Function(r) Not r.IsAlive)
+            _liveItems.Add(New WeakReference(Me))
+        End SyncLock
     End Sub
 
     Public Overrides Function Validate(ByVal propertyName As String) As Boolean
@@ -52,5 +62,19 @@ Class TypeListItem
 
     Private Sub CultureChanged()
         Name = CStr(LocalizationExtension.GetResource(_nameResourceKey, Nothing))
+    End Sub
+
+    Private Shared Sub ReloadLiveItems()
+        Dim items As New List(Of TypeListItem)
+        SyncLock _liveItems
+            _liveItems.RemoveAll(Function(r) Not r.IsAlive)
+            For Each r As WeakReference In _liveItems
+                Dim item As TypeListItem = TryCast(r.Target, TypeListItem)
+                If item IsNot Nothing Then items.Add(item)
+            Next
+        End SyncLock
+        For Each item As TypeListItem In items
+            item.CultureChanged()
+        Next
     End Sub
 End Class
