@@ -139,7 +139,7 @@ Public Class UserPage
         ResetPasswordControls.GetBindingExpression(VisibilityProperty).UpdateTarget()
         ChangeForgottenPassword.GetBindingExpression(IsEnabledProperty).UpdateTarget()
         PasswordReset.GetBindingExpression(IsEnabledProperty).UpdateTarget()
-        If _principal IsNot Nothing AndAlso _principal Is System.Threading.Thread.CurrentPrincipal Then
+        If _principal IsNot Nothing AndAlso _principal.Equals(TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal)) Then
             ' An operator editing their own account can reset the password but cannot use the
             ' forgotten-password change, and cannot change their own type. SetCurrentValue keeps
             ' the bindings, so these overrides must come after the UpdateTarget calls above.
@@ -232,7 +232,7 @@ Public Class UserPage
                 For i As Integer = 0 To reenterPWAdornments.Count - 1
                     reenterPWLayer.Remove(reenterPWAdornments(i))
                 Next
-                ReenterPassword.ToolTip = Nothing
+                password.ToolTip = Nothing
             End If
         Else
             Dim reenterPWLayer As AdornerLayer = AdornerLayer.GetAdornerLayer(CType(ReenterPassword, System.Windows.Media.Visual))
@@ -578,7 +578,7 @@ Public Class UserPage
                         Catch ex As Exception
                             Dim errMsg As String = ResourceTools.LocalizationExtension.GetResource("SaveError", Nothing)
                             ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Save Error", Environment.NewLine, ex.ToString, ex.StackTrace))
-                            MessageBox.Show(confirmSave, Title, MessageBoxButton.OK, MessageBoxImage.Error)
+                            MessageBox.Show(errMsg, Title, MessageBoxButton.OK, MessageBoxImage.Error)
                             success = False
                         End Try
                         Return success
@@ -600,8 +600,8 @@ Public Class UserPage
                         Next
                         ' The page keeps no account after discarding, so a later ConfirmExit
                         ' returns True at once.
-                        _principal = Nothing
                         Me.DataContext = Nothing
+                        _principal = Nothing
                     Case Else
                         Return False
                 End Select
@@ -1124,8 +1124,8 @@ Public Class UserPage
                 .RemoveRole("View-Maps")
                 ' On the signed-in operator's own account, View-Users and Edit-Users are kept.
                 ' Save checks these roles on the signed-in principal, which in this case is the
-                ' same object being edited.
-                If _principal IsNot System.Threading.Thread.CurrentPrincipal Then
+                ' same account being edited.
+                If Not _principal.Equals(TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal)) Then
                     .RemoveRole("View-Users")
                 End If
                 .RemoveRole("View-OptionalFields")
@@ -1191,7 +1191,7 @@ Public Class UserPage
                 .RemoveRole("Edit-Holidays")
                 .RemoveRole("Edit-Present3")
                 .RemoveRole("Edit-Maps")
-                If _principal IsNot System.Threading.Thread.CurrentPrincipal Then
+                If Not _principal.Equals(TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal)) Then
                     .RemoveRole("Edit-Users")
                 End If
                 .RemoveRole("Edit-OptionalFields")
@@ -1794,9 +1794,10 @@ Public Class UserPage
     ''' shown account as its argument.
     ''' </summary>
     Private Sub CloneButton_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles CloneButton.Click
+        Dim source As ValvivioPrincipal = CType(DataContext, ValvivioPrincipal)
         If ConfirmExit() Then
             Try
-                Dim cloned As ValvivioPrincipal = CType(CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Principals.Create(CType(DataContext, ValvivioPrincipal)), ValvivioPrincipal)
+                Dim cloned As ValvivioPrincipal = CType(CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Principals.Create(source), ValvivioPrincipal)
                 DataContext = cloned
                 UpdatePermissionBindings()
             Catch ex As Security.SecurityException
