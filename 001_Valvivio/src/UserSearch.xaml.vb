@@ -117,9 +117,9 @@ Public Class UserSearch
             Dim errorMessage As String = ""
 
             If selUsr IsNot Nothing Then
-                errorMessage = String.Format(ResourceTools.LocalizationExtension.GetResource("NoPermissionToDelete", Nothing), objectType)
-            Else
                 errorMessage = String.Format(ResourceTools.LocalizationExtension.GetResource("NoPermissionToDelete", Nothing), selUsr.Name)
+            Else
+                errorMessage = String.Format(ResourceTools.LocalizationExtension.GetResource("NoPermissionToDelete", Nothing), objectType)
             End If
 
             MessageBox.Show(errorMessage, objectType, MessageBoxButton.OK, MessageBoxImage.Error)
