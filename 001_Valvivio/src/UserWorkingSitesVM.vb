@@ -636,7 +636,7 @@ Friend Class UserWorkingSitesVM
             If (_associatedUser Is Nothing OrElse Not (_associatedUser.Equals(DirectCast(Thread.CurrentPrincipal, ValvivioPrincipal)))) Then
 
                 ' Update principal object and working sites controls if necessary
-                If _associatedUser IsNot Nothing Then RemoveHandler _associatedUser.EnrolledSites.CollectionChanged, AddressOf EnrolledSitesCollectionChanged
+                If _associatedUser IsNot Nothing Then RemoveHandler _associatedUser.Sites.CollectionChanged, AddressOf EnrolledSitesCollectionChanged
 
                 ' DirectCast throws InvalidCastException unless the current principal is a
                 ' ValvivioPrincipal.
@@ -1037,7 +1037,7 @@ Friend Class UserWorkingSitesVM
             _forcedWorkingSitesView.SortDescriptions.Clear()
             _forcedWorkingSitesView.SortDescriptions.Add(New SortDescription(SortOn, If(_sortIsAsc, ListSortDirection.Ascending, ListSortDirection.Descending)))
             _forcedWorkingSitesView.Refresh()
-            RaisePropertyChangedEvent(Me, New PropertyChangedEventArgs("SortOn"))
+            RaisePropertyChangedEvent(Me, New PropertyChangedEventArgs("SortDirection"))
         End Set
     End Property
 #End Region
