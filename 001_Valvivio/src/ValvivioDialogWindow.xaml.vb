@@ -18,6 +18,8 @@ Public Class ValvivioDialogWindow
     ''' </summary>
     Private Sub ValvivioDialogWindow_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles MyClass.DataContextChanged
 
+        Dim oldVm = TryCast(e.OldValue, DialogViewModel)
+        If oldVm IsNot Nothing Then RemoveHandler oldVm.CloseWindow, AddressOf CloseWindow
         Dim vm = TryCast(DataContext, DialogViewModel)
         If vm IsNot Nothing Then AddHandler (DirectCast(Me.DataContext, DialogViewModel)).CloseWindow, AddressOf CloseWindow
     End Sub
