@@ -43,9 +43,9 @@ Public Class VideoDeviceSetup
         Dim passwordtext As String
         ' PasswordBox.Password cannot be data-bound, so it is copied from the device here and
         ' written back in PasswordBox_LostFocus.
-        If Me.DataContext IsNot Nothing AndAlso TypeOf Me.DataContext Is VideoDevice AndAlso CType(Me.DataContext, VideoDevice).Password IsNot Nothing Then
+        If Me.DataContext IsNot Nothing AndAlso TypeOf Me.DataContext Is VideoDevice Then
             passwordtext = CType(Me.DataContext, VideoDevice).Password
-            Me.PasswordBox.Password = passwordtext
+            Me.PasswordBox.Password = If(passwordtext, String.Empty)
         End If
     End Sub
 
@@ -58,14 +58,14 @@ Public Class VideoDeviceSetup
     Private Sub UpdateButton_Click(sender As Object, e As RoutedEventArgs) Handles UpdateButton.Click
         Dim binder As BindingExpression = System.Windows.Data.BindingOperations.GetBindingExpression(Me.CamerasCount, TextBox.TextProperty)
         Dim bindExpressionBase As BindingExpressionBase = System.Windows.Data.BindingOperations.GetBindingExpressionBase(Me.CamerasCount, TextBox.TextProperty)
-        ' Only ArgumentOutOfRangeException becomes a validation error on the count box.
+        ' ArgumentOutOfRangeException and a count that cannot be read as a number become a validation error on the count box.
         Try
             ' CInt rounds to even, so "2.5" gives 2 cameras and "3.5" gives 4.
             CType(DataContext, VideoDevice).ResizeCameras(CInt(CamerasCount.Text))
             ' Re-reads Cameras so the grid shows the resized collection.
             CamerasGridView.GetBindingExpression(Telerik.Windows.Controls.DataControl.ItemsSourceProperty).UpdateTarget()
             System.Windows.Controls.Validation.ClearInvalid(bindExpressionBase)
-        Catch ex As ArgumentOutOfRangeException
+        Catch ex As Exception When TypeOf ex Is ArgumentOutOfRangeException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
             Dim bindingError As New ValidationError(New ExceptionValidationRule, binder)
             bindingError.Exception = ex
             bindingError.ErrorContent = ex.Message
