@@ -82,7 +82,8 @@ Public Class ViewFilterSetup
                 ' Play and Stop swap visibility only when Play returns without throwing. An
                 ' InvalidOperationException is reported as an unsupported sound file.
                 Try
-                    AddHandler Sound.SoundStarted, AddressOf SoundStopped
+                    RemoveHandler Sound.SoundStopped, AddressOf SoundStopped
+                    AddHandler Sound.SoundStopped, AddressOf SoundStopped
                     DirectCast(DataContext, ViewFilter).Sound.Play()
                     StopButton.Visibility = Windows.Visibility.Visible
                     PlayButton.Visibility = Windows.Visibility.Collapsed
@@ -107,11 +108,16 @@ Public Class ViewFilterSetup
     End Sub
 
     ''' <summary>
-    ''' Puts the buttons back into the not-playing state.
+    ''' Puts the buttons back into the not-playing state. Sound raises SoundStopped on the thread
+    ''' that played the sound, so the buttons are set through the dispatcher, and the handler is
+    ''' let go until Play adds it again.
     ''' </summary>
     Private Sub SoundStopped()
-        StopButton.Visibility = Windows.Visibility.Collapsed
-        PlayButton.Visibility = Windows.Visibility.Visible
+        RemoveHandler Sound.SoundStopped, AddressOf SoundStopped
+        Dispatcher.BeginInvoke(Sub()
+                                   StopButton.Visibility = Windows.Visibility.Collapsed
+                                   PlayButton.Visibility = Windows.Visibility.Visible
+                               End Sub)
 
     End Sub
 
@@ -184,6 +190,7 @@ Public Class ViewFilterSetup
                 DirectCast(DataContext, ViewFilter).Users.Add(user)
             End If
         Next
+        originalUsers.Clear()
 
         UsersSection.Visibility = Windows.Visibility.Visible
         AddUserButton.Visibility = Windows.Visibility.Visible
