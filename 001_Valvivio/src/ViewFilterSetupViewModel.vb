@@ -17,14 +17,10 @@ Friend Class ViewFilterSetupViewModel
             Return _site
         End Get
         Set(value As Site)
-            ' Setting Site refills the same list instance from the current principal, so bindings
+            ' Setting Site fills a new list instance from the current principal, so bindings
             ' only see the new content after the UserOptions notice below.
             _site = value
-            If _userOptions Is Nothing Then
-                _userOptions = New List(Of ValvivioPrincipal)
-            Else
-                _userOptions.Clear()
-            End If
+            _userOptions = New List(Of ValvivioPrincipal)
             ' Thread.CurrentPrincipal must be a ValvivioPrincipal, or the CType cast throws.
             With CType(Thread.CurrentPrincipal, ValvivioPrincipal)
                 If .Principals IsNot Nothing Then
