@@ -106,30 +106,30 @@ Friend MustInherit Class ViewModelBase
     Protected Shared AssignedTimeZonePropertyChangedEventArgs As New PropertyChangedEventArgs("AssignedTimeZone")
 
     Public Shadows Shared Operator <>(left As ViewModelBase, right As ViewModelBase) As Boolean
-        Return Not left.Equals(right)
+        Return Not Object.Equals(left, right)
     End Operator
 
     Public Shadows Shared Operator <>(left As ViewModelBase, right As Object) As Boolean
-        Return Not (left.GetType Is GetType(ViewModelBase) And right.GetType Is GetType(ViewModelBase)) OrElse Not left.Equals(right)
+        Return Not ((right Is Nothing OrElse TypeOf right Is ViewModelBase) AndAlso Object.Equals(left, right))
     End Operator
 
     Public Shadows Shared Operator <>(left As Object, right As ViewModelBase) As Boolean
-        Return Not (left.GetType Is GetType(ViewModelBase) And right.GetType Is GetType(ViewModelBase)) OrElse Not left.Equals(right)
+        Return Not ((left Is Nothing OrElse TypeOf left Is ViewModelBase) AndAlso Object.Equals(left, right))
     End Operator
 
     ''' <summary>
     ''' Equality goes through Equals, so a derived class's Equals override decides it.
     ''' </summary>
     Public Shadows Shared Operator =(left As ViewModelBase, right As ViewModelBase) As Boolean
-        Return left.Equals(right)
+        Return Object.Equals(left, right)
     End Operator
 
     Public Shadows Shared Operator =(left As Object, right As ViewModelBase) As Boolean
-        Return left.GetType Is GetType(ViewModelBase) And right.GetType Is GetType(ViewModelBase) AndAlso left.Equals(right)
+        Return (left Is Nothing OrElse TypeOf left Is ViewModelBase) AndAlso Object.Equals(left, right)
     End Operator
 
     Public Shadows Shared Operator =(left As ViewModelBase, right As Object) As Boolean
-        Return left.GetType Is GetType(ViewModelBase) And right.GetType Is GetType(ViewModelBase) AndAlso left.Equals(right)
+        Return (right Is Nothing OrElse TypeOf right Is ViewModelBase) AndAlso Object.Equals(left, right)
     End Operator
 
 End Class
