@@ -79,7 +79,7 @@ Partial Class VisitorInformationCredentials
         Me.Credential.Style.Font.Size = Telerik.Reporting.Drawing.Unit.Point(10.0R)
         Me.Credential.StyleName = "Data"
         Me.Credential.Value = "=iif(Substr(Fields.CredentialNumber,0,1) = ""."", Substr(Fields.CredentialNumber,1" & _
-            ", Len(Fields.CredentialNumber)), Fields.CredentialNumber)"
+            ", Len(Fields.CredentialNumber) - 1), Fields.CredentialNumber)"
         '
         'CredentialType
         '
