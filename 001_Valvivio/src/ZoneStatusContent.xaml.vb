@@ -77,7 +77,8 @@ Partial Public Class ZoneStatusContent
 
     Private Sub ToggleCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
         ' Arming and disarming is offered only for panels whose PanelType is ICU.
-        If (DirectCast(sender.datacontext.SelectedPanel, ICU).PanelType = PanelType.ICU) Then
+        Dim panel As ICU = TryCast(sender.datacontext.SelectedPanel, ICU)
+        If panel IsNot Nothing AndAlso panel.PanelType = PanelType.ICU Then
             e.CanExecute = True
         Else
             e.CanExecute = False
