@@ -28,7 +28,7 @@ Public Class LogOnModel
     Public Property NewPasswordVerification As String
 
     <DisplayName("Remember me?")> _
-    Private Property RememberMe As Boolean
+    Public Property RememberMe As Boolean
 End Class
 
 ''' <summary>
