@@ -540,6 +540,7 @@ Public Class ACU
     _rowACU("GlobalIODoorHeldOpen") = False
     'Create the child objects for this class.
     _antiPassback = New AntiPassback(Me)
+    AddHandler _antiPassback.PropertyChanged, AddressOf PropertyWasChanged
     ' The ACU row stores the anti-passback ID, so the settings object is created first.
     _rowACU("AntiPassback_ID") = _antiPassback.ID
     _doors = DoorList.Create(Me, maxDoors)
@@ -855,7 +856,9 @@ Public Class ACU
     Dim saveSuccessful As Boolean = False
     Dim validationErrors As New List(Of ValvivioValidationError)
     For Each item As ACU In acus
-      item.Validate(validationErrors)
+      Dim itemErrors As New List(Of ValvivioValidationError)
+      item.Validate(itemErrors)
+      validationErrors.AddRange(itemErrors)
     Next
     If validationErrors IsNot Nothing AndAlso validationErrors.Count > 0 Then
       Throw New ValvivioValidationException(validationErrors)
@@ -1369,6 +1372,7 @@ Public Class ACU
        PanelType <> Enums.PanelType.CA8WLS AndAlso PanelType <> Enums.PanelType.CA150WLN AndAlso
        _ioRules Is Nothing Then
       _ioRules = New IORuleList(Me)
+      AddHandler _ioRules.CollectionChanged, AddressOf CollectionWasChanged
       AddHandler _ioRules.ItemChanged, AddressOf ItemWasChanged
     End If
     If _readers Is Nothing Then

@@ -225,7 +225,9 @@ Public Class Bank
 
             'ECUs
             For Each ecu As ECU In ECUs
-                ecu.Validate(validationErrors)
+                Dim ecuErrors As New List(Of ValvivioValidationError)
+                ecu.Validate(ecuErrors)
+                validationErrors.AddRange(ecuErrors)
             Next
 
             'Floors
