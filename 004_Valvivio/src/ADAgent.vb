@@ -6,6 +6,7 @@ Imports System.DirectoryServices
 Imports System.Text
 Imports Valvivio.DAL
 Imports System.Security.Principal
+Imports System.Security.Cryptography
 Imports System.Runtime.InteropServices
 
 Public Class ADAgent
@@ -315,35 +316,39 @@ Public Class ADAgent
                 Return
             End If
 
-            Dim adSearcher As New DirectorySearcher(AgentDirectoryEntry)
+            Using adSearcher As New DirectorySearcher(AgentDirectoryEntry)
 
-            adSearcher.Filter = String.Format("(&(ObjectClass=Group)(CN={0}))", EscapeLdapFilterValue(SyncGroup))
+                adSearcher.Filter = String.Format("(&(ObjectClass=Group)(CN={0}))", EscapeLdapFilterValue(SyncGroup))
 
-            Dim adResult As SearchResult = adSearcher.FindOne
+                Dim adResult As SearchResult = adSearcher.FindOne
 
-            If adResult Is Nothing Then
-                Return
-            End If
-
-            'Grab all Members of Valvivio Group.
-            Dim adUsersinValvivioGroup As Object = adResult.GetDirectoryEntry.Invoke("Members", Nothing)
-
-            For Each adUser As Object In adUsersinValvivioGroup
-
-                Dim user As New System.DirectoryServices.DirectoryEntry(adUser)
-                If Not user Is Nothing Then
-                    If user.SchemaClassName = "user" Then
-                        If DAL.ADAgent.SIDAssignedToPerson(GetPropertyInfo(Enums.ADAgentProperties.SID, user)) Then
-                            If Not DAL.ADAgent.PersonAllowingADUpdates(GetPropertyInfo(Enums.ADAgentProperties.SID, user)) Then Continue For
-                            CompareToDatabase(user)
-                        Else
-                            If Not CreateNewPerson(user) Then
-                                ErrorManagement.LogError(String.Format("{0}", "Error adding AD User as a person"))
-                            End If
-                        End If
-                    End If
+                If adResult Is Nothing Then
+                    Return
                 End If
-            Next
+
+                'Grab all Members of Valvivio Group.
+                Using adGroupEntry As DirectoryEntry = adResult.GetDirectoryEntry
+                    Dim adUsersinValvivioGroup As Object = adGroupEntry.Invoke("Members", Nothing)
+
+                    For Each adUser As Object In adUsersinValvivioGroup
+
+                        Using user As New System.DirectoryServices.DirectoryEntry(adUser)
+                            If Not user Is Nothing Then
+                                If user.SchemaClassName = "user" Then
+                                    If DAL.ADAgent.SIDAssignedToPerson(GetPropertyInfo(Enums.ADAgentProperties.SID, user)) Then
+                                        If Not DAL.ADAgent.PersonAllowingADUpdates(GetPropertyInfo(Enums.ADAgentProperties.SID, user)) Then Continue For
+                                        CompareToDatabase(user)
+                                    Else
+                                        If Not CreateNewPerson(user) Then
+                                            ErrorManagement.LogError(String.Format("{0}", "Error adding AD User as a person"))
+                                        End If
+                                    End If
+                                End If
+                            End If
+                        End Using
+                    Next
+                End Using
+            End Using
             DeletePeople()
         Catch ex As Exception
             ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, ex.ToString, ex.StackTrace))
@@ -577,11 +582,11 @@ Public Class ADAgent
                             End If
                         Catch dbEx As DBConcurrencyException
                             'We ignore these and move on to the next thing to update.
-                            dbTransaction.Rollback()
+                            If Not NewPersonCreated Then dbTransaction.Rollback()
 
                         Catch ex As Exception
                             ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, ex.ToString, ex.StackTrace))
-                            dbTransaction.Rollback()
+                            If Not NewPersonCreated Then dbTransaction.Rollback()
 
                         End Try
                     End Using
@@ -927,7 +932,7 @@ Public Class ADAgent
 
         deNewUser.CommitChanges()
         'set the new password
-        SetPassword(deNewUser, "Password1")
+        SetPassword(deNewUser, CreateRandomPassword())
 
         AddUserToGroup(Directory, deNewUser, "Valvivio")
 
@@ -962,6 +967,13 @@ Public Class ADAgent
 
         AgentDirectoryEntry.Close()
     End Sub
+    Private Shared Function CreateRandomPassword() As String
+        Dim bytes(17) As Byte
+        Using rng As RandomNumberGenerator = RandomNumberGenerator.Create()
+            rng.GetBytes(bytes)
+        End Using
+        Return Convert.ToBase64String(bytes) & "aA1!"
+    End Function
     Private Shared Sub SetPassword(ByVal dEntry As DirectoryEntry, ByVal sPassword As String)
         Dim oPassword() As Object = New Object() {sPassword}
         Dim oReturn As Object = dEntry.Invoke("SetPassword", oPassword)
@@ -1090,16 +1102,17 @@ Public Class ADAgent
 #Region " Search Methods "
 
     Public Function FindUserBySID(ByVal SID As String) As DirectoryEntry
-        Dim adSearch As New DirectorySearcher(AgentDirectoryEntry)
+        Using adSearch As New DirectorySearcher(AgentDirectoryEntry)
 
-        adSearch.Filter = String.Format("(&(objectCategory=user)(objectSid={0}))", SID)
-        Dim adResult As SearchResult = adSearch.FindOne
+            adSearch.Filter = String.Format("(&(objectCategory=user)(objectSid={0}))", SID)
+            Dim adResult As SearchResult = adSearch.FindOne
 
-        If adResult IsNot Nothing Then
-            Return adResult.GetDirectoryEntry
-        Else
-            Return Nothing
-        End If
+            If adResult IsNot Nothing Then
+                Return adResult.GetDirectoryEntry
+            Else
+                Return Nothing
+            End If
+        End Using
     End Function
     Private Function FindUserByName(ByVal UserName As String) As DirectoryEntry
         Dim adSearch As New DirectorySearcher(AgentDirectoryEntry)

@@ -1386,10 +1386,11 @@ Friend Class ADAgent
                     Using rdr As DbDataReader = cmd.ExecuteReader
                         If rdr.HasRows Then
                             While rdr.Read
-                                Dim User As DirectoryEntry = Valvivio.ApplicationSettings.ADAgentSettings.FindUserBySID(CType(rdr("SID"), String))
-                                If User Is Nothing Then
-                                    PeopleToDelete.Add(rdr("ID"))
-                                End If
+                                Using User As DirectoryEntry = Valvivio.ApplicationSettings.ADAgentSettings.FindUserBySID(CType(rdr("SID"), String))
+                                    If User Is Nothing Then
+                                        PeopleToDelete.Add(rdr("ID"))
+                                    End If
+                                End Using
                             End While
                         End If
                     End Using
