@@ -265,7 +265,7 @@ Public Class AlarmWatch
 
                         ' An ArgumentException here means the member has no validation attributes
                         ' to run.
-                        Validator.TryValidateProperty(Me, ctx, validationResults)
+                        Validator.TryValidateProperty(CallByName(Me, propertyName, CallType.Get), ctx, validationResults)
                         If validationResults.Count > 0 Then
                             Dim sb As StringBuilder = New StringBuilder()
                             For Each vr As ValidationResult In validationResults
@@ -286,9 +286,9 @@ Public Class AlarmWatch
 
                     Select Case propertyName
                         Case "Input"
-                            ' An input is required once a panel is chosen. This reads the cached
-                            ' fields, not the Panel and Input getters.
-                            If _panel IsNot Nothing And _input Is Nothing Then
+                            ' An input is required once a panel is chosen. This reads the stored
+                            ' Panel_ID and Input_ID, not the cached fields.
+                            If Not IsDBNull(_row.Item("Panel_ID")) AndAlso IsDBNull(_row.Item("Input_ID")) Then
                                 result = Utils.GetResource("RequiredInput")
                             End If
                         Case "Email"

@@ -276,7 +276,7 @@ Public Class CommunicationServer
                     Try
                         ' An ArgumentException thrown while validating leaves the custom message
                         ' in place.
-                        Validator.TryValidateProperty(Me, vc, col)
+                        Validator.TryValidateProperty(CallByName(Me, propertyName, CallType.Get), vc, col)
                     Catch ex As ArgumentException
                     End Try
                     ' Attribute validation messages, one per line, replace any message set by the

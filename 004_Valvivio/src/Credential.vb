@@ -487,7 +487,7 @@ Public Class Credential
                   Dim errors As New List(Of ValidationResult)()
                   Dim vc As New ValidationContext(Me, Nothing, Nothing)
                   vc.MemberName = propertyName
-                  Validator.TryValidateProperty(Me, vc, errors)
+                  Validator.TryValidateProperty(CallByName(Me, propertyName, CallType.Get), vc, errors)
 
                   If errors.Count > 0 Then
                      Dim message As New StringBuilder()
@@ -515,7 +515,7 @@ Public Class Credential
                   Dim errors As New List(Of ValidationResult)()
                   Dim vc As New ValidationContext(Me, Nothing, Nothing)
                   vc.MemberName = propertyName
-                  Validator.TryValidateProperty(Me, vc, errors)
+                  Validator.TryValidateProperty(CallByName(Me, propertyName, CallType.Get), vc, errors)
 
                   If errors.Count > 0 Then
                      Dim message As New StringBuilder()

@@ -305,7 +305,7 @@ Public Class Door
             Dim val As New ValidationContext(Me, Nothing, Nothing) With {.MemberName = propertyName}
 
             'Call Validator.TryValidateProperty instance method passing in your objects property , context and results to be populated.
-            Validator.TryValidateProperty(Me, val, res)
+            Validator.TryValidateProperty(CallByName(Me, propertyName, CallType.Get), val, res)
 
             'If the results list contains values loop through each entry in the results list and add the error message to your string result
             If res.Count > 0 Then

@@ -544,7 +544,7 @@ Public Class ECU
                     Try
                         Dim results As New List(Of ValidationResult)
                         Dim context As New ValidationContext(Me, Nothing, Nothing) With {.MemberName = propertyName}
-                        Validator.TryValidateProperty(Me, context, results)
+                        Validator.TryValidateProperty(CallByName(Me, propertyName, CallType.Get), context, results)
                         If results.Count > 0 Then
                             Dim messageBuilder As New Text.StringBuilder()
                             For Each validationResult As ValidationResult In results

@@ -256,14 +256,12 @@ Public Class EPlexDoor
             ' INotifyDataErrorInfo
             'No change their functionalities as well, only add one if needed
             Select Case propertyName
-                Case "LockModel", "Type", "UnlockTime", "DoorHeldOpenTime", "BuzzerVolume", "TamperCount", "ShuntTimer", "ManualPassageDuration", "FunctionType"
+                Case "LockModel", "UnlockTime", "DoorHeldOpenTime", "BuzzerVolume", "TamperCount", "ShuntTimer", "ManualPassageDuration", "FunctionType"
                     Try
                         Dim results As New List(Of ValidationResult)
                         Dim propertyValidationContext As New ValidationContext(Me, Nothing, Nothing) 'setup the validation context
                         propertyValidationContext.MemberName = propertyName
-                        ' TryValidateProperty throws ArgumentException for a member name the type
-                        ' does not have; that is caught below and yields no error.
-                        Validator.TryValidateProperty(Me, propertyValidationContext, results)
+                        Validator.TryValidateProperty(CallByName(Me, propertyName, CallType.Get), propertyValidationContext, results)
                         'check if there is an error
                         If results.Count > 0 Then
                             'construct the error message (with each error on a separate line)

@@ -98,7 +98,7 @@ Public MustInherit Class GroupAccessLevel
               .MemberName = propertyName
           }
           Try
-            Validator.TryValidateProperty(Me, context, validationFailures)
+            Validator.TryValidateProperty(CallByName(Me, propertyName, CallType.Get), context, validationFailures)
             If validationFailures.Count > 0 Then
               Dim sb As New StringBuilder
               For Each failure In validationFailures

@@ -95,7 +95,7 @@ Imports Valvivio.Enums
                     Dim items As New List(Of ValidationResult)
                     Dim context As New ValidationContext(Me, Nothing, Nothing) With {.MemberName = propertyName}
                     Try
-                        Validator.TryValidateProperty(Me, context, items)
+                        Validator.TryValidateProperty(CallByName(Me, propertyName, CallType.Get), context, items)
                     Catch ex As ArgumentException
                     End Try
 

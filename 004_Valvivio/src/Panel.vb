@@ -262,7 +262,7 @@ Public MustInherit Class Panel
                         Dim validationResults As New List(Of ValidationResult)()
                         Dim vc As New ValidationContext(Me, Nothing, Nothing)
                         vc.MemberName = propertyName
-                        Validator.TryValidateProperty(Me, vc, validationResults)
+                        Validator.TryValidateProperty(CallByName(Me, propertyName, CallType.Get), vc, validationResults)
                         If (validationResults.Count > 0) Then
                             Dim sb As New StringBuilder()
 

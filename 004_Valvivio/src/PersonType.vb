@@ -95,7 +95,7 @@ Public Class PersonType
                     Dim results As New List(Of ValidationResult)
                     Dim vc As New ValidationContext(Me, Nothing, Nothing) With {.MemberName = propertyName}
                     Try
-                        Validator.TryValidateProperty(Me, vc, results)
+                        Validator.TryValidateProperty(CallByName(Me, propertyName, CallType.Get), vc, results)
                     Catch ex As ArgumentException
                         'Just eat this exception - happens when member name doesn't exist - INTERNAL ONLY
                     End Try

@@ -203,7 +203,7 @@ Imports System.ComponentModel.DataAnnotations
                         Dim vc = New ValidationContext(Me, Nothing, Nothing)
                         vc.MemberName = propertyName
 
-                        Validator.TryValidateProperty(Me, vc, validationResults)
+                        Validator.TryValidateProperty(CallByName(Me, propertyName, CallType.Get), vc, validationResults)
 
                         If validationResults.Count > 0 Then
                             Dim sb = New Text.StringBuilder

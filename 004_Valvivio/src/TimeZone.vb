@@ -300,7 +300,7 @@ Public Class TimeZone
                     vc.MemberName = propertyName
                     ' An ArgumentException from validation leaves the message empty.
                     Try
-                        Validator.TryValidateProperty(Me, vc, _failures)
+                        Validator.TryValidateProperty(CallByName(Me, propertyName, CallType.Get), vc, _failures)
                         If _failures.Count > 0 Then
                             Dim stb As New System.Text.StringBuilder
                             For Each vr As ValidationResult In _failures

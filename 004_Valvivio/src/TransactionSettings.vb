@@ -173,7 +173,7 @@ Public Class TransactionSettings
 
                         Dim context As New ValidationContext(Me, serviceProvider:=Nothing, items:=Nothing)
                         context.MemberName = propertyName
-                        Validator.TryValidateProperty(Me, context, results)
+                        Validator.TryValidateProperty(CallByName(Me, propertyName, CallType.Get), context, results)
 
                         If results.Count > 0 Then
                             Dim errorMessagesstringBuilder As New Text.StringBuilder

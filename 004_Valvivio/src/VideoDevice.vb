@@ -247,7 +247,7 @@ Public Class VideoDevice
             Dim context As New ValidationContext(Me, Nothing, Nothing)
             context.MemberName = propertyName
 
-            Validator.TryValidateProperty(Me, context, results)
+            Validator.TryValidateProperty(CallByName(Me, propertyName, CallType.Get), context, results)
 
             If (results.Count > 0) Then
               Dim compositeResults As New StringBuilder
