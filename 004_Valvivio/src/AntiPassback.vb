@@ -317,6 +317,7 @@ Public Class AntiPassback
     _propertyHistory.Clear()
     If Not _savedSystemTransaction Is Nothing Then
       _savedSystemTransaction.RejectChanges()
+      _savedSystemTransaction = Nothing
     End If
 
   End Sub
@@ -326,7 +327,7 @@ Public Class AntiPassback
     OnPropertyChanged(GlobalExecutiveEventArgs)
     OnPropertyChanged(ModeEventArgs)
     OnPropertyChanged(TimedMinutesEventArgs)
-    OnPropertyChanged(GlobalExecutiveEventArgs)
+    OnPropertyChanged(ExecutiveGroupsEventArgs)
 
   End Sub
 
