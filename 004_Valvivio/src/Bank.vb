@@ -105,7 +105,7 @@ Public Class Bank
                         Dim context As ValidationContext = New ValidationContext(Me, Nothing, Nothing)
                         context.MemberName = propertyName
 
-                        Validator.TryValidateProperty(Me, context, validationResults)
+                        Validator.TryValidateProperty(Me.Name, context, validationResults)
 
                         If validationResults.Count > 0 Then
                             Dim sb As System.Text.StringBuilder = New System.Text.StringBuilder()
