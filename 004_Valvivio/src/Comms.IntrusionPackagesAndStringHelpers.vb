@@ -13,7 +13,7 @@ Partial Friend Class Comms
         Dim pcode As Integer
 
 
-        ' Any other panel type leaves pcode at 0, and the package is still queued with that code.
+        ' Any other panel type gets no package.
         Select Case zone.Parent.PanelType
 
             Case Enums.PanelType.DSCMaxsys
@@ -21,6 +21,9 @@ Partial Friend Class Comms
 
             Case Enums.PanelType.DMPXR550
                 pcode = 405
+
+            Case Else
+                Exit Sub
 
         End Select
 

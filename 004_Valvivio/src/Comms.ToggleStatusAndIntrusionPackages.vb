@@ -176,9 +176,9 @@ Partial Class Comms
                 tz = CType(p, ECU).TimeZonesStatus.FirstOrDefault(Function(t) t.TimeZoneNumber = inc)
             End If
             If Not tz Is Nothing Then
-                ' Find returns 0 when the number is not in the list, so zone 0 is never treated as
-                ' a requested zone.
-                If TZNumber.Find(Function(t) t = inc) <> 0 Then
+                ' Contains reports whether the number is in the list, so zone 0 can be requested
+                ' as well.
+                If TZNumber.Contains(inc) Then
                     'This is the timezone we want - reverse state
                     If Not tz.Status Then
                         ' A requested zone's bit is set only if it is currently off, which flips
@@ -295,9 +295,7 @@ Partial Class Comms
     Public Shared Sub CreateDSCUpdateAllUsersPackage(ByVal intru As ICU)
         ' Maxsys panels get no update-all package. The row variant below has no such check.
         If intru.PanelType = Enums.PanelType.DSCMaxsys Then Exit Sub
-        ' At least one user must have Updated = False, because otherwise Find returns Nothing and
-        ' reading PIN throws.
-        Dim intruUserNumber As Integer = intru.Users.ToList().Find(Function(iu) iu.Updated = False).PIN
+        Dim intruUserNumber As Integer = If(intru.Users.ToList().Find(Function(iu) iu.Updated = False), intru.Users.ToList().Find(Function(iu) iu.Updated = True)).PIN
         Dim packageCommRef As Integer = 227 'Update User
         Dim data As String = Nothing
         ServerPackage.NewPackage(intru.Parent.ID, intru.ID, 0, Nothing, data, packageCommRef, CStr(1), 1, intruUserNumber)
@@ -317,20 +315,20 @@ Partial Class Comms
         Return ServerPackage.NewPackageRow(intru.Parent.ID, intru.ID, 0, Nothing, data, packageCommRef, CStr(UserNumber), 1, intruUserNumber)
     End Function
     Public Shared Function CreateDSCDeleteUserPackageRow(ByVal intru As ICU, ByVal UserNumber As Integer) As Object
-        Dim intruUserNumber As Integer = intru.Users.ToList().Find(Function(iu) iu.Updated = False).PIN
+        Dim intruUserNumber As Integer = If(intru.Users.ToList().Find(Function(iu) iu.Updated = False), intru.Users.ToList().Find(Function(iu) iu.Updated = True)).PIN
         Dim packageCommRef As Integer = 226
         Dim data As String = Nothing
         Return ServerPackage.NewPackageRow(intru.Parent.ID, intru.ID, 0, Nothing, data, packageCommRef, CStr(UserNumber), 1, intruUserNumber)
     End Function
     Public Shared Sub CreateDSCClockSyncPackage(ByVal intru As ICU)
-        Dim intruUserNumber As Integer = intru.Users.ToList().Find(Function(iu) iu.Updated = False).PIN
+        Dim intruUserNumber As Integer = If(intru.Users.ToList().Find(Function(iu) iu.Updated = False), intru.Users.ToList().Find(Function(iu) iu.Updated = True)).PIN
         ' XR550 panels use command 403 for the clock, and every other panel uses 209.
         Dim packageCommRef As Integer = If(intru.PanelType = Enums.PanelType.DMPXR550, 403, 209) 'Time and Date
         Dim data As String = Nothing
         ServerPackage.NewPackage(intru.Parent.ID, intru.ID, 0, Nothing, data, packageCommRef, CStr(1), 1, intruUserNumber)
     End Sub
     Public Shared Function CreateDSCClockSyncPackageRow(ByVal intru As ICU) As Object
-        Dim intruUserNumber As Integer = intru.Users.ToList().Find(Function(iu) iu.Updated = False).PIN
+        Dim intruUserNumber As Integer = If(intru.Users.ToList().Find(Function(iu) iu.Updated = False), intru.Users.ToList().Find(Function(iu) iu.Updated = True)).PIN
         Dim packageCommRef As Integer = If(intru.PanelType = Enums.PanelType.DMPXR550, 403, 209) 'Time and Date
         Dim data As String = Nothing
         Return ServerPackage.NewPackageRow(intru.Parent.ID, intru.ID, 0, Nothing, data, packageCommRef, CStr(1), 1, intruUserNumber)
@@ -367,10 +365,11 @@ Partial Class Comms
             packageCommRef = 228  'Bypass Zone
         ElseIf zone.Parent.PanelType = Enums.PanelType.DMPXR550 Then
             packageCommRef = 404  'Bypass Zone
+        Else
+            Exit Sub
         End If
 
-        ' A panel that is neither Maxsys nor XR550 leaves the command at 0, and the package is
-        ' still queued.
+        ' A panel that is neither Maxsys nor XR550 gets no package.
         ServerPackage.NewPackage(zone.Parent.Parent.ID, zone.Parent.ID, 0, Nothing, data, packageCommRef, CStr(zone.Number), 1, intruUserNumber)
     End Sub
 
