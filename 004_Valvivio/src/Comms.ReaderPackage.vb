@@ -165,7 +165,7 @@ Partial Class Comms
             ServerPackage.NewPackage(p.Parent.id, p.ID, 0, Nothing, f4, 26, "880", 2, 32, Nothing, Enums.PackagePriority.Normal)
         Else
             ServerPackage.NewPackage(p.Parent.id, p.ID, 0, Nothing, ChrW("0"), 26, "1077", 0, 1, Nothing, Enums.PackagePriority.Normal)
-            ServerPackage.NewPackage(p.Parent.id, p.ID, 0, Nothing, ChrW("0"), 26, "1079", 0, 8, Nothing, Enums.PackagePriority.Normal)
+            ServerPackage.NewPackage(p.Parent.id, p.ID, 0, Nothing, New String(ChrW("0"), 8), 26, "1079", 0, 8, Nothing, Enums.PackagePriority.Normal)
             ServerPackage.NewPackage(p.Parent.id, p.ID, 0, Nothing, New String(ChrW("000"), 32), 26, "848", 2, 32, Nothing, Enums.PackagePriority.Normal)
             ServerPackage.NewPackage(p.Parent.id, p.ID, 0, Nothing, New String(ChrW("000"), 32), 26, "880", 2, 32, Nothing, Enums.PackagePriority.Normal)
         End If
