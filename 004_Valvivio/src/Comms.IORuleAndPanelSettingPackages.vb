@@ -161,7 +161,7 @@ Partial Friend Class Comms
             If O.Number > 8 Then Exit For
             payload &= Padblank(15, O.Name & vbCr)
         Next
-        DAL.ServerPackage.NewPackage(p.Parent.id, p.ID, 0, Nothing, payload, MessageDataType.NewAuxOutConfig, 2920, 0, payload.Length, Nothing, PackagePriority.Normal)
+        DAL.ServerPackage.NewPackage(p.Parent.id, p.ID, 0, Nothing, payload, MessageDataType.NewAuxOutConfig, 2920, 0, Len(payload), Nothing, PackagePriority.Normal)
     End Sub
     Public Shared Function CreateAuxOutputPackageRow(ByVal p As Panel)
         If p.PanelType = PanelType.CA8WLS Then Return Nothing
@@ -171,7 +171,7 @@ Partial Friend Class Comms
             If O.Number > 8 Then Exit For
             payload &= Padblank(15, O.Name & vbCr)
         Next
-        Return DAL.ServerPackage.NewPackageRow(p.Parent.id, p.ID, 0, Nothing, payload, MessageDataType.NewAuxOutConfig, 2920, 0, payload.Length, Nothing, PackagePriority.Normal)
+        Return DAL.ServerPackage.NewPackageRow(p.Parent.id, p.ID, 0, Nothing, payload, MessageDataType.NewAuxOutConfig, 2920, 0, Len(payload), Nothing, PackagePriority.Normal)
     End Function
 
 
@@ -225,7 +225,7 @@ Partial Friend Class Comms
 
         'port
         Dim port As String = p.Communication.Port.ToString.PadLeft(4, " ")
-        rows.Add(DAL.ServerPackage.NewPackageRow(p.Parent.id, p.ID, Nothing, Nothing, p.Communication.Port.ToString.PadLeft(4, "0"), MessageDataType.CA500, 240, Nothing, 4, Nothing, PackagePriority.Normal))
+        rows.Add(DAL.ServerPackage.NewPackageRow(p.Parent.id, p.ID, Nothing, Nothing, port, MessageDataType.CA500, 240, Nothing, 4, Nothing, PackagePriority.Normal))
 
         'ipaddress
         payload1 = (p.Communication.TargetCommsIPAddress & vbCr).PadRight(16, " ")
