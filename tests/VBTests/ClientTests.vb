@@ -16,6 +16,17 @@ Public Class ClientTests
     End Sub
 
     <Fact>
+    Public Sub TheMainWindowKeepsASupportedLanguageOfTheSystem()
+        Dim uiCulture As CultureInfo = Threading.Thread.CurrentThread.CurrentUICulture
+        Try
+            Threading.Thread.CurrentThread.CurrentUICulture = New CultureInfo("fr")
+            Assert.Equal("fr", New MainWindowVM().CurrentCulture.Name)
+        Finally
+            Threading.Thread.CurrentThread.CurrentUICulture = uiCulture
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ImportAndExportColumnsTakeTheFileColumnMatchingTheirNames()
         Dim import As New ImportColumn(1, "Badge", New List(Of String) From {"Badge", "Badge No"}, Guid.NewGuid)
         import.Update(New List(Of String) From {"Surname", "BADGE", "badge no"})
