@@ -74,6 +74,26 @@ Public Class ClientTests
     End Sub
 
     ''' <summary>
+    ''' The people in/out report prints its rows on the page of the column headers above them.
+    ''' </summary>
+    <Fact>
+    Public Sub PeopleInOutPrintsItsRowsUnderTheirHeadersOnOnePage()
+        Dim seen As New DataTable
+        seen.Columns.Add("LastSeen", GetType(Date))
+        seen.Columns.Add("Direction", GetType(Integer))
+        For Each column As String In {"DoorName", "PersonName", "SiteName"}
+            seen.Columns.Add(column, GetType(String))
+        Next
+        seen.Rows.Add(Date.UtcNow, 1, "Front door", "Alice Archer", "Main")
+
+        Dim report As New PeopleInOutAll With {.DataSource = seen}
+        Dim pdf As String = Encoding.ASCII.GetString(New Telerik.Reporting.Processing.ReportProcessor().RenderReport("PDF", New Telerik.Reporting.InstanceReportSource With {.ReportDocument = report}, Nothing).DocumentBytes)
+
+        Assert.Contains("Alice Archer", pdf)
+        Assert.Contains("/Count 1 ", pdf)
+    End Sub
+
+    ''' <summary>
     ''' The E-Plex door access report's ItemDataBinding keeps, under each door, only the PeopleDT
     ''' rows with that door's Door_ID.
     ''' </summary>
