@@ -73,6 +73,17 @@ Public Class ClientTests
         Assert.Null(range.Item("EndingGroup"))
     End Sub
 
+    <Fact>
+    Public Sub IncludeNotFoundTransactionsCanBeSetBeforeAPersonAndAnnouncesItself()
+        Dim viewModel As New PersonTransactionViewModel
+        Dim changed As New List(Of String)
+        AddHandler viewModel.PropertyChanged, Sub(sender, e) changed.Add(e.PropertyName)
+
+        viewModel.IncludeNotFoundTransactions = True
+
+        Assert.Equal({"IncludeNotFoundTransactions"}, changed)
+    End Sub
+
     ''' <summary>
     ''' The people in/out report prints its rows on the page of the column headers above them.
     ''' </summary>
