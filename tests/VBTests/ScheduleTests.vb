@@ -69,6 +69,23 @@ Public Class ScheduleTests
     End Sub
 
     ''' <summary>
+    ''' A period added to a holiday of the time zone gets its own appointment on the client's
+    ''' calendar, and the appointments of the holiday's other periods are kept.
+    ''' </summary>
+    <Fact>
+    Public Sub AnAddedHolidayPeriodKeepsTheAppointmentsOfTheHolidaysOtherPeriods()
+        Dim zone As New TimeZone(Enums.ScheduleTypes.ValvivioSchedule)
+        zone.AddHolidayTimePeriod(New TimePeriod(DayOfWeek.Sunday, New TimeSpan(0, 8, 0, 0), New TimeSpan(0, 10, 0, 0)), 0)
+        Dim calendar As New TimeZoneViewModel(zone)
+        Dim morning As TimeZoneAppointment = Assert.Single(calendar.Holiday1.Appointments)
+
+        zone.AddHolidayTimePeriod(New TimePeriod(DayOfWeek.Sunday, New TimeSpan(0, 14, 0, 0), New TimeSpan(0, 16, 0, 0)), 0)
+
+        Assert.Equal(2, calendar.Holiday1.Appointments.Count)
+        Assert.Contains(calendar.Holiday1.Appointments, Function(appointment) appointment Is morning)
+    End Sub
+
+    ''' <summary>
     ''' Seeds an active ACU of the site (panels queue nothing while disabled) and returns its ID.
     ''' </summary>
     Private Shared Function SeedActivePanel(ByVal site As Site) As Guid
