@@ -104,6 +104,16 @@ Public Class ClientTests
         Assert.Contains("/Count 1 ", pdf)
     End Sub
 
+    <Fact>
+    Public Sub AnOptionalGroupRangeWithOnlyAnEndReportsItsMissingStart()
+        Dim table As New DataTable("Group")
+        table.Columns.Add("ID", GetType(Guid))
+        table.Columns.Add("Number", GetType(Integer))
+        Dim range As New AuroraGroupRange(Nothing, New Group(table.Rows.Add(Guid.NewGuid, 7), Nothing))
+
+        Assert.Equal("BeginningGroup" & Environment.NewLine & "     Please provide a starting group for this group range" & Environment.NewLine, range.Error)
+    End Sub
+
     ''' <summary>
     ''' The E-Plex door access report's ItemDataBinding keeps, under each door, only the PeopleDT
     ''' rows with that door's Door_ID.
