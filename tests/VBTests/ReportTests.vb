@@ -187,6 +187,37 @@ Public Class ReportTests
     End Sub
 
     ''' <summary>
+    ''' The low batteries report as the viewer builds it: each door group's nested lock table lists
+    ''' that group's own locks.
+    ''' </summary>
+    <Fact>
+    Public Sub TheLowBatteriesReportListsEachDoorGroupsOwnLocks()
+        Dim locks As New DataTable("LockInfo")
+        For Each column In {"Name", "DGName", "SiteName"}
+            locks.Columns.Add(column, GetType(String))
+        Next
+        For Each column In {"LockModel", "BatteryStatus"}
+            locks.Columns.Add(column, GetType(Integer))
+        Next
+        For Each column In {"DG_ID", "Site_ID"}
+            locks.Columns.Add(column, GetType(Guid))
+        Next
+        Dim siteID As Guid = Guid.NewGuid
+        For Each group In {New With {.ID = Guid.NewGuid, .Name = "North wing", .Lock = "Room 101"}, New With {.ID = Guid.NewGuid, .Name = "South wing", .Lock = "Room 202"}}
+            locks.Rows.Add(group.Lock, group.Name, "Main", 0, 2, group.ID, siteID)
+        Next
+        Dim report As New EPlexLowBatteries With {.DataSource = New DataView(locks).ToTable(True, "Site_ID", "SiteName"), .InfoDT = locks}
+
+        Dim pdf As Byte() = New Telerik.Reporting.Processing.ReportProcessor().RenderReport("PDF", New Telerik.Reporting.InstanceReportSource With {.ReportDocument = report}, Nothing).DocumentBytes
+
+        Dim rendered As String = System.Text.Encoding.ASCII.GetString(pdf)
+        Dim order As Integer() = {"(North wing)", "(Room 101)", "(South wing)", "(Room 202)"}.Select(Function(text) rendered.IndexOf(text)).ToArray
+        Assert.DoesNotContain(-1, order)
+        Assert.Equal(order.OrderBy(Function(i) i), order)
+        Assert.Equal(1, Text.RegularExpressions.Regex.Matches(rendered, "\(Room 101\)").Count)
+    End Sub
+
+    ''' <summary>
     ''' The site setup report's users subreport as the viewer renders it: an administrator's type
     ''' shows as Administrator.
     ''' </summary>
