@@ -99,6 +99,23 @@ Public Class HardwareTests
     End Sub
 
     <Fact>
+    Public Sub SavingAnICUWhoseUsersWereAllSentQueuesItsClockSync()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
+        Dim icuID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO Panel (ID, Site_ID, Type, Name, Number, Password, OldPassword, SerialNumber, CommsType, CommsBaudRate, CommsPort, ReaderJumpers, IOCBComms, CardCountdown, LockdownLED, ReaderLED, ExtendedEntryRelay, CardLockoutSkip, SupervisionMode, ExtendedMemory, Deleted) " &
+                         "VALUES (@ID, @Site, @Type, N'ICU', 2, N'VALVIVIO', N'VALVIVIO', N'', @Serial, 0, 2, 0, 0, 0, 0, 1, 0, 0, 0, 0, 0)",
+                         "@ID", icuID, "@Site", site.ID, "@Type", CInt(Enums.PanelType.DSCPC1864), "@Serial", CInt(Enums.PanelCommunicationType.Serial))
+        TestData.Execute("INSERT INTO IntrusionUser (ID, Panel_ID, Name, Number, PIN, IsActive, Deleted) VALUES (@ID, @Panel, N'Installer', 1, 1234, 0, 0)", "@ID", Guid.NewGuid, "@Panel", icuID)
+        Dim icu As ICU = site.Panels.OfType(Of ICU).Single
+        icu.Communication.CommsLocation = SeedCommunicationServer()
+        icu.Name = "Office"
+
+        icu.Save()
+
+        Assert.Equal(1234, CInt(TestData.Execute("SELECT MemoryAmount FROM ServerPackage WHERE Panel_ID = @ID AND RequestedAction = 209", "@ID", icu.ID)))
+    End Sub
+
+    <Fact>
     Public Sub AnIORuleWithoutInputAndOutputFailsValidation()
         Dim rule As New IORule(DAL.IORule.Create, Nothing)
         Dim errors As New List(Of ValvivioValidationError)
