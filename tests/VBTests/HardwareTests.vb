@@ -128,6 +128,20 @@ Public Class HardwareTests
     End Sub
 
     <Fact>
+    Public Sub SavingTheDevicesOfSeveralACUsReportsTheErrorsOfAnEarlierOne()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
+        Dim withoutSerial As New ACU(site, Enums.PanelType.CA4000)
+        Dim complete As New ACU(site, Enums.PanelType.CA4000)
+        site.Panels.Add(withoutSerial)
+        site.Panels.Add(complete)
+        complete.SerialNumber = "BAA0004"
+        complete.Communication.Type = Enums.PanelCommunicationType.Serial
+        complete.Communication.CommsLocation = SeedCommunicationServer()
+
+        Assert.Throws(Of ValvivioValidationException)(Sub() ACU.SaveACUDevices({withoutSerial, complete}))
+    End Sub
+
+    <Fact>
     Public Sub ANewVideoDeviceIsSaved()
         Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
         Dim device As New VideoDevice(site, Enums.VideoDeviceManufacturerEnum.Exacq)
