@@ -236,6 +236,28 @@ Public Class ReportTests
     End Sub
 
     ''' <summary>
+    ''' The schedule assignment report shows the title of a section (an odd row type whose AssignedTo
+    ''' holds the title) above its column heading and entries.
+    ''' </summary>
+    <Fact>
+    Public Sub TheScheduleAssignmentReportShowsTheTitleOfEachSection()
+        Dim rows As New DataTable
+        rows.Columns.Add("RowType", GetType(Integer))
+        For Each column As String In {"AssignedTo", "Name", "Name2"}
+            rows.Columns.Add(column, GetType(String))
+        Next
+        rows.Rows.Add(77, "Door group access", "", "")
+        rows.Rows.Add(79, "", "Group", "Reader")
+        rows.Rows.Add(80, "", "#001 - Cleaners", "#01 - Front door")
+        Dim report As New ScheduleAssignment With {.DataSource = rows}
+
+        Dim pdf As String = System.Text.Encoding.ASCII.GetString(New Telerik.Reporting.Processing.ReportProcessor().RenderReport("PDF", New Telerik.Reporting.InstanceReportSource With {.ReportDocument = report}, Nothing).DocumentBytes)
+
+        Assert.Contains("(Door group access)", pdf)
+        Assert.Contains("(#001 - Cleaners)", pdf)
+    End Sub
+
+    ''' <summary>
     ''' The system log report filtered by action lists only entries of that action.
     ''' </summary>
     <Fact>
