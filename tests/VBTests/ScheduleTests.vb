@@ -86,6 +86,21 @@ Public Class ScheduleTests
     End Sub
 
     ''' <summary>
+    ''' The calendar's list removes the block whose start and end both match, not another block of
+    ''' the same start.
+    ''' </summary>
+    <Fact>
+    Public Sub RemovingACalendarBlockLeavesAnotherOfTheSameStart()
+        Dim morning As New TimePeriod(DayOfWeek.Monday, New TimeSpan(1, 8, 0, 0), New TimeSpan(1, 12, 0, 0))
+        Dim workday As New TimePeriod(DayOfWeek.Monday, New TimeSpan(1, 8, 0, 0), New TimeSpan(1, 17, 0, 0))
+        Dim blocks As New TimeZoneAppointmentsList From {New TimeZoneAppointment(morning), New TimeZoneAppointment(workday)}
+
+        blocks.Remove(New TimeZoneAppointment(workday))
+
+        Assert.Same(morning, Assert.Single(blocks).TimePeriod)
+    End Sub
+
+    ''' <summary>
     ''' Seeds an active ACU of the site (panels queue nothing while disabled) and returns its ID.
     ''' </summary>
     Private Shared Function SeedActivePanel(ByVal site As Site) As Guid
