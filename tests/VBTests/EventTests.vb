@@ -62,6 +62,14 @@ Public Class EventTests
     End Sub
 
     <Fact>
+    Public Sub AStoredAlarmWatchDelayOutOfItsRangeIsReported()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-AlarmWatch"))
+        TestData.Execute("INSERT INTO AlarmWatch (Site_ID, Delay, Direction, ActiveOnly, NotUsedReader, IncludeReportSettings) VALUES (@Site, 20, 0, 1, 0, 0)", "@Site", site.ID)
+
+        Assert.Equal(Valvivio.My.Resources.DataValidation.SelectValidDelay & Environment.NewLine, site.AlarmWatch.Item("Delay"))
+    End Sub
+
+    <Fact>
     Public Sub ASettingIsSavedWithItsDoorAndFreesItWhenDeleted()
         Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-EventSettings"))
         Dim door As Door = HardwareTests.SeedDoor(site)
