@@ -42,6 +42,17 @@ Public Class HardwareTests
     ''' <summary>
     ''' Seeds a communication server and returns it as the program lists it.
     ''' </summary>
+    ''' <summary>
+    ''' Seeds an ICU of the site with one intrusion user, its installer (code 1234).
+    ''' </summary>
+    Private Shared Sub SeedICU(ByVal site As Site)
+        Dim icuID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO Panel (ID, Site_ID, Type, Name, Number, Password, OldPassword, SerialNumber, CommsType, CommsBaudRate, CommsPort, ReaderJumpers, IOCBComms, CardCountdown, LockdownLED, ReaderLED, ExtendedEntryRelay, CardLockoutSkip, SupervisionMode, ExtendedMemory, Deleted) " &
+                         "VALUES (@ID, @Site, @Type, N'ICU', 2, N'VALVIVIO', N'VALVIVIO', N'', @Serial, 0, 2, 0, 0, 0, 0, 1, 0, 0, 0, 0, 0)",
+                         "@ID", icuID, "@Site", site.ID, "@Type", CInt(Enums.PanelType.DSCPC1864), "@Serial", CInt(Enums.PanelCommunicationType.Serial))
+        TestData.Execute("INSERT INTO IntrusionUser (ID, Panel_ID, Name, Number, PIN, IsActive, Deleted) VALUES (@ID, @Panel, N'Installer', 1, 1234, 0, 0)", "@ID", Guid.NewGuid, "@Panel", icuID)
+    End Sub
+
     Private Shared Function SeedCommunicationServer() As CommunicationServer
         Dim serverID As Guid = Guid.NewGuid
         TestData.Execute("INSERT INTO CommunicationServers (ID, Name) VALUES (@ID, @Name)", "@ID", serverID, "@Name", "Comms " & serverID.ToString("N").Substring(0, 8))
@@ -71,21 +82,15 @@ Public Class HardwareTests
     <Fact>
     Public Sub SavingAnACUQueuesItsPasswordPackageButSavingAnICUQueuesNone()
         Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
-        Dim icuID As Guid = Guid.NewGuid
-        TestData.Execute("INSERT INTO Panel (ID, Site_ID, Type, Name, Number, Password, OldPassword, SerialNumber, CommsType, CommsBaudRate, CommsPort, ReaderJumpers, IOCBComms, CardCountdown, LockdownLED, ReaderLED, ExtendedEntryRelay, CardLockoutSkip, SupervisionMode, ExtendedMemory, Deleted) " &
-                         "VALUES (@ID, @Site, @Type, N'ICU', 2, N'VALVIVIO', N'VALVIVIO', N'', @Serial, 0, 2, 0, 0, 0, 0, 1, 0, 0, 0, 0, 0)",
-                         "@ID", icuID, "@Site", site.ID, "@Type", CInt(Enums.PanelType.DSCPC1864), "@Serial", CInt(Enums.PanelCommunicationType.Serial))
-        TestData.Execute("INSERT INTO IntrusionUser (ID, Panel_ID, Name, Number, PIN, IsActive, Deleted) VALUES (@ID, @Panel, N'Installer', 1, 1234, 0, 0)", "@ID", Guid.NewGuid, "@Panel", icuID)
+        SeedICU(site)
         SeedDoor(site)
         Dim acu As ACU = site.Panels.OfType(Of ACU).Single
         Dim icu As ICU = site.Panels.OfType(Of ICU).Single
-        Dim serverID As Guid = Guid.NewGuid
-        TestData.Execute("INSERT INTO CommunicationServers (ID, Name) VALUES (@ID, @Name)", "@ID", serverID, "@Name", "Comms " & serverID.ToString("N").Substring(0, 8))
-        ApplicationSettings.CommunicationServers.Refresh()
+        Dim server As CommunicationServer = SeedCommunicationServer()
         For Each panel As Panel In {acu, icu}
             ' Without a status row a panel reads as Disabled, and a disabled panel queues nothing.
             TestData.Execute("INSERT INTO DeviceStatus (Device_ID, Status) VALUES (@ID, @Status)", "@ID", panel.ID, "@Status", CInt(Enums.PanelStatus.Active))
-            panel.Communication.CommsLocation = ApplicationSettings.CommunicationServers.Single(Function(s) s.ID = serverID)
+            panel.Communication.CommsLocation = server
             panel.Password = "SECRET"
         Next
         icu.Users.Single.Description = "Edited"   ' the clock sync of a saved ICU takes the code of a user not yet sent
@@ -101,11 +106,7 @@ Public Class HardwareTests
     <Fact>
     Public Sub SavingAnICUWhoseUsersWereAllSentQueuesItsClockSync()
         Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
-        Dim icuID As Guid = Guid.NewGuid
-        TestData.Execute("INSERT INTO Panel (ID, Site_ID, Type, Name, Number, Password, OldPassword, SerialNumber, CommsType, CommsBaudRate, CommsPort, ReaderJumpers, IOCBComms, CardCountdown, LockdownLED, ReaderLED, ExtendedEntryRelay, CardLockoutSkip, SupervisionMode, ExtendedMemory, Deleted) " &
-                         "VALUES (@ID, @Site, @Type, N'ICU', 2, N'VALVIVIO', N'VALVIVIO', N'', @Serial, 0, 2, 0, 0, 0, 0, 1, 0, 0, 0, 0, 0)",
-                         "@ID", icuID, "@Site", site.ID, "@Type", CInt(Enums.PanelType.DSCPC1864), "@Serial", CInt(Enums.PanelCommunicationType.Serial))
-        TestData.Execute("INSERT INTO IntrusionUser (ID, Panel_ID, Name, Number, PIN, IsActive, Deleted) VALUES (@ID, @Panel, N'Installer', 1, 1234, 0, 0)", "@ID", Guid.NewGuid, "@Panel", icuID)
+        SeedICU(site)
         Dim icu As ICU = site.Panels.OfType(Of ICU).Single
         icu.Communication.CommsLocation = SeedCommunicationServer()
         icu.Name = "Office"
