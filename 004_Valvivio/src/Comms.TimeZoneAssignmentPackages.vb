@@ -38,7 +38,7 @@ Partial Friend Class Comms
                 Case TimeZone.NotApplicable
                     Mid(ruleData, I.Number, 1) = ChrW(0)
                 Case Else
-                    TZ = (From t As TimeZoneSettingsBySite In DirectCast(A.Parent, Site).TimeZones).FirstOrDefault
+                    TZ = (From t As TimeZoneSettingsBySite In DirectCast(A.Parent, Site).TimeZones Where t.TimeZone Is x).FirstOrDefault
                     ' If the site has no time zones, this slot stays 0, which is the same byte as
                     ' "not applicable".
                     If TZ IsNot Nothing Then
@@ -96,7 +96,7 @@ Partial Friend Class Comms
                     Case TimeZone.NotApplicable
                         Mid(data, Output.Number, 1) = ChrW(0)
                     Case Else
-                        TZ = (From t As TimeZoneSettingsBySite In DirectCast(A.Parent, Site).TimeZones).FirstOrDefault
+                        TZ = (From t As TimeZoneSettingsBySite In DirectCast(A.Parent, Site).TimeZones Where t.TimeZone Is x).FirstOrDefault
                         If TZ IsNot Nothing Then
                             Mid(data, Output.Number, 1) = ChrW(TZ.Number)
                         End If
@@ -127,7 +127,7 @@ Partial Friend Class Comms
                 Case TimeZone.NotApplicable
                     Mid(data, Output.Number, 1) = ChrW(0)
                 Case Else
-                    TZ = (From t As TimeZoneSettingsBySite In DirectCast(A.Parent, Site).TimeZones).FirstOrDefault
+                    TZ = (From t As TimeZoneSettingsBySite In DirectCast(A.Parent, Site).TimeZones Where t.TimeZone Is x).FirstOrDefault
                     If TZ IsNot Nothing Then
                         Mid(data, Output.Number, 1) = ChrW(TZ.Number)
                     End If
@@ -158,7 +158,7 @@ Partial Friend Class Comms
                 Case TimeZone.NotApplicable
                     Mid(data, Door.Number, 1) = ChrW(0)
                 Case Else
-                    TZ = (From t As TimeZoneSettingsBySite In DirectCast(A.Parent, Site).TimeZones).FirstOrDefault
+                    TZ = (From t As TimeZoneSettingsBySite In DirectCast(A.Parent, Site).TimeZones Where t.TimeZone Is x).FirstOrDefault
                     If TZ IsNot Nothing Then
                         Mid(data, Door.Number, 1) = ChrW(TZ.Number)
                     End If
@@ -205,7 +205,7 @@ Partial Friend Class Comms
                 Case TimeZone.NotApplicable
                     Mid(data, Door.Number, 1) = ChrW(0)
                 Case Else
-                    TZ = (From t As TimeZoneSettingsBySite In DirectCast(A.Parent, Site).TimeZones).FirstOrDefault
+                    TZ = (From t As TimeZoneSettingsBySite In DirectCast(A.Parent, Site).TimeZones Where t.TimeZone Is x).FirstOrDefault
                     If TZ IsNot Nothing Then
                         Mid(data, Door.Number, 1) = ChrW(TZ.Number)
                     End If
@@ -256,7 +256,7 @@ Partial Friend Class Comms
                         Case TimeZone.NotApplicable
                             Mid(Rules, Reader.Number, 1) = ChrW(0)
                         Case Else
-                            TZ = (From t As TimeZoneSettingsBySite In DirectCast(panel.Parent, Site).TimeZones).FirstOrDefault
+                            TZ = (From t As TimeZoneSettingsBySite In DirectCast(panel.Parent, Site).TimeZones Where t.TimeZone Is x).FirstOrDefault
                             If TZ IsNot Nothing Then
                                 Mid(Rules, Reader.Number, 1) = ChrW(TZ.Number)
                             End If
@@ -276,7 +276,7 @@ Partial Friend Class Comms
                         Case TimeZone.NotApplicable
                             Mid(Rules, Reader.Number, 1) = ChrW(0)
                         Case Else
-                            TZ = (From t As TimeZoneSettingsBySite In DirectCast(panel.Parent, Site).TimeZones).FirstOrDefault
+                            TZ = (From t As TimeZoneSettingsBySite In DirectCast(panel.Parent, Site).TimeZones Where t.TimeZone Is x).FirstOrDefault
                             If TZ IsNot Nothing Then
                                 Mid(Rules, Reader.Number, 1) = ChrW(TZ.Number)
                             End If
@@ -312,7 +312,7 @@ Partial Friend Class Comms
                         Case TimeZone.NotApplicable
                             Mid(Rules, Reader.Number, 1) = ChrW(0)
                         Case Else
-                            TZ = (From t As TimeZoneSettingsBySite In DirectCast(panel.Parent, Site).TimeZones).FirstOrDefault
+                            TZ = (From t As TimeZoneSettingsBySite In DirectCast(panel.Parent, Site).TimeZones Where t.TimeZone Is x).FirstOrDefault
                             If TZ IsNot Nothing Then
                                 Mid(Rules, Reader.Number, 1) = ChrW(TZ.Number)
                             End If
@@ -330,7 +330,7 @@ Partial Friend Class Comms
                         Case TimeZone.NotApplicable
                             Mid(Rules, Reader.Number, 1) = ChrW(0)
                         Case Else
-                            TZ = (From t As TimeZoneSettingsBySite In DirectCast(panel.Parent, Site).TimeZones).FirstOrDefault
+                            TZ = (From t As TimeZoneSettingsBySite In DirectCast(panel.Parent, Site).TimeZones Where t.TimeZone Is x).FirstOrDefault
                             If TZ IsNot Nothing Then
                                 Mid(Rules, Reader.Number, 1) = ChrW(TZ.Number)
                             End If
