@@ -137,9 +137,8 @@ Public Class ContactOptionalFieldList
                 systemTransactionObjects.AddRange(addedFields)
 
                 _addedSystemTransaction = PropertyHistory.CreateSystemTransaction(SystemTransactionType.Updated, systemTransactionObjects, Nothing, CType(parent.Parent.Parent.Parent, Site), msgStringBuilder.ToString(), "")
+                _systemTransactions.Add(_addedSystemTransaction)
             End If
-
-            _systemTransactions.Add(_addedSystemTransaction)
         End If
 
         ' The removal entry is saved on its own. The added entry is saved through the list.
@@ -199,7 +198,6 @@ Public Class ContactOptionalFieldList
     End Sub
 
     Friend Sub Refresh(Optional ByVal keepChanges As Boolean = False, Optional ByVal modifiedIDs As List(Of Guid) = Nothing)
-        maxRowVersion = CommonOptionalField.GetMaxRowVersion()
         JoinContactOptionalFields.Populate(parent.ID, keepChanges, False)
 
         CheckForChanges()
@@ -228,6 +226,7 @@ Public Class ContactOptionalFieldList
         addedRows.Clear()
         For Each item As OptionalField In deletedRows.Keys
             item.RejectChanges()
+            If deletedRows(item) IsNot Nothing Then deletedRows(item).RejectChanges()
             MyBase.Add(item)
         Next
         deletedRows.Clear()
