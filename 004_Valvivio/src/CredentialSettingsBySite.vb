@@ -120,7 +120,7 @@ Public Class CredentialSettingsBySite
     Public Sub Save(transaction As Common.DbTransaction)
         ' Settings whose site is not enrolled for the current principal are skipped entirely,
         ' including a pending deletion.
-        If _site Is Nothing Then Exit Sub
+        If Me.Site Is Nothing Then Exit Sub
 
         If Me.MarkedForDeletion Then
             If Not _assignedGroups Is Nothing Then
@@ -205,6 +205,7 @@ Public Class CredentialSettingsBySite
         End If
         If Not Me._assignedGroups Is Nothing Then Me._assignedGroups.RejectChanges()
 
+        Me._markedForDeletion = False
         If Not Me.Site Is Nothing Then Me.Site.RejectCredentialSetting(_credentialID)
 
         Me._propertyHistory.Clear()
