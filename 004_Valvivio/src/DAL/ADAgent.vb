@@ -105,9 +105,11 @@ Friend Class ADAgent
                 Exit Sub
             End Try
 
-            theAdapter.Fill(tempTable)
-
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(tempTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         Dim localRows As IEnumerable(Of DataRow) = Common.ds.Tables(tableName).AsEnumerable.Select(Function(r) r)
@@ -137,12 +139,10 @@ Friend Class ADAgent
             End If
         Next
 
-        If changedRows.Count > 0 Then
-            Common.ds.Merge(changedRows.ToArray, preserveChanges:=False, missingSchemaAction:=MissingSchemaAction.Ignore)
-        End If
-
-
         SyncLock Common.ds.Tables(tableName)
+            If changedRows.Count > 0 Then
+                Common.ds.Merge(changedRows.ToArray, preserveChanges:=False, missingSchemaAction:=MissingSchemaAction.Ignore)
+            End If
             Common.ds.Merge(remoteRows.ToArray, preserveChanges:=KeepChanges, missingSchemaAction:=MissingSchemaAction.Ignore)
         End SyncLock
 
@@ -370,8 +370,12 @@ Friend Class ADAgent
         ' This is the same fixed principal ID used by every write in this class.
         cmd.Parameters.Add(Common.CreateParameterWithValue("@LastUpdateBy", Enums.DbDataType.UniqueIdentifier, 16, New Guid("afcba8ca-6327-4e6b-b7a5-dc04c7df884b")))
         cmd.Connection.Open()
-        cmd.ExecuteNonQuery()
-        cmd.Connection.Close()
+        Try
+            cmd.ExecuteNonQuery()
+        Finally
+            cmd.Connection.Close()
+            cmd.Dispose()
+        End Try
 
     End Sub
 
@@ -419,6 +423,7 @@ Friend Class ADAgent
                 Using rdr As DbDataReader = cmd.ExecuteReader()
                     If rdr.HasRows Then
                         While rdr.Read
+                            sb.Clear()
                             sb.Append(String.Format("Enrolled Into Site {0}{1}", Environment.NewLine, rdr("Name")))
                             ' A site ID returned twice would make Add throw. The transaction would
                             ' then be disposed uncommitted.
@@ -523,7 +528,7 @@ Friend Class ADAgent
                     parmIndex += 1
                 Next
 
-                If groupChecker IsNot Nothing Then groupChecker = groupChecker.Remove(groupChecker.Length - 1, 1)
+                If groupChecker IsNot Nothing Then groupChecker = groupChecker.Remove(groupChecker.Length - 1, 1) Else groupChecker = "SELECT NULL WHERE 1 = 0"
 
 
                 ' This selects the groups the credential holds in directory-enabled sites whose
@@ -654,10 +659,10 @@ Friend Class ADAgent
                     groupsCounter += 1
                 Next
 
-                If groupChecker IsNot Nothing Then groupChecker = groupChecker.Remove(groupChecker.Length - 1, 1)
+                If groupChecker IsNot Nothing Then groupChecker = groupChecker.Remove(groupChecker.Length - 1, 1) Else Return False
 
                 '### begin check to see who is going to go over the cap
-                Dim EPlexDoorsOverCap As List(Of Guid) = EPlexDoor.ADAgentPushingEPlexDoorOverCap(Credential_ID, agent.GetGroups(User))
+                Dim EPlexDoorsOverCap As List(Of Guid) = EPlexDoor.ADAgentPushingEPlexDoorOverCap(Credential.GetCredentialID(Valvivio.Credential.FormatCredentialToRawHex(CredentialNumber, agent.CredentialType)), agent.GetGroups(User))
                 Dim CapCheck As String = String.Empty
                 If EPlexDoorsOverCap.Count > 0 Then
                     For Each EPlexDoor As Guid In EPlexDoorsOverCap
@@ -681,7 +686,7 @@ Friend Class ADAgent
                             " INNER JOIN PersonCredentials WITH (NOLOCK) ON PersonCredentials.Credential_ID = CredentialSettingsBySite.Credential_ID" &
                             " INNER JOIN Site WITH (NOLOCK) ON Site.ID = SiteGroups.Site_ID "
                 If EPlexDoorsOverCap.Count > 0 Then
-                    CapCheck &= "INNER JOIN #siteIDs ON #siteIDs.ID != [Site].ID "
+                    CapCheck &= "AND [Site].ID NOT IN (SELECT ID FROM #siteIDs) "
                 End If
                 CapCheck &= String.Format("WHERE Site.ADAgent = 1 AND Site.Deleted = 0 AND PersonCredentials.Person_ID = @Person_ID" &
                                           " AND Credential.HexNumber = @HexNumber" &
@@ -811,7 +816,7 @@ Friend Class ADAgent
             count += 1
         Next
 
-        If groupChecker IsNot Nothing Then groupChecker = groupChecker.Remove(groupChecker.Length - 1, 1)
+        If groupChecker IsNot Nothing Then groupChecker = groupChecker.Remove(groupChecker.Length - 1, 1) Else Return False
 
         ' Candidate sites are not deleted, are directory-enabled, have at least one of the user's
         ' groups, and have no CredentialSettingsBySite row yet for this credential. They must also
@@ -989,6 +994,7 @@ Friend Class ADAgent
                 Using rdr As DbDataReader = cmd.ExecuteReader
                     If rdr.HasRows Then
                         While rdr.Read
+                            sb.Clear()
                             sb.Append(String.Format("Credential ({0}) in site ({1}) removed ", CredentialNumber, rdr("Name"), Environment.NewLine))
                             sites.Add(rdr("ID"), sb.ToString)
                         End While
@@ -1256,8 +1262,12 @@ Friend Class ADAgent
         cmd.Parameters.Add(Common.CreateParameterWithValue("@SID", Enums.DbDataType.NVarChar, 50, SID))
         cmd.Parameters.Add(Common.CreateParameterWithValue("@Action", Enums.DbDataType.NVarChar, 50, Action))
         cmd.Connection.Open()
-        cmd.ExecuteNonQuery()
-        cmd.Connection.Close()
+        Try
+            cmd.ExecuteNonQuery()
+        Finally
+            cmd.Connection.Close()
+            cmd.Dispose()
+        End Try
 
     End Sub
 
@@ -1316,7 +1326,7 @@ Friend Class ADAgent
                     parmIndex += 1
                 Next
 
-                If groupChecker IsNot Nothing Then groupChecker = groupChecker.Remove(groupChecker.Length - 1, 1)
+                If groupChecker IsNot Nothing Then groupChecker = groupChecker.Remove(groupChecker.Length - 1, 1) Else Exit Sub
 
                 cmd.CommandText = String.Format("SELECT * FROM " & _
                                                     "(SELECT [Group].Number, [Group].Name AS Group_Name, Site.ID AS Site_ID, Site.Name AS Site_Name, ROW_NUMBER() OVER (Partition BY Site.ID ORDER BY [Group].Number) AS RowNumber " & _
@@ -1983,8 +1993,11 @@ Friend Class ADAgent
             cmd.Parameters.Add(Common.CreateParameterWithValue("@Person_ID", Enums.DbDataType.UniqueIdentifier, 16, Person_ID))
             cmd.Parameters.Add(Common.CreateParameterWithValue("@PrincipalID", Enums.DbDataType.UniqueIdentifier, 16, New Guid("afcba8ca-6327-4e6b-b7a5-dc04c7df884b")))
             cmd.Connection.Open()
-            cmd.ExecuteNonQuery()
-            cmd.Connection.Close()
+            Try
+                cmd.ExecuteNonQuery()
+            Finally
+                cmd.Connection.Close()
+            End Try
         End Using
 
     End Sub
