@@ -98,8 +98,11 @@ Namespace DAL
                     DatabaseState.CanConnect = False
                     Exit Sub
                 End Try
-                theAdapter.Fill(tempTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(tempTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             '===========>>Remove: deleted and AcceptChanged (not added) rows, not populated
@@ -183,7 +186,7 @@ Namespace DAL
         End Function
 
         Public Shared Function Find(ByVal Name As String) As DataRow
-            Return ds.Tables(tableName).Rows.Find(Function(x) x.Equals(Name))
+            Return ds.Tables(tableName).Rows.Find(Name)
         End Function
 
     End Class
