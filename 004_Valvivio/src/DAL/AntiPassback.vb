@@ -78,8 +78,11 @@ Namespace DAL
                     DatabaseState.CanConnect = False
                     Exit Sub
                 End Try
-                theAdapter.Fill(tempTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(tempTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             ' Deleted rows are excluded because reading their fields throws
