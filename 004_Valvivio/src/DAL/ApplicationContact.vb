@@ -83,8 +83,11 @@ Namespace DAL
                     Return
                 End Try
 
-                theAdapter.Fill(oldData)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(oldData)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             ' This query is deferred and rescans the shared table each time the loop below
