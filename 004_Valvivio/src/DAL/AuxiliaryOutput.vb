@@ -113,8 +113,11 @@ Friend Class AuxiliaryOutput
                 DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(fillTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(fillTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' current data for this Panel
@@ -153,14 +156,16 @@ Friend Class AuxiliaryOutput
         End If
 
         ' remove rows that are no longer present
-        For Each row In currentRecords.ToArray
-            ' Rows.Remove takes the row out without marking it deleted, so the adapter never sends
-            ' a delete for it. currentRecords is re-evaluated on each use, so later steps see the
-            ' table after these removals.
-            If fillTable.Rows.Find(row("ID")) Is Nothing Then
-                ds.Tables(tableName).Rows.Remove(row)
-            End If
-        Next
+        SyncLock ds.Tables(tableName)
+            For Each row In currentRecords.ToArray
+                ' Rows.Remove takes the row out without marking it deleted, so the adapter never sends
+                ' a delete for it. currentRecords is re-evaluated on each use, so later steps see the
+                ' table after these removals.
+                If row.RowState <> DataRowState.Added AndAlso fillTable.Rows.Find(row("ID")) Is Nothing Then
+                    ds.Tables(tableName).Rows.Remove(row)
+                End If
+            Next
+        End SyncLock
 
         ' Only server rows with a RowVersion above the highest one held locally for this panel
         ' count as changed.
@@ -211,7 +216,7 @@ Friend Class AuxiliaryOutput
             If modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
                 ' get all records so we can see which ones 'Undeleted'
                 Dim allRecords = From r In ds.Tables(tableName).Rows
-                                 Where r("Deleted") = True And modifiedIDs.Contains(r("ID"))
+                                 Where r.RowState <> DataRowState.Deleted AndAlso (r("Deleted") = True And modifiedIDs.Contains(r("ID")))
                 For Each row In allRecords
                     ' Clearing the flag marks the row as modified, so the next save writes the row
                     ' back as not deleted.
@@ -230,7 +235,7 @@ Friend Class AuxiliaryOutput
         ' returned.
         Populate(panel.ID)
         Dim qOutputs = From row In ds.Tables(tableName).Rows
-                        Where CType(row("Panel_ID"), Guid) = panel.ID
+                        Where row.RowState <> DataRowState.Deleted AndAlso CType(row("Panel_ID"), Guid) = panel.ID
                         Select New Valvivio.AuxiliaryOutput(row, panel)
         Return qOutputs.OrderBy(Function(x) x.Number)
     End Function
