@@ -113,8 +113,11 @@ Namespace DAL
                     ' Returning here leaves the cached rows for the site untouched.
                     Return
                 End Try
-                theAdapter.Fill(dt)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(dt)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             ' This query is deferred and reruns on each use. After the removal loop,
@@ -158,14 +161,16 @@ Namespace DAL
             End If
             'End of partial repopulation fix
 
-            For Each r As DataRow In rowsToRemove.ToArray()
-                ' This walks a snapshot array, because removing rows while enumerating the live
-                ' query would change its source.
-                If dt.Rows.Find(r("ID")) Is Nothing Then
-                    RaiseEvent RowDeletedEvent(r("ID"), New System.EventArgs)
-                    Common.ds.Tables(tableName).Rows.Remove(r)
-                End If
-            Next
+            SyncLock Common.ds.Tables(tableName)
+                For Each r As DataRow In rowsToRemove.ToArray()
+                    ' This walks a snapshot array, because removing rows while enumerating the live
+                    ' query would change its source.
+                    If dt.Rows.Find(r("ID")) Is Nothing Then
+                        RaiseEvent RowDeletedEvent(r("ID"), New System.EventArgs)
+                        Common.ds.Tables(tableName).Rows.Remove(r)
+                    End If
+                Next
+            End SyncLock
 
             ' Only fetched rows whose RowVersion is above the cached maximum for the site count as
             ' changed. With a cached maximum of 1000, a row at 1005 is merged and a row at 998 is
@@ -203,9 +208,9 @@ Namespace DAL
             If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
 
                 ' This uses And rather than AndAlso, so both conditions are evaluated for every
-                ' row.
+                ' row that is not in the Deleted state.
                 Dim modifiedDeletedRows As IEnumerable(Of Object) = From row In Common.ds.Tables(tableName).Rows.Cast(Of Object)() _
-                    Where modifiedIDs.Contains(row("ID")) And row("Deleted") = True
+                    Where row.RowState <> DataRowState.Deleted AndAlso (modifiedIDs.Contains(row("ID")) And row("Deleted") = True)
 
                 For Each row As DataRow In modifiedDeletedRows
                     ' This sets the current value on a row the caller listed as modified. The row
@@ -227,7 +232,7 @@ Namespace DAL
             If table.Columns.Count = 0 Then Return Enumerable.Empty(Of Valvivio.Bank)
 
             Return From row As DataRow In Common.ds.Tables(tableName) _
-                Where row.Item("Site_ID") = site.ID _
+                Where row.RowState <> DataRowState.Deleted AndAlso row.Item("Site_ID") = site.ID _
                 Select New Valvivio.Bank(row, site)
 
         End Function
