@@ -46,7 +46,7 @@ Friend Class Camera
         insertStoredProc.Parameters.Add(Common.CreateParameter("@VideoDevice_ID", DbDataType.UniqueIdentifier, 16, "VideoDevice_ID", DataRowVersion.Current, False, ParameterDirection.Input))
         insertStoredProc.Parameters.Add(Common.CreateParameter("@Number", DbDataType.Int, 4, "Number", DataRowVersion.Current, False, ParameterDirection.Input))
         insertStoredProc.Parameters.Add(Common.CreateParameter("@Name", DbDataType.NVarChar, 50, "Name", DataRowVersion.Current, False, ParameterDirection.Input))
-        insertStoredProc.Parameters.Add(Common.CreateParameter("@Location", DbDataType.NVarChar, 50, "Name", DataRowVersion.Current, False, ParameterDirection.Input))
+        insertStoredProc.Parameters.Add(Common.CreateParameter("@Location", DbDataType.NVarChar, 50, "Location", DataRowVersion.Current, False, ParameterDirection.Input))
         insertStoredProc.Parameters.Add(Common.CreateParameter("@Type", DbDataType.Int, 4, "Type", DataRowVersion.Current, False, ParameterDirection.Input))
         insertStoredProc.Parameters.Add(Common.CreateParameter("@SecurityLevel", DbDataType.Int, 4, "SecurityLevel", DataRowVersion.Current, False, ParameterDirection.Input))
         insertStoredProc.Parameters.Add(Common.CreateParameter("@LastUpdate", DbDataType.DateTime, 8, "LastUpdate", DataRowVersion.Current, False, ParameterDirection.Input))
@@ -58,7 +58,7 @@ Friend Class Camera
         updateStoredProc.Parameters.Add(Common.CreateParameter("@VideoDevice_ID", DbDataType.UniqueIdentifier, 16, "VideoDevice_ID", DataRowVersion.Current, False, ParameterDirection.Input))
         updateStoredProc.Parameters.Add(Common.CreateParameter("@Number", DbDataType.Int, 4, "Number", DataRowVersion.Current, False, ParameterDirection.Input))
         updateStoredProc.Parameters.Add(Common.CreateParameter("@Name", DbDataType.NVarChar, 50, "Name", DataRowVersion.Current, False, ParameterDirection.Input))
-        updateStoredProc.Parameters.Add(Common.CreateParameter("@Location", DbDataType.NVarChar, 50, "Name", DataRowVersion.Current, False, ParameterDirection.Input))
+        updateStoredProc.Parameters.Add(Common.CreateParameter("@Location", DbDataType.NVarChar, 50, "Location", DataRowVersion.Current, False, ParameterDirection.Input))
         updateStoredProc.Parameters.Add(Common.CreateParameter("@Type", DbDataType.Int, 4, "Type", DataRowVersion.Current, False, ParameterDirection.Input))
         updateStoredProc.Parameters.Add(Common.CreateParameter("@SecurityLevel", DbDataType.Int, 4, "SecurityLevel", DataRowVersion.Current, False, ParameterDirection.Input))
         updateStoredProc.Parameters.Add(Common.CreateParameter("@LastUpdate", DbDataType.DateTime, 8, "LastUpdate", DataRowVersion.Current, False, ParameterDirection.Input))
@@ -102,13 +102,16 @@ Friend Class Camera
                     Return
                 End Try
                 ' Get changes in database.
-                theAdapter.Fill(dt)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(dt)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             ' Deferred query: it is re-run on every enumeration, so after the removals below it no
             ' longer yields the removed rows.
-            Dim rowCollection = From row In Common.ds.Tables(tableName) Where Object.Equals(row("VideoDevice_ID"), videoDeviceID)
+            Dim rowCollection = From row In Common.ds.Tables(tableName) Where row.RowState <> DataRowState.Deleted AndAlso Object.Equals(row("VideoDevice_ID"), videoDeviceID)
             'Get rows that were deleted by user before this refresh in case the delete fails
             If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
                 Dim modifiedRows = rowCollection.Where(Function(r) modifiedIDs.Contains(CType(r("ID"), Guid))).ToArray
@@ -187,7 +190,7 @@ Friend Class Camera
             Else
                 ' Deferred: each enumeration builds new Camera objects from the table as it is at
                 ' that moment.
-                Dim cameras = From row As DataRow In Common.ds.Tables(tableName) Where CType(row("VideoDevice_ID"), Guid) = videoDevice.ID Select New Valvivio.Camera(row, videoDevice)
+                Dim cameras = From row As DataRow In Common.ds.Tables(tableName) Where row.RowState <> DataRowState.Deleted AndAlso CType(row("VideoDevice_ID"), Guid) = videoDevice.ID Select New Valvivio.Camera(row, videoDevice)
                 Return cameras
             End If
         Else
