@@ -84,8 +84,11 @@ Class CommonOptionalField
                     DbExtensions.DatabaseState.CanConnect = False
                     Exit Sub
                 End Try
-                theAdapter.Fill(theTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(theTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             'Search for rows that were removed from the database
