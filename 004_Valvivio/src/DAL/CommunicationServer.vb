@@ -124,8 +124,11 @@ Namespace DAL
                 End Try
                 ' The connection was opened explicitly, so Fill leaves it open. The Close below is
                 ' required.
-                theAdapter.Fill(tmpDataTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(tmpDataTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             'We should delete those rows which were deleted from database
@@ -136,7 +139,7 @@ Namespace DAL
                 ' A local row that no longer exists in the database is dropped, except one that
                 ' was added locally and is not yet saved. The event fires before removal so
                 ' handlers can still read the row.
-                If tmpDataTable.Rows.Find(r("ID")) Is Nothing And r.RowState <> DataRowState.Added Then
+                If r.RowState <> DataRowState.Deleted AndAlso r.RowState <> DataRowState.Added AndAlso tmpDataTable.Rows.Find(r("ID")) Is Nothing Then
                     RaiseEvent CommunicationServerDeleted(r)
                     ds.Tables(tableName).Rows.Remove(r)
                 End If
@@ -153,7 +156,7 @@ Namespace DAL
             ' A snapshot is needed because matched items are removed from modifiedItems inside the
             ' loop.
             For Each r In modifiedItems.ToArray
-                Dim row = currentDataRows.FirstOrDefault(Function(x) Equals(x("ID"), r("ID")))
+                Dim row = currentDataRows.FirstOrDefault(Function(x) Equals(x("ID", If(x.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)), r("ID")))
                 If row Is Nothing Then
                     ' The added row is the fetched copy, raised before it is merged into the
                     ' dataset.
