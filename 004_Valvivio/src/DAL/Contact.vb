@@ -83,8 +83,11 @@ Namespace DAL
 					DatabaseState.CanConnect = False
 					Exit Sub
 				End Try
-				theAdapter.Fill(toFill)
-				theAdapter.SelectCommand.Connection.Close()
+				Try
+					theAdapter.Fill(toFill)
+				Finally
+					theAdapter.SelectCommand.Connection.Close()
+				End Try
 			End SyncLock
 
 			Dim dataRowsToRemove As IEnumerable(Of DataRow) = _
