@@ -170,7 +170,7 @@ Partial Friend Class CreateReport
                                      "WHERE PeopleByVisit.Person_ID IN " &
                                          "   (SELECT DISTINCT PeopleByVisit.Person_ID " &
                                          "    FROM Visit JOIN PeopleByVisit ON Visit.ID = PeopleByVisit.Visit_ID) " &
-                                     "AND Arrival >= @StartDate AND Departure <= @EndDate "
+                                     "AND Arrival >= @StartDate AND Arrival < @EndDate "
 
                             If visitStatus >= 0 Then
                                 strSQL &= "AND Visit.Status = @VisitStatus "
@@ -188,7 +188,7 @@ Partial Friend Class CreateReport
                             ' The interval bounds were built from the already converted start and
                             ' end dates, so they go in without another conversion.
                             dbCommand.Parameters.Add(Common.CreateParameterWithValue("@StartDate", DbDataType.DateTime, baseInterval))
-                            dbCommand.Parameters.Add(Common.CreateParameterWithValue("@EndDate", DbDataType.DateTime, endOfMonth))
+                            dbCommand.Parameters.Add(Common.CreateParameterWithValue("@EndDate", DbDataType.DateTime, nextMonth))
 
                             dbCommand.CommandText = strSQL
                             dbCommand.Connection = dbConnection
@@ -263,7 +263,7 @@ Partial Friend Class CreateReport
                                      "WHERE PeopleByVisit.Person_ID IN " &
                                          "   (SELECT DISTINCT PeopleByVisit.Person_ID " &
                                          "    FROM Visit JOIN PeopleByVisit ON Visit.ID = PeopleByVisit.Visit_ID) " &
-                                     "AND Arrival >= @StartDate AND Departure <= @EndDate "
+                                     "AND Arrival >= @StartDate AND Arrival < @EndDate "
 
                             If visitStatus >= 0 Then
                                 strSQL &= "AND Visit.Status = @VisitStatus "
@@ -279,7 +279,7 @@ Partial Friend Class CreateReport
                             End If
 
                             dbCommand.Parameters.Add(Common.CreateParameterWithValue("@StartDate", DbDataType.DateTime, baseInterval))
-                            dbCommand.Parameters.Add(Common.CreateParameterWithValue("@EndDate", DbDataType.DateTime, endOfWeek))
+                            dbCommand.Parameters.Add(Common.CreateParameterWithValue("@EndDate", DbDataType.DateTime, baseInterval.AddDays(7)))
 
                             dbCommand.CommandText = strSQL
                             dbCommand.Connection = dbConnection
