@@ -147,7 +147,7 @@ Namespace DAL
                                     Where CType(hol("HolidayID"), Guid) = IDHol
                     ' If more than one row matches, the last one's date is kept.
                     For Each holidayrow As DataRow In queryHolidays
-                        holidayDates = CType(holidayrow("HolidayDate"), DateTime)
+                        holidayDates = If(IsDBNull(holidayrow("HolidayDate")), Nothing, CType(holidayrow("HolidayDate"), DateTime))
                     Next
                     queryDoor = ds.Tables(DoorsTable).AsEnumerable
                     Dim scheduleRow As DataRow = Nothing
