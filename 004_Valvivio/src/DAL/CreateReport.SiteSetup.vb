@@ -474,7 +474,7 @@ Partial Friend Class CreateReport
                     ' not attached to a door.
                     sql = "SELECT DGAL.Group_ID AS GroupID, Reader.Number, Reader.Direction, " &
                           "Panel.Name AS PanelName, TimeZone.Name AS TimeZoneName, DGAL.TimeZone_ID, " &
-                          "(SELECT Door.Name " &
+                          "(SELECT TOP 1 Door.Name " &
                           "FROM Door " &
                           "INNER JOIN DoorReaders ON DoorReaders.Door_ID = Door.ID " &
                           "INNER JOIN Reader ON Reader.ID = DoorReaders.Reader_ID " &
