@@ -94,11 +94,12 @@ Namespace DAL
                         'So there's an inconsistency in the database, in which Valvivio Principals earlier got recorded with their object type as ValvivioCard. I seem to recall this was to facilitate auditing on card names (not that the UI still does this)
                         'So here we're coding for that eventuality
                         If objectType = Enums.ObjectType.ValvivioPrincipal Then
-                            ' Principal rows are matched under either the ValvivioPrincipal or the
-                            ' ValvivioIdentity name. @ObjectType itself is added after the branch
+                            ' Principal rows are matched under the ValvivioPrincipal, ValvivioIdentity
+                            ' or legacy ValvivioCard name. @ObjectType itself is added after the branch
                             ' because both branches use it.
-                            query += "AND ObjectType IN (@ObjectType, @OtherType) "
+                            query += "AND ObjectType IN (@ObjectType, @OtherType, @LegacyType) "
                             Command.Parameters.Add(CreateParameterWithValue("@OtherType", DbDataType.NVarChar, 255, Enums.ObjectType.ValvivioIdentity.ToString))
+                            Command.Parameters.Add(CreateParameterWithValue("@LegacyType", DbDataType.NVarChar, 255, "ValvivioCard"))
                         Else
                             query += "AND ObjectType = @ObjectType "
                         End If
