@@ -634,6 +634,14 @@ Partial Class CreateReport
                             dbCommand.Parameters.Add(Common.CreateParameterCheckValue(ParameterName:=siteIDArray(index), DbDataType:=DbDataType.UniqueIdentifier, Value:=siteIDs(index)))
                         Next
 
+                        If selectedTimeOnly Then
+                            If DatePart("h", startDateTime) > DatePart("h", endDateTime) Then
+                                commandText &= "AND ((DATEPART(hh, [datetime]) >= DATEPART(hh, @StartDate)) OR (DATEPART(hh, [datetime]) <= DATEPART(hh, @EndDate))) "
+                            Else
+                                commandText &= "AND (DATEPART(hh, [datetime]) BETWEEN DATEPART(hh, @StartDate) AND DATEPART(hh, @EndDate)) "
+                            End If
+                        End If
+
                         If transactionTypes.Count > 0 Then
                             commandText &= String.Format("AND TransType IN ({0}) ", transactionList)
 
