@@ -97,9 +97,10 @@ Partial Class CreateReport
                 Dim table As IEnumerable(Of DataRow) = ds.Tables("Visits").AsEnumerable
                 sql = "CREATE TABLE #VisitIDs (ID uniqueidentifier NOT NULL);"
                 Dim dr As DataRow
+                Dim seenVisits As New HashSet(Of Guid)
                 For Each dr In table.ToArray
                     Dim id2 As Guid = CType(dr("VisitID"), Guid)
-                    sql &= "INSERT INTO #VisitIDs (ID) VALUES ('" & id2.ToString & "');"
+                    If seenVisits.Add(id2) Then sql &= "INSERT INTO #VisitIDs (ID) VALUES ('" & id2.ToString & "');"
                 Next dr
                 ' With no visits the batch is never run, so no #VisitIDs is left behind and
                 ' "VisitPeople" is absent from the data set rather than empty.
@@ -129,9 +130,10 @@ Partial Class CreateReport
                 Dim table As IEnumerable(Of DataRow) = ds.Tables("History").AsEnumerable
                 sql = "CREATE TABLE #VisitIDs (ID uniqueidentifier NOT NULL);"
                 Dim dr As DataRow
+                Dim seenVisits As New HashSet(Of Guid)
                 For Each dr In table.ToArray
                     Dim id2 As Guid = CType(dr("VisitID"), Guid)
-                    sql &= "INSERT INTO #VisitIDs (ID) VALUES ('" & id2.ToString & "');"
+                    If seenVisits.Add(id2) Then sql &= "INSERT INTO #VisitIDs (ID) VALUES ('" & id2.ToString & "');"
                 Next dr
                 If table.ToArray.Count > 0 Then
                     sql &= String.Format("SELECT {0} AS PersonName, Person.ID AS PersonID, PeopleByVisit.Visit_ID AS VisitID, PersonType.Name AS PersonType FROM PeopleByVisit JOIN #VisitIDs v ON PeopleByVisit.Visit_ID = v.ID JOIN Person ON Person.ID = PeopleByVisit.Person_ID JOIN PersonType ON PersonType.ID = Person.PersonType_ID ORDER BY PeopleByVisit.Visit_ID, Person.Surname, Person.GivenName; DROP TABLE #VisitIDs;", sPersonName)
