@@ -65,6 +65,7 @@ Namespace DAL
                         "JOIN CommunicationServers ON c.CommsLocation = CommunicationServers.ID " &
                         "JOIN [Site] ON Panel.Site_ID = [Site].ID " &
                         "WHERE Panel.CommsType = c.CommsType AND Panel.CommsIPAddress = c.CommsIPAddress AND Panel.CommsPort = c.CommsPort " &
+                        "AND Panel.Deleted = 0 AND Panel.[Type] <> 3 " &
                         "ORDER BY [Site].Name, Panel.Name"
 
             ' Returns Nothing without throwing when Common.OpenConnection fails.
@@ -464,7 +465,7 @@ Namespace DAL
                                         If accReader.HasRows Then
 
                                             While (accReader.Read())
-                                                If Not accReader("Direction") Is Nothing Then
+                                                If Not accReader("Direction") Is Nothing AndAlso Not IsDBNull(accReader("Direction")) Then
                                                     If accReader("Direction") = Direction.In Then
                                                         dr("InCount") = accReader("GrantedCounter")
                                                     ElseIf accReader("Direction") = Direction.Out Then
