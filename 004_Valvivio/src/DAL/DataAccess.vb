@@ -74,11 +74,12 @@ Friend Class ReaderDiag
 			End Try
 
 			Try
-				' A failed Fill is only logged, so tempTable can be empty or partial, and the
-				' pruning below then drops every cached non-Added row it lacks.
+				' A failed Fill is logged and the refresh stops, so the cached rows are left
+				' untouched.
 				theAdapter.Fill(tempTable)
 			Catch ex As Exception
 				LogError(ex.ToString)
+				Return
 			Finally
 				theAdapter.SelectCommand.Connection.Close()
 			End Try
@@ -86,6 +87,7 @@ Friend Class ReaderDiag
 
 		Dim localRows = (From Row In ds.Tables(tableName) Where Object.Equals(Row("Panel_ID"), PanelID) Select Row)
 		' ToArray snapshots the query so rows can be removed from the table while looping.
+		SyncLock (ds.Tables(tableName))
 		For Each Row In localRows.ToArray
 
 			If tempTable.Rows.Find(Row("ID")) Is Nothing Then
@@ -96,6 +98,7 @@ Friend Class ReaderDiag
 				End If
 			End If
 		Next
+		End SyncLock
 
 
 		' Only IDs not cached yet are merged.
@@ -143,9 +146,11 @@ Friend Class ReaderDiag
 				Return
 			End Try
 
-			theAdapter.DeleteCommand.ExecuteNonQuery()
-
-			theAdapter.DeleteCommand.Connection.Close()
+			Try
+				theAdapter.DeleteCommand.ExecuteNonQuery()
+			Finally
+				theAdapter.DeleteCommand.Connection.Close()
+			End Try
 		End SyncLock
 		'-- Look for rows which have been removed
 
@@ -232,11 +237,13 @@ Friend Class MemoryView
 
 			Catch ex As Exception
 				LogError(ex.ToString)
+				Return
 			Finally
 				theAdapter.SelectCommand.Connection.Close()
 			End Try
 		End SyncLock
 		Dim localTable = (From row In ds.Tables(tableName) Where Object.Equals(row("Principal_ID"), Principal_ID))
+		SyncLock (ds.Tables(tableName))
 		For Each Row In localTable.ToArray
 
 			If tempTable.Rows.Find(Row("ID")) Is Nothing And Row.RowState <> DataRowState.Added Then
@@ -244,6 +251,7 @@ Friend Class MemoryView
 
 			End If
 		Next
+		End SyncLock
 
 
 		Dim updateRows As List(Of DataRow) = New List(Of DataRow)((From databaseRow As DataRow In tempTable.Rows Where (databaseRow IsNot Nothing) AndAlso
