@@ -96,8 +96,11 @@ Public Module DbExtensions
 
                     '' attempt to quickly load the data
                     table.BeginLoadData()
-                    adapter.Fill(table)
-                    table.EndLoadData()
+                    Try
+                        adapter.Fill(table)
+                    Finally
+                        table.EndLoadData()
+                    End Try
                 End Using
 
                 ' The command outlives this connection, so the reference to it is dropped before
