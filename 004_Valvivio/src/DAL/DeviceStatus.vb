@@ -135,15 +135,17 @@ Friend Class DeviceStatus
         ' Every call goes back to the database first, so the result reflects the stored row rather
         ' than only the cache.
         Populate(deviceID)
-        Dim Rows = From dr As DataRow In Common.ds.Tables(tableName) _
-        Where dr.RowState <> DataRowState.Deleted AndAlso DirectCast(dr.Item("Device_ID"), Guid) = deviceID
-        If Rows.Count > 0 Then
-            Return Rows.ElementAtOrDefault(0)
-        Else
-            ' A device with no status row gives Nothing. Callers can then build one with Create
-            ' and Add.
-            Return Nothing
-        End If
+        SyncLock Common.ds.Tables(tableName)
+            Dim Rows = From dr As DataRow In Common.ds.Tables(tableName) _
+            Where dr.RowState <> DataRowState.Deleted AndAlso DirectCast(dr.Item("Device_ID"), Guid) = deviceID
+            If Rows.Count > 0 Then
+                Return Rows.ElementAtOrDefault(0)
+            Else
+                ' A device with no status row gives Nothing. Callers can then build one with Create
+                ' and Add.
+                Return Nothing
+            End If
+        End SyncLock
     End Function
 
     Public Shared Function Create(ByVal deviceID As System.Guid) As System.Data.DataRow
