@@ -151,9 +151,12 @@ Friend Class DeviceTransaction
                 ' again.
                 Return
             End Try
-            ' Filling a clone leaves the buffered table untouched until the merge below.
-            theAdapter.Fill(tmp) ' fill the temp table with any changes
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                ' Filling a clone leaves the buffered table untouched until the merge below.
+                theAdapter.Fill(tmp) ' fill the temp table with any changes
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' Q is deferred and is evaluated again each time it is enumerated. The row-version maximum
@@ -168,10 +171,11 @@ Friend Class DeviceTransaction
                                                    tmp.Rows.Find(New Object() {transactionSettingsID, r("Device_ID"), r("TransactionType")}) Is Nothing)
         ' Pending-delete copies whose key is also gone from the database are cleared from the list
         ' here, not from the table.
-        currentRows.AddRange(From r In deletedTransactionDevices Where tmp.Rows.Find(New Object() {transactionSettingsID, r("Device_ID"), r("TransactionType")}) Is Nothing)
+        currentRows.AddRange(From r In deletedTransactionDevices Where Object.Equals(r("TransactionSettings_ID"), transactionSettingsID) AndAlso tmp.Rows.Find(New Object() {transactionSettingsID, r("Device_ID"), r("TransactionType")}) Is Nothing)
 
 
         ' Delete all local rows that are not recently added and are no longer present in the DB
+        SyncLock ds.Tables(tableName)
         For Each deviceTransactionRow As DataRow In currentRows
             Dim selectedRow As New With {.deviceTransactionID = deviceTransactionRow("ID")}
 
@@ -204,6 +208,7 @@ Friend Class DeviceTransaction
             End If
 
         Next
+        End SyncLock
 
         ' Set the maximum row version so that only changed rows will be included in subsequent refreshes
         Dim maxRowVersion As Long = Common.GetMaxRowVersion(Q)
@@ -365,8 +370,11 @@ Friend Class DeviceTransaction
 
     Public Shared Function Find(transactionSettingsID As Guid, deviceID As Guid) As DataRow
 
-        ' Find takes values in the order of the table's primary key columns.
-        Return ds.Tables(tableName).Rows.Find(New Object() {transactionSettingsID, deviceID})
+        ' The primary key also holds TransactionType, so the first row matching both IDs is returned.
+        Return (From r As DataRow In ds.Tables(tableName).Rows
+                Where r.RowState <> DataRowState.Deleted AndAlso
+                      Object.Equals(r("TransactionSettings_ID"), transactionSettingsID) AndAlso
+                      Object.Equals(r("Device_ID"), deviceID)).FirstOrDefault
 
     End Function
 
@@ -678,7 +686,7 @@ Friend Class DeviceTransaction
         Dim selectedRow As New With {.deviceTransaction = row}
         Dim deletedDeviceTransactions = From deletedDeviceTransaction As DataRow In deletedTransactionDevices
             Where deletedDeviceTransaction.RowState <> DataRowState.Deleted AndAlso
-                  deletedDeviceTransaction.RowState <> DataRowState.Detached AndAlso
+                  deletedDeviceTransaction.RowState = DataRowState.Detached AndAlso
                   deletedDeviceTransaction("Device_ID") = selectedRow.deviceTransaction("Device_ID") AndAlso
                   selectedRow.deviceTransaction("TransactionType") = deletedDeviceTransaction("TransactionType") AndAlso
                   selectedRow.deviceTransaction("TransactionSettings_ID") = deletedDeviceTransaction("TransactionSettings_ID")
