@@ -123,13 +123,16 @@ Friend Class Door
                 DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(cloneTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(cloneTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' This query is lazy and is evaluated again each time it is enumerated. The loops below
         ' therefore see the table as it is at that moment, minus rows already removed.
-        Dim oldRows = ds.Tables(tableName).AsEnumerable().Where(Function(r) r.RowState <> DataRowState.Deleted AndAlso Equals(r("Panel_ID"), panelID))
+        Dim oldRows = ds.Tables(tableName).AsEnumerable().Where(Function(r) r.RowState <> DataRowState.Deleted AndAlso r.RowState <> DataRowState.Added AndAlso Equals(r("Panel_ID"), panelID))
         ' Locally modified rows that the select no longer returns, because they were soft-deleted
         ' or moved, are fetched again without the Deleted filter. This keeps their local edits in
         ' the cache.
@@ -157,11 +160,13 @@ Friend Class Door
         End If
 
         ' ToArray takes a snapshot, because rows are removed from the table this query reads.
+        SyncLock ds.Tables(tableName)
         For Each oldRow As DataRow In oldRows.ToArray()
             ' Remove, not Delete: the row leaves the cache with no pending delete, so Save never
             ' sends a DeleteCommand for it.
             If cloneTable.Rows.Find(oldRow("ID")) Is Nothing Then ds.Tables(tableName).Rows.Remove(oldRow)
         Next
+        End SyncLock
         ' Only fetched rows newer than the newest cached row count as added or updated. If cached
         ' rows top out at 8000, a fetched row at 8001 is taken and one at 8000 is skipped.
         Dim lastrv As Long = Common.GetMaxRowVersion(oldRows)
@@ -199,7 +204,7 @@ Friend Class Door
         ' A locally modified row that was soft-deleted in the database is restored to not deleted
         ' in the cache. This marks it modified, so a later Save writes it back.
         If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
-            Dim rowsDeleted = ds.Tables(tableName).Rows.Cast(Of Object)().Where(Function(r) r("Deleted") = True And modifiedIDs.Contains(r("ID")))
+            Dim rowsDeleted = ds.Tables(tableName).Rows.Cast(Of Object)().Where(Function(r) DirectCast(r, DataRow).RowState <> DataRowState.Deleted AndAlso (r("Deleted") = True And modifiedIDs.Contains(r("ID"))))
             For Each rowDeleted In rowsDeleted
                 rowDeleted("Deleted") = False
             Next
@@ -215,7 +220,7 @@ Friend Class Door
         ' is reachable.
         Populate(panel.ID, False, Nothing)
         Dim doors = From row In ds.Tables(tableName).Rows
-                    Where CType(row("Panel_ID"), Guid) = panel.ID
+                    Where DirectCast(row, DataRow).RowState <> DataRowState.Deleted AndAlso CType(row("Panel_ID"), Guid) = panel.ID
                     Select New Valvivio.Door(DirectCast(row, DataRow), panel)
         ' Sorted here because merged rows sit in the cache in arrival order, not in the select's
         ' ORDER BY.
