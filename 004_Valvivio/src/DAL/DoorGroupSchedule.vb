@@ -75,7 +75,8 @@ Friend Class DoorGroupSchedule
             "UPDATE EPlexGroupAccessLevel SET TimeZone_ID = @NA_TimeZone " +
             "FROM DoorGroup INNER JOIN EPlexDoor ON EPlexDoor.DoorGroup_ID = " +
                 "DoorGroup.ID WHERE EPlexGroupAccessLevel.EPlexDoor_ID = " +
-                "EPlexDoor.ID AND EPlexGroupAccessLevel.TimeZone_ID = @TimeZone_ID;"
+                "EPlexDoor.ID AND EPlexGroupAccessLevel.TimeZone_ID = @TimeZone_ID " +
+                "AND DoorGroup.ID = @DoorGroup_ID;"
         command.Parameters.Add(CreateParameter("@DoorGroup_ID", Enums.DbDataType.UniqueIdentifier, 16, "DoorGroup_ID", DataRowVersion.Original, False, ParameterDirection.Input))
         command.Parameters.Add(CreateParameter("@TimeZone_ID", Enums.DbDataType.UniqueIdentifier, 16, "TimeZone_ID", DataRowVersion.Original, False, ParameterDirection.Input))
         command.Parameters.Add(CreateParameter("@Original_RowVersion", Enums.DbDataType.Image, 8, "RowVersion", DataRowVersion.Original, False, ParameterDirection.Input))
@@ -130,8 +131,11 @@ Friend Class DoorGroupSchedule
                 DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(tempTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(tempTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' Create a list of the rows in the original that are already
@@ -139,9 +143,10 @@ Friend Class DoorGroupSchedule
         Dim ids As List(Of DataRow) = New List(Of DataRow)(ds.Tables(tableName).Select(String.Format("DoorGroup_ID='{0}'", doorGroup_ID), Nothing, DataViewRowState.CurrentRows))
         ' Locally deleted rows are included so that unsaved deletes still count as already
         ' present.
-        ids.AddRange(ds.Tables(tableName).Select(String.Format(String.Format("DoorGroup_ID='{0}'", doorGroup_ID), Nothing, DataViewRowState.Deleted)))
+        ids.AddRange(ds.Tables(tableName).Select(String.Format("DoorGroup_ID='{0}'", doorGroup_ID), Nothing, DataViewRowState.Deleted))
 
         ' Local edits are carried over only when keepChanges is set and modifiedIDs is non-empty.
+        SyncLock ds.Tables(tableName)
         If keepChanges AndAlso Not modifiedIDs Is Nothing AndAlso modifiedIDs.Count > 0 Then
             'Take Changes out
             Dim changes As List(Of DataRow) = New List(Of DataRow)
@@ -197,14 +202,20 @@ Friend Class DoorGroupSchedule
                     ElseIf Row.RowState = DataRowState.Deleted Then
                         ' The row was deleted locally and is already gone from the database, so
                         ' there is nothing left to save.
-                        RaiseEvent DoorGroupScheduleChanged(New DataRowChangeEventArgs(Row, DataRowAction.Delete), keepChanges)
-                        ds.Tables(tableName).Rows.Remove(Row)
+                        Dim deletedKeys As Object() = New Object() {Row("DoorGroup_ID", rowVersion), Row("TimeZone_ID", rowVersion)}
+                        Dim mainRow As DataRow = ids.FirstOrDefault(Function(x As DataRow) x.RowState = DataRowState.Deleted AndAlso
+                                                     Object.Equals(x("DoorGroup_ID", DataRowVersion.Original), deletedKeys(0)) AndAlso
+                                                     Object.Equals(x("TimeZone_ID", DataRowVersion.Original), deletedKeys(1)))
+                        If mainRow IsNot Nothing Then
+                            RaiseEvent DoorGroupScheduleChanged(New DataRowChangeEventArgs(mainRow, DataRowAction.Delete), keepChanges)
+                            ds.Tables(tableName).Rows.Remove(mainRow)
+                        End If
                     End If
                 Else
                     ' Local values overwrite the fetched ones so the merge keeps the edits.
                     ' Read-only columns keep their fetched values.
                     For Each column As DataColumn In ds.Tables(tableName).Columns
-                        If Not column.ReadOnly Then
+                        If Not column.ReadOnly AndAlso Row.RowState <> DataRowState.Deleted Then
                             tempRow(column.ColumnName) = Row(column.ColumnName)
                         End If
                     Next
@@ -256,6 +267,7 @@ Friend Class DoorGroupSchedule
                 End If
             End If
         Next
+        End SyncLock
         ' Rows that are new to the data set are collected before the merge, because afterwards
         ' every fetched row would match.
         Dim rowsToSignalAsAdded As List(Of Guid) = New List(Of Guid)
@@ -272,6 +284,9 @@ Friend Class DoorGroupSchedule
             End If
         Next
 
+        ' Local deletes of rows still in the database, kept when changes are kept.
+        Dim keptDeletes As List(Of DataRow) = ids.Where(Function(x As DataRow) keepChanges AndAlso x.RowState = DataRowState.Deleted).ToList()
+
         ' Now merge the row(s) into the main DataSet.
         SyncLock ds.Tables(tableName)
             ' With preserveChanges False, each row takes the temp table's current and original
@@ -279,6 +294,11 @@ Friend Class DoorGroupSchedule
             ' including the fresh RowVersion. Rows with no counterpart in the temp table are left
             ' alone.
             ds.Tables(tableName).Merge(tempTable, False, MissingSchemaAction.Ignore)
+            ' The merge brings a locally deleted row back, so it is deleted again, now against
+            ' the fresh database values.
+            For Each keptDelete As DataRow In keptDeletes
+                If keptDelete.RowState <> DataRowState.Deleted Then keptDelete.Delete()
+            Next
         End SyncLock
 
         For Each timeZoneID As Guid In rowsToSignalAsAdded
