@@ -108,18 +108,21 @@ Friend Class ECU
                 Exit Sub
             End Try
 
-            theAdapter.Fill(newTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(newTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 #End Region
 
 #Region "Find Changes"
         ' This is a deferred query over the live table, so it is re-run at each use. After the
         ' loop at 142 removes rows, GetMaxRowVersion and FirstOrDefault see only the rows that
-        ' remain. The join uses original Panel_ID and ID values, so a row whose key was edited
-        ' locally still matches its site.
+        ' remain. The join uses original Panel_ID and ID values where a row has them, so a row
+        ' whose key was edited locally still matches its site.
         Dim tableChanges As IEnumerable(Of DataRow) = From row In Common.ds.Tables(tableName) _
-                                                      Join panelRow In Common.ds.Tables("Panel") On row("Panel_ID", DataRowVersion.Original) Equals panelRow("ID", DataRowVersion.Original) _
+                                                      Join panelRow In Common.ds.Tables("Panel") On row("Panel_ID", If(row.HasVersion(DataRowVersion.Original), DataRowVersion.Original, DataRowVersion.Current)) Equals panelRow("ID", If(panelRow.HasVersion(DataRowVersion.Original), DataRowVersion.Original, DataRowVersion.Current)) _
                                                       Where row.RowState <> DataRowState.Deleted AndAlso Object.Equals(panelRow("Site_ID"), siteID) _
                                                       Select row
 
@@ -165,15 +168,17 @@ Friend Class ECU
         Dim ecuRow As DataRow
         ' ToArray takes a snapshot because rows removed inside the loop belong to the query being
         ' enumerated.
+        SyncLock Common.ds.Tables(tableName)
         For Each db As DataRow In tableChanges.ToArray
             'If this row was not updated in the database or modified and not saved and the row is not in the modified id list then delete it.
-            If newTable.Rows.Find(db("Panel_ID")) Is Nothing Then
+            If newTable.Rows.Find(db("Panel_ID")) Is Nothing AndAlso db.RowState <> DataRowState.Added Then
                 RaiseEvent RowDeletedEvent(db("Panel_ID"), New EventArgs)
                 ' Rows.Remove drops the row outright instead of marking it Deleted, so a later
                 ' Save sends no delete for it.
                 Common.ds.Tables(tableName).Rows.Remove(db)
             End If
         Next
+        End SyncLock
         ' Only database rows newer than the newest remaining local row are merged. For example,
         ' with a local maximum of 500, a database row at 501 is merged and one at 500 is skipped.
         Dim maxRowVersion As Long = Common.GetMaxRowVersion(tableChanges)
@@ -222,7 +227,7 @@ Friend Class ECU
         ' the panel back as active.
         If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
             'Get all the modified panel rows.
-            For Each modifiedRow As DataRow In From r In Common.ds.Tables(tableName).Rows Where modifiedIDs.Contains(r("Panel_ID")) And r("Deleted") = True
+            For Each modifiedRow As DataRow In From r In Common.ds.Tables(tableName).Rows Where DirectCast(r, DataRow).RowState <> DataRowState.Deleted AndAlso (modifiedIDs.Contains(r("Panel_ID")) And r("Deleted") = True)
                 'Mark the panel as active.
                 modifiedRow("Deleted") = False
             Next
@@ -305,6 +310,7 @@ Friend Class ECU
 #End Region
 
 #Region "Merge Changes"
+        SyncLock Common.ds.Tables(tableName)
         For Each db As DataRow In ecus.ToArray
             'If this row was not updated in the database or modified and not saved and the row is not in the modified id list then delete it.
             If newTable.Rows.Find(db("Panel_ID")) Is Nothing Then
@@ -312,6 +318,7 @@ Friend Class ECU
                 Common.ds.Tables(tableName).Rows.Remove(db)
             End If
         Next
+        End SyncLock
         Dim maxRowVersion As Long = Common.GetMaxRowVersion(ecus)
 
         'Get the coresponding row from the valvivio data set for every row from the database.
@@ -348,7 +355,7 @@ Friend Class ECU
 #Region "Mark As Active"
         If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
             'Get all the modified panel rows.
-            For Each row As DataRow In From r In Common.ds.Tables(tableName).Rows Where modifiedIDs.Contains(r("Panel_ID")) And r("Deleted") = True
+            For Each row As DataRow In From r In Common.ds.Tables(tableName).Rows Where DirectCast(r, DataRow).RowState <> DataRowState.Deleted AndAlso (modifiedIDs.Contains(r("Panel_ID")) And r("Deleted") = True)
                 'Mark the panel as active.
                 row("Deleted") = False
             Next
@@ -390,7 +397,9 @@ Friend Class ECU
 
         If databaseRow Is Nothing Then
             RaiseEvent RowDeletedEvent(panelID, New EventArgs)
-            Common.ds.Tables(tableName).Rows.Remove(valvivioRow)
+            SyncLock Common.ds.Tables(tableName)
+                Common.ds.Tables(tableName).Rows.Remove(valvivioRow)
+            End SyncLock
         Else
             SyncLock Common.ds.Tables(tableName)
                 Common.ds.Merge(New DataRow() {databaseRow}, False, MissingSchemaAction.Ignore)
@@ -473,20 +482,22 @@ Friend Class ECU
 #Region "Has KONE Panel"
     Public Shared Function HasKONEPanel() As Boolean
         If DbExtensions.DatabaseState.CanConnect Then
-            Using dbCommand As DbCommand = Common.GetNewCommand("SELECT TOP 1 * FROM Panel WHERE Type = @KONEType AND Deleted = 0", Common.GetNewConnection, 90)
-                dbCommand.Parameters.Add(Common.CreateParameterWithValue("@KONEType", DbDataType.Int, 4, PanelType.CA150EVKX))
-                Try
-                    dbCommand.Connection.Open()
-                Catch ex As Exception
-                    ErrorManagement.LogError(ex.ToString)
-                    DbExtensions.DatabaseState.CanConnect = False
-                    Return True
-                End Try
+            Using dbConnection As DbConnection = Common.GetNewConnection
+                Using dbCommand As DbCommand = Common.GetNewCommand("SELECT TOP 1 * FROM Panel WHERE Type = @KONEType AND Deleted = 0", dbConnection, 90)
+                    dbCommand.Parameters.Add(Common.CreateParameterWithValue("@KONEType", DbDataType.Int, 4, PanelType.CA150EVKX))
+                    Try
+                        dbCommand.Connection.Open()
+                    Catch ex As Exception
+                        ErrorManagement.LogError(ex.ToString)
+                        DbExtensions.DatabaseState.CanConnect = False
+                        Return False
+                    End Try
 
-                Using dataReader As System.Data.Common.DbDataReader = dbCommand.ExecuteReader
-                    ' TOP 1 limits the read to one row, so HasRows tells whether at least one
-                    ' matching panel exists.
-                    Return dataReader.HasRows
+                    Using dataReader As System.Data.Common.DbDataReader = dbCommand.ExecuteReader
+                        ' TOP 1 limits the read to one row, so HasRows tells whether at least one
+                        ' matching panel exists.
+                        Return dataReader.HasRows
+                    End Using
                 End Using
             End Using
         Else
