@@ -202,8 +202,11 @@ Friend Class EPlexDoor
                     DatabaseState.CanConnect = False
                     Exit Sub
                 End Try
-                theAdapter.Fill(DBTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(DBTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
             ' rowsInMem is a deferred LINQ query over the cached table, so it is evaluated again
             ' each time it is enumerated. Later uses (GetMaxRowVersion, FirstOrDefault) therefore
@@ -242,21 +245,23 @@ Friend Class EPlexDoor
             End If
 
             ' ToArray takes a snapshot first because rows are removed from the same table the
-            ' query reads. A cached row of this group that DBTable lacks is treated as gone from
-            ' the database. DoorDeleted is raised before the row is removed.
+            ' query reads. A cached row of this group that DBTable lacks, and that is not a locally
+            ' added row, is treated as gone from the database. DoorDeleted is raised before the row is removed.
+            SyncLock ds.Tables(tableName)
             For Each row As DataRow In rowsInMem.ToArray()
-                If DBTable.Rows.Find(row("ID")) Is Nothing Then
+                If DBTable.Rows.Find(row("ID")) Is Nothing AndAlso row.RowState <> DataRowState.Added Then
                     RaiseEvent DoorDeleted(row("ID", DataRowVersion.Original))
                     ' Rows.Remove detaches the row instead of marking it Deleted. Because of that,
                     ' no pending delete is left for a later Save to send to sp_deleteEPlexDoor.
                     ds.Tables(tableName).Rows.Remove(row)
                 End If
             Next
+            End SyncLock
             ' Gateway changes are detected before the merge, while the cache still holds the old
             ' value. A DBNull gateway counts as Guid.Empty. So null vs null is no change, and null
             ' vs a gateway is a change.
             Dim newRows As New List(Of DataRow)
-            For Each newRow In (From row In table Join DBTableRow In DBTable _
+            For Each newRow In (From row In table Where row.RowState <> DataRowState.Deleted Join DBTableRow In DBTable _
             On row("ID") Equals DBTableRow("ID") _
             Where If(IsDBNull(row("Gateway_ID")), Guid.Empty, row("Gateway_ID")) <> If(IsDBNull(DBTableRow("Gateway_ID")), Guid.Empty, DBTableRow("Gateway_ID")) _
             Select row)
@@ -298,7 +303,7 @@ Friend Class EPlexDoor
             ' Modified rows that the database marks as deleted are flagged not deleted again. This
             ' leaves the rows Modified, so the flag change is pending for the next save.
             If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
-                modifiedRows = From row In ds.Tables(tableName).Rows Where row("Deleted") = True And modifiedIDs.Contains(row("ID"))
+                modifiedRows = From row In ds.Tables(tableName).Rows Where DirectCast(row, DataRow).RowState <> DataRowState.Deleted AndAlso (row("Deleted") = True And modifiedIDs.Contains(row("ID")))
                 For Each row In modifiedRows
                     row("Deleted") = False
                 Next
@@ -564,7 +569,7 @@ Friend Class EPlexDoor
                                   "SELECT COUNT(DISTINCT CSBS.Credential_ID) AS TCreds, EGAL.EPlexDoor_ID " & _
                                   "FROM [CredentialSettingsBySite] csbs " & _
                                   "INNER JOIN [Credential] ON [Credential].ID = CSBS.Credential_ID " & _
-                                  "INNER JOIN [CredentialSiteGroups] csg on csg.Credential_ID = [Credential].ID AND csbs.Site_ID = csbs.Site_ID " & _
+                                  "INNER JOIN [CredentialSiteGroups] csg on csg.Credential_ID = [Credential].ID AND csg.Site_ID = csbs.Site_ID " & _
                                   "INNER JOIN [EPlexGroupAccessLevel] EGAL on EGAL.Group_ID = csg.Group_ID " & _
                                   "INNER JOIN [Group] grp ON grp.ID = csg.Group_ID " & _
                                   "INNER JOIN [PersonCredentials] pc ON pc.Credential_ID = [Credential].ID " & _
@@ -601,17 +606,19 @@ Friend Class EPlexDoor
             Command.Parameters.Add(CreateParameterWithValue("@MaxNumOfCreds", DbDataType.Int, 4, 2998)) '2998 to account for the the system credentials and +1 for the person being placed into a group.
             Command.Parameters.Add(CreateParameterWithValue("@7900MaxNumOfCreds", DbDataType.Int, 4, 9998)) 'Same principal applied for the 7900 series.
             Command.Connection = GetNewConnection()
-            Command.Connection.Open()
+            Try
+                Command.Connection.Open()
 
-            Using DbReader As DbDataReader = Command.ExecuteReader
-                If DbReader.HasRows Then
-                    While DbReader.Read
-                        DoorNames.Add(DbReader("Name"))
-                    End While
-                End If
-            End Using
-
-            Command.Connection.Close()
+                Using DbReader As DbDataReader = Command.ExecuteReader
+                    If DbReader.HasRows Then
+                        While DbReader.Read
+                            DoorNames.Add(DbReader("Name"))
+                        End While
+                    End If
+                End Using
+            Finally
+                Command.Connection.Dispose()
+            End Try
         End Using
 
         Return DoorNames
@@ -644,7 +651,7 @@ Friend Class EPlexDoor
                                   "SELECT COUNT(DISTINCT CSBS.Credential_ID) AS TCreds, EGAL.EPlexDoor_ID " & _
                                   "FROM [CredentialSettingsBySite] csbs " & _
                                   "INNER JOIN [Credential] ON [Credential].ID = CSBS.Credential_ID " & _
-                                  "INNER JOIN [CredentialSiteGroups] csg on csg.Credential_ID = [Credential].ID AND csbs.Site_ID = csbs.Site_ID " & _
+                                  "INNER JOIN [CredentialSiteGroups] csg on csg.Credential_ID = [Credential].ID AND csg.Site_ID = csbs.Site_ID " & _
                                   "INNER JOIN [EPlexGroupAccessLevel] EGAL on EGAL.Group_ID = csg.Group_ID " & _
                                   "INNER JOIN [Group] grp ON grp.ID = csg.Group_ID " & _
                                   "INNER JOIN [PersonCredentials] pc ON pc.Credential_ID = [Credential].ID " & _
@@ -677,17 +684,19 @@ Friend Class EPlexDoor
             Command.Parameters.Add(CreateParameterWithValue("@MaxNumOfCreds", DbDataType.Int, 4, 2998)) '2998 to account for the the system credentials and +1 for the person being placed into a group.
             Command.Parameters.Add(CreateParameterWithValue("@7900MaxNumOfCreds", DbDataType.Int, 4, 9998)) 'Same principal applied for the 7900 series.
             Command.Connection = GetNewConnection()
-            Command.Connection.Open()
+            Try
+                Command.Connection.Open()
 
-            Using DbReader As DbDataReader = Command.ExecuteReader
-                If DbReader.HasRows Then
-                    While DbReader.Read
-                        DoorNames.Add(DbReader("Name"))
-                    End While
-                End If
-            End Using
-
-            Command.Connection.Close()
+                Using DbReader As DbDataReader = Command.ExecuteReader
+                    If DbReader.HasRows Then
+                        While DbReader.Read
+                            DoorNames.Add(DbReader("Name"))
+                        End While
+                    End If
+                End Using
+            Finally
+                Command.Connection.Dispose()
+            End Try
         End Using
 
         Return DoorNames
@@ -717,7 +726,7 @@ Friend Class EPlexDoor
                                  "SELECT COUNT(DISTINCT CSBS.Credential_ID) AS TCreds, EGAL.EPlexDoor_ID " & _
                                  "FROM [CredentialSettingsBySite] csbs " & _
                                  "INNER JOIN [Credential] ON [Credential].ID = CSBS.Credential_ID " & _
-                                 "INNER JOIN [CredentialSiteGroups] csg on csg.Credential_ID = [Credential].ID AND csbs.Site_ID = csbs.Site_ID " & _
+                                 "INNER JOIN [CredentialSiteGroups] csg on csg.Credential_ID = [Credential].ID AND csg.Site_ID = csbs.Site_ID " & _
                                  "INNER JOIN [EPlexGroupAccessLevel] EGAL on EGAL.Group_ID = csg.Group_ID " & _
                                  "INNER JOIN [Group] grp ON grp.ID = csg.Group_ID " & _
                                  "INNER JOIN [PersonCredentials] pc ON pc.Credential_ID = [Credential].ID " & _
@@ -745,17 +754,19 @@ Friend Class EPlexDoor
             Command.Parameters.Add(CreateParameterWithValue("@NA_TimeZone_ID", DbDataType.UniqueIdentifier, 16, New Guid("846E966E-0000-0000-0000-0000846E966E")))
             Command.Parameters.Add(CreateParameterWithValue("@MaxNumOfCreds", DbDataType.Int, 4, 2998)) '2998 to account for the the system credentials and +1 for the person being placed into a group.
             Command.Parameters.Add(CreateParameterWithValue("@7900MaxNumOfCreds", DbDataType.Int, 4, 9998)) 'Same principal applied for the 7900 series.
-            Command.Connection.Open()
+            Try
+                Command.Connection.Open()
 
-            ' Any returned row means at least one door reached by groupID would pass its limit. An
-            ' exception opening the connection or running the query reaches the caller.
-            Using DbReader As DbDataReader = Command.ExecuteReader
-                If DbReader.HasRows Then
-                    PushingEPlexDoorOverCap = True
-                End If
-            End Using
-
-            Command.Connection.Close()
+                ' Any returned row means at least one door reached by groupID would pass its limit. An
+                ' exception opening the connection or running the query reaches the caller.
+                Using DbReader As DbDataReader = Command.ExecuteReader
+                    If DbReader.HasRows Then
+                        PushingEPlexDoorOverCap = True
+                    End If
+                End Using
+            Finally
+                Command.Connection.Dispose()
+            End Try
         End Using
     End Function
 
@@ -789,13 +800,13 @@ Friend Class EPlexDoor
                                   "SELECT COUNT(DISTINCT CSBS.Credential_ID) AS TCreds, EGAL.EPlexDoor_ID " & _
                                   "FROM [CredentialSettingsBySite] csbs " & _
                                   "INNER JOIN [Credential] ON [Credential].ID = CSBS.Credential_ID " & _
-                                  "INNER JOIN [CredentialSiteGroups] csg on csg.Credential_ID = [Credential].ID AND csbs.Site_ID = csbs.Site_ID " & _
+                                  "INNER JOIN [CredentialSiteGroups] csg on csg.Credential_ID = [Credential].ID AND csg.Site_ID = csbs.Site_ID " & _
                                   "INNER JOIN [EPlexGroupAccessLevel] EGAL on EGAL.Group_ID = csg.Group_ID " & _
                                   "INNER JOIN [Group] grp ON grp.ID = csg.Group_ID " & _
                                   "INNER JOIN [PersonCredentials] pc ON pc.Credential_ID = [Credential].ID " & _
                                   "INNER JOIN [Person] p ON p.ID = pc.Person_ID " & _
                                   "INNER JOIN [PersonType] pt ON pt.ID = p.PersonType_ID " & _
-                                  "WHERE EGAL.Site_ID = @Site_ID AND csbs.Credential_ID = @Credential_ID AND grp.IsEPlex = 1 AND pt.EPlexPersonType > -1 AND EGAL.TimeZone_ID != @NA_TimeZone_ID " & _
+                                  "WHERE EGAL.Site_ID = @Site_ID AND csbs.Credential_ID != @Credential_ID AND grp.IsEPlex = 1 AND pt.EPlexPersonType > -1 AND EGAL.TimeZone_ID != @NA_TimeZone_ID " & _
                                   "AND [Credential].Deleted = 0 " & _
                                   "GROUP BY EGAL.EPlexDoor_ID " & _
                                   ") Totals ON Totals.EPlexDoor_ID = EPlexDoor.ID " & _
@@ -822,17 +833,19 @@ Friend Class EPlexDoor
             Command.Parameters.Add(CreateParameterWithValue("@MaxNumOfCreds", DbDataType.Int, 4, 2998)) '2998 to account for the the system credentials and +1 for the person being placed into a group.
             Command.Parameters.Add(CreateParameterWithValue("@7900MaxNumOfCreds", DbDataType.Int, 4, 9998)) 'Same principal applied for the 7900 series.
             Command.Connection = GetNewConnection()
-            Command.Connection.Open()
+            Try
+                Command.Connection.Open()
 
-            Using DbReader As DbDataReader = Command.ExecuteReader
-                If DbReader.HasRows Then
-                    While DbReader.Read
-                        DoorNames.Add(DbReader("Name"))
-                    End While
-                End If
-            End Using
-
-            Command.Connection.Close()
+                Using DbReader As DbDataReader = Command.ExecuteReader
+                    If DbReader.HasRows Then
+                        While DbReader.Read
+                            DoorNames.Add(DbReader("Name"))
+                        End While
+                    End If
+                End Using
+            Finally
+                Command.Connection.Dispose()
+            End Try
         End Using
 
         Return DoorNames
@@ -880,7 +893,7 @@ Friend Class EPlexDoor
                                       "SELECT COUNT(DISTINCT CSBS.Credential_ID) AS TCreds, EGAL.EPlexDoor_ID " & _
                                       "FROM [CredentialSettingsBySite] csbs " & _
                                       "INNER JOIN [Credential] ON [Credential].ID = CSBS.Credential_ID " & _
-                                      "INNER JOIN [CredentialSiteGroups] csg on csg.Credential_ID = [Credential].ID AND csbs.Site_ID = csbs.Site_ID " & _
+                                      "INNER JOIN [CredentialSiteGroups] csg on csg.Credential_ID = [Credential].ID AND csg.Site_ID = csbs.Site_ID " & _
                                       "INNER JOIN [EPlexGroupAccessLevel] EGAL on EGAL.Group_ID = csg.Group_ID " & _
                                       "INNER JOIN [Group] grp ON grp.ID = csg.Group_ID " & _
                                       "INNER JOIN [Site] ON [Site].ID = csbs.Site_ID " & _
@@ -907,17 +920,19 @@ Friend Class EPlexDoor
             'Dropping Temp Tables
             query &= "DROP TABLE #groupIDs; "
             Command.CommandText = query
-            Command.Connection.Open()
+            Try
+                Command.Connection.Open()
 
-            Using DbReader As DbDataReader = Command.ExecuteReader
-                If DbReader.HasRows Then
-                    While DbReader.Read
-                        effectedSites.Add(DbReader("Site_ID"))
-                    End While
-                End If
-            End Using
-
-            Command.Connection.Close()
+                Using DbReader As DbDataReader = Command.ExecuteReader
+                    If DbReader.HasRows Then
+                        While DbReader.Read
+                            effectedSites.Add(DbReader("Site_ID"))
+                        End While
+                    End If
+                End Using
+            Finally
+                Command.Connection.Dispose()
+            End Try
         End Using
 
         Return effectedSites
