@@ -122,6 +122,7 @@ Friend Class EPlexOperation
         End SyncLock
 
         'Remove operations that are 
+        SyncLock ds.Tables(tableName)
         Dim queryDeleted = From row As DataRow In ds.Tables(tableName)
         ' ToArray takes a snapshot so rows can be removed while looping.
         For Each row As DataRow In queryDeleted.ToArray
@@ -133,6 +134,7 @@ Friend Class EPlexOperation
                 ds.Tables(tableName).Rows.Remove(row)
             End If
         Next
+        End SyncLock
 
         'Merge. We're locking a changing object so there is a risk of a deadlock. 
         '  We didn't call this with the ds.tables(xx) object locked so there shoudln't be any other locked resources on this thread.
