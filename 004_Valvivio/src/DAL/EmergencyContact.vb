@@ -88,9 +88,11 @@ Friend Class EmergencyContact
             End Try
 
             'fill the temporary table with all rows from a server based on the responseInstructionId
-            theAdapter.Fill(tempTable)
-
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(tempTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         'get all rows in the dataset that have the supplied response instruction id
@@ -116,15 +118,17 @@ Friend Class EmergencyContact
 
         ' Take a snapshot first, because removing rows from the table while the deferred query is
         ' being enumerated would fail.
-        Dim deletedRows2 = rows.ToArray
-        For Each row In deletedRows2
-            'if the row is new then ignore it 
-            If tempTable.Rows.Find(row("ID")) Is Nothing And row.RowState <> DataRowState.Added Then
-                'if the retrieved server table doesnt contain rows then the row has been deleted
-                RaiseEvent RowDeletedEvent(CType(row("ID"), Guid), New EventArgs)
-                ds.Tables(tableName).Rows.Remove(row)
-            End If
-        Next
+        SyncLock ds.Tables(tableName)
+            Dim deletedRows2 = rows.ToArray
+            For Each row In deletedRows2
+                'if the row is new then ignore it 
+                If tempTable.Rows.Find(row("ID")) Is Nothing And row.RowState <> DataRowState.Added Then
+                    'if the retrieved server table doesnt contain rows then the row has been deleted
+                    RaiseEvent RowDeletedEvent(CType(row("ID"), Guid), New EventArgs)
+                    ds.Tables(tableName).Rows.Remove(row)
+                End If
+            Next
+        End SyncLock
 
         'gets the highest row version of the local rows
         Dim lastRowVersion = Common.GetMaxRowVersion(rows)
