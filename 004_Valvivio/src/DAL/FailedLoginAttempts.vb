@@ -242,7 +242,6 @@ Friend Class FailedLoginAttempts
       If Not row Is Nothing Then
         ' Delete marks a stored row as Deleted so Update runs DeleteCommand. A row that was only
         ' Added and never saved is detached instead, and Update then has nothing to send.
-        row.Delete()
         Using newConn As DbConnection = Common.GetNewConnection()
           Try
             newConn.Open()
@@ -254,6 +253,7 @@ Friend Class FailedLoginAttempts
             Return
           End Try
 
+          row.Delete()
           Using adapter As DbDataAdapter = CreateUserDataAdapter()
             adapter.DeleteCommand.Connection = newConn
             adapter.DeleteCommand.CommandTimeout = 90
