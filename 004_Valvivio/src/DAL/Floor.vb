@@ -175,8 +175,11 @@ Friend Class Floor
                 DatabaseState.CanConnect = False
                 Return
             End Try
-            theAdapter.Fill(tempTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(tempTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 #End Region
 
@@ -242,7 +245,7 @@ Friend Class Floor
         For Each row As DataRow In allRows.ToArray
 
             ' If it is not in the new temp table...
-            If tempTable.Rows.Find(row("ID")) Is Nothing Then
+            If tempTable.Rows.Find(row("ID", If(row.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current))) Is Nothing Then
                 ' Current values of a deleted row cannot be read, so the ID comes from the
                 ' Original version. Rows.Remove drops the row without marking it for deletion, so
                 ' no delete reaches the database.
@@ -283,7 +286,7 @@ Friend Class Floor
             ' and the most recent (in timestamp terms)
             Dim IDtoFind As Object = row("ID")
             ' does it exist in the new data?
-            Dim newRow As DataRow = allRows.FirstOrDefault(Function(x) Equals(x("ID"), IDtoFind))
+            Dim newRow As DataRow = allRows.FirstOrDefault(Function(x) Equals(x("ID", If(x.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)), IDtoFind))
 
             ' if it doesn't exist in the new Data then it is a new record
             If newRow Is Nothing Then
@@ -328,7 +331,7 @@ Friend Class Floor
             ' should "not" be considered deleted because it is not yet updated to the database.
             ' Set its deleted = false. Otherwise, the system will treat the record as deleted by the user 
             ' and wrongly override the changes made by the user
-            For Each row As DataRow In (From oneRow In ds.Tables(tableName).Rows.Cast(Of Object) Where modifiedIDs.Contains(oneRow("ID")) And oneRow("Deleted") = True)
+            For Each row As DataRow In (From oneRow In ds.Tables(tableName).Rows.Cast(Of Object) Where CType(oneRow, DataRow).RowState <> DataRowState.Deleted AndAlso (modifiedIDs.Contains(oneRow("ID")) And oneRow("Deleted") = True))
                 ' These rows came back flagged Deleted, but the local changes are not saved yet.
                 ' Clearing the flag keeps them from being handled as deleted; the row becomes
                 ' Modified.
