@@ -134,8 +134,11 @@ Namespace DAL
                     DAL.DbExtensions.DatabaseState.CanConnect = False
                     Exit Sub
                 End Try
-                theAdapter.Fill(freshDataTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(freshDataTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             'Creates an enumerator of every object of the same type that isn't DELETED.   
@@ -221,7 +224,7 @@ Namespace DAL
         End Function
 
         Public Shared Function Find(ByVal Name As String) As DataRow
-            Return ds.Tables(tableName).Rows.Find(Function(x) x.Equals(Name))
+            Return (From r As DataRow In ds.Tables(tableName) Where r.RowState <> DataRowState.Deleted AndAlso Object.Equals(r("Name"), Name)).FirstOrDefault()
         End Function
 
         Public Shared Function IsAssigned(ByVal ID As Guid) As Boolean
