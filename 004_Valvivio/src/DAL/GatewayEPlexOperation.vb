@@ -120,6 +120,7 @@ Friend Class GatewayEPlexOperation
         End SyncLock
 
         'Remove operations that are 
+        SyncLock ds.Tables(tableName)
         Dim queryDeleted = From row As DataRow In ds.Tables(tableName)
                            Where Object.Equals(row("Gateway_ID"), Gateway_ID)
         ' Only this gateway's cached rows are candidates. Rows of other gateways are missing from
@@ -133,6 +134,7 @@ Friend Class GatewayEPlexOperation
                 ds.Tables(tableName).Rows.Remove(row)
             End If
         Next
+        End SyncLock
 
         'Merge. We're locking a changing object so there is a risk of a deadlock. 
         '  We didn't call this with the ds.tables(xx) object locked so there shoudln't be any other locked resources on this thread.
