@@ -124,8 +124,11 @@ Namespace DAL
           Return
         End Try
 
-        theAdapter.Fill(groupTable)
-        theAdapter.SelectCommand.Connection.Close()
+        Try
+          theAdapter.Fill(groupTable)
+        Finally
+          theAdapter.SelectCommand.Connection.Close()
+        End Try
       End SyncLock
 #End Region
 
