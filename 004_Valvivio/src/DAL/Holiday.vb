@@ -154,10 +154,11 @@ Namespace DAL
 
             If site Is Nothing Then
                 existingRows = From r As DataRow In Common.ds.Tables(tableName) _
-                        Where r("IsMaster") = True _
+                        Where r.RowState <> DataRowState.Deleted AndAlso r("IsMaster") = True _
                         Select r
             Else
                 existingRows = From holidayRow In Common.ds.Tables(tableName).AsEnumerable() _
+                            Where holidayRow.RowState <> DataRowState.Deleted _
                             Join siteHolidaysRow In Common.ds.Tables("SiteHolidays").AsEnumerable() _
                             On holidayRow("ID") Equals If(siteHolidaysRow.HasVersion(DataRowVersion.Original), siteHolidaysRow("Holiday_ID", DataRowVersion.Original), siteHolidaysRow("Holiday_ID")) _
                             Where Not siteHolidaysRow.RowState = DataRowState.Deleted AndAlso _
@@ -282,7 +283,7 @@ Namespace DAL
             Populate(Nothing)
 
             Dim rows = From r As DataRow In Common.ds.Tables(tableName) _
-                       Where r.Field(Of Boolean)("IsMaster") _
+                       Where r.RowState <> DataRowState.Deleted AndAlso r.Field(Of Boolean)("IsMaster") _
                        Select New MasterHoliday(r)
 
             Return New ObjectModel.ObservableCollection(Of MasterHoliday)(rows)
@@ -322,6 +323,7 @@ Namespace DAL
         Public Shared Function GetMaxRowVersion(ByVal siteID As Guid) As Long
             ' Same join as the per-site query in Populate. Keep the two in step.
             Return Common.GetMaxRowVersion((From row In Common.ds.Tables("Holiday").AsEnumerable _
+               Where row.RowState <> DataRowState.Deleted _
                Join jRow In Common.ds.Tables("SiteHolidays").AsEnumerable _
                On row("ID") Equals If(jRow.HasVersion(DataRowVersion.Original), jRow("Holiday_ID", DataRowVersion.Original), jRow("Holiday_ID")) _
                Where Not jRow.RowState = DataRowState.Deleted AndAlso _
