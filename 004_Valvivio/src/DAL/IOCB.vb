@@ -104,8 +104,11 @@ Namespace DAL
                     DatabaseState.CanConnect = False
                     Return
                 End Try
-                theAdapter.Fill(localTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(localTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
             ' This query is deferred and re-read each time it is enumerated, so later uses see the
             ' cache after the removals below.
@@ -187,7 +190,8 @@ Namespace DAL
             ' cleared.
             If keepChanges AndAlso Not modifiedIDs Is Nothing AndAlso modifiedIDs.Count > 0 Then
                 Dim del = From row In ds.Tables(tableName).Rows.Cast(Of Object)
-                          Where row("Deleted") = True And modifiedIDs.Contains(row("ID"))
+                          Where CType(row, DataRow).RowState <> DataRowState.Deleted AndAlso
+                              (row("Deleted") = True And modifiedIDs.Contains(row("ID")))
                 For Each iocb In del
                     'locally deleted records set to true are silently reset to false
                     iocb("Deleted") = False
@@ -206,7 +210,8 @@ Namespace DAL
             Populate(panel.ID, type)
 
             Dim iocbs = From iocb In ds.Tables(tableName).Rows.Cast(Of Object)
-                         Where CType(iocb("Panel_ID"), Guid) = panel.ID AndAlso _
+                         Where CType(iocb, DataRow).RowState <> DataRowState.Deleted AndAlso _
+                             CType(iocb("Panel_ID"), Guid) = panel.ID AndAlso _
                              iocb("Type") = type _
                          Select New Valvivio.IOCB(CType(iocb, DataRow), panel)
             ' Sorted here because merged rows are appended in arrival order, not by Number.
