@@ -113,8 +113,11 @@ Friend Class IOCBRule
                 Return
             End Try
 
-            theAdapter.Fill(tmpTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(tmpTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' This query is deferred, so each use below re-reads the table in its state at that
@@ -206,7 +209,7 @@ Friend Class IOCBRule
 
         ' Deferred: each enumeration re-reads the table and builds new IOCBRule objects.
         Return From r In Common.ds.Tables(tableName).Rows
-               Where CType(r("Panel_ID"), Guid) = panel.ID
+               Where CType(r, DataRow).RowState <> DataRowState.Deleted AndAlso CType(r("Panel_ID"), Guid) = panel.ID
                Select New Valvivio.IOCBRule(CType(r, DataRow), panel)
     End Function
 
