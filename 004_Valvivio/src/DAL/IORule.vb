@@ -131,8 +131,11 @@ Namespace DAL
                     Return
                 End Try
 
-                theAdapter.Fill(currentTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(currentTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             ' rows that are already in the table adapter.
