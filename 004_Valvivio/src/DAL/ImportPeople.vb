@@ -287,12 +287,12 @@ Friend Class ImportPeople
         If importCredential.IsTemporary Then
             description.Append("Is Temporary: True")
             If importCredential.LimitedUses Is Nothing = False Then
-                description.Append("Limited Uses: " & importCredential.LimitedUses)
+                description.Append(Environment.NewLine & "Limited Uses: " & importCredential.LimitedUses)
             End If
             If importCredential.ValidFrom Is Nothing = False Then
                 If importCredential.ValidFrom Is Nothing = False Then
-                    description.Append("Valid From: " & importCredential.ValidFrom)
-                    description.Append("Valid To: " & importCredential.ValidTo)
+                    description.Append(Environment.NewLine & "Valid From: " & importCredential.ValidFrom)
+                    description.Append(Environment.NewLine & "Valid To: " & importCredential.ValidTo)
                 End If
             End If
         Else
@@ -308,7 +308,7 @@ Friend Class ImportPeople
             transactionID = Guid.NewGuid 'create a new guid for the additional transaction
             ' One "updated" audit row per site, with the card at position 0 and the site at
             ' position 1.
-            InsertSystemTransactionRowToDataTable(transactionID, Site.ID, DateTime.UtcNow, SystemTransactionType.updated, principalID, workStation, String.Format("Settings created for credential ({0}) in site ({1})", importCredential.FullName, Site.Name), ObjectType.Credential.ToString(), importCredential.FullName, SystemTransaction_ImportTable)
+            InsertSystemTransactionRowToDataTable(transactionID, Site.ID, DateTime.UtcNow, SystemTransactionType.updated, principalID, workStation, String.Format("Settings created for credential ({0}) in site ({1}){2}{3}", importCredential.FullName, Site.Name, Environment.NewLine, description.ToString), ObjectType.Credential.ToString(), importCredential.FullName, SystemTransaction_ImportTable)
             InsertSystemTransactionItemRowToDataTable(transactionID, ObjectType.Credential.ToString(), importCredential.ID, 0, SystemTransactionItems_ImportTable)
             InsertSystemTransactionItemRowToDataTable(transactionID, ObjectType.Site.ToString(), Site.ID, 1, SystemTransactionItems_ImportTable)
         Next
