@@ -105,9 +105,11 @@ Namespace DAL
                     Exit Sub
                 End Try
 
-                theAdapter.Fill(inputTable)
-
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(inputTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             ' Get all rows we currently have cached for this panel that are not deleted
@@ -159,11 +161,13 @@ Namespace DAL
             ' outsiders that were pulled in when we were preserving unsaved local changes.
 
             ' Iterate through all rows in deleted and remove any cached rows that were not returned from the database
-            For Each deletedRow As DataRow In deleted.ToArray
-                If inputTable.Rows.Find(deletedRow.Item("ID")) Is Nothing Then
-                    Common.ds.Tables(tableName).Rows.Remove(deletedRow)
-                End If
-            Next
+            SyncLock Common.ds.Tables(tableName) 'Prevent the table from being modified by another thread
+                For Each deletedRow As DataRow In deleted.ToArray
+                    If inputTable.Rows.Find(deletedRow.Item("ID")) Is Nothing Then
+                        Common.ds.Tables(tableName).Rows.Remove(deletedRow)
+                    End If
+                Next
+            End SyncLock
 
             ' Because "deleted" is deferred, this sees only the cached rows that survived the
             ' removal above. For example, a cached maximum of 5000 keeps a fetched row at 5010 and
@@ -223,7 +227,7 @@ Namespace DAL
                 ' The preserve query has no Deleted = 0 filter, so inputs flagged deleted on the
                 ' server can come back. Clearing the flag leaves those rows changed, so the next
                 ' save writes Deleted = 0.
-                For Each row In From r In Common.ds.Tables(tableName).Rows Where r("Deleted") = True And modifiedIDs.Contains(r("ID"))
+                For Each row In From r In Common.ds.Tables(tableName).Rows Where CType(r, DataRow).RowState <> DataRowState.Deleted AndAlso r("Deleted") = True AndAlso modifiedIDs.Contains(r("ID"))
 
                     row("Deleted") = False
 
@@ -245,7 +249,7 @@ Namespace DAL
             ' The query is deferred, so Input objects are built only when the result is
             ' enumerated.
             Dim inputs = From row In Common.ds.Tables(tableName).Rows _
-                                    Where CType(row("Panel_ID"), Guid) = panel.ID _
+                                    Where CType(row, DataRow).RowState <> DataRowState.Deleted AndAlso CType(row("Panel_ID"), Guid) = panel.ID _
                                     Select New Valvivio.Input(CType(row, DataRow), panel)
 
             ' Rows come back ordered by Number.
