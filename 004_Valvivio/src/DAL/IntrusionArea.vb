@@ -119,8 +119,11 @@ Friend Class IntrusionArea
                 DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(filteredTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(filteredTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' This query is deferred and runs again on each use. Later uses therefore skip the rows
@@ -219,7 +222,7 @@ Friend Class IntrusionArea
         ' saves the row as live.
         If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
             'catch any modified and deleted items
-            Dim deletedModifiedIDs = (From row In ds.Tables(tableName).Rows.Cast(Of Object)() Where row("Deleted") = True And modifiedIDs.Contains(row("ID")))
+            Dim deletedModifiedIDs = (From row In ds.Tables(tableName).Rows.Cast(Of Object)() Where row.RowState <> DataRowState.Deleted AndAlso (row("Deleted") = True And modifiedIDs.Contains(row("ID"))))
             For Each d In deletedModifiedIDs
                 d("Deleted") = False
             Next
@@ -239,7 +242,7 @@ Friend Class IntrusionArea
         If table.Columns.Count = 0 Then Return Enumerable.Empty(Of Valvivio.IntrusionArea)()
 
         Return (From row As DataRow In ds.Tables(tableName).Rows.Cast(Of Object)() _
-            Where row.Field(Of Guid)("Panel_ID") = panel.ID _
+            Where row.RowState <> DataRowState.Deleted AndAlso row.Field(Of Guid)("Panel_ID") = panel.ID _
             Select New Valvivio.IntrusionArea(row, CType(panel, ICU)))
 
     End Function
