@@ -26,8 +26,11 @@ Friend Class IntrusionPartition
                 DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(newtable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(newtable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' This query is deferred and runs again each time it is enumerated, so later uses see only
@@ -105,7 +108,7 @@ Friend Class IntrusionPartition
         If keepChanges AndAlso Not modifiedIDs Is Nothing AndAlso modifiedIDs.Count > 0 Then
             ' Rows the caller modified stay visible even if the database has them flagged Deleted;
             ' a null ID compares as Guid.Empty.
-            For Each row In From r In ds.Tables(tableName).Rows Where r("Deleted") = True And modifiedIDs.Contains(If(r("ID"), Guid.Empty))
+            For Each row In From r In ds.Tables(tableName).Rows Where r.RowState <> Data.DataRowState.Deleted AndAlso r("Deleted") = True AndAlso modifiedIDs.Contains(If(r("ID"), Guid.Empty))
                 row("Deleted") = False
             Next
         End If
@@ -118,7 +121,7 @@ Friend Class IntrusionPartition
         If table.Columns.Count = 0 Then
             Return Enumerable.Empty(Of Valvivio.IntrusionPartition)()
         Else
-            Return From row As Data.DataRow In ds.Tables(tableName).Rows Where row.Field(Of Guid)("Panel_ID") = panel.ID Select New Valvivio.IntrusionPartition(row, panel)
+            Return From row As Data.DataRow In ds.Tables(tableName).Rows Where row.RowState <> Data.DataRowState.Deleted AndAlso row.Field(Of Guid)("Panel_ID") = panel.ID Select New Valvivio.IntrusionPartition(row, panel)
         End If
     End Function
 
