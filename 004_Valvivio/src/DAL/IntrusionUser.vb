@@ -143,8 +143,11 @@ Namespace DAL
                     DatabaseState.CanConnect = False
                     Exit Sub
                 End Try
-                theAdapter.Fill(modifiedRows)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(modifiedRows)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
             ' This query is deferred and re-evaluated each time it is enumerated, so the uses
             ' below see the table after the removals made in the loop.
@@ -158,6 +161,7 @@ Namespace DAL
                         For Each col In ds.Tables(tableName).Columns
                             newRow.Item(col) = r.Item(col)
                         Next
+                        modifiedRows.Rows.Add(newRow.ItemArray)
                     End If
                 Next
             End If
@@ -167,7 +171,9 @@ Namespace DAL
                 'Delete any existing removed rows that aren't in the returned data, assuming they're not new.
                 If modifiedRows.Rows.Find(r.Item("ID")) Is Nothing And r.RowState <> DataRowState.Added Then
                     RaiseEvent UserRemoved(r, New EventArgs)
-                    ds.Tables(tableName).Rows.Remove(r)
+                    SyncLock ds.Tables(tableName)
+                        ds.Tables(tableName).Rows.Remove(r)
+                    End SyncLock
                 End If
             Next
             ' Only fetched rows newer than anything cached are processed. For example, if the
