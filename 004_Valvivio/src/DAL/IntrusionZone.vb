@@ -77,7 +77,7 @@ Friend Class IntrusionZone
 
         ' The shared table can hold zones of several panels, so only this panel's rows are
         ' wrapped.
-        For Each dr As DataRow In ds.Tables(tableName).AsEnumerable.Where(Function(r) r.Field(Of Guid)("Panel_ID") = panel.ID)
+        For Each dr As DataRow In ds.Tables(tableName).AsEnumerable.Where(Function(r) r.RowState <> DataRowState.Deleted AndAlso r.Field(Of Guid)("Panel_ID") = panel.ID)
             IntrusionZones.Add(New Valvivio.IntrusionZone(dr, panel))
         Next
 
@@ -147,9 +147,11 @@ Friend Class IntrusionZone
                 databaseState.canConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(tempTable)
-
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(tempTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         Dim memView As IEnumerable(Of DataRow) = ds.Tables(tableName).AsEnumerable.Where( _
@@ -161,15 +163,17 @@ Friend Class IntrusionZone
             For Each dr In (From r In memView Where modifiedIDs.Contains(If(r("ID"), Guid.Empty))).ToArray
 
                 If tempTable.Rows.Find(dr("ID")) Is Nothing Then
-                    Dim newRow As DataRow = ds.Tables(tableName).NewRow()
-                    For Each col In ds.Tables(tableName).Columns
-                        newRow(col) = dr(col)
+                    Dim newRow As DataRow = tempTable.NewRow()
+                    For Each col As DataColumn In tempTable.Columns
+                        newRow(col) = dr(col.ColumnName)
                     Next
+                    tempTable.Rows.Add(newRow)
                 End If
             Next
         End If
 
         ' remove any rows missing on server
+        SyncLock ds.Tables(tableName)
         For Each dr As DataRow In memView.ToArray
             ' Drops rows that the fresh fetch no longer returns, such as zones soft-deleted or
             ' removed elsewhere. Rows added locally and not yet saved stay, and rows already
@@ -178,6 +182,7 @@ Friend Class IntrusionZone
                 ds.Tables(tableName).Rows.Remove(dr)
             End If
         Next
+        End SyncLock
 
         ' Only server rows with a RowVersion above the highest one in memView are merged. Rows
         ' unchanged since the last load are not touched again.
