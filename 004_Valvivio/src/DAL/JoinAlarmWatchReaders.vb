@@ -127,8 +127,11 @@ Namespace DAL
                     DbExtensions.DatabaseState.CanConnect = False
                     Exit Sub
                 End Try
-                theAdapter.Fill(tempTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(tempTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
 
@@ -217,7 +220,7 @@ Namespace DAL
                     If x.GetType Is GetType(Global.Valvivio.ACU) Then
                         Dim readers As ObservableCollection(Of Global.Valvivio.Reader) = DirectCast(x, Global.Valvivio.ACU).Readers
 
-                        For Each y In (From dr In ds.Tables(tableName)
+                        For Each y In (From dr In dtIDs
                                         Join rt In readers On dr.Item("Reader_ID") Equals rt.ID
                                         Where CType(dr("Reader_ID"), Guid) = rt.ID
                                         Select rt)
