@@ -113,9 +113,11 @@ Namespace DAL
                     Exit Sub
                 End Try
 
-                theAdapter.Fill(temp)
-
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(temp)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             Dim memoryAntiPassbackGroups As New List(Of DataRow)(ds.Tables(tableName).Select(String.Format("AntiPassback_ID = '{0}' ", antiPassbackID), vbNullString, DataViewRowState.OriginalRows))
@@ -179,7 +181,7 @@ Namespace DAL
             Populate(antiPassbackID)
             ' This query is deferred, so rows are read when the result is enumerated, not when
             ' this returns.
-            Dim links = From row As DataRow In ds.Tables(tableName).Rows Where CType(row(antiPassbackIDColumnName, DataRowVersion.Original), Guid) = antiPassbackID
+            Dim links = From row As DataRow In ds.Tables(tableName).Rows Where CType(row(antiPassbackIDColumnName, If(row.HasVersion(DataRowVersion.Original), DataRowVersion.Original, DataRowVersion.Current)), Guid) = antiPassbackID
             ' Groups not in the site's group list are left out, even when a link to them exists.
             Dim groups = From group In site.Groups Join link In links On group.ID Equals link(groupIDColumnName) Select group
             Return groups
