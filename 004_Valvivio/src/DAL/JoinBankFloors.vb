@@ -95,8 +95,11 @@ Namespace DAL
                         DatabaseState.CanConnect = False
                         Exit Sub
                     End Try
-                    theAdapter.Fill(theDataTable)
-                    theAdapter.SelectCommand.Connection.Close()
+                    Try
+                        theAdapter.Fill(theDataTable)
+                    Finally
+                        theAdapter.SelectCommand.Connection.Close()
+                    End Try
                 End SyncLock
 
                 ' CurrentRows leaves out deleted rows, so they are added separately; this snapshot
@@ -279,8 +282,8 @@ Namespace DAL
 
             ' The join covers every bank's rows; only those whose Bank_ID equals this bank are
             ' returned.
-            Return From floors In ds.Tables("Floor").AsEnumerable.Join( _
-                            ds.Tables(tableName).AsEnumerable(), _
+            Return From floors In ds.Tables("Floor").AsEnumerable.Where(Function(r) r.RowState <> DataRowState.Deleted).Join( _
+                            ds.Tables(tableName).AsEnumerable().Where(Function(r) r.RowState <> DataRowState.Deleted), _
                             Function(floorRow) floorRow("ID"), _
                             Function(bankFloorRow) bankFloorRow("Floor_ID"), _
                             Function(floorRow, bankFloorRow) New With {.floorRow = floorRow, .bankFloorRow = bankFloorRow})
@@ -341,12 +344,12 @@ Namespace DAL
         Public Shared Function Find(ByVal bankID As Guid) As IEnumerable(Of DataRow)
             Return From row In ds.Tables(tableName).Rows.Cast(Of Object) _
                     Let r = (CType(row, DataRow))
-                    Where CType(r("Bank_ID"), Guid) = bankID _
+                    Where r.RowState <> DataRowState.Deleted AndAlso CType(r("Bank_ID"), Guid) = bankID _
                     Select r
         End Function
 
         Public Shared Function FindByFloor(ByVal floorID As Guid) As DataRow
-            Return ds.Tables(tableName).Rows.Find((floorID))
+            Return ds.Tables(tableName).Select(String.Format("Floor_ID = '{0}'", floorID)).FirstOrDefault()
         End Function
 
     End Class
