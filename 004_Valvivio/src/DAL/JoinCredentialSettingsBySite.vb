@@ -102,7 +102,7 @@ Namespace DAL
 
             'Delete
             deleteCommand.CommandText = "DELETE FROM CredentialSettingsBySite WHERE  Site_ID = @Original_Site_ID AND Credential_ID = @Original_Credential_ID AND [RowVersion] = @Original_RowVersion; " &
-                                        "DELETE FROM CredentialSiteGroups WHERE Credential_ID = @Original_Credential_ID AND Site_ID = @Original_Site_ID"
+                                        "IF @@ROWCOUNT > 0 DELETE FROM CredentialSiteGroups WHERE Credential_ID = @Original_Credential_ID AND Site_ID = @Original_Site_ID"
             deleteCommand.Parameters.Add(CreateParameter("@Original_Site_ID", DbDataType.UniqueIdentifier, 16, "Site_ID", DataRowVersion.Original, False, ParameterDirection.Input))
             deleteCommand.Parameters.Add(CreateParameter("@Original_Credential_ID", DbDataType.UniqueIdentifier, 16, "Credential_ID", DataRowVersion.Original, False, ParameterDirection.Input))
             deleteCommand.Parameters.Add(CreateParameter("@Original_RowVersion", DbDataType.Image, 8, "RowVersion", DataRowVersion.Original, False, ParameterDirection.Input))
@@ -138,8 +138,11 @@ Namespace DAL
             SyncLock theAdapter.SelectCommand
                 theAdapter.SelectCommand.Parameters("@Credential_ID").Value = credentialID
                 If Not OpenConnection(theAdapter.SelectCommand.Connection) Then Return
-                theAdapter.Fill(newTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(newTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             ' Select with CurrentRows leaves out deleted rows, so these are gathered separately.
@@ -207,7 +210,10 @@ Namespace DAL
                             ' announced as deleted.
                             RaiseEvent CredentialSettingDeleted(modifiedRow("Credential_ID", DataRowVersion.Original),
                                                                 modifiedRow("Site_ID", DataRowVersion.Original), New EventArgs)
-                            ds.Tables(tableName).Rows.Remove(modifiedRow)
+                            Dim localRow = currentRows.FirstOrDefault(Function(x) x.RowState = DataRowState.Deleted AndAlso
+                                                                          x("Credential_ID", DataRowVersion.Original).Equals(modifiedRow("Credential_ID", DataRowVersion.Original)) AndAlso
+                                                                          x("Site_ID", DataRowVersion.Original).Equals(modifiedRow("Site_ID", DataRowVersion.Original)))
+                            If localRow IsNot Nothing Then ds.Tables(tableName).Rows.Remove(localRow)
                         End If
                     End If
                 Next
@@ -368,9 +374,10 @@ Namespace DAL
                 If newTable.Rows.Count > 0 Then
 
                     'Add missing rows
-                    Dim currentIDs As New List(Of Guid)(From currentRow In table.Rows
-                                                        Where CType(currentRow("Site_ID"), Guid) = siteID
-                                                        Select DirectCast(currentRow("Credential_ID"), Guid))
+                    Dim currentIDs As New List(Of Guid)(From currentRow As DataRow In table.Rows
+                                                        Let version = If(currentRow.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)
+                                                        Where CType(currentRow("Site_ID", version), Guid) = siteID
+                                                        Select DirectCast(currentRow("Credential_ID", version), Guid))
 
                     ' New rows are picked out before the merge, for the same reason as in
                     ' Populate.
@@ -605,7 +612,7 @@ Namespace DAL
             Using connection As DbConnection = GetNewConnection()
                 Using cmd As DbCommand = GetNewCommand(sqlText, connection)
 
-                    If Not OpenConnection(connection) Then Return String.Empty
+                    If Not OpenConnection(connection) Then Return True
 
                     cmd.Parameters.Add(CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, credentialID))
                     ' The current thread principal must be a ValvivioPrincipal, or this cast
