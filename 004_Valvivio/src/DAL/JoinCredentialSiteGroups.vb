@@ -95,11 +95,6 @@ Friend Class JoinCredentialSiteGroups
         Dim dbTable As DataTable = ds.Tables(tableName).Clone
         ' The adapter is shared by every caller, so its select parameters must be set and used
         ' under a lock.
-        SyncLock theAdapter
-            theAdapter.SelectCommand.Parameters("@Credential_ID").Value = credentialID
-            theAdapter.SelectCommand.Parameters("@Site_ID").Value = siteID
-            theAdapter.Fill(dbTable)
-        End SyncLock
 
         ' The connection is opened explicitly so a connection failure can be logged and turned
         ' into CanConnect = False. Fill leaves an already open connection open, hence the Close
@@ -116,8 +111,11 @@ Friend Class JoinCredentialSiteGroups
                 Return
             End Try
 
-            theAdapter.Fill(dbTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(dbTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
 
         End SyncLock
 
@@ -218,10 +216,10 @@ Friend Class JoinCredentialSiteGroups
         Populate(credentialID, site.ID)
 
         Return From link In ds.Tables(tableName).AsEnumerable _
+            Where Not link.RowState = DataRowState.Deleted _
             Join group In site.Groups _
                 On link("Group_ID") Equals group.ID _
-                Where Not link.RowState = DataRowState.Deleted _
-                    AndAlso (link("Credential_ID") = credentialID And link("Site_ID") = site.ID) _
+                Where (link("Credential_ID") = credentialID And link("Site_ID") = site.ID) _
                 Select group
 
     End Function
