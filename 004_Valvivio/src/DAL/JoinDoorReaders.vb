@@ -99,8 +99,11 @@ Friend Class JoinDoorReaders
                 DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(cache)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(cache)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' Get a list of rows that are in the memory table that have not been accepted yet
@@ -124,7 +127,8 @@ Friend Class JoinDoorReaders
             ' Added rows are not in the database yet, so a missing cache row does not mean they
             ' were removed.
             If cacheRow Is Nothing And rowState <> DataRowState.Added Then
-                RaiseEvent ReaderAssignmentRemoved(CType(row(doorIDColumnName), Guid), CType(row(readerIDColumnName), Guid))
+                Dim eventVersion = If(rowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Default)
+                RaiseEvent ReaderAssignmentRemoved(CType(row(doorIDColumnName, eventVersion), Guid), CType(row(readerIDColumnName, eventVersion), Guid))
                 common.ds.Tables(tableName).Rows.Remove(row)
             End If
 
@@ -199,7 +203,7 @@ Friend Class JoinDoorReaders
         ' ToArray takes a snapshot first, because rows are removed from the table the query reads.
         For Each row In rowsOnFile.ToArray()
             ' Find uses the Current key values of the local row.
-            If cache.Rows.Find({row(doorIDColumnName), row(readerIDColumnName)}) Is Nothing Then
+            If row.RowState <> DataRowState.Added AndAlso cache.Rows.Find({row(doorIDColumnName), row(readerIDColumnName)}) Is Nothing Then
                 RaiseEvent ReaderAssignmentRemoved(CType(row(doorIDColumnName), Guid), CType(row(readerIDColumnName), Guid))
                 common.ds.Tables(tableName).Rows.Remove(row)
             End If
