@@ -51,7 +51,7 @@ Friend Class JoinEPlexPresent3Groups
         newInsertCommand.Parameters.Add(CreateParameter("@Group_ID", DbDataType.UniqueIdentifier, 16, "Group_ID"))
 
         'UPDATE command
-        newUpdateCommand.CommandText = "EPlexPresent3Groups"
+        newUpdateCommand.CommandText = "UpdateEPlexPresent3Groups"
         newUpdateCommand.CommandType = CommandType.StoredProcedure
         newUpdateCommand.Parameters.Add(CreateParameter("@Door_ID", DbDataType.UniqueIdentifier, 16, "Door_ID"))
         newUpdateCommand.Parameters.Add(CreateParameter("@Group_ID", DbDataType.UniqueIdentifier, 16, "Group_ID"))
@@ -99,8 +99,11 @@ Friend Class JoinEPlexPresent3Groups
                 DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(freshTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(freshTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
         groupsToRemove = New List(Of DataRow)(ds.Tables(tableName).Select(String.Format("Door_ID = '{0}' ", door_ID), Nothing, DataViewRowState.OriginalRows))
         groupsToRemove.AddRange(ds.Tables(tableName).Select(String.Format("Door_ID = '{0}' ", door_ID), Nothing, DataViewRowState.Deleted))
@@ -164,7 +167,7 @@ Friend Class JoinEPlexPresent3Groups
         Dim presentGroups_id As IEnumerable(Of Valvivio.Group)
         Populate(door_ID)
         presentGroups = From row As DataRow In ds.Tables(tableName).Rows
-                    Where CType(row(doorIDColumnName, DataRowVersion.Original), Guid) = door_ID
+                    Where CType(row(doorIDColumnName, If(row.HasVersion(DataRowVersion.Original), DataRowVersion.Original, DataRowVersion.Default)), Guid) = door_ID
         presentGroups_id = From grp In site.Groups
                        Join linkRow In presentGroups On grp.ID Equals linkRow(groupIDColumnName) Select grp
         ' The query is lazy and reads the table and the site's groups when enumerated, not when
