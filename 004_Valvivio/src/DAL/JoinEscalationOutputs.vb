@@ -90,8 +90,11 @@ Friend Class JoinEscalationOutputs
                 DbExtensions.DatabaseState.CanConnect = False
                 Return
             End Try
-            theAdapter.Fill(tempTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(tempTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' Deleting orphan rows
@@ -135,7 +138,7 @@ Friend Class JoinEscalationOutputs
 
         Dim allACUs = From sitePanel As Global.Valvivio.Panel In site.Panels Where TypeOf sitePanel Is Global.Valvivio.ACU Select DirectCast(sitePanel, Global.Valvivio.ACU)
         Dim escalationOutputs = From row As DataRow In Common.ds.Tables(tableName).Rows
-                                Where row("Escalation_ID") = escalationID
+                                Where Not row.RowState = DataRowState.Deleted AndAlso row("Escalation_ID") = escalationID
 
         Dim list As New ObservableCollection(Of Global.Valvivio.AuxiliaryOutput)
         If allACUs IsNot Nothing AndAlso escalationOutputs IsNot Nothing Then
