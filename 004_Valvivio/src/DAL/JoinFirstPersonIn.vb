@@ -103,10 +103,12 @@ Namespace DAL
                         Exit Sub
                     End Try
 
-                    ' Fill the temp datatable
-                    theAdapter.Fill(tempTable)
-
-                    theAdapter.SelectCommand.Connection.Close()
+                    Try
+                        ' Fill the temp datatable
+                        theAdapter.Fill(tempTable)
+                    Finally
+                        theAdapter.SelectCommand.Connection.Close()
+                    End Try
                 End SyncLock
 
                 ' Remove rows
