@@ -93,8 +93,11 @@ Namespace DAL
                 End Try
                 ' The fill goes into a clone, so workingTable stays untouched until the merge
                 ' below.
-                theAdapter.Fill(newTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(newTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             ' A Deleted row has no current version, so its ObjectID has to be read from the
@@ -171,7 +174,7 @@ Namespace DAL
                         Dim theImageRow = ValvivioImage.Find(CType(row("ValvivioImage_ID"), Guid), imageTable)
                         ' The link stays if it is the default, or if its image has pending edits
                         ' other than a delete. Otherwise it is dropped below.
-                        If row("Default") = True Or Not (theImageRow.RowState = DataRowState.Unchanged OrElse theImageRow.RowState = DataRowState.Deleted) Then
+                        If row("Default") = True OrElse (theImageRow IsNot Nothing AndAlso Not (theImageRow.RowState = DataRowState.Unchanged OrElse theImageRow.RowState = DataRowState.Deleted)) Then
                             'If the row is still in DB or should be there, then add this row to the table to be included in a save to relink image if necessary
                             Dim newRow As DataRow = workingTable.Clone.NewRow
                             For Each column As DataColumn In workingTable.Columns
@@ -186,7 +189,7 @@ Namespace DAL
                             For Each column As DataColumn In workingTable.Columns
                                 row.Item(column.ColumnName) = newRow.Item(column.ColumnName)
                             Next
-                            ValvivioImage.SetRowToAdded(theImageRow)
+                            If theImageRow IsNot Nothing Then ValvivioImage.SetRowToAdded(theImageRow)
 
                             ' Rows from the database give up their Default flag so that the local
                             ' default wins once the tables are merged.
@@ -269,8 +272,8 @@ Namespace DAL
 
                 ' The query is lazy. It reads the shared tables when it is enumerated, not when it
                 ' is returned.
-                Return From imageRow In Common.ds.Tables("ValvivioImage")
-                       Join imageLookupRow In Common.ds.Tables(tableName) _
+                Return From imageRow In Common.ds.Tables("ValvivioImage").AsEnumerable().Where(Function(r) r.RowState <> DataRowState.Deleted)
+                       Join imageLookupRow In Common.ds.Tables(tableName).AsEnumerable().Where(Function(r) r.RowState <> DataRowState.Deleted) _
                           On imageRow("ID") Equals imageLookupRow("ValvivioImage_ID") _
                        Where Object.Equals(imageLookupRow.Item("ObjectID"), imageObject.id) _
                        Select New Global.Valvivio.ValvivioImage(imageRow, imageObject)
