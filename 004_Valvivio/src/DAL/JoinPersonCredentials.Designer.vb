@@ -105,10 +105,12 @@ Friend Class JoinPersonCredentials
          End Try
 
          'Fill the temp table
-         theAdapter.Fill(tempTable)
-
-         'Close the connection
-         theAdapter.SelectCommand.Connection.Close()
+         Try
+            theAdapter.Fill(tempTable)
+         Finally
+            'Close the connection
+            theAdapter.SelectCommand.Connection.Close()
+         End Try
 
       End SyncLock
 
@@ -160,6 +162,8 @@ Friend Class JoinPersonCredentials
       If row.RowState = DataRowState.Detached AndAlso _
          Not row.HasVersion(DataRowVersion.Original) Then ds.Tables(tableName).Rows.Add(row)
 
+      theAdapter.InsertCommand.Parameters("@Assigned").Value = Now.ToUniversalTime
+      theAdapter.DeleteCommand.Parameters("@Removed").Value = Now.ToUniversalTime
       Common.Save(row, theAdapter, transaction)
 
    End Sub
