@@ -127,9 +127,15 @@ Friend Class JoinPersonCredentialsHistory
 
       ' Fill adds to the shared table and keeps rows loaded for other credentials. If the table
       ' has a primary key, rows already present are refreshed rather than added twice.
-      theAdapter.Fill(ds, tableName)
+      Try
 
-      theAdapter.SelectCommand.Connection.Close()
+        theAdapter.Fill(ds, tableName)
+
+      Finally
+
+        theAdapter.SelectCommand.Connection.Close()
+
+      End Try
 
     End SyncLock
 
@@ -152,7 +158,17 @@ Friend Class JoinPersonCredentialsHistory
 
   Public Shared Function Find(ByVal firstColumnID As Guid, ByVal secondColumnID As Guid) As DataRow
 
-    Return ds.Tables(tableName).Rows.Find(Function(x) x(firstColumnName).Equals(firstColumnID) And x(secondColumnName).Equals(secondColumnID))
+    For Each row As DataRow In ds.Tables(tableName).Rows
+
+      If row.RowState <> DataRowState.Deleted AndAlso row(firstColumnName).Equals(firstColumnID) AndAlso row(secondColumnName).Equals(secondColumnID) Then
+
+        Return row
+
+      End If
+
+    Next
+
+    Return Nothing
 
   End Function
 
