@@ -85,8 +85,11 @@ Friend Class JoinPersonSettingsBySite
       theAdapter.SelectCommand.Parameters("@Person_ID").Value = personID
       theAdapter.SelectCommand.Parameters("@Session_ID").Value = CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).SessionID
       If Not OpenConnection(theAdapter.SelectCommand.Connection) Then Exit Sub
-      theAdapter.Fill(tableFilledFromDb)
-      theAdapter.SelectCommand.Connection.Close()
+      Try
+        theAdapter.Fill(tableFilledFromDb)
+      Finally
+        theAdapter.SelectCommand.Connection.Close()
+      End Try
     End SyncLock
 
     If keepChanges Then
@@ -210,7 +213,7 @@ Friend Class JoinPersonSettingsBySite
     End SyncLock
 
     For Each newerRow As Guid In newRowsToAdd
-      RaiseEvent PersonSettingBySiteAdded(Find(personID, newerRow), New EventArgs())
+      RaiseEvent PersonSettingBySiteAdded(workingTable.Rows.Find(New Object() {personID, newerRow}), New EventArgs())
     Next
 
   End Sub
@@ -232,7 +235,9 @@ Friend Class JoinPersonSettingsBySite
           ' This local adapter shadows the shared one, so the shared select command is left
           ' untouched.
           Using theAdapter As DbDataAdapter = GetNewDataAdapter(cmnd, 90)
-            theAdapter.Fill(table)
+            SyncLock table
+              theAdapter.Fill(table)
+            End SyncLock
           End Using
         End If
       End Using
@@ -269,7 +274,7 @@ Friend Class JoinPersonSettingsBySite
         ' People already at this site are listed before the merge, so Added events fire only for
         ' people new to the table.
         Dim presentIDList As New List(Of Guid)(From rw In table.Rows _
-                                               Where CType(rw("Site_ID"), Guid) = siteID _
+                                               Where rw.RowState <> DataRowState.Deleted AndAlso CType(rw("Site_ID"), Guid) = siteID _
                                                 Select CType(rw("Person_ID"), Guid))
 
         Dim neoNewList As New List(Of DataRow)(From rwt In tmpTable _
@@ -298,7 +303,7 @@ Friend Class JoinPersonSettingsBySite
       Populate(person.ID, Nothing, False, False)
       ' The query is deferred: rows are read when the result is enumerated, not when it is
       ' returned.
-      Return From row As DataRow In table Where row("Person_ID").Equals(person.ID) Select New PersonSettingsBySite(row, person)
+      Return From row As DataRow In table Where Not row.RowState = DataRowState.Deleted AndAlso row("Person_ID").Equals(person.ID) Select New PersonSettingsBySite(row, person)
     Else
       Dim tmpTable As DataTable = table.Clone()
       Populate(person.ID, tmpTable, False, False)
