@@ -93,6 +93,7 @@ Namespace DAL
             ' zone is not in ApplicationSettings.TimeZones are dropped. The query runs only when
             ' enumerated, so it sees the table as it is at that time.
             Dim tzs = From dr As DataRow In ds.Tables(tableName) _
+                    Where dr.RowState <> DataRowState.Deleted _
                     Join tz As Valvivio.TimeZone In ApplicationSettings.TimeZones On dr("TimeZone_ID") Equals tz.ID _
                     Where CType(dr("Present3_ID"), Guid) = present3.ID _
                     Select tz
@@ -196,8 +197,11 @@ Namespace DAL
                 ' Filling a schema clone keeps the fetched rows apart from the local ones until
                 ' the comparison below. The clone also carries the primary key that
                 ' _table.Rows.Find needs.
-                theAdapter.Fill(_table)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(_table)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             'Get a list of modified DataRows, those we will need to keep,
