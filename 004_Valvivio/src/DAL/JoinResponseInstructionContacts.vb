@@ -92,8 +92,11 @@ Friend Class JoinResponseInstructionContacts
                     Return
                 End Try
 
-                theAdapter.Fill(freshRows)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(freshRows)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             ' Only database rows whose Contact_ID is not already cached for this instruction are
@@ -121,7 +124,7 @@ Friend Class JoinResponseInstructionContacts
             Return Enumerable.Empty(Of Valvivio.Contact)()
         End If
 
-        Return From contactRow In ds.Tables("Contact") Join responseInstructionContactsRow In ds.Tables(JoinResponseInstructionContacts.tableName) On contactRow("ID") Equals responseInstructionContactsRow("Contact_ID")
+        Return From contactRow In ds.Tables("Contact").AsEnumerable().Where(Function(r) r.RowState <> DataRowState.Deleted) Join responseInstructionContactsRow In ds.Tables(JoinResponseInstructionContacts.tableName).AsEnumerable().Where(Function(r) r.RowState <> DataRowState.Deleted) On contactRow("ID") Equals responseInstructionContactsRow("Contact_ID")
                Where Equals(responseInstructionContactsRow("ResponseInstruction_ID"), responseInstruction.ID)
                Select New Valvivio.Contact(contactRow, responseInstruction, CType(Threading.Thread.CurrentPrincipal, Valvivio.ValvivioPrincipal).People.FirstOrDefault(Function(x) Equals(x.ID, contactRow("Person_ID"))))
 
