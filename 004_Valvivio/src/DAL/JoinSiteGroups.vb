@@ -53,8 +53,9 @@ Friend Class JoinSiteGroups
 
         theAdapter.UpdateCommand = updateCommand
 
-        deleteCommand.CommandText = "DELETE FROM SiteGroups WHERE Site_ID = @Original_Site_ID"
+        deleteCommand.CommandText = "DELETE FROM SiteGroups WHERE Site_ID = @Original_Site_ID AND Group_ID = @Original_Group_ID"
         deleteCommand.Parameters.Add(CreateParameter("@Original_Site_ID", DbDataType.UniqueIdentifier, 16, "Site_ID", DataRowVersion.Original, False, ParameterDirection.Input))
+        deleteCommand.Parameters.Add(CreateParameter("@Original_Group_ID", DbDataType.UniqueIdentifier, 16, "Group_ID", DataRowVersion.Original, False, ParameterDirection.Input))
 
         theAdapter.DeleteCommand = deleteCommand
 
@@ -85,8 +86,11 @@ Friend Class JoinSiteGroups
                 DatabaseState.CanConnect = False
                 Return
             End Try
-            theAdapter.Fill(temp)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(temp)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
         ' Get the rows from the main table with the new data
         Dim selectedRows As DataRow() = table.Select(String.Format("Site_ID='{0}'", id))
@@ -94,7 +98,6 @@ Friend Class JoinSiteGroups
         Dim preservedChanges As DataTable = table.Clone
         ' The loop body runs on several threads, and DataTable is not safe for concurrent writes.
         ' Each table gets its own lock so removals and imports don't block each other.
-        Dim tableLock As New Object
         Dim preservedChangesLock As New Object
         ' Modify only the rows that are not to be saved (like changes in the database when we have changes pending)
         Parallel.ForEach(Of DataRow)(selectedRows, Sub(row As DataRow)
@@ -110,7 +113,7 @@ Friend Class JoinSiteGroups
                                                                If foundRow Is Nothing Then
                                                                    ' Pending edits to a row that is gone from the
                                                                    ' database are dropped along with it.
-                                                                   SyncLock tableLock
+                                                                   SyncLock table
                                                                        table.Rows.Remove(row)
                                                                    End SyncLock
                                                                Else
