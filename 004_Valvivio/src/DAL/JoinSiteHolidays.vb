@@ -146,8 +146,11 @@ Friend Class JoinSiteHolidays
                 Exit Sub
             End Try
             ' Fill leaves an already open connection open, so the Close below is required.
-            theAdapter.Fill(tempTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(tempTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' Now that the tempTable is filled, we can query it using LINQ.
@@ -203,13 +206,16 @@ Friend Class JoinSiteHolidays
         ' Get all of the rows that have been deleted from the site, and inform
         ' anyone who is interested. Then, delete them from the application.
         For Each row As DataRow In tempLinq.ToArray()
-            If tempTable.Rows.Find(New Object() {row(siteIDColumn), row(holidayIDColumn)}) Is Nothing Then
+            If tempTable.Rows.Find(New Object() {row(siteIDColumn), row(holidayIDColumn)}) Is Nothing AndAlso _
+                Not (keepChanges AndAlso (row.RowState = DataRowState.Modified OrElse row.RowState = DataRowState.Added)) Then
                 ' The row has been deleted from the database...
                 ' Inform anyone who is interested.
                 RaiseEvent HolidayDeleted(row("Holiday_ID"))
 
                 ' Now, delete it from the local project.
-                Common.ds.Tables(tableName).Rows.Remove(row)
+                SyncLock Common.ds.Tables(tableName)
+                    Common.ds.Tables(tableName).Rows.Remove(row)
+                End SyncLock
             End If
         Next
 
@@ -316,8 +322,8 @@ Friend Class JoinSiteHolidays
         End If
 
 
-        Dim e = From joinTableRow In Common.ds.Tables(tableName) _
-                Join otherTableRow In Common.ds.Tables("Holiday") _
+        Dim e = From joinTableRow In Common.ds.Tables(tableName).Rows.Cast(Of DataRow)().Where(Function(r) r.RowState <> DataRowState.Deleted) _
+                Join otherTableRow In Common.ds.Tables("Holiday").Rows.Cast(Of DataRow)().Where(Function(r) r.RowState <> DataRowState.Deleted) _
                 On joinTableRow("Holiday_ID") Equals otherTableRow("ID") _
                 Where Not (joinTableRow.RowState = DataRowState.Deleted OrElse otherTableRow.RowState = DataRowState.Deleted) _
                     AndAlso Equals(joinTableRow("Site_ID"), site.ID) _
@@ -449,8 +455,8 @@ Friend Class JoinSiteHolidays
         ' 1) On the same day in the same year, i.e. two Christmases.
         ' 2) On the same day in any year... i.e. a CNY.
         Dim e As IEnumerable(Of DataRow) = _
-            From joinTableRow In Common.ds.Tables(tableName) _
-            Join otherTableRow In Common.ds.Tables("Holiday") _
+            From joinTableRow In Common.ds.Tables(tableName).Rows.Cast(Of DataRow)().Where(Function(r) r.RowState <> DataRowState.Deleted) _
+            Join otherTableRow In Common.ds.Tables("Holiday").Rows.Cast(Of DataRow)().Where(Function(r) r.RowState <> DataRowState.Deleted) _
             On joinTableRow("Holiday_ID") Equals otherTableRow("ID") _
             Where Not (joinTableRow.RowState = DataRowState.Deleted) _
                 AndAlso Equals(joinTableRow("Site_ID"), sID) _
@@ -526,8 +532,8 @@ Friend Class JoinSiteHolidays
         End If
 
         Dim e As IEnumerable(Of DataRow) = _
-            From joinTableRow In Common.ds.Tables(tableName) _
-            Join otherTableRow In Common.ds.Tables("Holiday") _
+            From joinTableRow In Common.ds.Tables(tableName).Rows.Cast(Of DataRow)().Where(Function(r) r.RowState <> DataRowState.Deleted) _
+            Join otherTableRow In Common.ds.Tables("Holiday").Rows.Cast(Of DataRow)().Where(Function(r) r.RowState <> DataRowState.Deleted) _
             On joinTableRow("Holiday_ID") Equals otherTableRow("ID") _
             Where Equals(joinTableRow("Site_ID"), sID) _
             Select otherTableRow
