@@ -112,8 +112,11 @@ Namespace DAL
                         DatabaseState.CanConnect = False
                         Exit Sub
                     End Try
-                    theAdapter.Fill(theDataGatewayDataTable)
-                    theAdapter.SelectCommand.Connection.Close()
+                    Try
+                        theAdapter.Fill(theDataGatewayDataTable)
+                    Finally
+                        theAdapter.SelectCommand.Connection.Close()
+                    End Try
                 End SyncLock
 
                 ' Deleted rows are matched on their Original Site_ID, since their current values
@@ -124,6 +127,7 @@ Namespace DAL
 
                 ' The rows query is lazy over the shared table, so it is materialised before any
                 ' Remove; otherwise the collection would change while being enumerated.
+                SyncLock Common.ds.Tables(tableName)
                 For Each row As DataRow In rows.ToArray  ' We use ToArray here to be thread-safe because we modifying the underlying collection.
                     ' A Deleted row only keeps its Original version; reading its current values
                     ' throws, so the key is taken from Original.
@@ -131,7 +135,7 @@ Namespace DAL
                     Dim optID As Object = If(row.RowState = DataRowState.Deleted, row(secondColumnName, DataRowVersion.Original), row(secondColumnName))
                     ' Rows.Find needs a primary key on the clone. The key is (Site_ID,
                     ' OptionalField_ID), in that column order.
-                    If theDataGatewayDataTable.Rows.Find(New Object() {sOptID, optID}) Is Nothing Then
+                    If row.RowState <> DataRowState.Added AndAlso theDataGatewayDataTable.Rows.Find(New Object() {sOptID, optID}) Is Nothing Then
                         ' We didn't find the row in the result set.  Remove it unless flagged to keep it.
                         If row.RowState = DataRowState.Deleted Then
                             RaiseEvent OptionalFieldSiteRemoved(row(firstColumnName, DataRowVersion.Original), row(secondColumnName, DataRowVersion.Original))
@@ -141,6 +145,7 @@ Namespace DAL
                         Common.ds.Tables(tableName).Rows.Remove(row)
                     End If
                 Next
+                End SyncLock
 
                 ' A database row counts as new unless a local row with the same key is Unchanged
                 ' or Modified. For example, with (S,A) and (S,B) fetched, local (S,A) Unchanged
@@ -243,13 +248,17 @@ Namespace DAL
 
             ' Matching on the Original version also finds rows already marked Deleted.
             Dim rows As IEnumerable(Of Object) = From r In Common.ds.Tables(JoinSiteOptionalFields.tableName).Rows _
-                             Where r("OptionalField_ID", DataRowVersion.Original) = id _
+                             Where If(r.RowState = DataRowState.Added, r("OptionalField_ID"), r("OptionalField_ID", DataRowVersion.Original)) = id _
                              Select r
 
             ' ToList is taken before removing, for the same reason as in Populate.
             For Each row In rows.ToList
                 ' Raise events to notify the parent levels of the change
-                RaiseEvent OptionalFieldSiteRemoved(row("Site_ID", DataRowVersion.Original), row("OptionalField_ID", DataRowVersion.Original))
+                If row.RowState = DataRowState.Added Then
+                    RaiseEvent OptionalFieldSiteRemoved(row("Site_ID"), row("OptionalField_ID"))
+                Else
+                    RaiseEvent OptionalFieldSiteRemoved(row("Site_ID", DataRowVersion.Original), row("OptionalField_ID", DataRowVersion.Original))
+                End If
                 Common.ds.Tables(JoinSiteOptionalFields.tableName).Rows.Remove(row)
             Next
 
