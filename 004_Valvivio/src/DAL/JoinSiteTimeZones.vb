@@ -124,8 +124,11 @@ Namespace DAL
                     Exit Sub
                 End Try
 
-                theAdapter.Fill(newData)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(newData)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
 
@@ -138,7 +141,7 @@ Namespace DAL
             ' Collects this site's rows as last loaded, including rows deleted locally, so any
             ' that are missing from the fresh fetch can be reported as deletions. The three
             ' built-in time zones are excluded.
-            Dim originalRows As New List(Of DataRow)(table.Select(String.Format("Site_ID='{0}' AND TimeZone_ID<>'{1}' AND TimeZone_ID<>'{2}' AND TimeZone_ID<>'{3}'", siteID, TimeZone.AllDayTimeZoneID, TimeZone.NATimeZoneID, TimeZone.AlwaysTimeZoneID), Nothing, DataViewRowState.OriginalRows))
+            Dim originalRows As New List(Of DataRow)(table.Select(String.Format("Site_ID='{0}' AND TimeZone_ID<>'{1}' AND TimeZone_ID<>'{2}' AND TimeZone_ID<>'{3}'", siteID, TimeZone.AllDayTimeZoneID, TimeZone.NATimeZoneID, TimeZone.AlwaysTimeZoneID), Nothing, DataViewRowState.Unchanged Or DataViewRowState.ModifiedOriginal))
             originalRows.AddRange(table.Select(String.Format("Site_ID='{0}' AND TimeZone_ID<>'{1}' AND TimeZone_ID<>'{2}' AND TimeZone_ID<>'{3}'", siteID, TimeZone.AllDayTimeZoneID, TimeZone.NATimeZoneID, TimeZone.AlwaysTimeZoneID), Nothing, DataViewRowState.Deleted))
 
             For Each row As DataRow In originalRows
@@ -206,7 +209,7 @@ Namespace DAL
 
             ' Keeps only rows of this site and leaves out the three built-in time zones.
             Return From joinTableRow As DataRow In Common.ds.Tables(tableName).AsEnumerable() _
-                 Where Not (Not Equals(joinTableRow("Site_ID"), site.ID) OrElse Equals(joinTableRow("TimeZone_ID"), TimeZone.AllDayTimeZoneID) OrElse Equals(joinTableRow("TimeZone_ID"), TimeZone.NATimeZoneID) OrElse Equals(joinTableRow("TimeZone_ID"), TimeZone.AlwaysTimeZoneID)) _
+                 Where joinTableRow.RowState <> DataRowState.Deleted AndAlso Not (Not Equals(joinTableRow("Site_ID"), site.ID) OrElse Equals(joinTableRow("TimeZone_ID"), TimeZone.AllDayTimeZoneID) OrElse Equals(joinTableRow("TimeZone_ID"), TimeZone.NATimeZoneID) OrElse Equals(joinTableRow("TimeZone_ID"), TimeZone.AlwaysTimeZoneID)) _
               Select New TimeZoneSettingsBySite(joinTableRow, site)
         End Function
 
