@@ -72,8 +72,11 @@ Friend Class JoinSiteVideoDevices
       DbExtensions.DatabaseState.CanConnect = False
       Return
     End Try
-    theAdapter.Fill(locatedInDatabase)
-    theAdapter.SelectCommand.Connection.Close()
+    Try
+      theAdapter.Fill(locatedInDatabase)
+    Finally
+      theAdapter.SelectCommand.Connection.Close()
+    End Try
   End SyncLock
 
   Dim alreadyHave As IEnumerable(Of DataRow) = From row As DataRow In Common.ds.Tables(tableName).AsEnumerable() _
@@ -83,6 +86,7 @@ Friend Class JoinSiteVideoDevices
 
   ' ToArray takes a snapshot, because removing rows while the query is being enumerated would
   ' break the enumeration.
+  SyncLock Common.ds.Tables(tableName)
   For Each row As DataRow In alreadyHave.ToArray
     If locatedInDatabase.Rows().Find(New Object() {row("Site_ID"), row("VideoDevice_ID")}) Is Nothing Then
       RaiseEvent RowDeletedEvent(row.Item("Site_ID"), row.Item("VideoDevice_ID"))
@@ -91,6 +95,7 @@ Friend Class JoinSiteVideoDevices
       Common.ds.Tables(tableName).Rows.Remove(row)
     End If
   Next
+  End SyncLock
 
   ' alreadyHave is lazy and runs again here, so it only sees rows that survived the removals. Both
   ' sides hold one site, so matching on VideoDevice_ID alone is enough.
