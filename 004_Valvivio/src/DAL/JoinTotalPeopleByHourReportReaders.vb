@@ -103,8 +103,11 @@ Friend Class JoinTotalPeopleByHourReportReaders
                     Exit Sub
                 End Try
 
-                theAdapter.Fill(dsTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(dsTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             Dim deleted As New List(Of DataRow)(table.Select(String.Format("Site_ID = '{0}' ", siteID), Nothing, DataViewRowState.OriginalRows)) 'unchanged records
@@ -139,7 +142,9 @@ Friend Class JoinTotalPeopleByHourReportReaders
                         RaiseEvent ReaderRemoved(row(siteColumnName, version), _
                                                  row(readerColumnName, version))
 
-                        ds.Tables(tableName).Rows.Remove(row)
+                        SyncLock ds.Tables(tableName)
+                            ds.Tables(tableName).Rows.Remove(row)
+                        End SyncLock
                     End If
                 End If
             Next
@@ -198,7 +203,7 @@ Friend Class JoinTotalPeopleByHourReportReaders
                 If panel.GetType Is GetType(Global.Valvivio.ACU) Then
                     With CType(panel, Global.Valvivio.ACU)
                         'First we filter for panels that are selected
-                        Dim filter = From row In Common.ds.Tables(tableName)
+                        Dim filter = From row In readerSourceRows
                                      Join Reader In .Readers On row("Reader_ID") Equals Reader.ID
                                      Where CType(row("Reader_ID"), Guid) = Reader.ID
                                      Select Reader
