@@ -103,8 +103,11 @@ Friend Class JoinTransactionSettingsCommandActions
                     DatabaseState.CanConnect = False
                     Exit Sub
                 End Try
-                theAdapter.Fill(fillTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(fillTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             'delete the ones that no longer have a assiociation with the transactionSettings
@@ -119,7 +122,9 @@ Friend Class JoinTransactionSettingsCommandActions
                     RaiseEvent RowDeletedEvent(row("TransactionSettings_ID"), row("CommandAction_ID"))
                     ' Remove takes the row out without marking it Deleted, so a later save sends
                     ' no delete for it.
-                    ds.Tables(tableName).Rows.Remove(row)
+                    SyncLock ds.Tables(tableName)
+                        ds.Tables(tableName).Rows.Remove(row)
+                    End SyncLock
                 End If
             Next
 
@@ -243,7 +248,7 @@ Friend Class JoinTransactionSettingsCommandActions
     ''' Accepts changes to all the transactionSettingsCommandActions rows from a specified transactionSettings
     ''' </summary>
     Friend Shared Sub AcceptChanges(ByVal transactionSettingsID As Guid)
-        For Each row As DataRow In (From r In ds.Tables(tableName) Where r.Item("TransactionSettings_ID").Equals(transactionSettingsID))
+        For Each row As DataRow In (From r In ds.Tables(tableName) Where If(r.RowState = DataRowState.Deleted, r.Item("TransactionSettings_ID", DataRowVersion.Original), r.Item("TransactionSettings_ID")).Equals(transactionSettingsID)).ToArray
             Common.AcceptChanges(row)
         Next
     End Sub
@@ -265,7 +270,7 @@ Friend Class JoinTransactionSettingsCommandActions
     ''' </summary>
     Public Shared Function Find(ByVal transactionSettingsID As Guid) As IEnumerable(Of DataRow)
         ' The query is deferred, so it reflects the table when the caller enumerates it.
-        Return (From row As DataRow In ds.Tables(tableName).Rows Where row.Item("TransactionSettings_ID") = transactionSettingsID)
+        Return (From row As DataRow In ds.Tables(tableName).Rows Where row.RowState <> DataRowState.Deleted AndAlso row.Item("TransactionSettings_ID") = transactionSettingsID)
     End Function
 
 #End Region
