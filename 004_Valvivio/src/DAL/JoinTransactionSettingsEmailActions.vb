@@ -85,8 +85,11 @@ Friend Class JoinTransactionSettingsEmailActions
                         Exit Sub
                     End Try
 
-                    .Fill(t)
-                    .SelectCommand.Connection.Close()
+                    Try
+                        .Fill(t)
+                    Finally
+                        .SelectCommand.Connection.Close()
+                    End Try
                 End SyncLock
             End With
 
@@ -104,7 +107,9 @@ Friend Class JoinTransactionSettingsEmailActions
                     ' and then removed outright. They are not marked Deleted, so no delete reaches
                     ' the database.
                     RaiseEvent RowDeletedEvent(row("TransactionSettings_ID"), row("EmailAction_ID"))
-                    ds.Tables(tableName).Rows.Remove(row)
+                    SyncLock ds.Tables(tableName)
+                        ds.Tables(tableName).Rows.Remove(row)
+                    End SyncLock
                 End If
             Next
 
@@ -171,8 +176,8 @@ Friend Class JoinTransactionSettingsEmailActions
         Common.AcceptChanges(rows)
     End Sub
     Friend Shared Sub AcceptChanges(transactionSettingsID As Guid)
-        For Each row As DataRow In From thisRow As DataRow In ds.Tables(tableName)
-                                   Where thisRow("TransactionSettings_ID").Equals(transactionSettingsID)
+        For Each row As DataRow In (From thisRow As DataRow In ds.Tables(tableName)
+                                    Where thisRow("TransactionSettings_ID", If(thisRow.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)).Equals(transactionSettingsID)).ToArray
             Common.AcceptChanges(row)
         Next
     End Sub
@@ -181,7 +186,7 @@ Friend Class JoinTransactionSettingsEmailActions
     End Function
     Public Shared Function Find(ByVal transactionSettingsID As Guid) As IEnumerable(Of DataRow)
         Return From row As DataRow In ds.Tables(tableName).Rows _
-                                Where row("TransactionSettings_ID") = transactionSettingsID
+                                Where row.RowState <> DataRowState.Deleted AndAlso row("TransactionSettings_ID") = transactionSettingsID
     End Function
     ''' <summary>
     ''' The row leaves memory only. It is not marked Deleted, so saving will not delete it from the
