@@ -107,8 +107,11 @@ Namespace DAL
                     Exit Sub
                 End Try
 
-                theAdapter.Fill(serverTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(serverTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             ' This query is deferred, so it is evaluated again each time it is enumerated,
@@ -153,7 +156,7 @@ Namespace DAL
             ' The join runs when the result is enumerated, so it reflects the cache at that
             ' moment.
             Return From escalationRow In Common.ds.Tables("Escalation")
-                   Join tseRow In Common.ds.Tables(tableName)
+                   Join tseRow In Common.ds.Tables(tableName).Rows.Cast(Of DataRow)().Where(Function(r) r.RowState <> DataRowState.Deleted)
                    On escalationRow("ID") Equals tseRow("Escalation_ID")
                    Where Equals(tseRow("TransactionSettings_ID"), transactionSettings.ID)
                    Select New Global.Valvivio.Escalation(escalationRow, transactionSettings)
@@ -210,7 +213,7 @@ Namespace DAL
 
         Public Shared Function Find(transactionSettingsID As Guid) As IEnumerable(Of DataRow)
             Return From row As DataRow In Common.ds.Tables(tableName).Rows
-                   Where CType(row("TransactionSettings_ID"), Guid) = transactionSettingsID
+                   Where row.RowState <> DataRowState.Deleted AndAlso CType(row("TransactionSettings_ID"), Guid) = transactionSettingsID
         End Function
 
         Public Shared Sub RemoveRowFromMemory(transactionSettingsID As Guid, escalationID As Guid)
