@@ -89,9 +89,11 @@ Friend Class JoinTransactionSettingsVideoActions
                 Exit Sub
             End Try
 
-            theAdapter.Fill(innerTable)
-
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(innerTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' since populate can be called more than once
@@ -113,7 +115,9 @@ Friend Class JoinTransactionSettingsVideoActions
                 RaiseEvent RowDeletedEvent(hf("TransactionSettings_ID"), hf("VideoAction_ID"))
                 ' Rows.Remove drops the row outright instead of marking it Deleted, so no database
                 ' delete is issued for it later.
-                ds.Tables(tableName).Rows.Remove(hf)
+                SyncLock ds.Tables(tableName)
+                    ds.Tables(tableName).Rows.Remove(hf)
+                End SyncLock
             End If
         Next
 
@@ -205,7 +209,7 @@ Friend Class JoinTransactionSettingsVideoActions
 
     Friend Shared Sub AcceptChanges(ByVal transactionSettingsID As Guid)
 
-        For Each row In From r As DataRow In ds.Tables(tableName) Where r("TransactionSettings_ID").Equals(transactionSettingsID)
+        For Each row In (From r As DataRow In ds.Tables(tableName) Where r("TransactionSettings_ID", If(r.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)).Equals(transactionSettingsID)).ToArray
             AcceptChanges(row)
         Next
 
@@ -220,7 +224,7 @@ Friend Class JoinTransactionSettingsVideoActions
     Public Shared Function Find(ByVal transactionSettingsID As Guid) As IEnumerable(Of DataRow)
 
         ' The query is deferred, so it reflects the table at the time it is enumerated.
-        Return From row As DataRow In ds.Tables(tableName).Rows Where row("TransactionSettings_ID") = transactionSettingsID
+        Return From row As DataRow In ds.Tables(tableName).Rows Where row.RowState <> DataRowState.Deleted AndAlso row("TransactionSettings_ID") = transactionSettingsID
 
     End Function
 
