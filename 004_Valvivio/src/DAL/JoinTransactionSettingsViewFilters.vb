@@ -115,8 +115,11 @@ Namespace DAL
 					End Try
 
 
-					theAdapter.Fill(t)
-					theAdapter.SelectCommand.Connection.Close()
+					Try
+						theAdapter.Fill(t)
+					Finally
+						theAdapter.SelectCommand.Connection.Close()
+					End Try
 				End SyncLock
 
 
@@ -134,7 +137,9 @@ Namespace DAL
 					' being marked deleted, so no delete is sent for it.
 					If t.Rows.Find(New Object() {row("TransactionSettings_ID"), row("ViewFilter_ID")}) Is Nothing Then
 						RaiseEvent RowDeletedEvent(row("TransactionSettings_ID"), row("ViewFilter_ID"))
-						ds.Tables(tableName).Rows.Remove(row)
+						SyncLock ds.Tables(tableName)
+							ds.Tables(tableName).Rows.Remove(row)
+						End SyncLock
 					End If
 
 				Next
@@ -175,7 +180,7 @@ Namespace DAL
 			' Deferred, so each enumeration rejoins current memory and builds new ViewFilter
 			' objects.
 			Dim query = From viewfilterRow As DataRow In ds.Tables("ViewFilter")
-							Join transactionSettingsViewFiltersRow As DataRow In ds.Tables(tableName)
+							Join transactionSettingsViewFiltersRow As DataRow In ds.Tables(tableName).Rows.Cast(Of DataRow)().Where(Function(r) r.RowState <> DataRowState.Deleted)
 								  On viewfilterRow("ID") Equals transactionSettingsViewFiltersRow("ViewFilter_ID")
 								  Where Object.Equals(transactionSettingsViewFiltersRow("TransactionSettings_ID"), transactionSettings.ID)
 								  Select New Global.Valvivio.ViewFilter(viewfilterRow, transactionSettings)
@@ -238,8 +243,8 @@ Namespace DAL
 
 		Friend Shared Sub AcceptChanges(ByVal transactionSettingsID As Guid)
 			Dim query = From row As DataRow In ds.Tables(tableName)
-							Where row("TransactionSettings_ID").Equals(transactionSettingsID)
-			For Each row In query
+							Where If(row.RowState = DataRowState.Deleted, row("TransactionSettings_ID", DataRowVersion.Original), row("TransactionSettings_ID")).Equals(transactionSettingsID)
+			For Each row In query.ToArray
 				Common.AcceptChanges(row)
 			Next
 		End Sub
@@ -251,7 +256,7 @@ Namespace DAL
 
 		Public Shared Function Find(ByVal transactionSettingsID As Guid) As IEnumerable(Of DataRow)
 			Return From row As DataRow In ds.Tables(tableName).Rows
-					 Where CType(row("TransactionSettings_ID"), Guid) = transactionSettingsID
+					 Where row.RowState <> DataRowState.Deleted AndAlso CType(row("TransactionSettings_ID"), Guid) = transactionSettingsID
 		End Function
 
 		''' <summary>
