@@ -77,20 +77,27 @@ Friend Class JoinValvivioPrincipalSites
                 DbExtensions.DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(freshTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(freshTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
         Dim rows() As DataRow = table.Select(String.Format("ValvivioPrincipal_ID = '{0}'", principalID))
         For Each wrongData As DataRow In rows
+            ' Added rows are local and unsaved, so they are never compared or removed here.
+            If wrongData.RowState = DataRowState.Added Then Continue For
             ' Find needs a primary key on both columns. A cached row for this principal that is
             ' missing from the fresh read is stale.
             If freshTable.Rows.Find(New Object() {wrongData("ValvivioPrincipal_ID"), wrongData("Site_ID")}) Is Nothing Then
                 RaiseEvent SiteRemovedFromUser(wrongData)
                 ' A SiteRemovedFromUser handler may already have detached the row, and this check
                 ' keeps it from being removed twice.
-                If wrongData.RowState <> DataRowState.Detached Then
-                    table.Rows.Remove(wrongData)
-                End If
+                SyncLock table
+                    If wrongData.RowState <> DataRowState.Detached Then
+                        table.Rows.Remove(wrongData)
+                    End If
+                End SyncLock
             End If
         Next
 
@@ -184,13 +191,15 @@ Friend Class JoinValvivioPrincipalSites
                 RaiseEvent SiteRemovedFromUser(oldRow)
                 ' An unchanged row can go at once. A modified or deleted row is rolled back first
                 ' and removed only if that leaves it unchanged.
-                If oldRow.RowState = DataRowState.Unchanged Then
-                    table.Rows.Remove(oldRow)
-                Else
-                    ' this is still about same issue of adding and deleting before saving changes
-                    oldRow.RejectChanges()
-                    If oldRow.RowState = DataRowState.Unchanged Then table.Rows.Remove(oldRow)
-                End If
+                SyncLock table
+                    If oldRow.RowState = DataRowState.Unchanged Then
+                        table.Rows.Remove(oldRow)
+                    Else
+                        ' this is still about same issue of adding and deleting before saving changes
+                        oldRow.RejectChanges()
+                        If oldRow.RowState = DataRowState.Unchanged Then table.Rows.Remove(oldRow)
+                    End If
+                End SyncLock
             End If
         Next
 
@@ -290,11 +299,13 @@ Friend Class JoinValvivioPrincipalSites
 
         Dim user As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
         If user IsNot Nothing Then
-            theAdapter.UpdateCommand.Parameters("@LastUpdate").Value = ConvertDateToUTCDate(Now)
-            theAdapter.UpdateCommand.Parameters("@LastUpdateBy").Value = user.ID
-            theAdapter.InsertCommand.Parameters("@LastUpdate").Value = ConvertDateToUTCDate(Now)
-            theAdapter.InsertCommand.Parameters("@LastUpdateBy").Value = user.ID
-            Common.Save(row, theAdapter, transaction)
+            SyncLock theAdapter
+                theAdapter.UpdateCommand.Parameters("@LastUpdate").Value = ConvertDateToUTCDate(Now)
+                theAdapter.UpdateCommand.Parameters("@LastUpdateBy").Value = user.ID
+                theAdapter.InsertCommand.Parameters("@LastUpdate").Value = ConvertDateToUTCDate(Now)
+                theAdapter.InsertCommand.Parameters("@LastUpdateBy").Value = user.ID
+                Common.Save(row, theAdapter, transaction)
+            End SyncLock
         End If
 
 
@@ -315,11 +326,13 @@ Friend Class JoinValvivioPrincipalSites
 
         Dim user As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
         If user IsNot Nothing Then
-            theAdapter.UpdateCommand.Parameters("@LastUpdate").Value = ConvertDateToUTCDate(Now)
-            theAdapter.UpdateCommand.Parameters("@LastUpdateBy").Value = user.ID
-            theAdapter.InsertCommand.Parameters("@LastUpdate").Value = ConvertDateToUTCDate(Now)
-            theAdapter.InsertCommand.Parameters("@LastUpdateBy").Value = user.ID
-            Common.Save(rows, theAdapter, transaction)
+            SyncLock theAdapter
+                theAdapter.UpdateCommand.Parameters("@LastUpdate").Value = ConvertDateToUTCDate(Now)
+                theAdapter.UpdateCommand.Parameters("@LastUpdateBy").Value = user.ID
+                theAdapter.InsertCommand.Parameters("@LastUpdate").Value = ConvertDateToUTCDate(Now)
+                theAdapter.InsertCommand.Parameters("@LastUpdateBy").Value = user.ID
+                Common.Save(rows, theAdapter, transaction)
+            End SyncLock
         End If
     End Sub
 
