@@ -118,6 +118,7 @@ Friend Class JoinValvivioPrincipalWorkingSites
    Public Shared Sub SetWorkingSites(ByVal principalID As Guid, ByVal sessionID As Guid, ByVal siteIDs As List(Of Guid))
 
       Using dbConnection As DbConnection = GetNewConnectionNoSQLServerCheck()
+         Dim dbTransaction As DbTransaction = Nothing
 
          'Delete existing Working Sites
          Using dbCommand As DbCommand = GetNewCommand("Delete From ValvivioPrincipalWorkingSites Where ValvivioPrincipal_ID = @ValvivioPrincipal_ID AND Session_ID = @Session_ID", dbConnection, 90)
@@ -128,6 +129,8 @@ Friend Class JoinValvivioPrincipalWorkingSites
 
             'Open the Connection
             If Not OpenConnection(dbConnection) Then Return
+            dbTransaction = dbConnection.BeginTransaction()
+            dbCommand.Transaction = dbTransaction
 
             'Execute the query
             Try
@@ -141,27 +144,23 @@ Friend Class JoinValvivioPrincipalWorkingSites
 
          End Using
 
-      End Using
+         'Enroll the Site
+         If siteIDs IsNot Nothing AndAlso siteIDs.Count > 0 Then
 
-      'Enroll the Site
-      If siteIDs IsNot Nothing AndAlso siteIDs.Count > 0 Then
+            'Create the Query
+            Dim queryBuilder As New Text.StringBuilder
+            For Each ID In siteIDs
+               queryBuilder.AppendLine(String.Format("INSERT INTO ValvivioPrincipalWorkingSites (ValvivioPrincipal_ID, Site_ID, Session_ID) VALUES (@ValvivioPrincipal_ID,'{0}', @Session_ID)", ID.ToString))
+            Next
 
-         'Create the Query
-         Dim queryBuilder As New Text.StringBuilder
-         For Each ID In siteIDs
-            queryBuilder.AppendLine(String.Format("INSERT INTO ValvivioPrincipalWorkingSites (ValvivioPrincipal_ID, Site_ID, Session_ID) VALUES (@ValvivioPrincipal_ID,'{0}', @Session_ID)", ID.ToString))
-         Next
-
-         'Commit the Enrollment
-         Using dbConnection As DbConnection = GetNewConnectionNoSQLServerCheck()
+            'Commit the Enrollment
             Using dbCommand As DbCommand = GetNewCommand(queryBuilder.ToString, dbConnection, 90)
 
                'Set the Parameter Values
                dbCommand.Parameters.Add(CreateParameterWithValue("@ValvivioPrincipal_ID", DbDataType.UniqueIdentifier, 16, "ValvivioPrincipal_ID", principalID))
                dbCommand.Parameters.Add(CreateParameterWithValue("@Session_ID", DbDataType.UniqueIdentifier, 16, "Session_ID", sessionID))
 
-               'Open the Connection
-               If Not OpenConnection(dbConnection) Then Return
+               dbCommand.Transaction = dbTransaction
 
                'Execute the query
                Try
@@ -170,12 +169,16 @@ Friend Class JoinValvivioPrincipalWorkingSites
 
                Catch ex As Exception
                   ErrorManagement.LogError(ex.ToString)
+                  Return
                End Try
 
             End Using
-         End Using
 
-      End If
+         End If
+
+         dbTransaction.Commit()
+
+      End Using
 
    End Sub
 
