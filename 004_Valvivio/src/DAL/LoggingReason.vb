@@ -245,8 +245,11 @@ Friend Class LoggingReason
                 DbExtensions.DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(tempTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(tempTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
 
         End SyncLock
 
@@ -266,7 +269,7 @@ Friend Class LoggingReason
                 '---------------------------------------------------------------------------------------
 
                 Dim deleteRows As IEnumerable(Of DataRow) = From delRow As DataRow In dsRows _
-                                                            Where modifiedIDs.Contains(delRow.Item("ID"))
+                                                            Where delRow.RowState <> DataRowState.Deleted AndAlso modifiedIDs.Contains(delRow.Item("ID"))
 
                 ' The query is materialised first because rows are removed from the same table
                 ' further down.
@@ -307,7 +310,7 @@ Friend Class LoggingReason
         ' with a modified-collection error.
         For Each row As DataRow In dsRowsToDelete
 
-            Dim dtRow As DataRow = tempTable.Rows.Find(row.Item("ID"))
+            Dim dtRow As DataRow = tempTable.Rows.Find(GetRowID(row))
 
             ' Added rows exist only in the cache, so their absence from the server is expected and
             ' they are kept.
@@ -315,9 +318,11 @@ Friend Class LoggingReason
 
                 ' The event is raised before the removal, so handlers run while the row is still
                 ' in the table.
-                RaiseEvent RowDeletedEvent(row.Item("ID"), New System.EventArgs)
+                RaiseEvent RowDeletedEvent(GetRowID(row), New System.EventArgs)
 
-                Common.ds.Tables(tableName).Rows.Remove(row)
+                SyncLock Common.ds.Tables(tableName)
+                    Common.ds.Tables(tableName).Rows.Remove(row)
+                End SyncLock
 
             End If
 
@@ -360,7 +365,7 @@ Friend Class LoggingReason
             Dim ID As Guid = row("ID")
             ' dsRows is re-evaluated against the current cache table on every pass.
             Dim relatedDatasetRow As DataRow = (From dbRow In dsRows
-                                                Where dbRow("ID").Equals(ID)).FirstOrDefault
+                                                Where GetRowID(dbRow).Equals(ID)).FirstOrDefault
 
             ' The event carries the temp-table row, not the cached row, and it fires before the
             ' merge below adds the row to the cache.
@@ -411,6 +416,11 @@ Friend Class LoggingReason
         End SyncLock
 
     End Sub
+
+    Private Shared Function GetRowID(ByVal row As DataRow) As Object
+        If row.RowState = DataRowState.Deleted Then Return row("ID", DataRowVersion.Original)
+        Return row("ID")
+    End Function
 
 #End Region
 
