@@ -325,8 +325,11 @@ Friend Class Panel
                 DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(tmpTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(tmpTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' This query is deferred. It is re-evaluated each time FirstOrDefault runs, so it reads
@@ -403,7 +406,7 @@ Friend Class Panel
         If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
 
             Dim undeletedRows = From row In ds.Tables(tableName).Rows.Cast(Of Object)()
-                                Where row("Deleted") = True And
+                                Where row("Deleted", If(row.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Default)) = True And
                                       modifiedIDs.Contains(row("ID", If(row.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Default)))
 
             For Each row As DataRow In undeletedRows
@@ -509,7 +512,9 @@ Friend Class Panel
                                                                             DataRowVersion.Default)))
                 ' Rows.Remove drops the row outright rather than marking it Deleted, so no delete
                 ' is sent to the server for it on a later save.
-                ds.Tables(tableName).Rows.Remove(deletedRow)
+                SyncLock ds.Tables(tableName)
+                    ds.Tables(tableName).Rows.Remove(deletedRow)
+                End SyncLock
             End If
         Next
 
@@ -651,11 +656,12 @@ Friend Class Panel
 
         End SyncLock
 
-        ' With keepChanges, every row of the table showing Deleted = True is cleared, not only
-        ' panelID.
-        If keepChanges Then
+        ' With keepChanges and wasModified, only the live row for panelID showing Deleted = True
+        ' is cleared.
+        If keepChanges AndAlso wasModified Then
             Dim undeletedRows = From row In ds.Tables(tableName).Rows.Cast(Of Object)()
-                                Where row("Deleted") = True
+                                Where row.RowState <> DataRowState.Deleted AndAlso
+                                      Equals(row("ID"), panelID) AndAlso row("Deleted") = True
 
             For Each row As Object In undeletedRows
                 row("Deleted") = False
@@ -692,7 +698,7 @@ Friend Class Panel
         ' The shared table can hold rows from sites populated earlier, so rows are filtered to
         ' this site.
         Dim siteData = From row As DataRow In ds.Tables(tableName).Rows
-                       Where CType(row.Item("Site_ID"), Guid) = site.ID
+                       Where row.RowState <> DataRowState.Deleted AndAlso CType(row.Item("Site_ID"), Guid) = site.ID
 
         Dim result As New List(Of Valvivio.Panel)
         For Each row As DataRow In siteData
@@ -829,6 +835,7 @@ Friend Class Panel
                 command.CommandText = "SELECT * FROM PanelJumperSettings WITH (NOLOCK) WHERE Panel_ID = @ID"
                 command.Parameters.Add(CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, panel_ID))
                 command.Connection = GetNewConnection()
+                Try
                 command.Connection.Open()
                 Using reader As DbDataReader = command.ExecuteReader
                     If reader.HasRows Then
@@ -867,7 +874,9 @@ Friend Class Panel
                         End While
                     End If
                 End Using
-                command.Connection.Close()
+                Finally
+                    command.Connection.Dispose()
+                End Try
             End Using
         Catch ex As SqlClient.SqlException
             ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, ex.ToString, ex.StackTrace))
