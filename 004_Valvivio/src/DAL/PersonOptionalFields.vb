@@ -92,8 +92,11 @@ Namespace DAL
                     DbExtensions.DatabaseState.CanConnect = False
                     Exit Sub
                 End Try
-                theAdapter.Fill(tempTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(tempTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
             Dim existingRows As New List(Of DataRow)(workingTable.Select(String.Format("Person_ID = '{0}' AND Site_ID is null", personID), Nothing, DataViewRowState.OriginalRows))
             existingRows.AddRange(workingTable.Select(String.Format("Person_ID = '{0}' AND Site_ID is null", personID), Nothing, DataViewRowState.Deleted))
@@ -225,6 +228,7 @@ Namespace DAL
                     Try
                         Valvivio.DAL.Common.Save(row, theAdapter, transaction)
                     Catch ex1 As SqlClient.SqlException
+                        row.AcceptChanges()
                         row.SetAdded()
                         Throw ex1
                     End Try
@@ -239,8 +243,8 @@ Namespace DAL
             Return Valvivio.DAL.Common.GetMaxRowVersion(From r As DataRow In Valvivio.DAL.Common.ds.Tables(tableName) Where r.RowState <> DataRowState.Deleted AndAlso Object.Equals(r.Item("Person_ID"), personID) AndAlso IsDBNull(r.Item("Site_ID")))
         End Function
         Public Overloads Shared Function Find(ByVal personID As Guid, ByVal optionalFieldID As Guid, ByVal siteID As Guid) As DataRow
-            ' The key values must be in the order of the table's primary key.
-            Return Valvivio.DAL.Common.ds.Tables(tableName).Rows.Find(New Object() {personID, optionalFieldID, siteID})
+            ' Rows are matched on all three values; deleted rows are skipped.
+            Return (From r As DataRow In Valvivio.DAL.Common.ds.Tables(tableName) Where r.RowState <> DataRowState.Deleted AndAlso Object.Equals(r.Item("Person_ID"), personID) AndAlso Object.Equals(r.Item("OptionalField_ID"), optionalFieldID) AndAlso Object.Equals(r.Item("Site_ID"), siteID)).FirstOrDefault()
         End Function
 
         ''' <summary>
@@ -273,7 +277,7 @@ Namespace DAL
         Private Shared Sub OptionalFieldDeleted(ByVal ID As Guid, ByVal e As System.EventArgs)
             ' Original versions are compared so that deleted and modified rows still match on
             ' their stored field. ToList takes a snapshot so rows can be removed while iterating.
-            Dim matches = From r As DataRow In ds.Tables(tableName) Where CType(r.Item("OptionalField_ID", DataRowVersion.Original), Guid) = ID Select r
+            Dim matches = From r As DataRow In ds.Tables(tableName) Where CType(r.Item("OptionalField_ID", If(r.HasVersion(DataRowVersion.Original), DataRowVersion.Original, DataRowVersion.Current)), Guid) = ID Select r
             For Each match As DataRow In matches.ToList
                 ds.Tables(tableName).Rows.Remove(match)
             Next
@@ -366,7 +370,7 @@ Namespace DAL
                 If settings.SiteOptionalFieldsUpdateSettings.Count > 0 Then
                     ' Only the first entry's site is used, so every site field in one call is
                     ' written for that single site. @Site_ID is declared only when site fields
-                    ' exist, and only the site insert uses it.
+                    ' exist, and only the site statements use it.
                     com.Parameters.Add(CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, "Site_ID", settings.SiteOptionalFieldsUpdateSettings(0).Site.ID))
                 End If
                 For Each id As Guid In settings.PersonIDs
@@ -375,13 +379,13 @@ Namespace DAL
                         ' A field not being edited, or with no value, is removed for the person
                         ' instead of being set.
                         If optionalFieldSettings.EditValue And optionalFieldSettings.FieldValue IsNot Nothing Then
-                            ' The existence check ignores Site_ID, so any existing row for this
-                            ' person and field is updated in place whatever its site, and at most
-                            ' one row per person and field is ever inserted here.
-                            com.CommandText = "IF NOT EXISTS (SELECT 1 FROM PersonOptionalFields                WHERE Person_ID = @Person_ID AND OptionalField_ID = @OptionalField_ID)    INSERT INTO PersonOptionalFields (ID, Person_ID, OptionalField_ID, Site_ID, Value)    VALUES (NEWID(), @Person_ID, @OptionalField_ID, @Site_ID, @Value) ELSE    UPDATE PersonOptionalFields SET Value = @Value    WHERE Person_ID = @Person_ID AND OptionalField_ID = @OptionalField_ID;"
+                            ' The existence check and the update match on Site_ID, so only the
+                            ' row for this person, field and site is updated in place, and at most
+                            ' one row per person, field and site is ever inserted here.
+                            com.CommandText = "IF NOT EXISTS (SELECT 1 FROM PersonOptionalFields                WHERE Person_ID = @Person_ID AND OptionalField_ID = @OptionalField_ID AND Site_ID = @Site_ID)    INSERT INTO PersonOptionalFields (ID, Person_ID, OptionalField_ID, Site_ID, Value)    VALUES (NEWID(), @Person_ID, @OptionalField_ID, @Site_ID, @Value) ELSE    UPDATE PersonOptionalFields SET Value = @Value    WHERE Person_ID = @Person_ID AND OptionalField_ID = @OptionalField_ID AND Site_ID = @Site_ID;"
                             com.Parameters("@Value").Value = optionalFieldSettings.FieldValue
                         Else
-                            com.CommandText = "DELETE FROM PersonOptionalFields WHERE Person_ID = @Person_ID AND OptionalField_ID = @OptionalField_ID;"
+                            com.CommandText = "DELETE FROM PersonOptionalFields WHERE Person_ID = @Person_ID AND OptionalField_ID = @OptionalField_ID AND Site_ID = @Site_ID;"
                             ' The delete does not use @Value; it is set so every declared
                             ' parameter has a value when the command runs.
                             com.Parameters("@Value").Value = String.Empty
