@@ -136,9 +136,11 @@ Friend Class PersonOptionalFieldsSite
                 Return
             End Try
 
-            theAdapter.Fill(destTable)
-
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(destTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
         ' OriginalRows covers unchanged, modified and deleted rows; added rows are never collected
         ' here.
@@ -304,6 +306,7 @@ Friend Class PersonOptionalFieldsSite
                     Common.Save(row, theAdapter, transaction)
                 Catch sqlex As SqlException
                     ' Restores the Added state so a later save tries the insert again.
+                    row.RejectChanges()
                     row.SetAdded()
                     Throw sqlex
                 End Try
@@ -320,18 +323,18 @@ Friend Class PersonOptionalFieldsSite
     End Function
 
     Public Shared Function Find(ByVal personID As Guid, ByVal optionalFieldID As Guid, ByVal siteID As Guid) As DataRow
-        ' The key values must follow the order of that table's key columns.
-        Return Common.ds.Tables(tableName).Rows.Find(New Object() {personID, optionalFieldID, siteID})
+        ' The table's key is the ID column alone, so the row is matched on the three values.
+        Return (From r As DataRow In Common.ds.Tables(tableName) Where r.RowState <> DataRowState.Deleted AndAlso [Object].Equals(r("Person_ID"), personID) AndAlso [Object].Equals(r("OptionalField_ID"), optionalFieldID) AndAlso [Object].Equals(r("Site_ID"), siteID) Select r).FirstOrDefault()
     End Function
     Private Shared Sub SiteOptionalFieldRemoved(ByVal SiteID As Guid, ByVal OptID As Guid)
         ' Matching on Original values still finds rows edited or deleted since loading. ToList
         ' lets handlers change the table while the loop runs.
-        For Each row In (From r As DataRow In Common.ds.Tables(tableName) Where [Object].Equals(r("Site_ID", DataRowVersion.Original), SiteID) AndAlso [Object].Equals(r("OptionalField_ID", DataRowVersion.Original), OptID) Select r).ToList
+        For Each row In (From r As DataRow In Common.ds.Tables(tableName) Where r.HasVersion(DataRowVersion.Original) AndAlso [Object].Equals(r("Site_ID", DataRowVersion.Original), SiteID) AndAlso [Object].Equals(r("OptionalField_ID", DataRowVersion.Original), OptID) Select r).ToList
             RaiseEvent PersonOptionalFieldDeleted(row("ID", DataRowVersion.Original), New System.EventArgs)
         Next
     End Sub
     Private Shared Sub SiteOptionalFieldAdded(ByVal SiteID As Guid, ByVal OptID As Guid)
-        For Each row In (From r As DataRow In Common.ds.Tables(tableName) Where [Object].Equals(r("Site_ID", DataRowVersion.Original), SiteID) AndAlso [Object].Equals(r("OptionalField_ID", DataRowVersion.Original), OptID) Select r).ToList
+        For Each row In (From r As DataRow In Common.ds.Tables(tableName) Where r.HasVersion(DataRowVersion.Original) AndAlso [Object].Equals(r("Site_ID", DataRowVersion.Original), SiteID) AndAlso [Object].Equals(r("OptionalField_ID", DataRowVersion.Original), OptID) Select r).ToList
             RaiseEvent PersonOptionalFieldAdded(row, New System.EventArgs)
         Next
     End Sub
