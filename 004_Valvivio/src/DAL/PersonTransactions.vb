@@ -36,13 +36,13 @@ Namespace DAL
             selectCommand.Parameters.Add(Common.CreateParameter("@Session_ID", DbDataType.UniqueIdentifier, 16, "Session_ID", DataRowVersion.Current, False, ParameterDirection.Input))
             CreateTransDataAdapter.SelectCommand = selectCommand
 
-            insertCommand.CommandText = "INSERT INTO Alarm (ID, Site_ID, Panel_ID, TransType, [DateTime], Status, OperatorDone, DateTimeDone, DeviceType, AccessType_ID, Person_ID, Credential_ID, Direction, Location, Type, Credential_Number, GivenName, Surname) VALUES (@ID, @Site_ID, @Panel_ID, @TransType, @[DateTime], @Status, @OperatorDone, @DateTimeDone, @DeviceType, @AccessType_ID, @Person_ID, @Credential_ID, @Direction, @Location, @Type, @Credential_ID, @Credential_Number, @GivenName, @Surname)"
+            insertCommand.CommandText = "INSERT INTO Alarm (ID, Site_ID, Panel_ID, TransType, [DateTime], Status, OperatorDone, DateTimeDone, DeviceType, AccessType_ID, Person_ID, Credential_ID, Direction, Location, Type, Credential_Number, GivenName, Surname) VALUES (@ID, @Site_ID, @Panel_ID, @TransType, @DateTime, @Status, @OperatorDone, @DateTimeDone, @DeviceType, @AccessType_ID, @Person_ID, @Credential_ID, @Direction, @Location, @Type, @Credential_Number, @GivenName, @Surname)"
             insertCommand.Connection = Common.GetNewConnection()
             insertCommand.Parameters.Add(Common.CreateParameter("@ID", DbDataType.UniqueIdentifier, 16, "ID", DataRowVersion.Current, False, ParameterDirection.Input))
             insertCommand.Parameters.Add(Common.CreateParameter("@Site_ID", DbDataType.UniqueIdentifier, 16, "Site_ID", DataRowVersion.Current, False, ParameterDirection.Input))
             insertCommand.Parameters.Add(Common.CreateParameter("@Panel_ID", DbDataType.UniqueIdentifier, 16, "Panel_ID", DataRowVersion.Current, False, ParameterDirection.Input))
             insertCommand.Parameters.Add(Common.CreateParameter("@TransType", DbDataType.Int, 4, "TransType", DataRowVersion.Current, False, ParameterDirection.Input))
-            insertCommand.Parameters.Add(Common.CreateParameter("@[DateTime]", DbDataType.DateTime, 8, "[DateTime]", DataRowVersion.Current, False, ParameterDirection.Input))
+            insertCommand.Parameters.Add(Common.CreateParameter("@DateTime", DbDataType.DateTime, 8, "DateTime", DataRowVersion.Current, False, ParameterDirection.Input))
             insertCommand.Parameters.Add(Common.CreateParameter("@Status", DbDataType.NVarChar, 1, "Status", DataRowVersion.Current, False, ParameterDirection.Input))
             insertCommand.Parameters.Add(Common.CreateParameter("@OperatorDone", DbDataType.NVarChar, 50, "OperatorDone", DataRowVersion.Current, False, ParameterDirection.Input))
             insertCommand.Parameters.Add(Common.CreateParameter("@DateTimeDone", DbDataType.DateTime, 8, "DateTimeDone", DataRowVersion.Current, False, ParameterDirection.Input))
@@ -63,7 +63,7 @@ Namespace DAL
             updateCommand.CommandText = "UPDATE Alarm SET " & _
                     "   Status = @Status, OperatorDone = @OperatorDone, DateTimeDone = @DateTimeDone " & _
                     "WHERE  ID = @Original_ID AND [RowVersion] = @Original_RowVersion"
-            insertCommand.Connection = Common.GetNewConnection()
+            updateCommand.Connection = Common.GetNewConnection()
             updateCommand.Parameters.Add(Common.CreateParameter("@Status", DbDataType.NVarChar, 1, "Status", DataRowVersion.Current, False, ParameterDirection.Input))
             updateCommand.Parameters.Add(Common.CreateParameter("@OperatorDone", DbDataType.NVarChar, 50, "OperatorDone", DataRowVersion.Current, False, ParameterDirection.Input))
             updateCommand.Parameters.Add(Common.CreateParameter("@DateTimeDone", DbDataType.DateTime, 8, "DateTimeDone", DataRowVersion.Current, False, ParameterDirection.Input))
@@ -118,7 +118,9 @@ Namespace DAL
                 ' sites. Rows still in Added state are kept so pending inserts are not lost.
                 ' Rows.Find relies on the primary key that Clone copied onto tbl.
                 If tbl.Rows.Find(row("ID")) Is Nothing And row.RowState <> DataRowState.Added Then
-                    ds.Tables(tableName).Rows.Remove(row)
+                    SyncLock ds.Tables(tableName)
+                        ds.Tables(tableName).Rows.Remove(row)
+                    End SyncLock
                 End If
             Next
 
@@ -208,9 +210,12 @@ Namespace DAL
             ' person has no transactions.
             If table.Columns.Count = 0 Then Return Enumerable.Empty(Of Transaction)()
 
-            Dim lst = From row In ds.Tables(tableName).Rows Where Object.Equals(row("Person_ID"), personID)
-            ' The query is deferred. Rows are read from the shared table when the caller
-            ' enumerates, so later merges or removals are reflected in what the caller sees.
+            Dim lst As List(Of DataRow)
+            SyncLock ds.Tables(tableName)
+                lst = (From row As DataRow In ds.Tables(tableName).Rows Where Object.Equals(row("Person_ID"), personID)).ToList()
+            End SyncLock
+            ' The matching rows are copied under the table lock, so the caller enumerates a
+            ' snapshot taken at this call; later merges or removals are not reflected.
             Return From row In lst Select New Transaction(row)
         End Function
 
