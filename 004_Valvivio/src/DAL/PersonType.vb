@@ -110,8 +110,11 @@ Friend Class PersonType
         DbExtensions.DatabaseState.CanConnect = False
         Return
       End Try
-      theAdapter.Fill(newTable)
-      theAdapter.SelectCommand.Connection.Close()
+      Try
+        theAdapter.Fill(newTable)
+      Finally
+        theAdapter.SelectCommand.Connection.Close()
+      End Try
     End SyncLock
 
     'Create an enumeration of all of the rows in the PersonType datatable.
