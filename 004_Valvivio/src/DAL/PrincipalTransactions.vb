@@ -22,6 +22,7 @@ Namespace DAL
             Protected Property Timer As Timer
             Public Event RefreshedEvent()
             Private stillRefreshing As Boolean = False
+            Private ReadOnly refreshLock As New Object
 
             Public Sub New(ByVal principal As ValvivioPrincipal)
                 Me.Principal = principal
@@ -34,11 +35,20 @@ Namespace DAL
             Private Sub AutoRefresh(ByVal sender As Object, ByVal e As ElapsedEventArgs)
                 ' Elapsed runs on thread-pool threads and keeps firing while a Populate is still
                 ' running; this flag makes those ticks skip instead of starting a second refresh.
-                If Not stillRefreshing Then
-                    stillRefreshing = True
-                    Populate(Me.Principal, True)
-                    RaiseEvent RefreshedEvent()
-                    stillRefreshing = False
+                Dim startRefresh As Boolean = False
+                SyncLock refreshLock
+                    If Not stillRefreshing Then
+                        stillRefreshing = True
+                        startRefresh = True
+                    End If
+                End SyncLock
+                If startRefresh Then
+                    Try
+                        Populate(Me.Principal, True)
+                        RaiseEvent RefreshedEvent()
+                    Finally
+                        stillRefreshing = False
+                    End Try
                 End If
             End Sub
 
@@ -125,7 +135,7 @@ Namespace DAL
 
             ' Rows whose cached Status differs from the database are collected before the merge,
             ' so their events fire only after the new values are in place.
-            For Each row In theTable.AsEnumerable.Join(freshTable.AsEnumerable, Function(rowIn) rowIn.Item("ID"), _
+            For Each row In theTable.AsEnumerable.Where(Function(r) r.RowState <> DataRowState.Deleted).Join(freshTable.AsEnumerable, Function(rowIn) rowIn.Item("ID"), _
                                                        Function(DBTableRow) DBTableRow.Item("ID"), _
                                                        Function(outerRow, DBTableRow) New With {.row = outerRow, .DBTableRow = DBTableRow}) _
                                                   .Where(Function(a) a.row.Item("Status") <> a.DBTableRow.Item("Status")) _
@@ -140,6 +150,7 @@ Namespace DAL
             If preserveChanges And theTableChanges Is Nothing = False Then
                 Parallel.ForEach(theTableChanges.AsEnumerable, _
                                  Sub(dtr)
+                                     SyncLock freshTable
                                      If dtr.RowState = DataRowState.Modified Or _
                                         dtr.RowState = DataRowState.Deleted Then
 
@@ -147,7 +158,7 @@ Namespace DAL
                                          ' so the merge brings the edits back instead of
                                          ' overwriting them. Read-only columns keep their database
                                          ' values.
-                                         Dim mergerow = freshTable.Rows.Find(dtr.Item("ID"))
+                                         Dim mergerow = freshTable.Rows.Find(dtr.Item("ID", If(dtr.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)))
 
                                          If mergerow IsNot Nothing Then
                                              If dtr.RowState = DataRowState.Modified Then
@@ -161,6 +172,7 @@ Namespace DAL
                                              End If
                                          End If
                                      End If
+                                     End SyncLock
                                  End Sub)
             End If
 
@@ -178,8 +190,10 @@ Namespace DAL
                 Populate(principal, False)
                 ' A timer is created only on the first load for a principal; later calls read from
                 ' the cached table.
-                PrincipalTimers.Add(principal, New PrincipalTimer(principal))
+                If Not PrincipalTimers.ContainsKey(principal) Then PrincipalTimers.Add(principal, New PrincipalTimer(principal))
             End If
+
+            If PrincipalTables.ContainsKey(principal.ID) = False Then Return Enumerable.Empty(Of Transaction)()
 
             Return From row In PrincipalTables(principal.ID)
                    Where row.RowState <> DataRowState.Deleted
@@ -315,6 +329,7 @@ Namespace DAL
                            Where Equals(Row("Site_ID"), SiteID)
                            Select Row
 
+            SyncLock Common.ds.Tables(tableName)
             For Each row In siteRows.ToArray
                 ' Cached rows for this site that are missing from the database are removed, except
                 ' rows added locally that have not been saved yet.
@@ -322,6 +337,7 @@ Namespace DAL
                     Common.ds.Tables(tableName).Rows.Remove(row)
                 End If
             Next
+            End SyncLock
 
             ' siteRows is evaluated again here, after the removals. Only database rows not already
             ' cached are merged, so existing cached rows keep their current values.
@@ -335,14 +351,19 @@ Namespace DAL
         End Sub
 
         Public Shared Function GetAntiPassbackAlarms(ByVal site As Global.Valvivio.Site) As IEnumerable(Of Transaction)
-            theAdapter.SelectCommand.Parameters("@DateTime").Value = Format(Date.UtcNow.AddMinutes(-3), "yyyy-MM-dd HH:mm:ss")
+            SyncLock theAdapter.SelectCommand
+                theAdapter.SelectCommand.Parameters("@DateTime").Value = Format(Date.UtcNow.AddMinutes(-3), "yyyy-MM-dd HH:mm:ss")
+            End SyncLock
             AntiPassbackPopulate(site.ID)
             ' If the schema could not be loaded, an empty sequence is returned instead of rows
             ' without columns.
             If table.Columns.Count = 0 Then Return Enumerable.Empty(Of Transaction)()
-            Return From row In Common.ds.Tables(tableName).Rows
-                   Where Equals(row("Site_ID"), site.ID) _
-                   Select New Transaction(row)
+            ' The cached table is read into a list under its lock before this returns.
+            SyncLock Common.ds.Tables(tableName)
+                Return (From row In Common.ds.Tables(tableName).Rows
+                       Where Equals(row("Site_ID"), site.ID) _
+                       Select New Transaction(row)).ToList
+            End SyncLock
         End Function
 
         Private Shared Sub Row_Changed(ByVal sender As Object, ByVal e As DataRowChangeEventArgs)
