@@ -71,9 +71,11 @@ Friend Class Router
                 DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(tmpTable)
-
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(tmpTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         Dim selectedRows = ds.Tables(tableName).AsEnumerable.Where(Function(row) row.RowState <> DataRowState.Deleted AndAlso Object.Equals(row.Item("ParentNumber"), gateway.Number))
@@ -135,7 +137,7 @@ Friend Class Router
 
         Return ds.Tables(tableName).Rows.Cast(Of Object).Where(
             Function(row)
-                Return row("ParentNumber") = Gateway.Number
+                Return DirectCast(row, DataRow).RowState <> DataRowState.Deleted AndAlso row("ParentNumber") = Gateway.Number
             End Function).Select(
             Function(row)
                 Return New Valvivio.Router(row, Gateway)
