@@ -168,15 +168,17 @@ Friend Class SMTP
                 Return
             End Try
 
-            theAdapter.Fill(actual_table)
-
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(actual_table)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
 
         End SyncLock
 
         ' This query is deferred, so each use below reads the current rows of the shared table
         ' again.
-        Dim tSmallestData = From r As DataRow In ds.Tables(tableName)
+        Dim tSmallestData = From r As DataRow In ds.Tables(tableName) Where r.RowState <> DataRowState.Deleted
 
         Dim iMaxRowVersion As Long = Common.GetMaxRowVersion(tSmallestData)
 
@@ -205,11 +207,11 @@ Friend Class SMTP
             Next
         End With
 
-        If unchangedRows.Count > 0 Then
-            ds.Merge(unchangedRows.ToArray(), False, MissingSchemaAction.Ignore)
-        End If
-
         SyncLock ds.Tables(tableName)
+            If unchangedRows.Count > 0 Then
+                ds.Merge(unchangedRows.ToArray(), False, MissingSchemaAction.Ignore)
+            End If
+
             ds.Merge(changes.ToArray(), KeepChanges, MissingSchemaAction.Ignore)
         End SyncLock
 
