@@ -154,8 +154,11 @@ Namespace DAL
                         DatabaseState.CanConnect = False
                         Exit Sub
                     End Try
-                    theAdapter.Fill(tempTable)
-                    theAdapter.SelectCommand.Connection.Close()
+                    Try
+                        theAdapter.Fill(tempTable)
+                    Finally
+                        theAdapter.SelectCommand.Connection.Close()
+                    End Try
                 End SyncLock
 
                 ' This query is lazy and runs again each time it is enumerated, so later reads see
@@ -235,10 +238,11 @@ Namespace DAL
                 For Each row As DataRow In rows.ToArray()
                     ' The loop walks a snapshot array because removing from the table while the
                     ' lazy query enumerates it would throw. Every local row of this time zone that
-                    ' is missing from the fresh read is removed, whatever its RowState. The event
+                    ' is missing from the fresh read is removed, except rows added locally and not
+                    ' yet saved when keepChanges is True. The event
                     ' is raised while the row is still in the table. Rows.Remove leaves no pending
                     ' delete to send to the database.
-                    If tempTable.Rows.Find(row.Item("ID")) Is Nothing Then
+                    If Not (keepChanges AndAlso row.RowState = DataRowState.Added) AndAlso tempTable.Rows.Find(row.Item("ID")) Is Nothing Then
                         RaiseEvent ScheduleDeleted(row("ID"), timeZoneID)
                         ds.Tables(tableName).Rows.Remove(row)
                     End If
@@ -302,7 +306,7 @@ Namespace DAL
                 If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
                     ' Setting the flag on an Unchanged row makes it Modified, so these rows are
                     ' sent with Deleted False on the next save.
-                    Dim deletedrows = From row In ds.Tables(tableName).Rows Where row("Deleted") = True And
+                    Dim deletedrows = From row In ds.Tables(tableName).Rows Where row.RowState <> DataRowState.Deleted AndAlso row("Deleted") = True AndAlso
                                modifiedIDs.Contains(CType(row("ID"), Guid))
                     For Each row In deletedrows
                         row("Deleted") = False
