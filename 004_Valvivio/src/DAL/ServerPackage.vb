@@ -164,6 +164,7 @@ Namespace DAL
             End SyncLock
             ' Rows cached for this panel that are missing from the fresh result have left the
             ' select window, so they are removed before the merge.
+            SyncLock ds.Tables(tableName)
             Dim notDeletedRows = From row In ds.Tables(tableName) Where Object.Equals(row("Panel_ID"), PanelID)
 
             ' ToArray takes a snapshot first, because removing rows while the query is still
@@ -176,7 +177,6 @@ Namespace DAL
                 If foundRows Is Nothing Then ds.Tables(tableName).Rows.Remove(row)
             Next
 
-            SyncLock ds.Tables(tableName)
                 ' With preserveChanges False, incoming values overwrite matching cached rows,
                 ' including any local edits not yet saved.
                 ds.Tables(tableName).Merge(newTable, False)
@@ -219,6 +219,7 @@ Namespace DAL
                 Catch ex As Exception
                     LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, ex.ToString, ex.StackTrace))
                     DatabaseState.CanConnect = False
+                    row.RejectChanges()
                 End Try
                 If conn.State <> ConnectionState.Open Then Exit Sub
 
@@ -302,10 +303,11 @@ Namespace DAL
             ' returned as they stand.
             PanelPackagesPopulate(panelID)
             If table.Columns.Count = 0 Then Return Enumerable.Empty(Of PendingPackage)
-            ' The query is deferred and reads the cached table when it is enumerated, not when
-            ' this returns.
-            Return From row In ds.Tables(tableName).Rows
-                   Where Object.Equals(row("Panel_ID"), panelID) Select New PendingPackage(row)
+            ' The cached table is read into a list under its lock before this returns.
+            SyncLock ds.Tables(tableName)
+                Return (From row In ds.Tables(tableName).Rows
+                       Where Object.Equals(row("Panel_ID"), panelID) Select New PendingPackage(row)).ToList
+            End SyncLock
         End Function
 
 
