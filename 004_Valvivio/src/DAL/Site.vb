@@ -146,9 +146,11 @@ Friend Class Site
                 Exit Sub
             End Try
 
-            theAdapter.Fill(dbtable)
-
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(dbtable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         Dim changes As DataTable = table.GetChanges
