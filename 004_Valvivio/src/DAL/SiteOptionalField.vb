@@ -86,8 +86,11 @@ Friend Class SiteOptionalField
                 DbExtensions.DatabaseState.CanConnect = False
                 Return
             End Try
-            theAdapter.Fill(tmpTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(tmpTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' This is a lazy query, so each use re-reads the cache and reflects rows removed in the
