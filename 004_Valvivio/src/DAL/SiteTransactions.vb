@@ -102,6 +102,7 @@ Friend Class SiteTransactions
         If Not DatabaseState.CanConnect Then Exit Sub
 
         Dim SiteTable As DataTable
+        SyncLock SiteTables
         If SiteTables.ContainsKey(SiteID) Then
             SiteTable = SiteTables(SiteID)
         Else
@@ -113,6 +114,7 @@ Friend Class SiteTransactions
             AddHandler SiteTable.RowChanged, AddressOf Row_Changed
             AddHandler SiteTable.RowDeleted, AddressOf Row_Changed
         End If
+        End SyncLock
 
         ' A table can exist with no columns if an earlier schema load failed, so the schema is
         ' retried here before filling.
@@ -184,7 +186,7 @@ Friend Class SiteTransactions
 
         ' Status differences are captured before the merge overwrites them. The events are raised
         ' only after the merge, so handlers see the merged row.
-        For Each changedRow In (From row In SiteTable.AsEnumerable
+        For Each changedRow In (From row In SiteTable.AsEnumerable.Where(Function(r) r.RowState <> DataRowState.Deleted)
                                 Join DBTableRow In emptyDtFromDb.AsEnumerable
                               On row("ID") Equals DBTableRow("ID")
                             Where row("Status") <> DBTableRow("Status")
@@ -201,6 +203,7 @@ Friend Class SiteTransactions
         ' bring it back. Rows.Find relies on the primary key copied by Clone.
         If KeepChanges And list IsNot Nothing Then
             Parallel.ForEach(list.AsEnumerable, Sub(row)
+                                                    SyncLock emptyDtFromDb
                                                     If row.RowState = DataRowState.Modified Or row.RowState = DataRowState.Deleted Then
                                                         Dim myEditDbRow As DataRow = emptyDtFromDb.Rows.Find(row("ID", DataRowVersion.Original))
                                                         If myEditDbRow IsNot Nothing Then
@@ -213,6 +216,7 @@ Friend Class SiteTransactions
                                                             End If
                                                         End If
                                                     End If
+                                                    End SyncLock
 
                                                 End Sub)
         End If
@@ -280,6 +284,7 @@ Friend Class SiteTransactions
                             adp.Fill(dst)
                         Catch ex As Exception
                             ErrorManagement.LogError(ex.ToString)
+                            Return sitTrans
                         End Try
 
                         ' Repeats the Site_ID filter on the client side. The result holds at most
@@ -330,6 +335,7 @@ Friend Class SiteTransactions
                             adp.Fill(dst)
                         Catch ex As Exception
                             ErrorManagement.LogError(ex.ToString)
+                            Return sitTrans
                         End Try
 
                         If dst.Tables(0).Rows.Count > 0 Then
@@ -401,6 +407,7 @@ Friend Class SiteTransactions
                         Catch ex As Exception
 
                             ErrorManagement.LogError(ex.ToString)
+                            Return sitTrans
 
                         End Try
 
@@ -499,16 +506,22 @@ Friend Class SiteTransactions
         End Sub
 
         Dim stillRefreshing As Boolean = False
+        Private ReadOnly refreshLock As New Object
 
         Public Event RefreshedEvent()
         Private Sub AutoRefresh(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
             ' Ticks that arrive while a refresh is still in progress are skipped.
-            If stillRefreshing Then Exit Sub
-            stillRefreshing = True
-            ' KeepChanges is True so that unsaved operator edits survive each refresh.
-            SiteTransPopulate(SiteID, True)
-            RaiseEvent RefreshedEvent()
-            stillRefreshing = False
+            SyncLock refreshLock
+                If stillRefreshing Then Exit Sub
+                stillRefreshing = True
+            End SyncLock
+            Try
+                ' KeepChanges is True so that unsaved operator edits survive each refresh.
+                SiteTransPopulate(SiteID, True)
+                RaiseEvent RefreshedEvent()
+            Finally
+                stillRefreshing = False
+            End Try
         End Sub
 
         Public Sub PauseRefresh()
