@@ -128,22 +128,25 @@ Namespace DAL
                         Exit Sub
                     End Try
                     ' Fill leaves an already open connection open, so it is closed explicitly.
-                    theAdapter.Fill(toRemove)
-                    theAdapter.SelectCommand.Connection.Close()
+                    Try
+                        theAdapter.Fill(toRemove)
+                    Finally
+                        theAdapter.SelectCommand.Connection.Close()
+                    End Try
                 End SyncLock
 
                 Dim row As DataRow
-                ' ToArray takes a snapshot, because removing rows while enumerating the Rows
-                ' collection would break the loop.
-                For Each row In table.AsEnumerable.ToArray
-                    ' Merge only adds and updates rows, so cached sessions that no longer exist in
-                    ' the database are removed first.
-                    If toRemove.Rows.Find(New Object() {row("PrincipalID"), row("MachineName"), row("SoftwareName")}) Is Nothing Then
-                        table.Rows.Remove(row)
-                    End If
-                Next
-
                 SyncLock table
+                    ' ToArray takes a snapshot, because removing rows while enumerating the Rows
+                    ' collection would break the loop.
+                    For Each row In table.AsEnumerable.ToArray
+                        ' Merge only adds and updates rows, so cached sessions that no longer exist in
+                        ' the database are removed first.
+                        If toRemove.Rows.Find(New Object() {row("PrincipalID"), row("MachineName"), row("SoftwareName")}) Is Nothing Then
+                            table.Rows.Remove(row)
+                        End If
+                    Next
+
                     ' With preserveChanges False, database values overwrite cached values,
                     ' including edits that have not been saved.
                     table.Merge(toRemove, False)
@@ -158,8 +161,10 @@ Namespace DAL
             If table.Columns.Count = 0 Then
                 Return Enumerable.Empty(Of SoftwareConnection)()
             End If
-            ' The sequence is lazy, so it reads the table when enumerated, not when returned.
-            Return table.Rows.Cast(Of DataRow)().Select(Function(row) New SoftwareConnection(row))
+            ' The table is read into a list under its lock before this returns.
+            SyncLock table
+                Return table.Rows.Cast(Of DataRow)().Select(Function(row) New SoftwareConnection(row)).ToList
+            End SyncLock
         End Function
 
         Friend Shared Function UpdateConnection(row As DataRow) As Boolean
