@@ -113,8 +113,11 @@ Friend Class Template
                 DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(t)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(t)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' The query is lazy and runs again on each use, so later steps no longer see rows removed
@@ -127,13 +130,15 @@ Friend Class Template
         End If
 
         'remove any rows that are not on the server
-        For Each r As DataRow In existingRows.ToArray
-            If t.Rows.Find(r("ID")) Is Nothing Then
-                ' Raised before removal, so handlers still find the row in the table.
-                RaiseEvent TemplateDeleted(r("ID"), templateType)
-                ds.Tables(tableName).Rows.Remove(r)
-            End If
-        Next
+        SyncLock ds.Tables(tableName)
+            For Each r As DataRow In existingRows.ToArray
+                If t.Rows.Find(r("ID")) Is Nothing Then
+                    ' Raised before removal, so handlers still find the row in the table.
+                    RaiseEvent TemplateDeleted(r("ID"), templateType)
+                    ds.Tables(tableName).Rows.Remove(r)
+                End If
+            Next
+        End SyncLock
 
         ' Taken after the removals, so it covers only rows still cached in this scope. For
         ' example, with a cached maximum of 1000, server rows at 998 and 1005 yield only the 1005
@@ -150,7 +155,7 @@ Friend Class Template
 
             If eRow Is Nothing Then
                 If templateType Is GetType(Map) Then
-                    If Equals(id, Guid.Empty) Then
+                    If Not Equals(id, Guid.Empty) Then
                         RaiseEvent MapTemplateAdded(r, templateType, siteID)
                     End If
                 Else
@@ -203,7 +208,7 @@ Friend Class Template
 
         ' Lazy: a new Map is built for each row every time the result is enumerated.
         Dim temp = From r As DataRow In table.Rows _
-                    Where Equals(r("Site_ID"), site.ID) _
+                    Where r.RowState <> DataRowState.Deleted AndAlso Equals(r("Site_ID"), site.ID) _
                     Select New Map(r, site)
 
         Return temp
@@ -212,7 +217,7 @@ Friend Class Template
     Public Shared Function GetCommonCardTemplates() As IEnumerable(Of CardTemplate)
         Populate(System.Guid.Empty, GetType(CardTemplate))
         Dim templates = From r As DataRow In ds.Tables(tableName).AsEnumerable() _
-                        Where IsDBNull(r("Site_ID")) _
+                        Where r.RowState <> DataRowState.Deleted AndAlso IsDBNull(r("Site_ID")) _
                         Select New CardTemplate(r)
         Return templates
     End Function
