@@ -118,8 +118,11 @@ Namespace DAL
                     DbExtensions.DatabaseState.CanConnect = False
                     Exit Sub
                 End Try
-                theAdapter.Fill(tempTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(tempTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             ' This query is deferred, so each use re-reads the table. After the removals below, it
@@ -131,14 +134,16 @@ Namespace DAL
 
             ' The snapshot is needed because removing rows while enumerating the live query would
             ' break the enumeration.
-            For Each row In keysOnly.ToArray
-                ' Rows added locally and not yet saved are kept even though the database does not
-                ' have them yet. Rows.Remove leaves no pending delete for Save.
-                If tempTable.Rows.Find(New Object() {row.Item("Panel_ID"), row.Item("TimeZone_ID")}) Is Nothing _
-                And row.RowState <> DataRowState.Added Then
-                    ds.Tables(tableName).Rows.Remove(row)
-                End If
-            Next
+            SyncLock ds.Tables(tableName)
+                For Each row In keysOnly.ToArray
+                    ' Rows added locally and not yet saved are kept even though the database does not
+                    ' have them yet. Rows.Remove leaves no pending delete for Save.
+                    If tempTable.Rows.Find(New Object() {row.Item("Panel_ID"), row.Item("TimeZone_ID")}) Is Nothing _
+                    And row.RowState <> DataRowState.Added Then
+                        ds.Tables(tableName).Rows.Remove(row)
+                    End If
+                Next
+            End SyncLock
 
             Dim modifiedRows() As DataRow
 
