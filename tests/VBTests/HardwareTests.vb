@@ -219,6 +219,22 @@ Public Class HardwareTests
         Assert.Equal(23, ApplicationSettings.DeviceStatusImages.Count)
     End Sub
 
+    <Fact>
+    Public Sub ADoorOnTheSitesSecondTimeZoneGetsThatZonesNumberInItsPackage()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
+        Dim door As Door = SeedDoor(site)
+        For number As Integer = 1 To 2
+            Dim zoneID As Guid = Guid.NewGuid
+            TestData.Execute("INSERT INTO TimeZone (ID, Name, Type, Deleted) VALUES (@ID, @Name, @Type, 0)", "@ID", zoneID, "@Name", "Zone " & number, "@Type", CInt(Enums.ScheduleTypes.ValvivioSchedule))
+            TestData.Execute("INSERT INTO SiteTimeZones (Site_ID, TimeZone_ID, TimeZoneNumber) VALUES (@Site, @ID, @Number)", "@Site", site.ID, "@ID", zoneID, "@Number", number)
+        Next
+        door.AssignedTimeZone = site.TimeZones.Single(Function(t) t.Number = 2).TimeZone
+
+        Dim package As String = CStr(DirectCast(Comms.CreateAssignTZToDoorsPackageRow(DirectCast(door.Parent, ACU)), DataRow)("Package"))
+
+        Assert.Equal(ChrW(2), package(door.Number))   ' after the shunt byte, one byte per door
+    End Sub
+
     ''' <summary>
     ''' The partition and area panes offer a site's intrusion panels only: they cast the panel to an ICU.
     ''' </summary>
