@@ -272,6 +272,22 @@ Public Class ReportTests
     End Sub
 
     ''' <summary>
+    ''' The holiday report with past holidays included lists a holiday whose one date is past.
+    ''' </summary>
+    <Fact>
+    Public Sub TheHolidayReportWithPastHolidaysListsAHolidayThatHasPassed()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "CanRunReports"))
+        Dim holidayID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO Holiday (ID, IsMaster, Name, HolidayDate, RecurrenceMode, Deleted) VALUES (@ID, 0, N'Old fair', @Date, @Mode, 0)",
+                         "@ID", holidayID, "@Date", Date.Today.AddYears(-1), "@Mode", CInt(Enums.HolidayRecurrenceMode.Once))
+        TestData.Execute("INSERT INTO SiteHolidays (Site_ID, Holiday_ID, HolidayType) VALUES (@Site, @ID, 0)", "@Site", site.ID, "@ID", holidayID)
+
+        Dim details As DataSet = DAL.CreateReport.HolidayDetails(site.ID, {holidayID}.ToList, True, True)
+
+        Assert.Equal("Old fair", details.Tables("Holidays").Rows.Cast(Of DataRow).Single()("Name"))
+    End Sub
+
+    ''' <summary>
     ''' An active person of a new person type, with no site settings, holding an active credential
     ''' of the number; returns the person's ID.
     ''' </summary>
