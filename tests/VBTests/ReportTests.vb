@@ -288,6 +288,29 @@ Public Class ReportTests
     End Sub
 
     ''' <summary>
+    ''' The door in/out summary counts a reader's entries beside its events without a direction.
+    ''' </summary>
+    <Fact>
+    Public Sub TheDoorInOutSummaryCountsEntriesBesideEventsWithoutDirection()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "CanRunReports"))
+        Dim panelID As Guid = Guid.NewGuid
+        Dim doorID As Guid = Guid.NewGuid
+        Dim readerID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO Panel (ID, Site_ID, Name, Deleted) VALUES (@ID, @Site, N'Hall ACU', 0)", "@ID", panelID, "@Site", site.ID)
+        TestData.Execute("INSERT INTO Door (ID, Panel_ID, Number, Name, Deleted) VALUES (@ID, @Panel, 1, N'Hall', 0)", "@ID", doorID, "@Panel", panelID)
+        TestData.Execute("INSERT INTO Reader (ID, Panel_ID, Number, Name, Direction, Deleted) VALUES (@ID, @Panel, 1, N'Hall in', 0, 0)", "@ID", readerID, "@Panel", panelID)
+        TestData.Execute("INSERT INTO DoorReaders (Door_ID, Reader_ID) VALUES (@Door, @Reader)", "@Door", doorID, "@Reader", readerID)
+        For Each direction As Object In New Object() {CInt(Enums.Direction.In), DBNull.Value}
+            TestData.Execute("INSERT INTO Alarm (ID, Type, Site_ID, Panel_ID, TransType, [DateTime], AccessType_ID, Direction) VALUES (@ID, 1, @Site, @Panel, @Type, @Time, @Reader, @Direction)",
+                             "@ID", Guid.NewGuid, "@Site", site.ID, "@Panel", panelID, "@Type", CInt(Enums.TransactionType.AccessGranted), "@Time", Date.UtcNow, "@Reader", readerID, "@Direction", direction)
+        Next
+
+        Dim summary As DataTable = DAL.CreateReport.DoorInOutSummary({site.ID}.ToList, {readerID}.ToList, Date.Now.AddHours(-1), Date.Now.AddHours(1))
+
+        Assert.Equal(1, summary.Rows.Cast(Of DataRow).Single()("InCount"))
+    End Sub
+
+    ''' <summary>
     ''' An active person of a new person type, with no site settings, holding an active credential
     ''' of the number; returns the person's ID.
     ''' </summary>
