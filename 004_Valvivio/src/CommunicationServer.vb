@@ -70,11 +70,12 @@ Public Class CommunicationServer
         End Get
         Set(value As String)
             Validator.ValidateProperty(value, EncryptionKeyValidationContext)
-            _propertyHistory.Add("EncryptionKey", EncryptionKey, Me, False, "", True, Nothing)
-            If value.Length = 0 Then
-                _row("EncryptionKey") = value
+            If String.IsNullOrEmpty(value) Then
+                _propertyHistory.Add("EncryptionKey", EncryptionKey, Me, False, "", True, Nothing)
+                _row("EncryptionKey") = If(value, CObj(DBNull.Value))
                 OnPropertyChanged(EncryptionKeyEventArgs)
             ElseIf value.Length * 4 = EncryptionLength Then
+                _propertyHistory.Add("EncryptionKey", EncryptionKey, Me, False, "", True, Nothing)
                 _row("EncryptionKey") = value
                 OnPropertyChanged(EncryptionKeyEventArgs)
             Else
@@ -95,7 +96,7 @@ Public Class CommunicationServer
             Return CType(If(IsDBNull(_row("EncryptionLength")), Nothing, _row("EncryptionLength")), Enums.AESKeyLength)
         End Get
         Set(value As Enums.AESKeyLength)
-            If Not Object.Equals(value, _row("EncryptionLength")) Then
+            If IsDBNull(_row("EncryptionLength")) OrElse value <> EncryptionLength Then
                 Validator.ValidateProperty(value, EncryptionLengthValidationContext)
                 _propertyHistory.Add("EncryptionLength", EncryptionLength, Me, False, "", True, Nothing)
                 ' The new length is written to the row before the key is adjusted. The
@@ -148,14 +149,15 @@ Public Class CommunicationServer
         End Get
         Set(value As Integer?)
             Validator.ValidateProperty(value, UDPRemotePortValidationContext)
-            _propertyHistory.Add("UDPRemotePort", UDPRemotePort, Me, False, "", True, Nothing)
             ' Nothing clears the column by storing DBNull.
             If value Is Nothing Then
+                _propertyHistory.Add("UDPRemotePort", UDPRemotePort, Me, False, "", True, Nothing)
                 _row("UDPRemotePort") = DBNull.Value
             Else
                 If value < 1 OrElse value > 65535 Then
                     Throw New ArgumentException(Utils.GetResource("SelectValidPortNumber"))
                 Else
+                    _propertyHistory.Add("UDPRemotePort", UDPRemotePort, Me, False, "", True, Nothing)
                     _row("UDPRemotePort") = CType(value, Object)
                 End If
             End If
@@ -192,13 +194,14 @@ Public Class CommunicationServer
         End Get
         Set(value As Integer?)
             Validator.ValidateProperty(value, UDPLocalPortValidationContext)
-            _propertyHistory.Add("UDPLocalPort", UDPLocalPort, Me, False, "", True, Nothing)
             If value Is Nothing Then
+                _propertyHistory.Add("UDPLocalPort", UDPLocalPort, Me, False, "", True, Nothing)
                 _row("UDPLocalPort") = DBNull.Value
             Else
                 If value < 1 OrElse value > 65535 Then
                     Throw New ArgumentException(Utils.GetResource("SelectValidPortNumber"))
                 Else
+                    _propertyHistory.Add("UDPLocalPort", UDPLocalPort, Me, False, "", True, Nothing)
                     _row("UDPLocalPort") = CType(value, Object)
                 End If
             End If
@@ -324,11 +327,13 @@ Public Class CommunicationServer
         Set(value As Integer?)
             Validator.ValidateProperty(value, KONEPrimaryPortValidationContext)
             If value Is Nothing Then
+                _propertyHistory.Add("KONEPrimaryPort", KONEPrimaryPort, Me, False, "", True, Nothing)
                 _row("KONEPrimaryPort") = DBNull.Value
             Else
                 If value < 1 OrElse value > 65535 Then
                     Throw New ArgumentException(Utils.GetResource("SelectValidPortNumber"))
                 Else
+                    _propertyHistory.Add("KONEPrimaryPort", KONEPrimaryPort, Me, False, "", True, Nothing)
                     _row("KONEPrimaryPort") = CType(value, Object)
                 End If
             End If
@@ -367,11 +372,13 @@ Public Class CommunicationServer
         Set(value As Integer?)
             Validator.ValidateProperty(value, KONEBackupPortValidationContext)
             If value Is Nothing Then
+                _propertyHistory.Add("KONEBackupPort", KONEBackupPort, Me, False, "", True, Nothing)
                 _row("KONEBackupPort") = DBNull.Value
             Else
                 If value < 1 OrElse value > 65535 Then
                     Throw New ArgumentException(Utils.GetResource("SelectValidPortNumber"))
                 Else
+                    _propertyHistory.Add("KONEBackupPort", KONEBackupPort, Me, False, "", True, Nothing)
                     _row("KONEBackupPort") = CType(value, Object)
                 End If
             End If
@@ -498,9 +505,9 @@ Public Class CommunicationServer
     Friend Sub SystemLogging(ByVal transaction As DbTransaction)
 
         Dim transactionType As Enums.SystemTransactionType = Nothing
-        ' A row that is not yet in a table counts as newly created. Anything not deleted counts as
-        ' an update.
-        If _row.RowState = DataRowState.Detached Then
+        ' A row that is new, whether or not it is in a table yet, counts as newly created. Anything
+        ' not deleted counts as an update.
+        If _row.RowState = DataRowState.Detached OrElse _row.RowState = DataRowState.Added Then
             transactionType = Enums.SystemTransactionType.Created
         ElseIf _row.RowState = DataRowState.Deleted Then
             transactionType = Enums.SystemTransactionType.Deleted
@@ -578,6 +585,10 @@ Public Class CommunicationServer
         OnPropertyChanged(UDPRemoteHostEventArgs)
         OnPropertyChanged(UDPLocalPortEventArgs)
         OnPropertyChanged(UDPLocalHostEventArgs)
+        OnPropertyChanged(KONEPrimaryHostEventArgs)
+        OnPropertyChanged(KONEPrimaryPortEventArgs)
+        OnPropertyChanged(KONEBackupHostEventArgs)
+        OnPropertyChanged(KONEBackupPortEventArgs)
     End Sub
 
 #End Region 'RaisePropertyChangedEvents
