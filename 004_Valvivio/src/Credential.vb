@@ -44,7 +44,7 @@ Public Class Credential
    ''' </summary>
    Private _updateCredential As Boolean = False
    ''' <summary>
-   ''' Once the PIN setter has run, this blocks automatic PIN replacement during validation.
+   ''' Once the user has set the PIN, this blocks automatic PIN replacement during validation.
    ''' </summary>
    Private _pinModifiedByUser As Boolean = False
 
@@ -193,7 +193,7 @@ Public Class Credential
 
          Case Enums.CredentialType.Corporate1000
              If String.IsNullOrEmpty(cardBatch) Then
-                 If String.IsNullOrWhiteSpace(ApplicationSettings.AppSettings.CorporateID) OrElse Integer.Parse(ApplicationSettings.AppSettings.CorporateID, Globalization.NumberStyles.AllowHexSpecifier) <= &HFFFF Then Throw New ArgumentException(Utils.GetDataValidationResource("RequiredCardNumber"), "cardBatch")
+                 If String.IsNullOrWhiteSpace(ApplicationSettings.AppSettings.CorporateID) OrElse Integer.Parse(ApplicationSettings.AppSettings.CorporateID, Globalization.NumberStyles.AllowHexSpecifier) > &HFFFF Then Throw New ArgumentException(Utils.GetDataValidationResource("RequiredCardNumber"), "cardBatch")
              End If
              If String.IsNullOrEmpty(cardBatch) Then
                  value = String.Format(".{0}-{1}", ApplicationSettings.AppSettings.CorporateID.PadLeft(4, "0"), cardNumber.PadLeft(7, "0"))
@@ -201,7 +201,7 @@ Public Class Credential
                  value = String.Format(".{0}-{1}", cardBatch.PadLeft(4, "0"), cardNumber.PadLeft(7, "0"))
              End If
          Case Enums.CredentialType.Corporate100048
-             If String.IsNullOrEmpty(cardBatch) AndAlso Not String.IsNullOrWhiteSpace(ApplicationSettings.AppSettings.CorporateID) Then Throw New ArgumentException(Utils.GetDataValidationResource("RequiredCardNumber"), "cardBatch")
+             If String.IsNullOrEmpty(cardBatch) AndAlso String.IsNullOrWhiteSpace(ApplicationSettings.AppSettings.CorporateID) Then Throw New ArgumentException(Utils.GetDataValidationResource("RequiredCardNumber"), "cardBatch")
              If String.IsNullOrEmpty(cardBatch) Then
                  value = String.Format(".{0}-{1}", ApplicationSettings.AppSettings.CorporateID.PadLeft(6, "0"), cardNumber.PadLeft(7, "0"))
              Else
@@ -702,7 +702,7 @@ Public Class Credential
    Private Sub New(ByVal credential As Credential, ByVal type As Enums.CredentialType)
       MyBase.New(DAL.Credential.Create, credential.Person)
 
-      If (((credential.Type = Enums.CredentialType.Corporate1000 AndAlso Not String.IsNullOrWhiteSpace(ApplicationSettings.AppSettings.CorporateID) AndAlso Integer.Parse(ApplicationSettings.AppSettings.CorporateID, Globalization.NumberStyles.AllowHexSpecifier) <= &HFFFF)) OrElse credential.Type = Enums.CredentialType.Corporate100048 AndAlso Not String.IsNullOrWhiteSpace(ApplicationSettings.AppSettings.CorporateID)) Then
+      If (((type = Enums.CredentialType.Corporate1000 AndAlso Not String.IsNullOrWhiteSpace(ApplicationSettings.AppSettings.CorporateID) AndAlso Integer.Parse(ApplicationSettings.AppSettings.CorporateID, Globalization.NumberStyles.AllowHexSpecifier) <= &HFFFF)) OrElse type = Enums.CredentialType.Corporate100048 AndAlso Not String.IsNullOrWhiteSpace(ApplicationSettings.AppSettings.CorporateID)) Then
          _row.Item("Number") = String.Format(".{0}-", ApplicationSettings.AppSettings.CorporateID)
       End If
 
@@ -756,6 +756,7 @@ Public Class Credential
                CType(Parent, Person).Credentials.FirstOrDefault(Function(c As Credential) c.PINNumber = tmp AndAlso c.ID <> ID) Is Nothing) Then PINNumber = tmp
 
          End While
+         _pinModifiedByUser = False
       End If
    End Sub
 
@@ -1122,9 +1123,9 @@ Public Class Credential
          Case Enums.CredentialType.H10304
             Return String.Format(".{0:D5}-{1:D6}", CLng(p >> 19) And &HFFFF, CLng(p) And &H7FFFF)
          Case Enums.CredentialType.OEM20Bit
-            Return String.Format("{0:D8}-{1:D7}", CLng(p >> 20) And &HFFFFFF, CLng(p) And &HFFFFF)
+            Return String.Format(".{0:D8}-{1:D7}", CLng(p >> 20) And &HFFFFFF, CLng(p) And &HFFFFF)
          Case Enums.CredentialType.OEM24Bit
-            Return String.Format("{0:D8}-{1:D8}", CLng(p >> 24) And &HFFFFFF, CLng(p) And &HFFFFFF)
+            Return String.Format(".{0:D8}-{1:D8}", CLng(p >> 24) And &HFFFFFF, CLng(p) And &HFFFFFF)
 
          Case Else
             Return raw
@@ -1167,9 +1168,9 @@ Public Class Credential
                Return Hex(p)
             End If
          Case Enums.CredentialType.OEM20Bit
-            Return String.Format("{0:D8}-{1:D7}", CLng(p >> 20) And &HFFFFFF, CLng(p) And &HFFFFF)
+            Return String.Format(".{0:D8}-{1:D7}", CLng(p >> 20) And &HFFFFFF, CLng(p) And &HFFFFF)
          Case Enums.CredentialType.OEM24Bit
-            Return String.Format("{0:D8}-{1:D8}", CLng(p >> 24) And &HFFFFFF, CLng(p) And &HFFFFFF)
+            Return String.Format(".{0:D8}-{1:D8}", CLng(p >> 24) And &HFFFFFF, CLng(p) And &HFFFFFF)
 
          Case Enums.CredentialType.SymelorUID
             Dim temp As Byte()
@@ -1847,9 +1848,9 @@ Public Class Credential
    Private Sub CredentialUpdated(ByVal updatedId As Guid)
       If Object.Equals(ID, updatedId) Then
          ' The parent's IsRefreshing is held while the notifications fire and cleared afterward.
-         Person.IsRefreshing = True
+         If Person IsNot Nothing Then Person.IsRefreshing = True
          RaisePropertyChangedEvents()
-         Person.IsRefreshing = False
+         If Person IsNot Nothing Then Person.IsRefreshing = False
       End If
    End Sub
 
