@@ -11,6 +11,19 @@ Public Class PeopleTests
     End Sub
 
     <Fact>
+    Public Sub CorporateNumbersWithoutBatchTakeTheCorporateID()
+        TestData.Execute("UPDATE ApplicationSettings SET CorporateID = N'ABC'")
+        ApplicationSettings.Refresh()
+        Try
+            Assert.Equal(".0ABC-0000345", Credential.ConstructCardNumber(Enums.CredentialType.Corporate1000, Nothing, "345"))
+            Assert.Equal(".000ABC-0000345", Credential.ConstructCardNumber(Enums.CredentialType.Corporate100048, Nothing, "345"))
+        Finally
+            TestData.Execute("UPDATE ApplicationSettings SET CorporateID = NULL")
+            ApplicationSettings.Refresh()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AWrongLengthCardNumberIsRejected()
         TestData.SignIn(Enums.UserType.User, "View-Credentials")
         Dim number As String = Nothing, hex As String = Nothing
