@@ -24,6 +24,14 @@ Public Class PeopleTests
     End Sub
 
     <Fact>
+    Public Sub AnOEMNumberReadBackFromItsHexKeepsItsStoredForm()
+        For Each type As Enums.CredentialType In {Enums.CredentialType.OEM20Bit, Enums.CredentialType.OEM24Bit}
+            Dim number As String = Credential.ConstructCardNumber(type, "12", "345")
+            Assert.Equal(number, Credential.RawHexToFormattedCredential(Credential.FormatCredentialToRawHex(number, type), type))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub AWrongLengthCardNumberIsRejected()
         TestData.SignIn(Enums.UserType.User, "View-Credentials")
         Dim number As String = Nothing, hex As String = Nothing
