@@ -155,6 +155,20 @@ Public Class HardwareTests
     End Sub
 
     <Fact>
+    Public Sub ACamerasLocationIsSavedWithItsDevice()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
+        Dim device As New VideoDevice(site, Enums.VideoDeviceManufacturerEnum.Exacq)
+        site.VideoDevices.Add(device)
+        device.Host = "192.0.2.10"
+        Dim camera As Camera = device.Cameras.First
+        camera.Location = "Lobby"
+
+        device.Save()
+
+        Assert.Equal("Lobby", TestData.Execute("SELECT Location FROM Camera WHERE ID = @ID", "@ID", camera.ID))
+    End Sub
+
+    <Fact>
     Public Sub SavingAVideoDeviceWithoutItsHostGivesTheValidationError()
         Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
         Dim device As New VideoDevice(site, Enums.VideoDeviceManufacturerEnum.Exacq)
