@@ -178,6 +178,22 @@ Public Class HardwareTests
     End Sub
 
     <Fact>
+    Public Sub ABankDeletedButNotSavedLeavesAnotherSitesBanksLoading()
+        Dim principal As ValvivioPrincipal = TestData.SignIn(Enums.UserType.User)
+        Dim first As Site = TestData.SeedSite(principal)
+        Dim second As Site = TestData.SeedSite(principal)
+        TestData.Execute("INSERT INTO Bank (ID, Site_ID, Name, Deleted) VALUES (@ID, @Site, N'Lifts', 0)", "@ID", Guid.NewGuid, "@Site", first.ID)
+        Dim bank As Bank = first.Banks.Single
+        bank.Delete(False)
+
+        Try
+            Assert.Empty(second.Banks)
+        Finally
+            bank.RejectChanges()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ADoorAccessLevelIsSaved()
         Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-GroupAccessLevels"))
         Dim reader As Reader = SeedReader(SeedDoor(site))
