@@ -61,6 +61,20 @@ Public Class HardwareTests
     End Function
 
     <Fact>
+    Public Sub TheServerListRefreshesWhileAServerIsDeletedButNotSaved()
+        TestData.SignIn(Enums.UserType.User)
+        Dim server As CommunicationServer = SeedCommunicationServer()
+        server.Delete()
+
+        Try
+            ApplicationSettings.CommunicationServers.Refresh()
+        Finally
+            server.RejectChanges()
+        End Try
+        Assert.Contains(server, ApplicationSettings.CommunicationServers)
+    End Sub
+
+    <Fact>
     Public Sub DoorCommandsQueueTheirPackageAtTheDoorsMemoryLocation()
         Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "CanDisarm", "CanTimed"))
         Dim door As Door = SeedDoor(site)
