@@ -86,6 +86,21 @@ Public Class EventTests
     End Sub
 
     <Fact>
+    Public Sub AnEventTakenOffASettingAndPutBackByCancellingStaysAssigned()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-EventSettings"))
+        Dim door As Door = HardwareTests.SeedDoor(site)
+        Dim settings As TransactionSettings = site.TransactionSettings.Create()
+        settings.Name = "Front door"
+        Dim pair As DeviceTransaction = settings.DeviceTransactions.Create(door, Enums.DoorTransactions.AccessDenied)
+        settings.Save()
+
+        settings.DeviceTransactions.Remove(pair)
+        pair.RejectChanges()
+
+        Assert.Equal(settings.ID, DAL.DeviceTransaction.CheckIfDeviceTransactionExists(door, Enums.DoorTransactions.AccessDenied))
+    End Sub
+
+    <Fact>
     Public Sub AnEscalationSavedWithItsSettingSetsItsOutputOnceTheAlarmIsLeftOpenLongEnough()
         Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-EventSettings"))
         Dim door As Door = HardwareTests.SeedDoor(site)
