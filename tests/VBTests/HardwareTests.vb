@@ -279,6 +279,22 @@ Public Class HardwareTests
         Assert.Equal(ChrW(2), package(door.Number))   ' after the shunt byte, one byte per door
     End Sub
 
+    <Fact>
+    Public Sub ADoorGroupRefreshedWithItsChangesKeepsATimeZoneTakenOffIt()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-Doors"))
+        Dim doorGroupID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO DoorGroup (ID, Site_ID, Number, Name, Deleted) VALUES (@ID, @Site, 0, N'Wing', 0)", "@ID", doorGroupID, "@Site", site.ID)
+        TestData.Execute("INSERT INTO DoorGroupSchedules (DoorGroup_ID, TimeZone_ID) VALUES (@Group, @TimeZone)", "@Group", doorGroupID, "@TimeZone", TimeZone.AllDay.ID)
+        Dim doorGroup As DoorGroup = site.DoorGroups.Single(Function(g) g.ID = doorGroupID)
+        Dim schedule As DoorGroupSchedule = doorGroup.Schedules.Single
+
+        doorGroup.Schedules.Remove(schedule)
+        doorGroup.Refresh(True)
+
+        Assert.Empty(doorGroup.Schedules)
+        Assert.Equal(DataRowState.Deleted, schedule._row.RowState)
+    End Sub
+
     ''' <summary>
     ''' The partition and area panes offer a site's intrusion panels only: they cast the panel to an ICU.
     ''' </summary>
