@@ -153,6 +153,26 @@ Public Class ScheduleTests
         Assert.Equal(holiday.Name, TestData.Execute("SELECT Name FROM Holiday WHERE ID = @ID AND IsMaster = 1 AND Deleted = 0", "@ID", holiday.ID))
     End Sub
 
+    ''' <summary>
+    ''' A master holiday removed and not yet saved stays removed through a refresh that keeps the
+    ''' changes, and the save then deletes it.
+    ''' </summary>
+    <Fact>
+    Public Sub ARemovedMasterHolidaySurvivesARefreshThatKeepsTheChanges()
+        TestData.SignIn(Enums.UserType.User, "Delete-Holidays")
+        Dim holidayID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO Holiday (ID, IsMaster, Name, HolidayDate, RecurrenceMode, Deleted) VALUES (@ID, 1, N'Boxing', @Date, @Mode, 0)",
+                         "@ID", holidayID, "@Date", New Date(Date.Today.Year + 1, 12, 26), "@Mode", CInt(Enums.HolidayRecurrenceMode.Once))
+        ApplicationSettings.MasterHolidays.Refresh(False)
+        ApplicationSettings.MasterHolidays.Remove(ApplicationSettings.MasterHolidays.Single(Function(h) h.ID = holidayID))
+
+        ApplicationSettings.MasterHolidays.Refresh(True)
+        ApplicationSettings.MasterHolidays.Save()
+
+        Assert.DoesNotContain(ApplicationSettings.MasterHolidays, Function(h) h.ID = holidayID)
+        Assert.Equal(True, TestData.Execute("SELECT Deleted FROM Holiday WHERE ID = @ID", "@ID", holidayID))
+    End Sub
+
     <Fact>
     Public Sub ASavedScheduledTaskCanBeDeleted()
         TestData.SignIn(Enums.UserType.User, "Master")
