@@ -173,6 +173,26 @@ Public Class ScheduleTests
         Assert.Equal(True, TestData.Execute("SELECT Deleted FROM Holiday WHERE ID = @ID", "@ID", holidayID))
     End Sub
 
+    ''' <summary>
+    ''' A site's own holiday removed and not yet saved stays removed through a refresh that keeps
+    ''' the changes, and the save then deletes it.
+    ''' </summary>
+    <Fact>
+    Public Sub ARemovedSiteHolidaySurvivesARefreshThatKeepsTheChanges()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Delete-Holidays"))
+        Dim holidayID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO Holiday (ID, IsMaster, Name, HolidayDate, RecurrenceMode, Deleted) VALUES (@ID, 0, N'Closure', @Date, @Mode, 0)",
+                         "@ID", holidayID, "@Date", New Date(Date.Today.Year + 1, 8, 1), "@Mode", CInt(Enums.HolidayRecurrenceMode.Once))
+        TestData.Execute("INSERT INTO SiteHolidays (Site_ID, Holiday_ID, HolidayType, IncludeInEPlex) VALUES (@Site, @ID, 1, 0)", "@Site", site.ID, "@ID", holidayID)
+        site.Holidays.Remove(site.Holidays.Single)
+
+        site.Holidays.Refresh(True)
+        site.Holidays.Save()
+
+        Assert.Empty(site.Holidays)
+        Assert.Equal(True, TestData.Execute("SELECT Deleted FROM Holiday WHERE ID = @ID", "@ID", holidayID))
+    End Sub
+
     <Fact>
     Public Sub ASavedScheduledTaskCanBeDeleted()
         TestData.SignIn(Enums.UserType.User, "Master")
