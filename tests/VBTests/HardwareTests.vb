@@ -130,6 +130,26 @@ Public Class HardwareTests
         Assert.Equal(1234, CInt(TestData.Execute("SELECT MemoryAmount FROM ServerPackage WHERE Panel_ID = @ID AND RequestedAction = 209", "@ID", icu.ID)))
     End Sub
 
+    ''' <summary>
+    ''' A zone removed from one intrusion panel and not yet saved does not keep another panel's zones
+    ''' from loading.
+    ''' </summary>
+    <Fact>
+    Public Sub AZoneRemovedFromOneICULeavesTheZonesOfAnotherListable()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
+        SeedICU(site)
+        SeedICU(site)
+        Dim icus As List(Of ICU) = site.Panels.OfType(Of ICU).ToList
+        For Each icu As ICU In icus
+            TestData.Execute("INSERT INTO IntrusionZone (ID, Panel_ID, Number, Name, Deleted) VALUES (@ID, @Panel, 1, N'Hall', 0)", "@ID", Guid.NewGuid, "@Panel", icu.ID)
+        Next
+
+        icus(0).Zones.Remove(icus(0).Zones.Single)
+
+        Assert.Equal("Hall", icus(1).Zones.Single.Name)
+        icus(0).Zones.RejectChanges()
+    End Sub
+
     <Fact>
     Public Sub AnIORuleWithoutInputAndOutputFailsValidation()
         Dim rule As New IORule(DAL.IORule.Create, Nothing)
