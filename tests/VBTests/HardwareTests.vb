@@ -315,6 +315,22 @@ Public Class HardwareTests
         Assert.Equal(DataRowState.Deleted, schedule._row.RowState)
     End Sub
 
+    <Fact>
+    Public Sub AReaderTakenOffOneSitesAlarmWatchLeavesAnotherSitesAlarmWatchLoading()
+        Dim principal As ValvivioPrincipal = TestData.SignIn(Enums.UserType.User)
+        Dim sites As Site() = {TestData.SeedSite(principal), TestData.SeedSite(principal)}
+        Dim readers As New List(Of Reader)
+        For Each site As Site In sites
+            readers.Add(SeedReader(SeedDoor(site)))
+            TestData.Execute("INSERT INTO AlarmWatch (Site_ID) VALUES (@Site)", "@Site", site.ID)
+            TestData.Execute("INSERT INTO AlarmWatchReaders (Site_ID, Reader_ID) VALUES (@Site, @Reader)", "@Site", site.ID, "@Reader", readers.Last.ID)
+        Next
+
+        sites(0).AlarmWatch.Readers.Remove(readers(0))
+
+        Assert.Equal({readers(1).ID}, sites(1).AlarmWatch.Readers.Select(Function(r) r.ID).ToArray)
+    End Sub
+
     ''' <summary>
     ''' The partition and area panes offer a site's intrusion panels only: they cast the panel to an ICU.
     ''' </summary>
