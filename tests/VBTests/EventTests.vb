@@ -40,6 +40,24 @@ Public Class EventTests
     End Sub
 
     <Fact>
+    Public Sub AnOutputTakenOffOneEscalationLeavesAnotherEscalationsOutputsLoading()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
+        Dim outputID As Guid = Guid.NewGuid, settingsID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO AuxiliaryOutput (ID, Panel_ID, Number, Name, Deleted) VALUES (@ID, @Panel, 1, N'Siren', 0)", "@ID", outputID, "@Panel", HardwareTests.SeedDoor(site).Parent.ID)
+        TestData.Execute("INSERT INTO TransactionSettings (ID, Site_ID, Name, Active) VALUES (@ID, @Site, N'Alarms', 1)", "@ID", settingsID, "@Site", site.ID)
+        For Each escalationID As Guid In {Guid.NewGuid, Guid.NewGuid}
+            TestData.Execute("INSERT INTO Escalation (ID, AuxiliaryOutputTime) VALUES (@ID, 5)", "@ID", escalationID)
+            TestData.Execute("INSERT INTO TransactionSettingsEscalations (TransactionSettings_ID, Escalation_ID) VALUES (@Settings, @ID)", "@Settings", settingsID, "@ID", escalationID)
+            TestData.Execute("INSERT INTO EscalationOutputs (Escalation_ID, AuxiliaryOutput_ID) VALUES (@ID, @Output)", "@ID", escalationID, "@Output", outputID)
+        Next
+        Dim escalations As Escalation() = site.TransactionSettings.Single.Escalations.ToArray
+
+        escalations(0).AuxiliaryOutputs.Remove(escalations(0).AuxiliaryOutputs.Single)
+
+        Assert.Equal(outputID, Assert.Single(escalations(1).AuxiliaryOutputs).ID)
+    End Sub
+
+    <Fact>
     Public Sub CancellingANewPriorityDropsIt()
         Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
         Dim priority As Priority = site.Priorities.Create()
