@@ -159,4 +159,17 @@ Public Class CoreTests
         Assert.Equal(1, CInt(TestData.Execute("SELECT COUNT(*) FROM Holiday WHERE ID = @ID", "@ID", holidayID)))
     End Sub
 
+    <Fact>
+    Public Sub ASiteAddedToAUserStaysThroughARefreshThatKeepsChanges()
+        Dim master As ValvivioPrincipal = TestData.SignIn(Enums.UserType.Master, "Edit-Users")
+        Dim site As Site = TestData.SeedSite(master)
+        Dim userName As String = TestData.SeedUser(Enums.UserType.User, "Secret#1")
+        Dim user As ValvivioPrincipal = master.Principals.First(Function(p) p.Identity_Name = userName)
+
+        user.EnrolledSites.Add(site)
+        user.EnrolledSites.Refresh(True)
+
+        Assert.Contains(user.EnrolledSites, Function(s) s Is site)
+    End Sub
+
 End Class
