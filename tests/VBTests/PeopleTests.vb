@@ -106,4 +106,18 @@ Public Class PeopleTests
         Assert.Contains(template, ApplicationSettings.GlobalCardTemplates)
     End Sub
 
+    <Fact>
+    Public Sub AnOptionalFieldAssignedToASiteStaysThroughARefreshThatKeepsChanges()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-SiteInformation", "Edit-OptionalFields"))
+        Dim fieldID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO OptionalField (ID, Name, Type, IsGlobal, SecurityLevel) VALUES (@ID, @Name, N'String', 0, 0)", "@ID", fieldID, "@Name", "Field " & fieldID.ToString("N").Substring(0, 8))
+        ApplicationSettings.SiteOptionalFields.Refresh()
+        site.OptionalFields.Add(ApplicationSettings.SiteOptionalFields.Single(Function(f) f.ID = fieldID))
+
+        site.OptionalFields.Refresh(True)
+        site.Save()
+
+        Assert.Equal(1, CInt(TestData.Execute("SELECT COUNT(*) FROM SiteOptionalFields WHERE Site_ID = @Site AND OptionalField_ID = @Field", "@Site", site.ID, "@Field", fieldID)))
+    End Sub
+
 End Class
