@@ -208,4 +208,24 @@ Public Class ScheduleTests
         Assert.DoesNotContain(ApplicationSettings.ScheduledTasks, Function(t) t Is task)
     End Sub
 
+    <Fact>
+    Public Sub AHolidayDateChangesWhileAnotherHolidayOfTheSiteIsRemoved()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-Holidays"))
+        For Each name As String In {"Removed", "Moved"}
+            Dim holidayID As Guid = Guid.NewGuid
+            TestData.Execute("INSERT INTO Holiday (ID, IsMaster, Name, HolidayDate, RecurrenceMode, Deleted) VALUES (@ID, 0, @Name, @Date, @Mode, 0)",
+                             "@ID", holidayID, "@Name", name, "@Date", New Date(Date.Today.Year + 1, 3, name.Length), "@Mode", CInt(Enums.HolidayRecurrenceMode.Once))
+            TestData.Execute("INSERT INTO SiteHolidays (Site_ID, Holiday_ID, HolidayType) VALUES (@Site, @ID, 0)", "@Site", site.ID, "@ID", holidayID)
+        Next
+        Dim moved As Holiday = site.Holidays.Single(Function(h) h.Holiday.Name = "Moved").Holiday
+        site.Holidays.Remove(site.Holidays.Single(Function(h) h.Holiday.Name = "Removed"))
+
+        Try
+            moved.HolidayDate = New Date(Date.Today.Year + 1, 4, 1)
+            Assert.Equal(New Date(Date.Today.Year + 1, 4, 1), moved.HolidayDate.Value)
+        Finally
+            site.Holidays.RejectChanges()
+        End Try
+    End Sub
+
 End Class
