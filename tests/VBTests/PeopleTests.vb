@@ -93,6 +93,23 @@ Public Class PeopleTests
     End Sub
 
     <Fact>
+    Public Sub ABulkUpdateOfASiteFieldKeepsThePersonsValueAtAnotherSite()
+        Dim principal As ValvivioPrincipal = TestData.SignIn(Enums.UserType.User, "Edit-OptionalFieldValues")
+        Dim site As Site = TestData.SeedSite(principal), otherSite As Site = TestData.SeedSite(principal)
+        Dim personID As Guid = Guid.NewGuid, fieldID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO Person (ID, GivenName, Surname) VALUES (@ID, N'Ann', N'Bulk')", "@ID", personID)
+        TestData.Execute("INSERT INTO OptionalField (ID, Name, Type, IsGlobal, SecurityLevel) VALUES (@ID, @Name, N'String', 0, 0)", "@ID", fieldID, "@Name", "Field " & fieldID.ToString("N").Substring(0, 8))
+        TestData.Execute("INSERT INTO PersonOptionalFields (ID, Person_ID, OptionalField_ID, Site_ID, Value) VALUES (NEWID(), @Person, @Field, @Site, N'Old')", "@Person", personID, "@Field", fieldID, "@Site", otherSite.ID)
+        Dim settings As New OptionalFieldsBulkUpdateSettings(New List(Of Guid) From {personID}, Nothing, New List(Of OptionalFieldsUpdateSettings) From {New OptionalFieldsUpdateSettings(site, fieldID, "New", False)})
+
+        Assert.True(PersonOptionalFieldList.BulkUpdate(settings))
+
+        Dim valueAt As Func(Of Site, Object) = Function(s) TestData.Execute("SELECT Value FROM PersonOptionalFields WHERE Person_ID = @Person AND OptionalField_ID = @Field AND Site_ID = @Site", "@Person", personID, "@Field", fieldID, "@Site", s.ID)
+        Assert.Equal("Old", valueAt(otherSite))
+        Assert.Equal("New", valueAt(site))
+    End Sub
+
+    <Fact>
     Public Sub ASavedCardTemplateIsWrittenAndReloaded()
         TestData.SignIn(Enums.UserType.User, "Add-CardTemplates", "Edit-CardTemplates")
         Dim template As New CardTemplate()
