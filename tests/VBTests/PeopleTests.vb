@@ -137,4 +137,23 @@ Public Class PeopleTests
         Assert.Equal(1, CInt(TestData.Execute("SELECT COUNT(*) FROM SiteOptionalFields WHERE Site_ID = @Site AND OptionalField_ID = @Field", "@Site", site.ID, "@Field", fieldID)))
     End Sub
 
+    <Fact>
+    Public Sub ACardTemplateDeletedButNotYetSavedIsLeftOutOfANewList()
+        TestData.SignIn(Enums.UserType.User, "Add-CardTemplates", "Edit-CardTemplates", "Delete-CardTemplates")
+        ' A newer template is saved after it, so a reload does not bring the deleted one back.
+        Dim templates As CardTemplate() = {New CardTemplate(), New CardTemplate()}
+        For Each item As CardTemplate In templates
+            item.Name = "Badge " & Guid.NewGuid.ToString("N").Substring(0, 8)
+            item.Save()
+        Next
+        Dim template As CardTemplate = templates(0)
+
+        Assert.True(ApplicationSettings.GlobalCardTemplates.Delete(template))
+        Try
+            Assert.DoesNotContain(template, New CardTemplateList())
+        Finally
+            template.RejectChanges()
+        End Try
+    End Sub
+
 End Class
