@@ -115,8 +115,11 @@ Namespace DAL
                     DatabaseState.CanConnect = False
                     Exit Sub
                 End Try
-                theAdapter.Fill(tempTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(tempTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             MergeRows(tempTable, SiteRows(siteID), siteID, keepChanges)

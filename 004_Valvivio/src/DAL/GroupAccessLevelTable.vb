@@ -105,8 +105,11 @@ Namespace DAL
                     DatabaseState.CanConnect = False
                     Return readdedRows
                 End Try
-                _adapter.Fill(tempTable)
-                _adapter.SelectCommand.Connection.Close()
+                Try
+                    _adapter.Fill(tempTable)
+                Finally
+                    _adapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             SyncLock ds.Tables(_tableName)

@@ -98,9 +98,11 @@ Namespace DAL
                         Exit Sub
                     End Try
 
-                    theAdapter.Fill(dbTable)
-
-                    theAdapter.SelectCommand.Connection.Close()
+                    Try
+                        theAdapter.Fill(dbTable)
+                    Finally
+                        theAdapter.SelectCommand.Connection.Close()
+                    End Try
                 End SyncLock
 
                 ' This query is lazy. ToArray below snapshots it before rows are removed. The

@@ -93,8 +93,11 @@ Friend Class TransactionSettings
                 DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(source)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(source)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' Deferred: every use below sees the cache as it is at that point.

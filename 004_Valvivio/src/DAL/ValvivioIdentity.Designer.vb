@@ -108,8 +108,11 @@ Friend Class ValvivioIdentity
                 Return 0
             End Try
 
-            rows = theAdapter.Fill(newData)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                rows = theAdapter.Fill(newData)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
 
         End SyncLock
 

@@ -89,8 +89,11 @@ Friend Class ValvivioPrincipalRoles
                 DatabaseState.CanConnect = False
                 Return
             End Try
-            daPrincipalRoles.Fill(rolesOnDB)
-            daPrincipalRoles.SelectCommand.Connection.Close()
+            Try
+                daPrincipalRoles.Fill(rolesOnDB)
+            Finally
+                daPrincipalRoles.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         Dim row As DataRow

@@ -130,8 +130,11 @@ Friend Class VideoDevice
                 DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(temp)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(temp)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' do an inner join on the site video device table to get all of the video devices for this site

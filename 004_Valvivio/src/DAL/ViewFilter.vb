@@ -132,9 +132,11 @@ Friend Class ViewFilter
                 DbExtensions.DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(source)
-
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(source)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' This query is deferred, so each later use sees the cache as it is at that point, without
