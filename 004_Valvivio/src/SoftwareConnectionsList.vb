@@ -51,11 +51,15 @@ Public Class SoftwareConnectionsList : Inherits Valvivio.HelperClasses.MTObserva
     Private Sub AutoRefresh(sender As Object, e As System.Timers.ElapsedEventArgs)
         ' Timers.Timer can fire again on another thread before a slow refresh finishes. Such ticks
         ' are skipped.
-        If _stillRefreshing Then Exit Sub
-
-        _stillRefreshing = True
-        Refresh()
-        _stillRefreshing = False
+        SyncLock Me
+            If _stillRefreshing Then Exit Sub
+            _stillRefreshing = True
+        End SyncLock
+        Try
+            Refresh()
+        Finally
+            _stillRefreshing = False
+        End Try
     End Sub
 
     Private Sub OnSoftwareConnectionChanged(ByVal sender As Object, ByVal e As DataRowChangeEventArgs)

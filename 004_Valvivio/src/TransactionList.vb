@@ -146,11 +146,15 @@ Public Class TransactionList : Inherits HelperClasses.MTObservableCollection(Of 
     Private Sub AutoRefresh(sender As Object, e As ElapsedEventArgs)
         ' Timer ticks arrive every 500 ms on pool threads, and a tick that comes while a refresh
         ' is still running is skipped.
-        If Not stillRefreshing Then
+        SyncLock Me
+            If stillRefreshing Then Exit Sub
             stillRefreshing = True
+        End SyncLock
+        Try
             Refresh(True)
+        Finally
             stillRefreshing = False
-        End If
+        End Try
     End Sub
     Private Sub AutoRefreshed()
         LastRefresh = DateTime.Now
