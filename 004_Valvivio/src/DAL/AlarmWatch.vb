@@ -116,7 +116,9 @@ Namespace DAL
                 ' Added rows exist only locally and are not saved yet, so their absence from the
                 ' database is expected and they stay.
                 If ((tempTable.Rows.Find(r("Site_ID"))) Is Nothing) And (Not (r.RowState = DataRowState.Added)) Then
-                    ds.Tables(tableName).Rows.Remove(r)
+                    SyncLock ds.Tables(tableName)
+                        ds.Tables(tableName).Rows.Remove(r)
+                    End SyncLock
                 End If
             Next
 

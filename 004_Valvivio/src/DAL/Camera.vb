@@ -134,7 +134,9 @@ Friend Class Camera
                 ' the database is expected.
                 If dt.Rows.Find(row("ID")) Is Nothing And row.RowState <> DataRowState.Added Then
                     RaiseEvent RowDeletedEvent(CType(row("ID"), Guid), New EventArgs)
-                    Common.ds.Tables(tableName).Rows.Remove(row)
+                    SyncLock Common.ds.Tables(tableName)
+                        Common.ds.Tables(tableName).Rows.Remove(row)
+                    End SyncLock
                 End If
             Next
 

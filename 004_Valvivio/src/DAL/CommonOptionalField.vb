@@ -118,7 +118,9 @@ Class CommonOptionalField
                     RaiseEvent OptionalFieldDeleted(CType(currentRow("ID"), Guid), New EventArgs)
                     ' Remove, not Delete, so no delete is sent later for a row that is already
                     ' gone.
-                    ds.Tables(tableName).Rows.Remove(currentRow)
+                    SyncLock ds.Tables(tableName)
+                        ds.Tables(tableName).Rows.Remove(currentRow)
+                    End SyncLock
                 End If
             Next
 

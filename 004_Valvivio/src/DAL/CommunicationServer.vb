@@ -141,7 +141,9 @@ Namespace DAL
                 ' handlers can still read the row.
                 If r.RowState <> DataRowState.Deleted AndAlso r.RowState <> DataRowState.Added AndAlso tmpDataTable.Rows.Find(r("ID")) Is Nothing Then
                     RaiseEvent CommunicationServerDeleted(r)
-                    ds.Tables(tableName).Rows.Remove(r)
+                    SyncLock ds.Tables(tableName)
+                        ds.Tables(tableName).Rows.Remove(r)
+                    End SyncLock
                 End If
             Next
 

@@ -105,8 +105,10 @@ Namespace DAL
 				If toFill.Rows.Find(row("ID")) Is Nothing Then
 					RaiseEvent RowDeletedEvent(responseInstructionID, DirectCast(row("ID"), Guid), New EventArgs())
 					Dim riRow As DataRow = JoinResponseInstructionContacts.Find(responseInstructionID, DirectCast(row("ID"), Guid))
-					ds.Tables(tableName).Rows.Remove(row)
-					ds.Tables("ResponseInstructionContacts").Rows.Remove(riRow)
+					SyncLock ds.Tables(tableName)
+						ds.Tables(tableName).Rows.Remove(row)
+						ds.Tables("ResponseInstructionContacts").Rows.Remove(riRow)
+					End SyncLock
 				End If
 			Next
 

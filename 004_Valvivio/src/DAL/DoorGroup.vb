@@ -162,12 +162,16 @@ Namespace DAL
                     For Each column As DataColumn In ds.Tables(tableName).Columns
                         If Not column.ReadOnly Then copy(column) = row(column)
                     Next
-                    ds.Tables(tableName).Rows.Remove(row)
-                    ds.Tables(tableName).Rows.Add(copy)
+                    SyncLock ds.Tables(tableName)
+                        ds.Tables(tableName).Rows.Remove(row)
+                        ds.Tables(tableName).Rows.Add(copy)
+                    End SyncLock
                     RaiseEvent RemovedFromDatabase(copy)
                 Else
                     RaiseEvent DoorGroupDeleted(CType(id, Guid), siteID)
-                    ds.Tables(tableName).Rows.Remove(row)
+                    SyncLock ds.Tables(tableName)
+                        ds.Tables(tableName).Rows.Remove(row)
+                    End SyncLock
                 End If
             Next
 

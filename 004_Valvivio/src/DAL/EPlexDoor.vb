@@ -350,7 +350,9 @@ Friend Class EPlexDoor
                 ' the whole RowState comparison, and And evaluates both sides.
                 If DBTable.Rows.Find(row("ID")) Is Nothing And Not row.RowState = DataRowState.Added Then
                     RaiseEvent DoorRemoved(row("ID", DataRowVersion.Original))
-                    unassignedTable.Rows.Remove(row)
+                    SyncLock unassignedTable
+                        unassignedTable.Rows.Remove(row)
+                    End SyncLock
                 End If
             Next
 

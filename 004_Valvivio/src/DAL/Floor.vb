@@ -251,7 +251,9 @@ Friend Class Floor
                 ' no delete reaches the database.
                 RaiseEvent RowDeletedEvent(row("ID", If(row.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)), bankID, New EventArgs)
                 ' remove the row from the real table.
-                ds.Tables(tableName).Rows.Remove(row)
+                SyncLock ds.Tables(tableName)
+                    ds.Tables(tableName).Rows.Remove(row)
+                End SyncLock
             End If
 
         Next

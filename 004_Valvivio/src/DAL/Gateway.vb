@@ -155,7 +155,9 @@ Namespace DAL
                     ' The event is raised before Remove, so handlers still see the row in the
                     ' table.
                     RaiseEvent GatewayDeleted(r)
-                    ds.Tables(tableName).Rows.Remove(r)
+                    SyncLock ds.Tables(tableName)
+                        ds.Tables(tableName).Rows.Remove(r)
+                    End SyncLock
                 End If
             Next
 

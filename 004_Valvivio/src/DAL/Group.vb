@@ -191,7 +191,9 @@ Namespace DAL
         If groupTable.Rows.Find(row("ID")) Is Nothing Then
           ' This removes the row outright rather than marking it Deleted, so no delete is sent to
           ' the database on the next save.
-          ds.Tables(tableName).Rows.Remove(row)
+          SyncLock ds.Tables(tableName)
+            ds.Tables(tableName).Rows.Remove(row)
+          End SyncLock
         End If
       Next
 

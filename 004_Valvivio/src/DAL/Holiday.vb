@@ -223,7 +223,9 @@ Namespace DAL
                     End If
                     ' Raised before the row leaves the shared table.
                     RaiseEvent HolidayDeleted(row("ID"), New EventArgs)
-                    Common.ds.Tables(tableName).Rows.Remove(row)
+                    SyncLock Common.ds.Tables(tableName)
+                        Common.ds.Tables(tableName).Rows.Remove(row)
+                    End SyncLock
                 End If
             Next
 

@@ -151,7 +151,9 @@ Namespace DAL
                 ' A cached row missing from the fresh result is taken out of the cache with
                 ' Rows.Remove, so no delete is sent back to the database.
                 If localTable.Rows.Find(iocb("ID")) Is Nothing Then
-                    ds.Tables(tableName).Rows.Remove(iocb)
+                    SyncLock ds.Tables(tableName)
+                        ds.Tables(tableName).Rows.Remove(iocb)
+                    End SyncLock
                 End If
             Next
 

@@ -176,7 +176,9 @@ Namespace DAL
                 ' the row has been deleted.
                 If (currentTable.Rows.Find(row("ID")) Is Nothing) And (row.RowState <> DataRowState.Added) Then
                     RaiseEvent IORuleDeleted(row("ID"), New EventArgs)
-                    ds.Tables(tableName).Rows.Remove(row)
+                    SyncLock ds.Tables(tableName)
+                        ds.Tables(tableName).Rows.Remove(row)
+                    End SyncLock
                 End If
             Next
 

@@ -165,7 +165,9 @@ Friend Class IntrusionArea
             ' not deleted, so no save is queued for it.
             If filteredTable.Rows.Find(d.Item("ID")) Is Nothing Then
                 'remove from main table
-                ds.Tables(tableName).Rows.Remove(d)
+                SyncLock ds.Tables(tableName)
+                    ds.Tables(tableName).Rows.Remove(d)
+                End SyncLock
             End If
         Next
 

@@ -71,7 +71,9 @@ Friend Class IntrusionPartition
             ' A cached row absent from the fresh result has been deleted or flagged Deleted in the
             ' database, so it leaves the cache.
             If newtable.Rows.Find(row("ID")) Is Nothing Then
-                ds.Tables(tableName).Rows.Remove(row)
+                SyncLock ds.Tables(tableName)
+                    ds.Tables(tableName).Rows.Remove(row)
+                End SyncLock
             End If
         Next
         Dim maxVersion As Long = Common.GetMaxRowVersion(rows)

@@ -162,7 +162,9 @@ Namespace DAL
 
                         ' Rows.Remove discards the row without marking it deleted, so no DELETE is
                         ' sent for it on save.
-                        Common.ds.Tables(tableName).Rows.Remove(dr)
+                        SyncLock ds.Tables(tableName)
+                            Common.ds.Tables(tableName).Rows.Remove(dr)
+                        End SyncLock
                     End If
                 End If
 

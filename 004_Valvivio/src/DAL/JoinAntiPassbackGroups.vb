@@ -146,7 +146,9 @@ Namespace DAL
                             ' The row is detached right after this, so the match below skips it
                             ' and a link still in the database is reported as added again.
                             RaiseEvent AntiPassbackGroupRemoved(antiPassbackID, memory_link(groupIDColumnName, version))
-                            ds.Tables(tableName).Rows.Remove(memory_link)
+                            SyncLock ds.Tables(tableName)
+                                ds.Tables(tableName).Rows.Remove(memory_link)
+                            End SyncLock
                         End If
                     End If
                 End If

@@ -173,7 +173,9 @@ Namespace DAL
                             RaiseEvent RowDeletedEvent( _
                                             existingRow("Bank_ID", DataRowVersion.Original), _
                                             existingRow("Floor_ID", DataRowVersion.Original))
-                            ds.Tables(tableName).Rows.Remove(existingRow)
+                            SyncLock ds.Tables(tableName)
+                                ds.Tables(tableName).Rows.Remove(existingRow)
+                            End SyncLock
 
                         End If
                     Next
@@ -212,7 +214,9 @@ Namespace DAL
                                 RaiseEvent RowDeletedEvent( _
                                                 existingRow("Bank_ID", DataRowVersion.Original), _
                                                 existingRow("Floor_ID", DataRowVersion.Original))
-                                ds.Tables(tableName).Rows.Remove(existingRow)
+                                SyncLock ds.Tables(tableName)
+                                    ds.Tables(tableName).Rows.Remove(existingRow)
+                                End SyncLock
                             End If
 
                         ElseIf newRow Is Nothing = False Then

@@ -213,7 +213,11 @@ Namespace DAL
                             Dim localRow = currentRows.FirstOrDefault(Function(x) x.RowState = DataRowState.Deleted AndAlso
                                                                           x("Credential_ID", DataRowVersion.Original).Equals(modifiedRow("Credential_ID", DataRowVersion.Original)) AndAlso
                                                                           x("Site_ID", DataRowVersion.Original).Equals(modifiedRow("Site_ID", DataRowVersion.Original)))
-                            If localRow IsNot Nothing Then ds.Tables(tableName).Rows.Remove(localRow)
+                            If localRow IsNot Nothing Then
+                                SyncLock ds.Tables(tableName)
+                                    ds.Tables(tableName).Rows.Remove(localRow)
+                                End SyncLock
+                            End If
                         End If
                     End If
                 Next
@@ -247,7 +251,9 @@ Namespace DAL
                         RaiseEvent CredentialSettingDeleted(CType(currentRow("Credential_ID", currentVersion), Guid),
                                     CType(currentRow("Site_ID", currentVersion), Guid), New EventArgs)
 
-                        ds.Tables(tableName).Rows.Remove(currentRow)
+                        SyncLock ds.Tables(tableName)
+                            ds.Tables(tableName).Rows.Remove(currentRow)
+                        End SyncLock
                     End If
                 ElseIf newRow IsNot Nothing AndAlso keepChanges AndAlso modifiedIDs.Contains(CType(currentRow("Site_ID", currentVersion), Guid)) Then
                     For Each col As DataColumn In ds.Tables(tableName).Columns

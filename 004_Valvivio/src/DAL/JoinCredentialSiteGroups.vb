@@ -163,7 +163,9 @@ Friend Class JoinCredentialSiteGroups
                     ' Remove detaches the row rather than marking it deleted, so no DELETE is sent
                     ' for a link the database already lacks. The event is raised first, while the
                     ' row is still in the table.
-                    ds.Tables(tableName).Rows.Remove(removed)
+                    SyncLock ds.Tables(tableName)
+                        ds.Tables(tableName).Rows.Remove(removed)
+                    End SyncLock
                 End If
             End If
         Next

@@ -129,7 +129,9 @@ Friend Class JoinDoorReaders
             If cacheRow Is Nothing And rowState <> DataRowState.Added Then
                 Dim eventVersion = If(rowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Default)
                 RaiseEvent ReaderAssignmentRemoved(CType(row(doorIDColumnName, eventVersion), Guid), CType(row(readerIDColumnName, eventVersion), Guid))
-                common.ds.Tables(tableName).Rows.Remove(row)
+                SyncLock Common.ds.Tables(tableName)
+                    common.ds.Tables(tableName).Rows.Remove(row)
+                End SyncLock
             End If
 
         Next
@@ -205,7 +207,9 @@ Friend Class JoinDoorReaders
             ' Find uses the Current key values of the local row.
             If row.RowState <> DataRowState.Added AndAlso cache.Rows.Find({row(doorIDColumnName), row(readerIDColumnName)}) Is Nothing Then
                 RaiseEvent ReaderAssignmentRemoved(CType(row(doorIDColumnName), Guid), CType(row(readerIDColumnName), Guid))
-                common.ds.Tables(tableName).Rows.Remove(row)
+                SyncLock common.ds.Tables(tableName)
+                    common.ds.Tables(tableName).Rows.Remove(row)
+                End SyncLock
             End If
         Next
 

@@ -126,7 +126,7 @@ Friend Class JoinEPlexPresent3Groups
                         ' Raised before Remove because a detached row has no versions left to read
                         ' the group from.
                         RaiseEvent EPlexPresent3GroupRemoved(door_ID, CType(row(groupIDColumnName, version), Guid))
-                        ds.Tables(tableName).Rows.Remove(row)
+                        SyncLock ds.Tables(tableName) : ds.Tables(tableName).Rows.Remove(row) : End SyncLock
                     End If
                 End If
             End If

@@ -105,7 +105,9 @@ Friend Class JoinEscalationOutputs
                 ' The event is raised before removal, so handlers can still find the row in the
                 ' table.
                 RaiseEvent RowDeletedEvent(deletedRow("Escalation_ID"), deletedRow("AuxiliaryOutput_ID"))
-                Common.ds.Tables(tableName).Rows.Remove(deletedRow)
+                SyncLock Common.ds.Tables(tableName)
+                    Common.ds.Tables(tableName).Rows.Remove(deletedRow)
+                End SyncLock
             End If
         Next
         ' Finding new rows to import

@@ -138,7 +138,9 @@ Namespace DAL
                     ' database and are no longer there are dropped and reported as removed.
                     If newRow Is Nothing And oldRow.RowState <> DataRowState.Added Then
                         RaiseEvent FirstPersonInReaderRemoved(oldRow(timeZoneIDColumnName, version), oldRow(readerIDColumnName, version))
-                        ds.Tables(tableName).Rows.Remove(oldRow)
+                        SyncLock ds.Tables(tableName)
+                            ds.Tables(tableName).Rows.Remove(oldRow)
+                        End SyncLock
                     End If
 nextRow:
                 Next

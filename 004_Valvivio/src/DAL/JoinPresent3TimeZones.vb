@@ -237,7 +237,9 @@ Namespace DAL
                         RaiseEvent P3TimeZoneAssignmentRemoved(p3ID, row(timeZoneIDColumnName, version))
                         ' Removing discards the row and any pending change outright, so no delete
                         ' is sent for it on the next save.
-                        ds.Tables(tableName).Rows.Remove(row)
+                        SyncLock ds.Tables(tableName)
+                            ds.Tables(tableName).Rows.Remove(row)
+                        End SyncLock
                     End If
                 End If
             Next

@@ -116,7 +116,9 @@ Namespace DAL
                     ' not try to delete it from the database.
                     If dbTable.Rows.Find(New Object() {row("TransactionSettings_ID"), row("MapAction_ID")}) Is Nothing Then
                         RaiseEvent RowDeletedEvent(CType(row("TransactionSettings_ID"), System.Guid), CType(row("MapAction_ID"), System.Guid))
-                        ds.Tables(tableName).Rows.Remove(row)
+                        SyncLock ds.Tables(tableName)
+                            ds.Tables(tableName).Rows.Remove(row)
+                        End SyncLock
                     End If
                 Next
 

@@ -145,7 +145,9 @@ Friend Class PersonType
       ' nothing and they stay.
       If newTable.Rows.Find(row.Item("ID")) Is Nothing And Not (row.RowState = DataRowState.Added) Then
         RaiseEvent PersonTypeRemoved(CType(row.Item("ID"), Guid), New EventArgs)
-        Common.ds.Tables(tableName).Rows.Remove(row)
+        SyncLock Common.ds.Tables(tableName)
+          Common.ds.Tables(tableName).Rows.Remove(row)
+        End SyncLock
       End If
     Next
 

@@ -88,7 +88,9 @@ Friend Class Router
                 ' kept.
                 If row.RowState <> DataRowState.Added Then
                     RaiseEvent RouterDeleted(row)
-                    ds.Tables(tableName).Rows.Remove(row)
+                    SyncLock ds.Tables(tableName)
+                        ds.Tables(tableName).Rows.Remove(row)
+                    End SyncLock
                 End If
             End If
         Next

@@ -244,7 +244,9 @@ Namespace DAL
                     ' delete to send to the database.
                     If Not (keepChanges AndAlso row.RowState = DataRowState.Added) AndAlso tempTable.Rows.Find(row.Item("ID")) Is Nothing Then
                         RaiseEvent ScheduleDeleted(row("ID"), timeZoneID)
-                        ds.Tables(tableName).Rows.Remove(row)
+                        SyncLock ds.Tables(tableName)
+                            ds.Tables(tableName).Rows.Remove(row)
+                        End SyncLock
                     End If
                 Next
 

@@ -97,7 +97,9 @@ Friend Class ScheduledTask
             If row.RowState = DataRowState.Added OrElse row.RowState = DataRowState.Deleted Then Continue For
             If fresh.Rows.Find(row("ID")) Is Nothing Then
                 RaiseEvent TaskRemoved(CType(row("ID"), Guid))
-                table.Rows.Remove(row)
+                SyncLock table
+                    table.Rows.Remove(row)
+                End SyncLock
             End If
         Next
 

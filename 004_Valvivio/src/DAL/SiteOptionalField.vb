@@ -125,7 +125,9 @@ Friend Class SiteOptionalField
             If row.RowState = DataRowState.Added Then Continue For
 
             RaiseEvent SiteOptionalFieldDeleted(row.Item("ID"), New System.EventArgs)
-            Common.ds.Tables(tableName).Rows.Remove(row)
+            SyncLock Common.ds.Tables(tableName)
+                Common.ds.Tables(tableName).Rows.Remove(row)
+            End SyncLock
         Next
 
         Dim maxRowVersion As Long = Common.GetMaxRowVersion(rowsNotDeleted)

@@ -149,7 +149,9 @@ Namespace DAL
                 ' Rows added locally and not yet saved are not in the database yet.
                 If row.RowState <> DataRowState.Added AndAlso tempTable.Rows.Find(row("ID")) Is Nothing AndAlso Not keptIDs.Contains(CType(row("ID"), Guid)) Then
                     RaiseEvent TimeZoneDeleted(CType(row("ID"), Guid))
-                    ds.Tables(tableName).Rows.Remove(row)
+                    SyncLock ds.Tables(tableName)
+                        ds.Tables(tableName).Rows.Remove(row)
+                    End SyncLock
                 End If
             Next
 
@@ -211,7 +213,9 @@ Namespace DAL
             If tempTable.Rows.Count = 0 Then
                 If Not keepLocal AndAlso localRow IsNot Nothing AndAlso localRow.RowState <> DataRowState.Added Then
                     RaiseEvent TimeZoneDeleted(timeZoneID)
-                    ds.Tables(tableName).Rows.Remove(localRow)
+                    SyncLock ds.Tables(tableName)
+                        ds.Tables(tableName).Rows.Remove(localRow)
+                    End SyncLock
                 End If
                 Exit Sub
             End If

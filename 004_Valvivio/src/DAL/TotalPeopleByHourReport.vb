@@ -129,7 +129,9 @@ Namespace DAL
             For Each row In ExistingRows.ToArray()
                 If tempTable.Rows.Find(row.Item("Site_ID")) Is Nothing _
                 And row.RowState <> DataRowState.Added Then
-                    ds.Tables(tableName).Rows.Remove(row)
+                    SyncLock ds.Tables(tableName)
+                        ds.Tables(tableName).Rows.Remove(row)
+                    End SyncLock
                 End If
             Next
 

@@ -105,7 +105,9 @@ Namespace DAL
                 If dbTable.Rows.Find(row("ID")) Is Nothing And (row.RowState <> DataRowState.Added) Then
                     ' Raised while the row is still in the table, so handlers can still read it.
                     RaiseEvent ReportFilterRemoved(row("ID"), row("TransactionReport_ID"))
-                    ds.Tables(tableName).Rows.Remove(row)
+                    SyncLock ds.Tables(tableName)
+                        ds.Tables(tableName).Rows.Remove(row)
+                    End SyncLock
                 End If
             Next
             ' inMemoryRows is a lazy query, so it is evaluated again here and skips the rows just

@@ -121,7 +121,9 @@ Friend Class TransactionSettings
             ' Rows added locally and not saved yet are not in the database and stay.
             If cachedRow.RowState <> DataRowState.Added AndAlso source.Rows.Find(cachedRow("ID")) Is Nothing Then
                 RaiseEvent RowDeletedEvent(CType(cachedRow("ID"), Guid), siteID)
-                ds.Tables(tableName).Rows.Remove(cachedRow)
+                SyncLock ds.Tables(tableName)
+                    ds.Tables(tableName).Rows.Remove(cachedRow)
+                End SyncLock
             End If
         Next
 

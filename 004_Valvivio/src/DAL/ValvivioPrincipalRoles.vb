@@ -109,7 +109,9 @@ Friend Class ValvivioPrincipalRoles
 
                 ' Remove detaches the row without marking it Deleted, so no delete reaches the
                 ' database.
-                ds.Tables(tableName).Rows.Remove(row)
+                SyncLock ds.Tables(tableName)
+                    ds.Tables(tableName).Rows.Remove(row)
+                End SyncLock
             End If
         Next
 

@@ -97,7 +97,11 @@ Namespace DAL
                 Dim id As Object = cached("ID", DataRowVersion.Original)
                 If freshTable.Rows.Find(id) Is Nothing Then
                     RaiseEvent PrincipalDeletedFromDatabase(CType(id, Guid))
-                    If cached.RowState <> DataRowState.Detached Then table.Rows.Remove(cached)
+                    If cached.RowState <> DataRowState.Detached Then
+                        SyncLock table
+                            table.Rows.Remove(cached)
+                        End SyncLock
+                    End If
                 End If
             Next
 

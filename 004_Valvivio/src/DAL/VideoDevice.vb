@@ -189,7 +189,9 @@ Friend Class VideoDevice
             ' but don't touch the modified ones
             If temp.Rows.Find(del("ID")) Is Nothing Then
                 RaiseEvent RowDeletedEvent(del("ID"), siteID)
-                ds.Tables(tableName).Rows.Remove(del)
+                SyncLock ds.Tables(tableName)
+                    ds.Tables(tableName).Rows.Remove(del)
+                End SyncLock
             End If
         Next
 

@@ -177,7 +177,9 @@ Friend Class ViewFilter
             ' row.
             If source.Rows.Find(deletedRow("ID")) Is Nothing And Not (deletedRow.RowState = DataRowState.Added) Then
                 RaiseEvent RowDeletedEvent(deletedRow("ID"), transactionSettingsID)
-                ds.Tables(tableName).Rows.Remove(deletedRow)
+                SyncLock ds.Tables(tableName)
+                    ds.Tables(tableName).Rows.Remove(deletedRow)
+                End SyncLock
             End If
         Next
 

@@ -169,7 +169,9 @@ Namespace DAL
             ' is expected.
             For Each __row In rowsToPreserve.ToArray
                 If lookupTable.Rows.Find(__row("Panel_ID")) Is Nothing And Not __row.RowState = DataRowState.Added Then
-                    Common.ds.Tables(tableName).Rows.Remove(__row)
+                    SyncLock Common.ds.Tables(tableName)
+                        Common.ds.Tables(tableName).Rows.Remove(__row)
+                    End SyncLock
                 End If
             Next
 
