@@ -91,8 +91,8 @@ Namespace DAL
 			End SyncLock
 
 			Dim dataRowsToRemove As IEnumerable(Of DataRow) = _
-			From row In ds.Tables(tableName).AsEnumerable() _
-			Join riRow In ds.Tables("ResponseInstructionContacts").AsEnumerable() _
+			From row In ds.Tables(tableName).AsEnumerable().Where(Function(r) r.RowState <> DataRowState.Deleted) _
+			Join riRow In ds.Tables("ResponseInstructionContacts").AsEnumerable().Where(Function(r) r.RowState <> DataRowState.Deleted) _
 			On row("ID") Equals riRow("Contact_ID") _
 			Where Object.Equals(riRow("ResponseInstruction_ID"), responseInstructionID) _
 			Select row

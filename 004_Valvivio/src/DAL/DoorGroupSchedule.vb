@@ -318,7 +318,7 @@ Friend Class DoorGroupSchedule
 
         ' The query is lazy and builds new wrapper objects on each enumeration.
         Return From row In ds.Tables(tableName)
-               Where Object.Equals(row("DoorGroup_ID"), dg.ID)
+               Where row.RowState <> DataRowState.Deleted AndAlso Object.Equals(row("DoorGroup_ID"), dg.ID)
                Select schedule = New Valvivio.DoorGroupSchedule(row, dg)
                Order By schedule.TimeZone.Name
 

@@ -96,7 +96,7 @@ Friend Class EmergencyContact
         End SyncLock
 
         'get all rows in the dataset that have the supplied response instruction id
-        Dim rows = ds.Tables(tableName).AsEnumerable.Where(Function(row) Equals(row("ResponseInstruction_ID"), responseInstructionID))
+        Dim rows = ds.Tables(tableName).AsEnumerable.Where(Function(row) row.RowState <> DataRowState.Deleted AndAlso Equals(row("ResponseInstruction_ID"), responseInstructionID))
 
         If anyModified Then
 
@@ -180,7 +180,7 @@ Friend Class EmergencyContact
 
         ' This is deferred, so it reads the shared table when enumerated, not when returned.
         Return From row As DataRow In ds.Tables(tableName)
-               Where CType(row("ResponseInstruction_ID"), Guid) = responseInstruction.ID
+               Where row.RowState <> DataRowState.Deleted AndAlso CType(row("ResponseInstruction_ID"), Guid) = responseInstruction.ID
                Select New Global.Valvivio.EmergencyContact(row, responseInstruction)
 
     End Function

@@ -134,7 +134,7 @@ Namespace DAL
 
 #Region "Get the current to-be-modified data"
       ' Get any deleted rows so that we know which rows get removed from the merge.
-      Dim deletedRows = From groupRow In ds.Tables("Group") _
+      Dim deletedRows = From groupRow In ds.Tables("Group").AsEnumerable().Where(Function(r) r.RowState <> DataRowState.Deleted) _
                         Join joinTableRow In ds.Tables("SiteGroups") _
                         On groupRow("ID") Equals joinTableRow("Group_ID") _
                         Where Object.Equals(joinTableRow("Site_ID"), siteID) _
@@ -202,7 +202,7 @@ Namespace DAL
                                                   Dim localRow As DataRow
                                                   Dim isChanged As Boolean = True
                                                   localRow = ds.Tables(tableName).Rows.Find(r("ID"))
-                                                  If Not localRow Is Nothing AndAlso Not IsDBNull(localRow("RowVersion")) Then
+                                                  If Not localRow Is Nothing AndAlso localRow.RowState <> DataRowState.Deleted AndAlso Not IsDBNull(localRow("RowVersion")) Then
                                                     ' A row whose RowVersion matches the local copy is
                                                     ' unchanged on the server and is dropped from the
                                                     ' merge. A row that is new locally, or has a null
@@ -272,7 +272,7 @@ Namespace DAL
       ' are base real estate so we cant delete them so just mark the deleted field.
       If (keepChanges) AndAlso Not modifiedIDs Is Nothing AndAlso modifiedIDs.Count > 0 Then
         Dim unDeletedRecords = From r In ds.Tables(tableName).Rows.Cast(Of Object)() _
-                               Where (r("Deleted") = True) And (modifiedIDs.Contains(CType(r("ID"), Guid)))
+                               Where DirectCast(r, DataRow).RowState <> DataRowState.Deleted AndAlso ((r("Deleted") = True) And (modifiedIDs.Contains(CType(r("ID"), Guid))))
         For Each uR In unDeletedRecords
           ' On a row that was Unchanged, this makes it Modified, so the next save sends Deleted =
           ' 0 for it.
@@ -353,7 +353,7 @@ Namespace DAL
 
     Public Shared Function GetMaxRowVersion(ByVal siteID As Guid) As Long
       ' Only groups joined to this site through SiteGroups count toward the maximum.
-      Return Common.GetMaxRowVersion((From row In ds.Tables(tableName) _
+      Return Common.GetMaxRowVersion((From row In ds.Tables(tableName).AsEnumerable().Where(Function(r) r.RowState <> DataRowState.Deleted) _
         Join jRow In ds.Tables("SiteGroups") On row("ID") Equals jRow("Group_ID") _
          Where CType(jRow("Site_ID"), Guid).Equals(siteID) Select row))
     End Function

@@ -160,7 +160,7 @@ Friend Class JoinSiteGroups
             Return Enumerable.Empty(Of Valvivio.Group)()
         End If
 
-        Return From otherTableRow In ds.Tables("Group") Join joinTableRow In ds.Tables(tableName) On otherTableRow("ID") Equals joinTableRow("Group_ID")
+        Return From otherTableRow In ds.Tables("Group").AsEnumerable().Where(Function(r) r.RowState <> DataRowState.Deleted) Join joinTableRow In ds.Tables(tableName) On otherTableRow("ID") Equals joinTableRow("Group_ID")
                Where Equals(joinTableRow("Site_ID"), site.ID)
                Select New Valvivio.Group(otherTableRow, site)
 
