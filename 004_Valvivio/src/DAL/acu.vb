@@ -133,17 +133,17 @@ Namespace DAL
 
             ' The query is deferred, so it runs again at every ToArray, FirstOrDefault and
             ' GetMaxRowVersion below. Later steps therefore no longer see the rows removed at the
-            ' step below. It joins on Original values so that rows whose Panel_ID or Site_ID were
-            ' edited locally still count for the site they were loaded from.
+            ' step below. It joins on Original values where a row has them, so that rows whose
+            ' Panel_ID or Site_ID were edited locally still count for the site they were loaded from.
             rowsToPreserve = From r In Common.ds.Tables(tableName)
-                             Join panelRow In Common.ds.Tables("Panel") On r("Panel_ID", DataRowVersion.Original) Equals panelRow("ID", DataRowVersion.Original)
-                             Where r.RowState <> DataRowState.Deleted AndAlso Equals(panelRow("Site_ID", DataRowVersion.Original), siteID)
+                             Join panelRow In Common.ds.Tables("Panel") On r("Panel_ID", If(r.HasVersion(DataRowVersion.Original), DataRowVersion.Original, DataRowVersion.Current)) Equals panelRow("ID", If(panelRow.HasVersion(DataRowVersion.Original), DataRowVersion.Original, DataRowVersion.Current))
+                             Where r.RowState <> DataRowState.Deleted AndAlso Equals(panelRow("Site_ID", If(panelRow.HasVersion(DataRowVersion.Original), DataRowVersion.Original, DataRowVersion.Current)), siteID)
                              Select r
 
 
             If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
 
-                For Each __row In rowsToPreserve.Where(Function(r) modifiedIDs.Contains(r("Panel_ID"))).ToArray
+                For Each __row In rowsToPreserve.Where(Function(r) r.RowState <> DataRowState.Added AndAlso modifiedIDs.Contains(r("Panel_ID"))).ToArray
 
                     ' Have to check that the row isn't already in the lookup table - this is because the update may have come through to the 
                     ' client app after this lookup table has been filled which means that the row exists in both places already
