@@ -316,6 +316,21 @@ Public Class HardwareTests
     End Sub
 
     <Fact>
+    Public Sub ATimeZoneTakenOffOneDoorGroupLeavesAnotherDoorGroupsSchedulesLoading()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-Doors"))
+        Dim doorGroupIDs As Guid() = {Guid.NewGuid, Guid.NewGuid}
+        For Each doorGroupID As Guid In doorGroupIDs
+            TestData.Execute("INSERT INTO DoorGroup (ID, Site_ID, Number, Name, Deleted) VALUES (@ID, @Site, 0, N'Wing', 0)", "@ID", doorGroupID, "@Site", site.ID)
+            TestData.Execute("INSERT INTO DoorGroupSchedules (DoorGroup_ID, TimeZone_ID) VALUES (@Group, @TimeZone)", "@Group", doorGroupID, "@TimeZone", TimeZone.AllDay.ID)
+        Next
+        Dim first As DoorGroup = site.DoorGroups.Single(Function(g) g.ID = doorGroupIDs(0))
+
+        first.Schedules.Remove(first.Schedules.Single)
+
+        Assert.Single(site.DoorGroups.Single(Function(g) g.ID = doorGroupIDs(1)).Schedules)
+    End Sub
+
+    <Fact>
     Public Sub AReaderTakenOffOneSitesAlarmWatchLeavesAnotherSitesAlarmWatchLoading()
         Dim principal As ValvivioPrincipal = TestData.SignIn(Enums.UserType.User)
         Dim sites As Site() = {TestData.SeedSite(principal), TestData.SeedSite(principal)}
