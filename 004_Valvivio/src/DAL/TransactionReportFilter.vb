@@ -167,17 +167,17 @@ Namespace DAL
             Select Case filterType
                 Case Valvivio.Enums.ReportFilterType.Site, Valvivio.Enums.ReportFilterType.Person, Valvivio.Enums.ReportFilterType.TimeZone, _
                 Valvivio.Enums.ReportFilterType.Credential, Valvivio.Enums.ReportFilterType.CommonOptionalField
-                    Return From row In ds.Tables(tableName) Where object.Equals(row.Item("TransactionReport_ID"), reportID)  AndAlso row.Item("FilterType") = filterType Select New Valvivio.TransactionReportFilter(row)
+                    Return From row In ds.Tables(tableName) Where row.RowState <> DataRowState.Deleted AndAlso object.Equals(row.Item("TransactionReport_ID"), reportID)  AndAlso row.Item("FilterType") = filterType Select New Valvivio.TransactionReportFilter(row)
                 Case Valvivio.Enums.ReportFilterType.Transaction
                     ' A row with no Filter_ID is returned here whatever its FilterType.
                     Return From row In ds.Tables(tableName)
-                           Where object.Equals(row.Item("TransactionReport_ID"), reportID) AndAlso IsDBNull(row.Item("Filter_ID"))
+                           Where row.RowState <> DataRowState.Deleted AndAlso object.Equals(row.Item("TransactionReport_ID"), reportID) AndAlso IsDBNull(row.Item("Filter_ID"))
                            Select New Valvivio.TransactionReportFilter(row)
                 Case Else
                     ' Any kind not listed above returns FilterType values 3 through 11, 15 and 17
                     ' together.
                     Return From row In ds.Tables(tableName)
-                           Where object.Equals(row.Item("TransactionReport_ID"), reportID) AndAlso row.Item("FilterType") > 2 AndAlso _
+                           Where row.RowState <> DataRowState.Deleted AndAlso object.Equals(row.Item("TransactionReport_ID"), reportID) AndAlso row.Item("FilterType") > 2 AndAlso _
                            ((row.Item("FilterType") < 12) Or row.Item("FilterType") = 15 _
                            Or row.Item("FilterType") = 17)
                            Select New Valvivio.TransactionReportFilter(row)
@@ -197,8 +197,8 @@ Namespace DAL
         ''' transaction, which must have a connection.
         ''' </summary>
         Public Shared Sub Delete(ByVal reportID As Guid, ByVal transaction As DbTransaction)
-            Dim rows = From row In ds.Tables(tableName).Rows.Cast(Of Object).Select(Function(r) CType(r, DataRow)) Where row.Item("TransactionReport_ID") = reportID
-            For Each row In rows
+            Dim rows = From row In ds.Tables(tableName).Rows.Cast(Of Object).Select(Function(r) CType(r, DataRow)) Where row.RowState <> DataRowState.Deleted AndAlso row.Item("TransactionReport_ID") = reportID
+            For Each row In rows.ToArray
                 row.Delete()
             Next
             Dim cmd As DbCommand = GetNewCommand("DELETE FROM TransactionReportFilter WHERE TransactionReport_ID = @ID", transaction.Connection, 90)
