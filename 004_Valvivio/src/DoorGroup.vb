@@ -143,6 +143,7 @@ Public Class DoorGroup
 		_wasModified = True
 		'If the row is modified and then deleted in the database, refresh the row
 		AddHandler DAL.DoorGroup.RemovedFromDatabase, AddressOf ModifiedRowDeleted
+		AddHandler DAL.EPlexDoor.GatewayChanged, AddressOf GatewayChanged
 	End Sub
 #End Region
 
@@ -273,7 +274,7 @@ Public Class DoorGroup
 							If _syncRequired Then DAL.DeviceStatus.MarkDoorGroupDoorsDirty(Me, dbTransaction)
 							' Save the system transaction
 							If _propertyHistory.Count > 0 Then
-								_savedSystemTransaction = PropertyHistory.CreateSystemTransaction(transactionType, New List(Of Object)({Me}), _propertyHistory, DirectCast(Me.Parent.Parent, Site), "", "")
+								_savedSystemTransaction = PropertyHistory.CreateSystemTransaction(transactionType, New List(Of Object)({Me}), _propertyHistory, Me.Parent, "", "")
 								_savedSystemTransaction.Save(dbTransaction)
 							End If
 							dbTransaction.Commit()
@@ -451,7 +452,7 @@ Public Class DoorGroup
 	''' send config packets for all assigned doors.
 	''' </summary>
 	Public Sub SyncAll()
-		If Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") Then Throw New System.Security.SecurityException
+		If Not TypeOf Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not Thread.CurrentPrincipal.IsInRole("Master") Then Throw New System.Security.SecurityException
 		EPlexIntegration.SendDoorGroupCommand(Thread.CurrentPrincipal, eWirelessCommandType.FullUploadBegin, Me, 1)
 		Dim t = New SystemTransaction(SystemTransactionType.WirelessCommandSent, Utils.GetEnumResource(UploadType.FullUpload), New List(Of Object)({Me}), Me.Parent, "", Nothing)
 		t.Save()
