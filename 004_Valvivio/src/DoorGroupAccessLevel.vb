@@ -33,7 +33,7 @@ Public Class DoorGroupAccessLevel
                 ' If we dont find the ACU this will be because the panel hasn't been loaded.
                 ' As this property is called when signing the Unsigned notes we can skip the group by and just force
                 ' a refresh of the Panels 
-                Dim qACU = qACUs.FirstOrDefault(Function(acu) acu.Readers.FirstOrDefault(Function(x) Equals(x.ID, _row("Reader_ID"))) IsNot Nothing)
+                Dim qACU = qACUs.FirstOrDefault(Function(acu) acu.Readers.FirstOrDefault(Function(x) Equals(x.ID, _readerID)) IsNot Nothing)
 
                 If qACU Is Nothing Then
                     ' Forces a reload of the site's panels. The query must then be rebuilt,
@@ -41,13 +41,13 @@ Public Class DoorGroupAccessLevel
                     ' refresh.
                     CType(Parent, Site).Panels.Refresh(True, True)
                     qACUs = From panel In CType(Parent, Site).Panels Where TypeOf panel Is ACU Select CType(panel, ACU)
-                    qACU = qACUs.FirstOrDefault(Function(acu) acu.Readers.FirstOrDefault(Function(x) Equals(x.ID, _row("Reader_ID"))) IsNot Nothing)
+                    qACU = qACUs.FirstOrDefault(Function(acu) acu.Readers.FirstOrDefault(Function(x) Equals(x.ID, _readerID)) IsNot Nothing)
                 End If
 
                 If qACU IsNot Nothing Then
                     ' First cannot fail here, because qACU was only chosen when it held a
                     ' reader with this ID.
-                    _reader = qACU.Readers.First(Function(x) Equals(x.ID, _row("Reader_ID")))
+                    _reader = qACU.Readers.First(Function(x) Equals(x.ID, _readerID))
                 Else
                     Throw New ArgumentException(Utils.GetResource("ReadersACUNotFound"))
                 End If
@@ -204,8 +204,7 @@ Public Class DoorGroupAccessLevel
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        ' Returns 0 when the row has no default version, as once it is deleted.
-        If Not _row.HasVersion(DataRowVersion.Default) Then Return 0
+        ' Uses the cached IDs, so the hash stays the same once the row is deleted.
         Return _readerID.GetHashCode Xor _groupID.GetHashCode()
     End Function
 

@@ -31,7 +31,7 @@ Public MustInherit Class GroupAccessLevel
   Public Property [Group]() As Group
     Get
       If _group Is Nothing Then
-        _group = DirectCast(Parent, Site).Groups.FirstOrDefault(Function(x) Equals(x.ID, _row("Group_ID")))
+        _group = DirectCast(Parent, Site).Groups.FirstOrDefault(Function(x) Equals(x.ID, _row("Group_ID", If(_row.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Default))))
       End If
 
       Return _group
