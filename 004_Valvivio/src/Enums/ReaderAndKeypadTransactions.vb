@@ -24,8 +24,8 @@ Namespace Enums
         ' 77:Reader supervisory input tamper alarm
         ' 78:Reader Tamper Alarm Restored at 1-10
         ' 163:Reader Tamper Alarm Restored via Reader Power up
-        ' 165:Low Battery Alarm Restored at 1-10
-        ' 166:Low Battery Alarm Restored via Reader Power up
+        ' 166:Low Battery Critical
+        ' 167:Battery OK
         ' Tamper IO transaction must be displayed in the first Panel sessional log.
         ' Common Readers
         ' - AccessDeniedPINNotInACU
@@ -65,8 +65,8 @@ Namespace Enums
         <LocalizedDescription("ReaderTamperAlarm", GetType(EnumResource))> [ReaderTamperAlarm] = 77
         <LocalizedDescription("ReaderRestored", GetType(EnumResource))> [ReaderRestored] = 78
         <LocalizedDescription("ReaderTamperCleared", GetType(EnumResource))> [ReaderTamperCleared] = 163
-        <LocalizedDescription("BatteryLowCritical ", GetType(EnumResource))> [BatteryLowCritical] = 165
-        <LocalizedDescription("BatteryOK", GetType(EnumResource))> [BatteryOK] = 165
+        <LocalizedDescription("BatteryLowCritical ", GetType(EnumResource))> [BatteryLowCritical] = 166
+        <LocalizedDescription("BatteryOK", GetType(EnumResource))> [BatteryOK] = 167
 
     End Enum
 
