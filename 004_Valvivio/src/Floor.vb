@@ -355,7 +355,7 @@ Public Class Floor
                     Comms.CreateFloorTimedUnlockPackage(Me, ecuItem, 1, minutes)
                 Next ecuItem
 
-                Dim transaction As New SystemTransaction(SystemTransactionType.SecureFloorAttempted, "Timed Unsecure Floor Attempted", New List(Of Object)({Me}), Parent.Parent, "", Nothing)
+                Dim transaction As New SystemTransaction(SystemTransactionType.UnsecureFloorAttempted, "Timed Unsecure Floor Attempted", New List(Of Object)({Me}), Parent.Parent, "", Nothing)
                 transaction.Save()
             Else
                 Throw New InvalidOperationException(Utils.GetDataValidationResource("InvalidUnlockTime"))
