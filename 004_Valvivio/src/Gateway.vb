@@ -61,9 +61,13 @@ Public Class Gateway
             ' The getter is read before the write, so the history holds the previous value.
             _propertyHistory.Add("ServerIP", ServerIP, Me, False, "", True, Nothing)
             _row("ServerIP") = value
-            ' Every set performs a synchronous DNS lookup. If it throws, ServerIP has already
-            ' been written but ServerName keeps its old value.
-            _row("ServerName") = Dns.GetHostEntry(value).HostName
+            ' Every set performs a synchronous DNS lookup. An address without a reverse record
+            ' keeps the address itself as ServerName.
+            Try
+                _row("ServerName") = Dns.GetHostEntry(value).HostName
+            Catch ex As Net.Sockets.SocketException
+                _row("ServerName") = value
+            End Try
             OnPropertyChanged(ServerIPEventArgs)
             OnPropertyChanged(ServerNameEventArgs)
         End Set
@@ -218,7 +222,7 @@ Public Class Gateway
             Return _row("Channels") And (1 << 11)
         End Get
         Set(value As Boolean)
-            FlipChannelBit(11)
+            If value <> Channel11 Then FlipChannelBit(11)
             OnPropertyChanged(Channel11EventArgs)
         End Set
     End Property
@@ -228,7 +232,7 @@ Public Class Gateway
             Return _row("Channels") And (1 << 12)
         End Get
         Set(value As Boolean)
-            FlipChannelBit(12)
+            If value <> Channel12 Then FlipChannelBit(12)
             OnPropertyChanged(Channel12EventArgs)
         End Set
     End Property
@@ -238,7 +242,7 @@ Public Class Gateway
             Return _row("Channels") And (1 << 13)
         End Get
         Set(value As Boolean)
-            FlipChannelBit(13)
+            If value <> Channel13 Then FlipChannelBit(13)
             OnPropertyChanged(Channel13EventArgs)
         End Set
     End Property
@@ -248,7 +252,7 @@ Public Class Gateway
             Return _row("Channels") And (1 << 14)
         End Get
         Set(value As Boolean)
-            FlipChannelBit(14)
+            If value <> Channel14 Then FlipChannelBit(14)
             OnPropertyChanged(Channel14EventArgs)
         End Set
     End Property
@@ -258,7 +262,7 @@ Public Class Gateway
             Return _row("Channels") And (1 << 15)
         End Get
         Set(value As Boolean)
-            FlipChannelBit(15)
+            If value <> Channel15 Then FlipChannelBit(15)
             OnPropertyChanged(Channel15EventArgs)
         End Set
     End Property
@@ -268,7 +272,7 @@ Public Class Gateway
             Return _row("Channels") And (1 << 16)
         End Get
         Set(value As Boolean)
-            FlipChannelBit(16)
+            If value <> Channel16 Then FlipChannelBit(16)
             OnPropertyChanged(Channel16EventArgs)
         End Set
     End Property
@@ -278,7 +282,7 @@ Public Class Gateway
             Return _row("Channels") And (1 << 17)
         End Get
         Set(value As Boolean)
-            FlipChannelBit(17)
+            If value <> Channel17 Then FlipChannelBit(17)
             OnPropertyChanged(Channel17EventArgs)
         End Set
     End Property
@@ -288,7 +292,7 @@ Public Class Gateway
             Return _row("Channels") And (1 << 18)
         End Get
         Set(value As Boolean)
-            FlipChannelBit(18)
+            If value <> Channel18 Then FlipChannelBit(18)
             OnPropertyChanged(Channel18EventArgs)
         End Set
     End Property
@@ -298,7 +302,7 @@ Public Class Gateway
             Return _row("Channels") And (1 << 19)
         End Get
         Set(value As Boolean)
-            FlipChannelBit(19)
+            If value <> Channel19 Then FlipChannelBit(19)
             OnPropertyChanged(Channel19EventArgs)
         End Set
     End Property
@@ -308,7 +312,7 @@ Public Class Gateway
             Return _row("Channels") And (1 << 20)
         End Get
         Set(value As Boolean)
-            FlipChannelBit(20)
+            If value <> Channel20 Then FlipChannelBit(20)
             OnPropertyChanged(Channel20EventArgs)
         End Set
     End Property
@@ -318,7 +322,7 @@ Public Class Gateway
             Return _row("Channels") And (1 << 21)
         End Get
         Set(value As Boolean)
-            FlipChannelBit(21)
+            If value <> Channel21 Then FlipChannelBit(21)
             OnPropertyChanged(Channel21EventArgs)
         End Set
     End Property
@@ -328,7 +332,7 @@ Public Class Gateway
             Return _row("Channels") And (1 << 22)
         End Get
         Set(value As Boolean)
-            FlipChannelBit(22)
+            If value <> Channel22 Then FlipChannelBit(22)
             OnPropertyChanged(Channel22EventArgs)
         End Set
     End Property
@@ -338,7 +342,7 @@ Public Class Gateway
             Return _row("Channels") And (1 << 23)
         End Get
         Set(value As Boolean)
-            FlipChannelBit(23)
+            If value <> Channel23 Then FlipChannelBit(23)
             OnPropertyChanged(Channel23EventArgs)
         End Set
     End Property
@@ -348,7 +352,7 @@ Public Class Gateway
             Return _row("Channels") And (1 << 24)
         End Get
         Set(value As Boolean)
-            FlipChannelBit(24)
+            If value <> Channel24 Then FlipChannelBit(24)
             OnPropertyChanged(Channel24EventArgs)
         End Set
     End Property
@@ -358,7 +362,7 @@ Public Class Gateway
             Return _row("Channels") And (1 << 25)
         End Get
         Set(value As Boolean)
-            FlipChannelBit(25)
+            If value <> Channel25 Then FlipChannelBit(25)
             OnPropertyChanged(Channel25EventArgs)
         End Set
     End Property
@@ -882,6 +886,7 @@ Public Class Gateway
             Throw New SecurityException
         End If
 
+        Dim fwVersion As System.Version = Nothing
         If IsNumeric(Me.ControllerVersion) Then
             ' Compared as a decimal: "2.08" is 2.08 and passes, while "2.07" is below 2.076
             ' and is rejected.
@@ -895,6 +900,13 @@ Public Class Gateway
                 Dim tr As New SystemTransaction(Enums.SystemTransactionType.Enabled, "Update Firmware", New Collections.Generic.List(Of Object)({Me}), Nothing, "", Nothing)
                 tr.Save()
             End If
+        ElseIf System.Version.TryParse(Me.ControllerVersion, fwVersion) AndAlso fwVersion >= New System.Version(2, 0, 7, 6) Then
+            EPlexIntegration.SendGatewayCommand(Threading.Thread.CurrentPrincipal, WirelessTools.eWirelessCommandType.EPLNETOOLS_GATEWAY_UPDATE_FIRMWARE, Me, 0)
+
+            Dim tr As New SystemTransaction(Enums.SystemTransactionType.Enabled, "Update Firmware", New Collections.Generic.List(Of Object)({Me}), Nothing, "", Nothing)
+            tr.Save()
+        Else
+            Throw New ValidationException(GetDataValidationResource("GatewayFW2076orHigher"))
         End If
 
     End Sub
@@ -955,6 +967,7 @@ Public Class Gateway
             Case Specialized.NotifyCollectionChangedAction.Add
                 For i As Integer = 0 To e.NewItems.Count - 1
                     Dim dg As DoorGroup = CType(e.NewItems(i), DoorGroup)
+                    AddHandler dg.AssignedDoors.CollectionChanged, AddressOf AssignedDoorsCollectionChanged
                     For Each d As EPlexDoor In dg.AssignedDoors
                         AddHandler d.GatewayChanged, AddressOf EPlexGatewaysChanged
 
@@ -966,6 +979,7 @@ Public Class Gateway
             Case Specialized.NotifyCollectionChangedAction.Remove
                 For i As Integer = 0 To e.OldItems.Count - 1
                     Dim dg As DoorGroup = CType(e.OldItems(i), DoorGroup)
+                    RemoveHandler dg.AssignedDoors.CollectionChanged, AddressOf AssignedDoorsCollectionChanged
                     For Each d As EPlexDoor In dg.AssignedDoors
                         ' The handler is detached, so a door group that left the site no
                         ' longer updates this list.
@@ -1005,7 +1019,7 @@ Public Class Gateway
     Private Sub EPlexGatewaysChanged(epd As EPlexDoor)
         If epd.Gateway Is Me AndAlso Not AssignedDoors.Contains(epd) Then
             _assignedDoors.Add(epd)
-        ElseIf AssignedDoors.Contains(epd) Then
+        ElseIf epd.Gateway IsNot Me AndAlso AssignedDoors.Contains(epd) Then
             _assignedDoors.Remove(epd)
         End If
     End Sub
