@@ -275,14 +275,14 @@ Public Property HolidayDate() As Nullable(Of Date)
                     ' One year holiday
                     ' annually recurring : holiday date with this year
                     Dim recurrDate As Date = Date.Parse(HolidayDate)
-                    d = New Date(CType(Now(), Date).Year, recurrDate.Month, recurrDate.Day)
+                    d = recurrDate.AddYears(CType(Now(), Date).Year - recurrDate.Year)
 
                     If d >= today Then
                         Return d
                     Else
                         ' The date has already passed this year, so the same day and month next
                         ' year is the next occurrence.
-                        Return d.AddYears(1)
+                        Return recurrDate.AddYears(CType(Now(), Date).Year + 1 - recurrDate.Year)
                     End If
 
                 Case HolidayRecurrenceMode.AnnuallyBasedOnPattern
@@ -525,7 +525,9 @@ Public Property HolidayDate() As Nullable(Of Date)
         If _row.RowState = DataRowState.Detached Then
             ' Raising this event lets the list holding the item remove it.
             RaiseEvent HolidayRejected(Me)
-        Else : RaisePropertyChangedEvents()
+        Else
+            _isMaster = CBool(_row.Item("IsMaster"))
+            RaisePropertyChangedEvents()
         End If
     End Sub
 
@@ -536,6 +538,7 @@ Public Property HolidayDate() As Nullable(Of Date)
         'if OriginalRowVersion <= maxDbVersion then the row was changed locally, so the UI already displays the changes in the DB
         If OriginalRowVersion > maxRowVersion Then
             'changes were made to the row in the DB so raise PropertyChanged events
+            _isMaster = CBool(_row.Item("IsMaster"))
             RaisePropertyChangedEvents()
         End If
     End Sub
@@ -644,9 +647,9 @@ Public Property HolidayDate() As Nullable(Of Date)
                 ' One year holiday
                 ' annually recurring : holiday date with this year
                 Dim recurrDate As Date = Date.Parse(holidayDay)
-                d = New Date(CType(Now(), Date).Year, recurrDate.Month, recurrDate.Day)
+                d = recurrDate.AddYears(CType(Now(), Date).Year - recurrDate.Year)
                 If d < today Then
-                    d = d.AddYears(1)
+                    d = recurrDate.AddYears(CType(Now(), Date).Year + 1 - recurrDate.Year)
                 End If
 
             Case 2
@@ -707,7 +710,7 @@ Optional ByVal holidayDay As Date = Nothing) As String
             Case 1
                 Dim recurrDate As Date = Date.Parse(holidayDay)
                 ' Mode 1 shows this year's date even when it has already passed.
-                Dim showDate As New Date(CType(Now(), Date).Year, recurrDate.Month, recurrDate.Day)
+                Dim showDate As Date = recurrDate.AddYears(CType(Now(), Date).Year - recurrDate.Year)
                 Return showDate.ToString("dd MMM yyyy")
             Case 2
                 Dim weekinmonth As String = String.Empty
