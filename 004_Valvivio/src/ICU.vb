@@ -152,8 +152,7 @@ Public Class ICU
         zoneCount = 128
         partitionCount = 8
         userCount = 1500
-      Case PanelType.DMPXR550
-      Case PanelType.MR52
+      Case PanelType.DMPXR550, PanelType.MR52
         zoneCount = 64
         partitionCount = 0
         areaCount = 32
@@ -164,6 +163,10 @@ Public Class ICU
     _allPartitions = IntrusionPartitionList.Create(Me, partitionCount)
     _allAreas = IntrusionAreaList.Create(Me, areaCount)
     _allUsers = IntrusionUserList.Create(Me, userCount)
+    AddHandler _allZones.ItemChanged, AddressOf CollectionItemWasChanged
+    AddHandler _allPartitions.ItemChanged, AddressOf CollectionItemWasChanged
+    AddHandler _allAreas.ItemChanged, AddressOf CollectionItemWasChanged
+    AddHandler _allUsers.ItemChanged, AddressOf CollectionItemWasChanged
     ' A new panel starts as modified, so its first save also queues a clock-sync package for the
     ' supported panel types.
     _wasModified = True
@@ -254,6 +257,11 @@ Public Class ICU
       transactionType = SystemTransactionType.Updated
     End If
 
+    For Each dr In _CommsICURows
+      ServerPackage.RejectChanges(dr)
+    Next
+    _CommsICURows.Clear()
+
     ' The status request is queued here, but it is written to the database only in the loop below,
     ' after the panel and its children.
     If IsNew Then
@@ -290,7 +298,7 @@ Public Class ICU
     End If
 
     ' Queued command rows are written in the same transaction as the panel. They stay in the list
-    ' until AcceptChanges or RejectChanges clears them.
+    ' until AcceptChanges, RejectChanges or the next save clears them.
     For Each dr In _CommsICURows
       ServerPackage.Add(dr)
       ServerPackage.Save(dr, transaction)
@@ -489,6 +497,7 @@ Public Class ICU
     ' raised by reloading the panel and its children.
     IsRefreshing = True
 
+    Try
     If DAL.DbExtensions.DatabaseState.CanConnect Then
 
       'We copy the was modified property so that we can reset to the current modification state once complete
@@ -529,7 +538,9 @@ Public Class ICU
 
     End If
 
+    Finally
     IsRefreshing = False
+    End Try
 
   End Sub
 
