@@ -288,7 +288,7 @@ Public Class PanelCommunication
                                                             {
                                                                 .MemberName = propertyName
                                                             }
-                        Validator.TryValidateProperty(Me, context, propertyErrors)
+                        Validator.TryValidateProperty(GetPropertyValue(propertyName), context, propertyErrors)
 
                         ' Add errors to results
                         If propertyErrors.Count > 0 Then
@@ -451,6 +451,13 @@ Public Class PanelCommunication
             RaisePropertyChangedEvents()
         End If
     End Sub
+
+    Private Function GetPropertyValue(ByVal propertyName As String) As Object
+        ' BaudRate is read from the row so that its getter does not fill in the default.
+        If propertyName = "BaudRate" AndAlso _row.RowState <> DataRowState.Deleted AndAlso IsDBNull(_row("CommsBaudRate")) Then Return Nothing
+        Dim prop As System.Reflection.PropertyInfo = Me.GetType().GetProperty(propertyName)
+        Return If(prop Is Nothing, Nothing, prop.GetValue(Me, Nothing))
+    End Function
 
     Function IsDSCPanelUsingIpAndComms() As Object
         Return Valvivio.DAL.Panel.IsUsingIPandComms(IP, CommsLocation.ID, ID)
