@@ -43,6 +43,7 @@ Public Class PendingPackagesList
         Private Set(value As Date)
             _lastRefresh = value
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("LastRefresh"))
+            Me.OnPropertyChanged(New PropertyChangedEventArgs("LastRefresh"))
         End Set
     End Property
 
