@@ -97,7 +97,7 @@ Public Class Person
 		If extendedEntry Then
 			Me.Accessibility = extendedEntry
 		End If
-		If Not Me.IsActive Then
+		If Not active Then
 			Me.IsActive = active
 		End If
 		If Not String.IsNullOrEmpty(email) Then
@@ -689,6 +689,7 @@ Public Class Person
 				Me._propertyHistory.Clear()
 				If Me._savedSystemTransaction IsNot Nothing Then
 					Me._savedSystemTransaction.RejectChanges()
+					Me._savedSystemTransaction.Dispose()
 					Me._savedSystemTransaction = Nothing
 				End If
 				Me._wasModified = False
@@ -1138,7 +1139,7 @@ Public Class Person
 			If Me.IsDeleted Then Throw New InvalidOperationException("You cannot edit a deleted person.")
 			' Without Edit-People, the photo list decides whether add permissions are enough for
 			' this change; a Nothing photo is passed as Guid.Empty.
-			If Not Threading.Thread.CurrentPrincipal.IsInRole("Edit-People") AndAlso Not Me._photos.CheckChangePersonDefaultPhotoWithAddPermissions(If(value Is Nothing, Guid.Empty, value.ID)) Then
+			If Not Threading.Thread.CurrentPrincipal.IsInRole("Edit-People") AndAlso Not Me.Photos.CheckChangePersonDefaultPhotoWithAddPermissions(If(value Is Nothing, Guid.Empty, value.ID)) Then
 				Throw New System.ComponentModel.DataAnnotations.ValidationException(String.Format(Utils.GetDataValidationResource("NoPermissionToEdit"), "EditPeople"))
 			End If
 			If Me._defaultPhoto IsNot Nothing AndAlso value IsNot Nothing AndAlso Not Object.Equals(Me._defaultPhoto.ID, value.ID) OrElse Me._defaultPhoto Is Nothing AndAlso value IsNot Nothing OrElse Me._defaultPhoto IsNot Nothing AndAlso value Is Nothing Then
