@@ -267,7 +267,7 @@ Public Class PersonSettingsBySite
     Public Sub PersonSync(ByVal Cred As Credential)
         ' This runs only if the credential has settings for this same site and the database is
         ' marked reachable.
-        If Cred.SettingsBySite.ToList().Find(Function(x) Object.Equals(x.Site.ID, Me.Site.ID)) IsNot Nothing AndAlso DAL.DbExtensions.DatabaseState.CanConnect Then
+        If Me.Site IsNot Nothing AndAlso Cred.SettingsBySite.ToList().Find(Function(x) x.Site IsNot Nothing AndAlso Object.Equals(x.Site.ID, Me.Site.ID)) IsNot Nothing AndAlso DAL.DbExtensions.DatabaseState.CanConnect Then
             Try
                 Using conn As DbConnection = DAL.Common.GetNewConnection()
                     conn.Open()
@@ -354,7 +354,7 @@ Public Class PersonSettingsBySite
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        Return _row("Person_ID").GetHashCode() Xor _row("Site_ID").GetHashCode()
+        Return If(_row.RowState = DataRowState.Deleted, _row("Site_ID", DataRowVersion.Original), _row("Site_ID")).GetHashCode()
     End Function
 
 #End Region
