@@ -67,6 +67,7 @@ Public Class ScheduleList
         For Each s As Schedule In Items
             _deletedSchedules.Add(s)
         Next
+        _wasModified = True
 
         MyBase.ClearItems()
     End Sub
@@ -80,6 +81,7 @@ Public Class ScheduleList
     ''' </summary>
     Protected Friend Sub Delete()
         _isDeleted = True
+        _wasModified = True
         For Each s As Schedule In Items
             _deletedSchedules.Add(s)
         Next
@@ -668,14 +670,14 @@ Public Class ScheduleList
 
             _originalSchedules.Add(s)
             ' Without pending edits, its weekly and holiday periods are merged in through
-            ' AddTimePeriodToSchedule and the schedule itself is added. Those calls set
+            ' AddTimePeriodToSchedule and AddHolidayTimePeriodToSchedule and the schedule itself is added. Those calls set
             ' _wasModified, so the flag is cleared again afterwards.
             If Not _wasModified Then
                 For Each tp In s.GetTimeZoneTimePeriods()
                     AddTimePeriodToSchedule(tp)
                 Next
                 For Each tp In s.GetTimeZoneHolidayTimePeriods()
-                    AddTimePeriodToSchedule(tp)
+                    AddHolidayTimePeriodToSchedule(tp)
                 Next
 
                 Add(s)
