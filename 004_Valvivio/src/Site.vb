@@ -683,7 +683,7 @@ Public Class Site
 			End If
 
 			'check that the string that we want to use is not already used unless it is something we already have as the current value held in the db
-			If String.Compare(value.Trim, checkCurrentValue, True) <> 0 Then
+			If String.Compare(If(value, String.Empty).Trim, checkCurrentValue, True) <> 0 Then
 				If (Not String.IsNullOrEmpty(value)) Then
 					If (DAL.Site.CustomSiteIDExists(value)) Then
 						Throw New ArgumentException(GetResource("CustomUniqueIdentifierAlreadyUsed"))
@@ -692,7 +692,7 @@ Public Class Site
 
 			End If
 			_propertyHistory.Add("CustomUniqueIdentifier", CustomUniqueIdentifier, Me, True, "", True, Nothing)
-			_row("CustomID") = value.Trim
+			_row("CustomID") = If(value Is Nothing, CObj(DBNull.Value), value.Trim)
 			OnPropertyChanged(CustomUniqueIdentifierEventArgs)
 			'if the feature is enabled and displaying in object name is set ensure the property changed event is fired at the base level on this property.
 			'This will capture this and push an event for the Dsiplay Name if either of these are changed which is that is to be raised
@@ -709,7 +709,7 @@ Public Class Site
 		End Get
 		Set(ByVal value As String)
 			_propertyHistory.Add("SiteNotes", SiteNotes, Me, False, "", True, Nothing)
-			_row("SiteNotes") = value.Trim
+			_row("SiteNotes") = If(value Is Nothing, CObj(DBNull.Value), value.Trim)
 			OnPropertyChanged(SiteNotesEventArgs)
 		End Set
 	End Property
@@ -1802,6 +1802,8 @@ Public Class Site
 #End Region
 
 	Protected Overrides Sub RaisePropertyChangedEvents()
+		Dim keepSyncRequired As Boolean = _syncRequired
+		Dim keepGetCommsPackage As Boolean = _getCommsPackage
 		MyBase.RaisePropertyChangedEvents()
 
 		OnPropertyChanged(AutoUpdateEventArgs)
@@ -1815,6 +1817,8 @@ Public Class Site
 		OnPropertyChanged(ResetAntiPassbackTimeEventArgs)
 		OnPropertyChanged(EPlexMasterPINEventArgs)
 		OnPropertyChanged(EPlexMasterCardNumberEventArgs)
+		_syncRequired = keepSyncRequired
+		_getCommsPackage = keepGetCommsPackage
 	End Sub
 
 	Private Sub PanelsCollectionChanged(ByVal sender As Object, ByVal e As Collections.Specialized.NotifyCollectionChangedEventArgs)
@@ -1862,9 +1866,8 @@ Public Class Site
 	''' <summary>
 	''' PropertyWasChanged listens on this object's own PropertyChanged. A notification for
 	''' ResetAntiPassbackTime sets _getCommsPackage, and one for EPlexMasterPIN or
-	''' EPlexMasterCardNumber sets _syncRequired. This includes the notifications sent by
-	''' RaisePropertyChangedEvents, which RejectChanges and OnSiteChanged call after the flags have
-	''' been cleared.
+	''' EPlexMasterCardNumber sets _syncRequired. RaisePropertyChangedEvents restores both flags
+	''' after its notifications, so RejectChanges and OnSiteChanged leave them as they were.
 	''' </summary>
 	Private Sub PropertyWasChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs)
 		If e.PropertyName = "ResetAntiPassbackTime" Then
