@@ -77,7 +77,7 @@ Public Class SiteHoliday
       Validator.ValidateProperty(value, HolidayTypeValidationContext)
 
       ' Runs before the row is written, so the getter still returns the old value here.
-      _propertyHistory.Add("HolidayType", HolidayType + 1, Me)
+      _propertyHistory.Add("HolidayType", HolidayType, Me)
 
 
       _holidayType = value
