@@ -192,7 +192,7 @@ Public Class TimeZoneList
 
             'We must check if this timezone was added or an existing one
             'If it was added, remove it from the added collection else add it to the deleted collection
-            Dim addIndex As Integer = _deletedItems.IndexOf(tz)
+            Dim addIndex As Integer = _addedItems.IndexOf(tz)
             If addIndex >= 0 Then
                 _addedItems.RemoveAt(addIndex)
             Else
@@ -703,7 +703,7 @@ Public Class TimeZoneList
         If _parent Is Nothing Then
 
             'Handle adding items
-            For Each ctz As TimeZone In _addedItems
+            For Each ctz As TimeZone In _addedItems.ToList
 
                 'Remove it from the items list
                 Me.Remove(ctz)
@@ -732,6 +732,10 @@ Public Class TimeZoneList
         Else
             'Handle deleted items
             For Each amz As KeyValuePair(Of TimeZone, DataRow) In _deletedRows
+
+                'Handle events and changes coming from this tz
+                AddHandler amz.Key.TimeZoneRejected, AddressOf TimeZoneRejected
+                AddHandler amz.Key.PropertyChanged, AddressOf ItemWasChanged
 
                 'Add it to the back of the items list
                 MyBase.InsertItem(MyBase.Items.Count, amz.Key)
@@ -814,8 +818,6 @@ Public Class TimeZoneList
                     'Remove it from the addedItems
                     If addIndex >= 0 Then
 
-                        _addedItems.RemoveAt(addIndex)
-
                         'Remove it from the items list
                         Me.Remove(tz)
 
@@ -878,8 +880,6 @@ Public Class TimeZoneList
             Else
                 'Remove it from the addedItems
                 If addIndex >= 0 Then
-
-                    _addedItems.RemoveAt(addIndex)
 
                     'Remove it from the items list
                     Me.Remove(tz)
