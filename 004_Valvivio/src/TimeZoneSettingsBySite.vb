@@ -447,6 +447,9 @@ Public Class TimeZoneSettingsBySite
     Private Sub PropertyWasChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
         If e.PropertyName <> "References" AndAlso _
            e.PropertyName <> "LastRefreshed" AndAlso _
+           e.PropertyName <> "TimeZone" AndAlso _
+           e.PropertyName <> "FirstPersonIn" AndAlso _
+           e.PropertyName <> "HasFirstPersonIn" AndAlso _
            Not IsRefreshing AndAlso Not Me.TimeZone.IsRefreshing Then _wasModified = True
     End Sub
 
