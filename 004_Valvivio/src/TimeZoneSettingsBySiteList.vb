@@ -358,6 +358,7 @@ Public Class TimeZoneSettingsBySiteList
         If Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Delete-TimeZones") Then Throw New SecurityException
 
         Dim success As Boolean = False
+        Dim scheduleCount As Integer
 
         If Not Object.Equals(timeZoneSetting.TimeZone.ID, AllDayTimeZoneID) AndAlso _
            Not Object.Equals(timeZoneSetting.TimeZone.ID, NATimeZoneID) AndAlso _
@@ -431,6 +432,8 @@ Public Class TimeZoneSettingsBySiteList
                     MyBase.RemoveItem(tzSettingIndex)
 
                     Dim tzFromBySite = timeZoneSetting.TimeZone
+                    ' Taken now: the pool's save deletes the zone, which empties its schedules.
+                    scheduleCount = tzFromBySite.Schedules.Count
                     timeZoneSetting.Delete()
                     ApplicationSettings.TimeZones.Remove(tzFromBySite)
 
@@ -503,6 +506,12 @@ Public Class TimeZoneSettingsBySiteList
 
                     _CommsTZRows.Clear()
                     _getCommsPackages = False
+
+                    RemoveHandler timeZoneSetting.TimeZone.SchedulesChanged, AddressOf ScheduleCountChanged
+                    RemoveHandler timeZoneSetting.PropertyChanged, AddressOf TimeZonePropertyChanged
+                    RemoveHandler timeZoneSetting.TimeZoneSettingsBySiteRejected, AddressOf TimeZoneSettingsBySiteRejected
+                    If timeZoneSetting.TimeZone.Type = ScheduleTypes.ValvivioSchedule Then _numberOfSchedules -= scheduleCount
+
                     timeZoneSetting.AcceptChanges()
                     ApplicationSettings.TimeZones.AcceptChanges(timeZoneSetting.TimeZone)
 
@@ -659,11 +668,11 @@ Public Class TimeZoneSettingsBySiteList
 
             _wasModified = True
 
-            RemoveHandler tzBySite.TimeZone.SchedulesChanged, Nothing
+            RemoveHandler tzBySite.TimeZone.SchedulesChanged, AddressOf ScheduleCountChanged
 
-            RemoveHandler tzBySite.PropertyChanged, Nothing
+            RemoveHandler tzBySite.PropertyChanged, AddressOf TimeZonePropertyChanged
 
-            RemoveHandler tzBySite.TimeZoneSettingsBySiteRejected, Nothing
+            RemoveHandler tzBySite.TimeZoneSettingsBySiteRejected, AddressOf TimeZoneSettingsBySiteRejected
 
             MyBase.RemoveItem(index)
 
