@@ -170,7 +170,9 @@ Public Class TimeZoneStatusList
         Select Case parent.GetType
             Case GetType(ACU), GetType(ECU)
                 For Each item As TimeZoneStatus In Me.Items.ToList
-                    Me.DeleteItem(item.TimeZoneSetting.TimeZone.ID)
+                    If item.TimeZoneSetting IsNot Nothing Then
+                        Me.DeleteItem(item.TimeZoneSetting.TimeZone.ID)
+                    End If
                 Next
             Case Else
                 Throw New InvalidOperationException("Cannot remove schedule status")
@@ -185,7 +187,7 @@ Public Class TimeZoneStatusList
         Select Case parent.GetType
             Case GetType(ACU), GetType(ECU)
                 Dim row As DataRow = DAL.TimeZoneStatus.Find(parent.ID, TimeZone_ID)
-                Dim status As TimeZoneStatus = DirectCast(Items, List(Of TimeZoneStatus)).Find(Function(x) x.TimeZoneSetting.TimeZone.ID = TimeZone_ID)
+                Dim status As TimeZoneStatus = DirectCast(Items, List(Of TimeZoneStatus)).Find(Function(x) x.TimeZoneSetting IsNot Nothing AndAlso x.TimeZoneSetting.TimeZone.ID = TimeZone_ID)
                 ' If either the row or the status is missing, nothing is deleted and nothing is
                 ' tracked.
                 If row IsNot Nothing AndAlso status IsNot Nothing Then
@@ -242,7 +244,7 @@ Public Class TimeZoneStatusList
         ' Added statuses leave the collection first, so the next loop rejects only the statuses
         ' that stay.
         For Each item As TimeZoneStatus In addedItems
-            Items.Remove(item)
+            MyBase.Remove(item)
             item.RejectChanges()
         Next
         For Each item As TimeZoneStatus In Items
@@ -250,14 +252,14 @@ Public Class TimeZoneStatusList
         Next
         ' Deleted statuses are put back with their rows restored, which undoes DeleteItem.
         For Each item As KeyValuePair(Of TimeZoneStatus, DataRow) In deletedItems
-            Items.Add(item.Key)
+            MyBase.Add(item.Key)
             item.Value.RejectChanges()
         Next
         deletedItems.Clear()
         addedItems.Clear()
     End Sub
     Public Overloads Sub RemoveItem(ByVal TimeZone_ID As Guid)
-        Dim status As TimeZoneStatus = DirectCast(Items, List(Of TimeZoneStatus)).Find(Function(x) x.TimeZoneSetting.TimeZone.ID = TimeZone_ID)
+        Dim status As TimeZoneStatus = DirectCast(Items, List(Of TimeZoneStatus)).Find(Function(x) x.TimeZoneSetting IsNot Nothing AndAlso x.TimeZoneSetting.TimeZone.ID = TimeZone_ID)
         MyBase.Remove(status)
     End Sub
 #Region " Inherited Method Overrides "
@@ -268,10 +270,8 @@ Public Class TimeZoneStatusList
             Throw New ArgumentException("This schedule status type already exists")
         End If
         ' Contains already excludes items in the collection, so an item still tracked here was
-        ' removed and is now added back. It is dropped from tracking, not listed twice.
-        If addedItems.Contains(item) Then
-            addedItems.Remove(item)
-        Else
+        ' removed and is now added back. It stays tracked, not listed twice.
+        If Not addedItems.Contains(item) Then
             addedItems.Add(item)
         End If
         MyBase.Add(item)
@@ -298,7 +298,7 @@ Public Class TimeZoneStatusList
         ' and schedule IDs.
         Dim parentid As Guid = row("Panel_ID", DataRowVersion.Original)
         If parent.ID = parentid Then
-            Dim status As TimeZoneStatus = Items.ToList.FirstOrDefault(Function(x) x.TimeZoneSetting.TimeZone.ID = row("TimeZone_ID", DataRowVersion.Original))
+            Dim status As TimeZoneStatus = Items.ToList.FirstOrDefault(Function(x) x.TimeZoneSetting IsNot Nothing AndAlso x.TimeZoneSetting.TimeZone.ID = row("TimeZone_ID", DataRowVersion.Original))
             If status IsNot Nothing Then
                 MyBase.Remove(status)
             End If
