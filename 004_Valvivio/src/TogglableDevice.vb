@@ -94,6 +94,7 @@ Inherits Device
         Get
             ' DBNull is cached as Nothing, so RefreshStatus sees a cleared unlock as a change only
             ' if a date was read before.
+            If StatusRow Is Nothing OrElse StatusRow.RowState = DataRowState.Deleted Then Return Nothing
             _timedUnlock = If(IsDBNull(StatusRow("TimedUnlock")), Nothing, StatusRow("TimedUnlock"))
             ' The status row stores the unlock time in UTC, and callers get it converted.
             If Not IsDBNull(StatusRow("TimedUnlock")) Then Return ConvertDateFromUTCDate(DirectCast(StatusRow("TimedUnlock"), Date))
@@ -113,7 +114,8 @@ Inherits Device
                         Dim results As New List(Of ValidationResult)
                         Dim context = New ValidationContext(Me, Nothing, Nothing)
                         context.MemberName = propertyName
-                        Validator.TryValidateProperty(Me, context, results)
+                        Dim prop = Me.GetType().GetProperty(propertyName)
+                        Validator.TryValidateProperty(If(prop Is Nothing, Nothing, prop.GetValue(Me, Nothing)), context, results)
                         If results.Count > 0 Then
                             Dim sb As New StringBuilder
                             For Each validationError As ValidationResult In results
