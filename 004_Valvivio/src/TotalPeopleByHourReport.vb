@@ -16,9 +16,6 @@ Public Class TotalPeopleByHourReport
         End Get
         Set(ByVal Value As String)
             Validator.ValidateProperty(Value, EmailValidationContext)
-            ' The old value is recorded only after attribute validation passes, so a rejected
-            ' value adds no history entry and leaves the row unchanged.
-            _propertyHistory.Add("Email", Me.Email, Me, False, "", True, Nothing)
             ' The rule depends on the current Active value. With Active True, a blank address is
             ' rejected. With Active False, a blank is allowed, but any text given must still be
             ' valid addresses. Turning Active on later does not check Email again; Validate does
@@ -39,6 +36,9 @@ Public Class TotalPeopleByHourReport
                 End If
 
             End If
+            ' The old value is recorded only after validation passes, so a rejected
+            ' value adds no history entry and leaves the row unchanged.
+            _propertyHistory.Add("Email", Me.Email, Me, False, "", True, Nothing)
             _row("Email") = Value
             OnPropertyChanged(EmailEventArgs)
         End Set
@@ -106,7 +106,7 @@ Public Class TotalPeopleByHourReport
                              New ValidationContext(Me, Nothing, Nothing)
 
                         ctx.MemberName = propertyName
-                        Validator.TryValidateProperty(Me, ctx, validationResults)
+                        Validator.TryValidateProperty(CallByName(Me, propertyName, CallType.Get), ctx, validationResults)
 
                         If validationResults.Count > 0 Then
                             ' Build multi-line error message
