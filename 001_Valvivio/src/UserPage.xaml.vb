@@ -298,6 +298,10 @@ Public Class UserPage
             End If
         Catch ex As Security.SecurityException
             MessageBox.Show(ex.Message, Me.Title, MessageBoxButton.OK, MessageBoxImage.Error)
+        Catch ex As Exception
+            Dim errMsg As String = ResourceTools.LocalizationExtension.GetResource("SaveError", Nothing)
+            ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Password Reset Error", Environment.NewLine, ex.ToString, ex.StackTrace))
+            MessageBox.Show(errMsg, Title, MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
     End Sub
 

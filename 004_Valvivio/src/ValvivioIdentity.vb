@@ -220,10 +220,11 @@ Public Class ValvivioIdentity
         If String.IsNullOrWhiteSpace(password) Then
             Throw New ArgumentNullException(Nothing, "Please provide a password")
         End If
-        ' The UserName setter repeats the role and uniqueness checks. Password must still be
-        ' assigned before saving, or Validate rejects the identity.
+        ' The UserName setter repeats the role and uniqueness checks. The Password setter hashes
+        ' the supplied password so Validate accepts the identity.
         Dim i As ValvivioIdentity = ValvivioIdentity.Create
         i.UserName = userName
+        i.Password = password
         Return i
     End Function
     ''' <summary>
@@ -321,6 +322,7 @@ Public Class ValvivioIdentity
                         Catch ex As Exception
                             ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, ex.ToString, ex.StackTrace))
                             trns.Rollback()
+                            Throw
                         End Try
                     End Using
                     'Force code to be recent
