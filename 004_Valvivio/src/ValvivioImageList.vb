@@ -84,9 +84,9 @@ Public Class ValvivioImageList
                     Else
                         DAL.JoinImageLookup.ClearDefault(CType(parent, Base).ID, Nothing)
                     End If
-                    RaiseEvent DefaultImageChanged(Me)
                     _defaultImageReassigned = True
                     _currentDefaultImageID = Guid.Empty
+                    RaiseEvent DefaultImageChanged(Me)
                 End If
             ElseIf Not Object.Equals(_currentDefaultImageID, value.ID) Then
                 Dim wasSaved As Boolean
@@ -299,7 +299,9 @@ Public Class ValvivioImageList
 
         If TypeOf parent Is Site Then
             If Not user.IsInRole("Edit-SiteInformation") Then
-                Throw New SecurityException(String.Format(GetDataValidationResource("NoPermissionToAdd"), GetResource("Image")))
+                If Not user.IsInRole("Master") OrElse Not CType(parent, Site).IsNew Then
+                    Throw New SecurityException(String.Format(GetDataValidationResource("NoPermissionToAdd"), GetResource("Image")))
+                End If
             End If
         End If
 
