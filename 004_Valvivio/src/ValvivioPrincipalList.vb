@@ -154,7 +154,7 @@ Public Class ValvivioPrincipalList
             Throw New InvalidOperationException("You cannot remove principals from this list of principals: the owner is not a site. Please use the delete method to delete the principal")
         ElseIf Not Threading.Thread.CurrentPrincipal.IsInRole("Edit-Users") AndAlso Not (Threading.Thread.CurrentPrincipal.IsInRole("Edit-SiteInformation") AndAlso _site.IsNew) Then
             Throw New Security.SecurityException
-        ElseIf item.ID = CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID Then
+        ElseIf item IsNot Nothing AndAlso item.ID = CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID Then
             Throw New InvalidOperationException("You cannot modify the current principal's site assignments.")
         ElseIf _site IsNot Nothing Then 'Only remove principals if this is not the top-level list
             If item Is Nothing Then
@@ -290,6 +290,8 @@ Public Class ValvivioPrincipalList
 
                     Dim change As SystemTransaction = PropertyHistory.CreateSystemTransaction(SystemTransactionType.Updated, principals, Nothing, _site, changes.ToString(), String.Empty)
                     change.Save(transaction)
+                    'Add change to the list of removed transactions
+                    removedSystemTransactions.Add(change)
                 Else
                     _removedPrincipals.Remove(removed)
                 End If
