@@ -45,7 +45,7 @@ Public Class Visit
 			Return DateTime.MinValue
 		End Get
 		Set(value As DateTime)
-			If ConvertDateFromUTCDate(CDate(_row("Arrival"))) = value Then Return
+			If Not IsDBNull(_row("Arrival")) AndAlso ConvertDateFromUTCDate(CDate(_row("Arrival"))) = value Then Return
 			_propertyHistory.Add("Arrival", Arrival, Me, False, "", True, Nothing)
 			' If no arrival was stored before, the difference is zero and Departure is left
 			' where it is.
