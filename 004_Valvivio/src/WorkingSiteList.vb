@@ -164,6 +164,14 @@ Public Class WorkingSiteList
                     End If
                 End If
             Next
+            If Me.Items.Count > 1 Then
+                doNotRemoveFromCollection = False
+                _workingSiteIDs.Clear()
+                For Each site As Site In Me.Items
+                    If Not site.Equals(item) Then _workingSiteIDs.Add(site.ID)
+                Next
+                DAL.JoinValvivioPrincipalWorkingSites.SetWorkingSites(_parent.ID, _parent.SessionID, _workingSiteIDs)
+            End If
         Else
             'set new time cache of working sites, but avoid enrolled sites that are not set as working sites
             _workingSiteIDs.Clear()
@@ -179,7 +187,7 @@ Public Class WorkingSiteList
 
         'if collection count is 1, means only one is left ... in the Preferences
         If Not doNotRemoveFromCollection OrElse Not _parent.EnrolledSites.Contains(item) Then
-            MyBase.Remove(item)
+            loc_finished = MyBase.Remove(item)
         End If
 
         'refresh working site information downline
@@ -298,6 +306,10 @@ Public Class WorkingSiteList
         ' Each Add writes the working set again. A site listed twice in the preferences makes
         ' Add throw after the list has been cleared.
         Me.Clear()
+        If Parent.Preferences.PreferredSites Is Nothing OrElse Parent.Preferences.PreferredSites.Count = 0 Then
+            Reset(New List(Of Site))
+            Exit Sub
+        End If
         For Each site As Site In Parent.Preferences.PreferredSites
             Me.Add(site)
         Next
