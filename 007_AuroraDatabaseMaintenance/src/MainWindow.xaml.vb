@@ -14,6 +14,7 @@ Class MainWindow
     Private dbMaintenance As DatabaseMaintenance
     Private appTitle As String
     Private currentUser As String = [String].Empty
+    Private lastBackupLocation As String = [String].Empty
     ''' <summary>
     ''' WithEvents lets Handles SQLUpgradeProcess.Exited attach to whichever Process is assigned to
     ''' this field.
@@ -102,8 +103,8 @@ Class MainWindow
 
     Private Sub MainWindow_Unloaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles MyBase.Unloaded
         UserPassword.CommandBindings.Clear()
-        ' currentUser stays empty unless IsUserAdministrator ran, so a login removal is attempted
-        ' only after the upgrade button was used.
+        ' currentUser stays empty unless the upgrade created a login that has not yet been
+        ' removed, so a login removal is attempted only in that case.
         If currentUser.Length > 0 Then
             If Not dbMaintenance.RemoveDatabaseUser(currentUser) Then
                 MessageBox.Show("Failed to remove login", appTitle, MessageBoxButton.OK, MessageBoxImage.Error)
@@ -201,6 +202,7 @@ Class MainWindow
             Using New WaitCursor
 
                 dbMaintenance.Backup(backupLocation, backupFilename, True)
+                lastBackupLocation = backupLocation
 
                 MessageBox.Show(Utils.GetResource("DatabaseBackupCompleted"), caption, MessageBoxButton.OK, MessageBoxImage.Information)
 
@@ -233,7 +235,7 @@ Class MainWindow
             Dim result = restoreFileDialog.ShowDialog()
             If result Then
                 restoreFile = restoreFileDialog.FileName
-                If Path.GetExtension(restoreFile) <> ".kad" Then
+                If Not [String].Equals(Path.GetExtension(restoreFile), ".kad", StringComparison.OrdinalIgnoreCase) Then
                     MessageBox.Show(Utils.GetResource("SelectDatabaseRestoreFile"), caption, MessageBoxButton.OK, MessageBoxImage.Error)
                     Return
                 End If
@@ -393,9 +395,8 @@ Class MainWindow
     End Sub
 
     Private Sub BackupPathButton_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles BackupPathButton.Click
-        ' The folder is fixed to the AURORA instance's Backup directory and does not come from the
-        ' path shown in BackupPathLabel.
-        Process.Start("explorer.exe","C:\Program Files\Microsoft SQL Server\MSSQL11.AURORA\MSSQL\Backup")
+        ' The folder is the location returned by the last backup, as shown in BackupPathLabel.
+        Process.Start("explorer.exe", lastBackupLocation)
     End Sub
 
 
@@ -447,6 +448,7 @@ Class MainWindow
             ' assigned before the role test, so it is set even when False is returned.
             If Not IsUserAdministrator(currentUser) Then
                 MessageBox.Show("You have to be a system administrator to run SQL Server upgrade", appTitle, MessageBoxButton.OK, MessageBoxImage.Error)
+                currentUser = [String].Empty
                 Return
             End If
 
@@ -461,13 +463,17 @@ Class MainWindow
             If result Then
                 installationFile = installationFileDialog.FileName
             End If
-            If installationFile.Length <= 0 Then Return
+            If installationFile.Length <= 0 Then
+                currentUser = [String].Empty
+                Return
+            End If
 
             ' The login for the Windows account is created before setup starts. It is dropped
             ' again in SQLUpgradeProcess_Exited, or in MainWindow_Unloaded if the window closes
             ' first.
             If Not dbMaintenance.AddDatabaseUser(currentUser) Then
                 MessageBox.Show("Failed to create login", appTitle, MessageBoxButton.OK, MessageBoxImage.Error)
+                currentUser = [String].Empty
                 Return
             End If
 
@@ -525,6 +531,7 @@ Class MainWindow
             If Not dbMaintenance.RemoveDatabaseUser(currentUser) Then
                 MessageBox.Show("Failed to remove login", appTitle, MessageBoxButton.OK, MessageBoxImage.Error)
             End If
+            currentUser = [String].Empty
             CType(_user, ValvivioPrincipal).SoftwareConnection.StartHeartBeat()
         Catch ex As Exception
             Dim caption = "SQL Server Upgrade Error"
