@@ -876,15 +876,22 @@ Public Class TransactionSettings
 
             If _actions Is Nothing Then
                 _actions = New EventActionList(Me)
+                AddHandler _actions.CollectionChanged, AddressOf CollectionHasChanged
             End If
             If _deviceTransactions Is Nothing Then
                 _deviceTransactions = New DeviceTransactionList(Me)
+                AddHandler _deviceTransactions.CollectionChanged, AddressOf CollectionHasChanged
             End If
             If _escalations Is Nothing Then
                 _escalations = New EscalationList(Me)
+                AddHandler _escalations.CollectionChanged, AddressOf CollectionHasChanged
+                AddHandler _escalations.ChildCollectionChanged, AddressOf ChildCollectionHasChanged
+                AddHandler _escalations.ItemChanged, AddressOf ItemHasChanged
             End If
             If _viewFilters Is Nothing Then
                 _viewFilters = New ViewFilterList(Me)
+                AddHandler _viewFilters.CollectionChanged, AddressOf CollectionHasChanged
+                AddHandler _viewFilters.ItemChanged, AddressOf ItemHasChanged
             End If
             AddHandler _actions.ItemChanged, AddressOf ItemHasChanged
         End If
