@@ -58,6 +58,12 @@ Public Class EventTests
     End Sub
 
     <Fact>
+    Public Sub AReadersBatteryEventsGoByTheirOwnCodes()
+        Assert.Equal(CInt(Enums.TransactionType.BatteryLowCritical), CInt(Enums.ReaderAndKeypadTransactions.BatteryLowCritical))
+        Assert.Equal(CInt(Enums.TransactionType.BatteryOK), CInt(Enums.ReaderAndKeypadTransactions.BatteryOK))
+    End Sub
+
+    <Fact>
     Public Sub CancellingANewPriorityDropsIt()
         Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
         Dim priority As Priority = site.Priorities.Create()
