@@ -71,6 +71,24 @@ Public Class ReportTests
     End Sub
 
     ''' <summary>
+    ''' A saved report with a filter added since is deleted, filters and all.
+    ''' </summary>
+    <Fact>
+    Public Sub AReportWithAnUnsavedFilterIsDeleted()
+        TestData.SignIn(Enums.UserType.User, "CanRunReports")
+        Dim report As New TransactionReport With {.Name = "Gate"}
+        report.AddFilter(Enums.ReportFilterType.Site, Guid.NewGuid, Nothing)
+        report.AddFilter(Enums.ReportFilterType.Transaction, Nothing, Enums.TransactionType.AccessGranted)
+        report.Save()
+        report.AddFilter(Enums.ReportFilterType.Person, Guid.NewGuid, Nothing)
+
+        ApplicationSettings.TransactionReports.Delete(report)
+
+        Assert.Null(TransactionReport.GetReport(report.ID))
+        Assert.Equal(0, CInt(TestData.Execute("SELECT COUNT(*) FROM TransactionReportFilter WHERE TransactionReport_ID = @ID", "@ID", report.ID)))
+    End Sub
+
+    ''' <summary>
     ''' The export of the transaction report page: each event row names its site, panel and
     ''' transaction.
     ''' </summary>
