@@ -89,6 +89,21 @@ Public Class ReportTests
     End Sub
 
     ''' <summary>
+    ''' A rejected email address leaves no change behind: saving then writes no audit record.
+    ''' </summary>
+    <Fact>
+    Public Sub ARejectedPeopleByHourEmailWritesNoAuditRecord()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "CanRunReports"))
+        TestData.Execute("INSERT INTO TotalPeopleByHourReport (Site_ID, Active, Email) VALUES (@Site, 1, N'guard@example.com')", "@Site", site.ID)
+        Dim report As TotalPeopleByHourReport = site.TotalPeopleByHourReport
+
+        Assert.Throws(Of ComponentModel.DataAnnotations.ValidationException)(Sub() report.Email = "")
+        report.Save()
+
+        Assert.Equal(0, CInt(TestData.Execute("SELECT COUNT(*) FROM SystemTransaction WHERE Site_ID = @Site", "@Site", site.ID)))
+    End Sub
+
+    ''' <summary>
     ''' The export of the transaction report page: each event row names its site, panel and
     ''' transaction.
     ''' </summary>
