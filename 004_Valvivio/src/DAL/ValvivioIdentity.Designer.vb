@@ -207,7 +207,9 @@ Friend Class ValvivioIdentity
                             ErrorManagement.LogError(ex.ToString)
                             DbExtensions.DatabaseState.CanConnect = False
                         End Try
-                        If connection.State = ConnectionState.Open Then adapter.Fill(Common.ds.Tables(tableName))
+                        ' No row from the filtered query means the user is inactive, deleted or unknown,
+                        ' so a row cached by an earlier lookup must not be returned.
+                        If connection.State = ConnectionState.Open AndAlso adapter.Fill(Common.ds.Tables(tableName)) = 0 Then Return Nothing
                     End Using
                 End Using
             End Using
