@@ -98,6 +98,7 @@ Friend Class ValvivioPrincipalRoles
 
         Dim row As DataRow
         Dim i As Integer
+        SyncLock ds.Tables(tableName)
         ' Select returns a snapshot without Deleted rows, so removing inside the loop is allowed.
         ' A locally added role that is not yet saved is also dropped here.
         Dim lookinRows As DataRow() = ds.Tables(tableName).Select(String.Format("ValvivioPrincipal_ID = '{0}'", principalID))
@@ -125,7 +126,6 @@ Friend Class ValvivioPrincipalRoles
         Next
 
         ' Merge matches rows by primary key, so roles that are already cached are not duplicated.
-        SyncLock ds.Tables(tableName)
             ds.Tables(tableName).Merge(rolesOnDB, preserveChanges)
         End SyncLock
 
@@ -135,12 +135,14 @@ Friend Class ValvivioPrincipalRoles
 #End Region
 
     ''' <summary>
-    ''' The query is lazy: it reads the table when enumerated, not when returned.
+    ''' The roles are read from the table when returned, not when enumerated.
     ''' </summary>
     Public Shared Function GetRoles(ByVal principalID As Guid) As IEnumerable(Of String)
         Populate(principalID, False)
 
-        Return ds.Tables(tableName).AsEnumerable.Where(Function(row) CType(row("ValvivioPrincipal_ID"), Guid) = principalID).Select(Function(row) CStr(row("Role")))
+        SyncLock ds.Tables(tableName)
+            Return ds.Tables(tableName).AsEnumerable.Where(Function(row) row.RowState <> DataRowState.Deleted AndAlso CType(row("ValvivioPrincipal_ID"), Guid) = principalID).Select(Function(row) CStr(row("Role"))).ToList()
+        End SyncLock
     End Function
 
     Public Shared Function NewRole(ByVal principalID As Guid, ByVal role As String) As DataRow
@@ -172,7 +174,7 @@ Friend Class ValvivioPrincipalRoles
         If SoftwareConnections.PrincipalSoftwareConnectionsCount(principalID) = 0 Then
 
             ' The rows are copied first because removing from Rows while enumerating it throws.
-            Dim rows As List(Of DataRow) = New List(Of DataRow)(table.Rows.Cast(Of DataRow).Where(Function(row As DataRow) CType(row("ValvivioPrincipal_ID"), Guid) = principalID).Select(Function(row As DataRow) row))
+            Dim rows As List(Of DataRow) = New List(Of DataRow)(table.Rows.Cast(Of DataRow).Where(Function(row As DataRow) row.RowState <> DataRowState.Deleted AndAlso CType(row("ValvivioPrincipal_ID"), Guid) = principalID).Select(Function(row As DataRow) row))
 
             For Each row As DataRow In rows
                 table.Rows.Remove(row)
