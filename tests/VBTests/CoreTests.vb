@@ -121,6 +121,46 @@ Public Class CoreTests
     End Sub
 
     <Fact>
+    Public Sub AUserMadeWithOnlyCreateIdentitySignsInWithItsPassword()
+        Dim master As ValvivioPrincipal = TestData.SignIn(Enums.UserType.Master, "Add-Users")
+        TestData.AddTrialSeat()
+        Dim userName As String = "ida" & Guid.NewGuid.ToString("N").Substring(0, 8)
+
+        Dim user As ValvivioPrincipal = master.Principals.Create()
+        user.GivenName = "Ida"
+        user.Identity_Name = userName
+        user.CreateIdentity("Secret#1")
+        user.Save()
+
+        Assert.IsType(Of ValvivioPrincipal)(ValvivioPrincipal.Login(userName, "Secret#1"))
+    End Sub
+
+    <Fact>
+    Public Sub AnIdentityReadBeforeItsUserWasDeactivatedNoLongerSignsIn()
+        Dim userName As String = TestData.SeedUser(Enums.UserType.User, "Secret#1")
+        Assert.NotNull(ValvivioIdentity.Login(userName, "Secret#1"))
+
+        TestData.Execute("UPDATE ValvivioPrincipal SET IsActive = 0 WHERE Identity_Name = @Name", "@Name", userName)
+
+        Assert.Null(ValvivioIdentity.Login(userName, "Secret#1"))
+    End Sub
+
+    <Fact>
+    Public Sub ARoleRemovedButNotSavedLeavesOtherUsersRolesReadable()
+        Dim master As ValvivioPrincipal = TestData.SignIn(Enums.UserType.Master, "Edit-Users")
+        Dim first As String = TestData.SeedUser(Enums.UserType.User, "Secret#1", "Add-Visits")
+        Dim second As String = TestData.SeedUser(Enums.UserType.User, "Secret#1", "Add-Visits")
+        Dim editing As ValvivioPrincipal = master.Principals.First(Function(p) p.Identity_Name = first)
+
+        editing.RemoveRole("Add-Visits")
+        Try
+            Assert.True(master.Principals.First(Function(p) p.Identity_Name = second).HasRole("Add-Visits"))
+        Finally
+            editing.RejectChanges()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SavingAUserWithoutNamesGivesTheValidationError()
         Dim master As ValvivioPrincipal = TestData.SignIn(Enums.UserType.Master, "Add-Users")
         Dim user As ValvivioPrincipal = master.Principals.Create()
