@@ -705,7 +705,7 @@ Public Class TimeZone
         If Me.Equals(AllDay) Or Me.Equals(NotApplicable) OrElse Me.Equals(Always) Then
             Throw New InvalidOperationException("Cannot edit No-Access or 24-Hours schedules")
         End If
-        If ts.Days <> holidayNumber Then
+        If ts.Days <> holidayNumber - 1 Then
             ts = ts.Subtract(New TimeSpan(ts.Days, 0, 0, 0, 0))
             ts = ts.Add(New TimeSpan(holidayNumber - 1, 0, 0, 0, 0))
         End If
@@ -750,7 +750,7 @@ Public Class TimeZone
         If Me.Equals(AllDay) Or Me.Equals(NotApplicable) OrElse Me.Equals(Always) Then
             Throw New InvalidOperationException("Cannot edit No-Access or 24-Hours schedules")
         End If
-        If ts.Days <> holidayNumber Then
+        If ts.Days <> holidayNumber - 1 Then
             ts = ts.Subtract(New TimeSpan(ts.Days, 0, 0, 0, 0))
             ts = ts.Add(New TimeSpan(holidayNumber - 1, 0, 0, 0, 0))
         End If
@@ -781,7 +781,7 @@ Public Class TimeZone
             Throw New InvalidOperationException("Cannot edit No-Access or 24-Hours schedules")
         End If
         Dim firstOverlappingItemIndex As Integer
-        If holidayNumber > HolidayTimePeriods.Count Then
+        If holidayNumber >= HolidayTimePeriods.Count Then
             Throw New ArgumentException("You have provided an invalid holiday number")
         End If
         _wasModified = True
@@ -1023,14 +1023,14 @@ Public Class TimeZone
         For Each s In Schedules
             If Not s.IsDefaultOffSchedule Then
                 For Each tp In s.GetTimeZoneTimePeriods()
-                    If Not TimePeriod.IsZero(tp) Then
+                    If Not TimePeriod.IsZero(tp) AndAlso Not _originalTimePeriods.ContainsKey(tp.StartTime) Then
                         _originalTimePeriods.Add(tp.StartTime, New TimePeriod(tp.Day, New TimeSpan(tp.StartTime.Days, tp.StartTime.Hours, tp.StartTime.Minutes, tp.StartTime.Seconds, 0), _
                                                                                                    New TimeSpan(tp.EndTime.Days, tp.EndTime.Hours, tp.EndTime.Minutes, tp.EndTime.Seconds, 0), _
                                                                                                    tp.EndDay))
                     End If
                 Next
                 For Each tp In s.GetTimeZoneHolidayTimePeriods
-                    If Not TimePeriod.IsZero(tp) Then
+                    If Not TimePeriod.IsZero(tp) AndAlso Not _originalHTimePeriods(CInt(tp.Day)).ContainsKey(tp.StartTime) Then
                         _originalHTimePeriods(CInt(tp.Day)).Add(tp.StartTime, New TimePeriod(tp.Day, New TimeSpan(tp.StartTime.Days, tp.StartTime.Hours, tp.StartTime.Minutes, tp.StartTime.Seconds, 0), _
                                                                                                      New TimeSpan(tp.EndTime.Days, tp.EndTime.Hours, tp.EndTime.Minutes, tp.EndTime.Seconds, 0), _
                                                                                                      tp.EndDay))
@@ -1215,7 +1215,9 @@ Public Class TimeZone
     ''' Probes with a zero-length period at the current local time.
     ''' </summary>
     Public Function ShouldBeOnInRegularHours() As Boolean
-        Dim itemToCheck As New TimePeriod(Now.DayOfWeek, Now.TimeOfDay, Now.TimeOfDay, Now.DayOfWeek)
+        Dim current As DateTime = Now
+        Dim probeTime As TimeSpan = current.TimeOfDay.Add(New TimeSpan(CInt(current.DayOfWeek), 0, 0, 0))
+        Dim itemToCheck As New TimePeriod(current.DayOfWeek, probeTime, probeTime, current.DayOfWeek)
         Return CheckTimePeriodOverlap(itemToCheck) > 0
     End Function
 
@@ -1225,7 +1227,8 @@ Public Class TimeZone
         ' lookup.
         If holidayType >= 1 And holidayType <= MaxHolidays Then
             Dim itemToCheck As TimePeriod
-            itemToCheck = New TimePeriod(CType(holidayType - 1, DayOfWeek), Now.TimeOfDay, Now.TimeOfDay, CType(holidayType - 1, DayOfWeek))
+            Dim probeTime As TimeSpan = Now.TimeOfDay.Add(New TimeSpan(holidayType - 1, 0, 0, 0))
+            itemToCheck = New TimePeriod(CType(holidayType - 1, DayOfWeek), probeTime, probeTime, CType(holidayType - 1, DayOfWeek))
             returnBoolean = CheckTimePeriodOverlap(itemToCheck, holidayType - 1) > 0
         End If
         Return returnBoolean
@@ -1711,6 +1714,7 @@ Public Class TimeZone
             _originalHTimePeriods = New List(Of SortedList(Of TimeSpan, TimePeriod))
         End If
 
+        _originalDefaultHolidayOffTimes.Clear()
         'Reinitialize the default off times
         If _defaultHolidayOffTimes IsNot Nothing Then
             _defaultHolidayOffTimes.Clear()
@@ -1781,6 +1785,8 @@ Public Class TimeZone
         _originalTimePeriods.Clear()
         _holidayTimePeriods.Clear()
         _originalHTimePeriods.Clear()
+        _originalDefaultOffTimes.Clear()
+        _originalDefaultHolidayOffTimes.Clear()
         For I As Integer = 0 To MaxHolidays - 1
             _hTimePeriods.Add(New SortedList(Of TimeSpan, TimePeriod))
             _originalHTimePeriods.Add(New SortedList(Of TimeSpan, TimePeriod))
@@ -1788,7 +1794,7 @@ Public Class TimeZone
         For Each s As Schedule In Schedules
             If Not s.IsDefaultOffSchedule Then
                 For Each tp As TimePeriod In s.GetTimeZoneTimePeriods()
-                    If Not TimePeriod.IsZero(tp) Then
+                    If Not TimePeriod.IsZero(tp) AndAlso Not _timePeriods.ContainsKey(tp.StartTime) Then
                         _timePeriods.Add(tp.StartTime, tp)
                         AddHandler tp.TimePeriodReset, AddressOf TimePeriodReset
                         _originalTimePeriods.Add(tp.StartTime, New TimePeriod(tp.Day, New TimeSpan(tp.StartTime.Days, tp.StartTime.Hours, tp.StartTime.Minutes, tp.StartTime.Seconds, 0), _
@@ -1797,10 +1803,12 @@ Public Class TimeZone
                     End If
                 Next
                 For Each tp As TimePeriod In s.GetTimeZoneHolidayTimePeriods
-                    If Not TimePeriod.IsZero(tp) Then
+                    If Not TimePeriod.IsZero(tp) AndAlso Not _holidayTimePeriods(CInt(tp.Day)).ContainsKey(tp.StartTime) Then
                         _holidayTimePeriods(CInt(tp.Day)).Add(tp.StartTime, tp)
                         AddHandler tp.TimePeriodReset, AddressOf HolidayTimePeriodReset
-                        _originalHTimePeriods(CInt(tp.Day)).Add(tp.StartTime, tp)
+                        _originalHTimePeriods(CInt(tp.Day)).Add(tp.StartTime, New TimePeriod(tp.Day, New TimeSpan(tp.StartTime.Days, tp.StartTime.Hours, tp.StartTime.Minutes, tp.StartTime.Seconds, 0), _
+                                                                                                         New TimeSpan(tp.EndTime.Days, tp.EndTime.Hours, tp.EndTime.Minutes, tp.EndTime.Seconds, 0), _
+                                                                                                         tp.EndDay))
                     End If
                 Next
             Else
