@@ -228,4 +228,43 @@ Public Class ScheduleTests
         End Try
     End Sub
 
+
+    ''' <summary>
+    ''' A holiday period is keyed on its holiday's own day, so the check of the second holiday
+    ''' finds a period running all of that holiday.
+    ''' </summary>
+    <Fact>
+    Public Sub ASecondHolidayPeriodRunningAllDayKeepsTheScheduleOn()
+        Dim zone As New TimeZone(Enums.ScheduleTypes.ValvivioSchedule)
+        zone.AddHolidayTimePeriod(New TimePeriod(DayOfWeek.Monday, New TimeSpan(1, 0, 0, 0), New TimeSpan(2, 0, 0, 0), DayOfWeek.Tuesday), 1)
+
+        Assert.True(zone.ShouldBeOnInHolidayHours(2))
+    End Sub
+
+    <Fact>
+    Public Sub UnsavedTimeZonesLeaveThePoolWhenItsChangesAreRejected()
+        TestData.SignIn(Enums.UserType.User, "Add-TimeZones", "Delete-TimeZones")
+        Dim kept As TimeZone = ApplicationSettings.TimeZones.CreateTimeZone(Enums.ScheduleTypes.ValvivioSchedule)
+        Dim removed As TimeZone = ApplicationSettings.TimeZones.CreateTimeZone(Enums.ScheduleTypes.ValvivioSchedule)
+        ApplicationSettings.TimeZones.Remove(removed)
+
+        ApplicationSettings.TimeZones.RejectChanges()
+
+        Assert.DoesNotContain(removed, ApplicationSettings.TimeZones)
+        Assert.DoesNotContain(kept, ApplicationSettings.TimeZones)
+    End Sub
+
+    <Fact>
+    Public Sub DeletingASavedTimeZoneTakesItsSchedulesOffTheSiteCount()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Add-TimeZones", "Delete-TimeZones"))
+        Dim added As TimeZoneSettingsBySite = site.TimeZones.Create(Enums.ScheduleTypes.ValvivioSchedule)
+        added.TimeZone.AddTimePeriod(New TimePeriod(DayOfWeek.Monday, New TimeSpan(1, 8, 0, 0), New TimeSpan(1, 17, 0, 0)))
+        site.TimeZones.Save()
+        Assert.NotEqual(0, CInt(site.TimeZones.NumberOfSchedules))
+
+        site.TimeZones.Delete(site.TimeZones.Single(Function(t) t.TimeZone.ID = added.TimeZone.ID))
+
+        Assert.Equal(0, CInt(site.TimeZones.NumberOfSchedules))
+    End Sub
+
 End Class
