@@ -35,6 +35,18 @@ Public Class ScheduleTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A yearly holiday on 29 February falls on 28 February in a year without that day.
+    ''' </summary>
+    <Fact>
+    Public Sub AYearlyHolidayOnTheLeapDayFallsOnItsNextDate()
+        Dim lastOfFebruary = Function(year As Integer) New Date(year, 3, 1).AddDays(-1)
+        Dim expected As Date = lastOfFebruary(Date.Today.Year)
+        If expected < Date.Today Then expected = lastOfFebruary(Date.Today.Year + 1)
+
+        Assert.Equal(expected, Holiday.GetUpcomingDate(1, 0, 0, 0, New Date(2024, 2, 29)))
+    End Sub
+
     <Fact>
     Public Sub AGroupRangeRefusesAStartPastItsEnd()
         Dim table As New DataTable("Group")
