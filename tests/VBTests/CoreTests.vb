@@ -183,6 +183,37 @@ Public Class CoreTests
         Assert.DoesNotContain(ApplicationSettings.Sites, Function(s) s Is site)
     End Sub
 
+    ''' <summary>
+    ''' Changes rejected on a site leave its next save without anti-passback resets for its panels.
+    ''' </summary>
+    <Fact>
+    Public Sub ASiteSavedAfterRejectedChangesQueuesNoAntiPassbackReset()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-SiteInformation"))
+        Dim panelID As Guid = DirectCast(HardwareTests.SeedDoor(site).Parent, Panel).ID
+        site.Description = "Rejected"
+        site.RejectChanges()
+
+        site.Description = "Saved"
+        site.Save()
+
+        Assert.Equal(0, CInt(TestData.Execute("SELECT COUNT(*) FROM ServerPackage WHERE Panel_ID = @ID", "@ID", panelID)))
+    End Sub
+
+    ''' <summary>
+    ''' Taking away the only working site swaps the user to the other enrolled sites.
+    ''' </summary>
+    <Fact>
+    Public Sub RemovingTheOnlyWorkingSiteSwapsToTheOtherEnrolledSites()
+        Dim principal As ValvivioPrincipal = TestData.SignIn(Enums.UserType.User)
+        Dim other As Site = TestData.SeedSite(principal)
+        Dim site As Site = TestData.SeedSite(principal)
+        principal.Sites.Reset(New List(Of Site) From {site})
+
+        Assert.True(principal.Sites.Remove(site))
+
+        Assert.Same(other, Assert.Single(principal.Sites))
+    End Sub
+
     <Fact>
     Public Sub RestoringTheBackupBringsBackARowDeletedSinceThen()
         Dim holidayID As Guid = Guid.NewGuid
