@@ -752,7 +752,7 @@ Public Class EPlexDoor
 
     Public Sub Sync(Optional FullProgramming As Boolean = False)
         Dim KScurrentPrincipal As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
-        If Not KScurrentPrincipal.IsInRole("Master") AndAlso Not KScurrentPrincipal.IsInRole("Administrator") Then
+        If KScurrentPrincipal Is Nothing OrElse (Not KScurrentPrincipal.IsInRole("Master") AndAlso Not KScurrentPrincipal.IsInRole("Administrator")) Then
             Throw New Security.SecurityException()
         End If
         EPlexIntegration.SendLockCommand(Threading.Thread.CurrentPrincipal, eWirelessCommandType.eWirelessCommandType_FULLPROGRAMMING, Me, CUShort(1), 10, FullProgramming)
@@ -768,7 +768,7 @@ Public Class EPlexDoor
 
     Public Sub PutOutOfService()
         Dim KScurrentPrincipal As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
-        If Not KScurrentPrincipal.IsInRole("Master") AndAlso Not KScurrentPrincipal.IsInRole("Administrator") Then
+        If KScurrentPrincipal Is Nothing OrElse (Not KScurrentPrincipal.IsInRole("Master") AndAlso Not KScurrentPrincipal.IsInRole("Administrator")) Then
             Throw New Security.SecurityException()
         End If
         EPlexIntegration.SendLockCommand(Threading.Thread.CurrentPrincipal, eWirelessCommandType.eWirelessCommandType_OUT_OF_SERVICE, Me)
@@ -778,7 +778,7 @@ Public Class EPlexDoor
 
     Public Sub Audit(Optional NumberOfAudits As Integer = 10)
         Dim KScurrentPrincipal As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
-        If Not KScurrentPrincipal.IsInRole("Master") AndAlso Not KScurrentPrincipal.IsInRole("Administrator") Then
+        If KScurrentPrincipal Is Nothing OrElse (Not KScurrentPrincipal.IsInRole("Master") AndAlso Not KScurrentPrincipal.IsInRole("Administrator")) Then
             Throw New Security.SecurityException()
         End If
         ' NumberOfAudits is passed through as the count argument.
@@ -795,7 +795,7 @@ Public Class EPlexDoor
         ' The role is checked on the current thread principal, while the commands go out under the
         ' principal argument. No transaction is logged here.
         Dim KScurrentPrincipal As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
-        If Not KScurrentPrincipal.IsInRole("CanLockdown") Then
+        If KScurrentPrincipal Is Nothing OrElse Not KScurrentPrincipal.IsInRole("CanLockdown") Then
             Throw New Security.SecurityException()
         End If
 
@@ -876,7 +876,7 @@ Public Class EPlexDoor
 
     Public Sub DeleteOperations()
         Dim KScurrentPrincipal As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
-        If Not KScurrentPrincipal.IsInRole("Master") Then
+        If KScurrentPrincipal Is Nothing OrElse Not KScurrentPrincipal.IsInRole("Master") Then
             Throw New Security.SecurityException()
         End If
 
