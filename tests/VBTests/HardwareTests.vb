@@ -240,6 +240,19 @@ Public Class HardwareTests
     End Sub
 
     <Fact>
+    Public Sub ADoorAccessLevelRemovedAfterATimeZoneEditIsDeletedOnSave()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-GroupAccessLevels"))
+        Dim reader As Reader = SeedReader(SeedDoor(site))
+        Dim level As DoorGroupAccessLevel = site.DoorGroupAccessLevels.Single
+
+        level.TimeZone = TimeZone.AllDay
+        site.DoorGroupAccessLevels.Remove(level)
+        site.SaveGroupAccessLevels()
+
+        Assert.Equal(0, CInt(TestData.Execute("SELECT COUNT(*) FROM DoorGroupAccessLevel WHERE Reader_ID = @Reader", "@Reader", reader.ID)))
+    End Sub
+
+    <Fact>
     Public Sub APresent3EditIsSavedWithItsACU()
         Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
         Dim reader As Reader = SeedReader(SeedDoor(site))
