@@ -344,6 +344,19 @@ Public Class HardwareTests
     End Sub
 
     <Fact>
+    Public Sub ARenamedDoorGroupIsAuditedInItsSite()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-Doors"))
+        Dim doorGroupID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO DoorGroup (ID, Site_ID, Number, Name, Deleted) VALUES (@ID, @Site, 0, N'Wing', 0)", "@ID", doorGroupID, "@Site", site.ID)
+        Dim doorGroup As DoorGroup = site.DoorGroups.Single(Function(g) g.ID = doorGroupID)
+
+        doorGroup.Name = "East Wing"
+        doorGroup.Save()
+
+        Assert.Equal(site.ID, TestData.Execute("SELECT t.Site_ID FROM SystemTransaction t JOIN SystemTransactionItems i ON i.SystemTransaction_ID = t.ID WHERE i.ObjectID = @ID", "@ID", doorGroupID))
+    End Sub
+
+    <Fact>
     Public Sub AReaderTakenOffOneSitesAlarmWatchLeavesAnotherSitesAlarmWatchLoading()
         Dim principal As ValvivioPrincipal = TestData.SignIn(Enums.UserType.User)
         Dim sites As Site() = {TestData.SeedSite(principal), TestData.SeedSite(principal)}
