@@ -117,6 +117,7 @@ Public Class ECU
 
         ' EC1000 gets one reader; every other type gets two.
         _readers = ReaderList.Create(Me, If(Me.PanelType <> Enums.PanelType.EC1000, 2, 1))
+        AddHandler _readers.ItemChanged, AddressOf ItemWasChanged
         _rowECU("SubType") = Enums.ECUSubType.NotUsed
         ' These defaults are written straight to the row, which skips the setters' validation
         ' and history.
@@ -154,11 +155,17 @@ Public Class ECU
                 sysTransType = Enums.SystemTransactionType.Updated
             End If
 
-            Dim blnPanelNew = (_rowECU.RowState = DataRowState.Detached)
+            Dim blnPanelNew = (_rowECU.RowState = DataRowState.Detached OrElse _rowECU.RowState = DataRowState.Added)
 
             ' A floor hold timer package is queued when the ECU row itself is new or modified.
             ' A change that touches only the base panel row queues none.
             Dim blnNeedToCreateSetFloorHoldTimerPackageRow = (_rowECU.RowState = DataRowState.Modified Or blnPanelNew)
+
+            ' Rows queued by an earlier attempt that did not commit are dropped and built again.
+            For Each comRow As DataRow In _CommsECURows
+                DAL.ServerPackage.RejectChanges(comRow)
+            Next
+            _CommsECURows.Clear()
 
             ' need to validate here as well or the modules will fail with bad validated properties
             If Not Object.Equals(Me.Status, Enums.PanelStatus.Disabled) Then
@@ -779,10 +786,10 @@ Public Class ECU
 
     Public Sub CreateDisconnectedMask()
         If PanelType = Enums.PanelType.CA150EVKX AndAlso Masks IsNot Nothing Then
-            ' Masks are numbered 1 to the floor count. For example, 12 floors give masks 1 to
-            ' 12. Existing masks are not checked, so a second call adds a second set.
-            For i As Integer = 1 To Bank.Floors.Count
-                Masks.Add(New KONEMask(Me, i, Enums.State.Disconnected))
+            ' One mask is added for each floor number in the bank. Existing masks are not
+            ' checked, so a second call adds a second set.
+            For Each bankFloor As Floor In Bank.Floors
+                Masks.Add(New KONEMask(Me, bankFloor.Number, Enums.State.Disconnected))
             Next
         End If
     End Sub
