@@ -93,7 +93,7 @@ Public MustInherit Class Panel
 
     Public ReadOnly Property OldPassword() As String
         Get
-            Return If(_row.RowState <> DataRowState.Deleted AndAlso Not IsDBNull(_row("Type")), _row("OldPassword"), String.Empty)
+            Return If(_row.RowState <> DataRowState.Deleted AndAlso Not IsDBNull(_row("OldPassword")), _row("OldPassword"), String.Empty)
         End Get
     End Property
 
@@ -127,7 +127,7 @@ Public MustInherit Class Panel
         Set(ByVal value As TimeZoneInfo)
             ' The current value is looked up by its stored ID so the history entry holds the
             ' previous zone.
-            _propertyHistory.Add("RegionalTimeZone", TimeZoneInfo.FindSystemTimeZoneById(CStr(_row("RegionalTimeZone"))), Me, False, "", True, Nothing)
+            _propertyHistory.Add("RegionalTimeZone", RegionalTimeZone, Me, False, "", True, Nothing)
             _row("RegionalTimeZone") = value.Id
             ' Makes the next Save queue a clock sync package for enabled ACU or ECU panels.
             _regionalTimeZoneChanged = True
