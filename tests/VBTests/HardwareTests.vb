@@ -393,4 +393,37 @@ Public Class HardwareTests
         Assert.Equal({"ICU"}, areas.Panels.Select(Function(p) p.Name).ToArray)
     End Sub
 
+    <Fact>
+    Public Sub ALoadedPanelWithoutAGeographicZoneTakesOne()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
+        SeedICU(site)   ' with no RegionalTimeZone
+        Dim icu As ICU = site.Panels.OfType(Of ICU).Single
+
+        icu.RegionalTimeZone = TimeZoneInfo.Utc
+
+        Assert.Equal(TimeZoneInfo.Utc.Id, icu.RegionalTimeZone.Id)
+    End Sub
+
+    <Fact>
+    Public Sub ANewDMPXR550GetsItsZonesAndAreas()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
+
+        Dim icu As New ICU(site, Enums.PanelType.DMPXR550)
+
+        Assert.Equal(64, icu.Zones.Count)
+        Assert.Equal(32, icu.Areas.Count)
+    End Sub
+
+    <Fact>
+    Public Sub AReaderEditOnANewECUMarksItModifiedOnceItsChangesAreAccepted()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
+        TestData.Execute("INSERT INTO Bank (ID, Site_ID, Name, Deleted) VALUES (@ID, @Site, N'Lifts', 0)", "@ID", Guid.NewGuid, "@Site", site.ID)
+        Dim ecu As New ECU(site, site.Banks.Single, Enums.PanelType.EC2000)
+        ecu.AcceptChanges()   ' as a save does after its commit
+
+        ecu.Readers.First.AntiPassback = True
+
+        Assert.True(ecu.WasModified)
+    End Sub
+
 End Class
