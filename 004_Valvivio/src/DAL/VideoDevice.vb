@@ -234,7 +234,7 @@ Friend Class VideoDevice
             ' have been reset back to the unmodified state so we ned to check this
 
             Dim modifiedRows = From row In ds.Tables(tableName).Rows.Cast(Of Object)() _
-                               Where modifiedIDs.Contains(row("ID")) And row("Deleted") = True
+                               Where row.RowState <> DataRowState.Deleted AndAlso (modifiedIDs.Contains(row("ID")) And row("Deleted") = True)
 
             For Each row As DataRow In modifiedRows
                 row("Deleted") = False
