@@ -347,6 +347,8 @@ Public Class VideoDevice
     _row("Port") = defaultPort
     _type = type
     _cameras = CameraList.Create(Me, camerasToCreate)
+    AddHandler _cameras.CollectionChanged, AddressOf CollectionHasChanged
+    AddHandler _cameras.ItemChanged, AddressOf ItemHasChanged
     ' Attached after the initial Name, so that assignment does not reach PropertyHasChanged. The
     ' device is marked modified explicitly below.
     AddHandler PropertyChanged, AddressOf PropertyHasChanged
