@@ -87,6 +87,7 @@ Public Class SoftwareConnectionsList : Inherits Valvivio.HelperClasses.MTObserva
         If Not Me.disposedValue Then
             ' Disposing the timer stops further refresh ticks.
             If _refreshTimer IsNot Nothing Then _refreshTimer.Dispose()
+            RemoveHandler DAL.SoftwareConnections.SoftwareConnectionChanged, AddressOf OnSoftwareConnectionChanged
         End If
         Me.disposedValue = True
     End Sub
