@@ -203,6 +203,19 @@ Public Class HardwareTests
     End Sub
 
     <Fact>
+    Public Sub ACameraEditedAfterANewVideoDevicesFirstSaveMarksTheDeviceModified()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
+        Dim device As New VideoDevice(site, Enums.VideoDeviceManufacturerEnum.Exacq)
+        site.VideoDevices.Add(device)
+        device.Host = "192.0.2.10"
+        device.Save()
+
+        device.Cameras.First.Location = "Lobby"
+
+        Assert.True(device.WasModified)
+    End Sub
+
+    <Fact>
     Public Sub SavingAVideoDeviceWithoutItsHostGivesTheValidationError()
         Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
         Dim device As New VideoDevice(site, Enums.VideoDeviceManufacturerEnum.Exacq)
@@ -424,6 +437,28 @@ Public Class HardwareTests
         ecu.Readers.First.AntiPassback = True
 
         Assert.True(ecu.WasModified)
+    End Sub
+
+    <Fact>
+    Public Sub SettingAGatewayChannelThatIsOnLeavesItOn()
+        TestData.SignIn(Enums.UserType.User)
+        Dim row As DataRow = DAL.Gateway.Create()
+        row("Channels") = 1 << 11
+        Dim gateway As New Gateway(row)
+
+        gateway.Channel11 = True
+
+        Assert.True(gateway.Channel11)
+    End Sub
+
+    <Fact>
+    Public Sub UpdatingTheFirmwareOfAGatewayWithAnOlderDottedVersionGivesTheValidationError()
+        TestData.SignIn(Enums.UserType.Administrator)
+        Dim row As DataRow = DAL.Gateway.Create()
+        row("ControllerVersion") = "2.0.7.5"
+        Dim gateway As New Gateway(row)
+
+        Assert.Throws(Of ComponentModel.DataAnnotations.ValidationException)(Sub() gateway.UpdateFirmware())
     End Sub
 
 End Class
