@@ -307,6 +307,6 @@ Imports Valvivio.Enums
         Me.OnPropertyChanged(ValueTypeEventArgs)
     End Sub
     Public Function CompareTo(ByVal other As OptionalField) As Integer Implements IComparable(Of OptionalField).CompareTo
-        Return CInt(Equals(Me.ID, other.ID))
+        Return Me.ID.CompareTo(other.ID)
     End Function
 End Class
