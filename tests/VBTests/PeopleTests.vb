@@ -63,6 +63,25 @@ Public Class PeopleTests
     End Sub
 
     <Fact>
+    Public Sub APersonCreatedInactiveIsNotActive()
+        TestData.SignIn(Enums.UserType.User, "Add-People", "Edit-People")
+
+        Dim person As New Person("Ann", "Inactive", ApplicationSettings.PersonTypes(0), False, False, Nothing, Nothing, Nothing, Nothing)
+
+        Assert.False(person.IsActive)
+    End Sub
+
+    <Fact>
+    Public Sub SettingTheDefaultPhotoWithoutEditPeopleIsRefusedByThePermissionCheck()
+        TestData.SignIn(Enums.UserType.User, "View-People")
+        Dim personID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO Person (ID, GivenName, Surname) VALUES (@ID, N'Ann', N'Photo')", "@ID", personID)
+        Dim person As New Person(personID)
+
+        Assert.Throws(Of ComponentModel.DataAnnotations.ValidationException)(Sub() person.DefaultPhoto = Nothing)
+    End Sub
+
+    <Fact>
     Public Sub ImportWritesPeopleAndTheirCredentials()
         Dim principal As ValvivioPrincipal = TestData.SignIn(Enums.UserType.Master)
         Dim site As Site = TestData.SeedSite(principal)
