@@ -256,7 +256,7 @@ Public Class AuxiliaryOutput
             Else
                 ' If the assigned schedule has no status on the parent controller, nothing is
                 ' sent or audited.
-                Dim tz As TimeZoneStatus = Me.Parent.TimeZonesStatus.ToList.Find(Function(tz1) tz1.TimeZoneSetting.TimeZone.ID = Me.AssignedTimeZone.ID)
+                Dim tz As TimeZoneStatus = Me.Parent.TimeZonesStatus.ToList.Find(Function(tz1) tz1.TimeZoneSetting IsNot Nothing AndAlso tz1.TimeZoneSetting.TimeZone.ID = Me.AssignedTimeZone.ID)
                 If tz IsNot Nothing Then
                     ' The relay is flipped only when the status differs from the one the
                     ' schedule calls for. An active schedule expects 1 and is audited as

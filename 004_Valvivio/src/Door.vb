@@ -481,7 +481,7 @@ Public Class Door
           Dim lockTransaction As New SystemTransaction(SystemTransactionType.DoorLock, "Revert To Assigned Schedule Attempted", New List(Of Object)({Me}), CType(Parent.Parent, Site))
           lockTransaction.Save()
         Else
-          Dim tzStatus As TimeZoneStatus = Parent.TimeZonesStatus.ToList.Find(Function(tz As TimeZoneStatus) tz.TimeZoneSetting.TimeZone.ID = AssignedTimeZone.ID)
+          Dim tzStatus As TimeZoneStatus = Parent.TimeZonesStatus.ToList.Find(Function(tz As TimeZoneStatus) tz.TimeZoneSetting IsNot Nothing AndAlso tz.TimeZoneSetting.TimeZone.ID = AssignedTimeZone.ID)
 
           ' When the assigned time zone has no status entry, no package is sent and no
           ' transaction is logged.

@@ -413,7 +413,7 @@ Public Class Floor
             Else
                 ' The ECU's own status for the assigned schedule decides the command: True
                 ' unsecures with 1 and False secures with 0.
-                Dim lockOrUnlock As TimeZoneStatus = ecuItem.TimeZonesStatus.ToList.Find(Function(tz) tz.TimeZoneSetting.TimeZone.ID = AssignedTimeZone.ID)
+                Dim lockOrUnlock As TimeZoneStatus = ecuItem.TimeZonesStatus.ToList.Find(Function(tz) tz.TimeZoneSetting IsNot Nothing AndAlso tz.TimeZoneSetting.TimeZone.ID = AssignedTimeZone.ID)
 
                 ' If the ECU reports no status for that schedule, it gets no command and no
                 ' audit record.

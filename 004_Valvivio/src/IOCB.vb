@@ -191,7 +191,7 @@ Public Class IOCB
 
         Dim shouldBeArmed As Boolean = False
         If Not Equals(AssignedTimeZone, TimeZone.NotApplicable) Then
-            Dim tz As TimeZoneStatus = Parent.TimeZonesStatus.ToList.Find(Function(tz1) tz1.TimeZoneSetting.TimeZone.ID = AssignedTimeZone.ID)
+            Dim tz As TimeZoneStatus = Parent.TimeZonesStatus.ToList.Find(Function(tz1) tz1.TimeZoneSetting IsNot Nothing AndAlso tz1.TimeZoneSetting.TimeZone.ID = AssignedTimeZone.ID)
             If tz Is Nothing Then Return
             shouldBeArmed = tz.Status
         End If

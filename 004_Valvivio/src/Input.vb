@@ -181,7 +181,7 @@ Public Class Input
 
         Dim shouldBeArmed As Boolean = True
         If Not Equals(AssignedTimeZone, TimeZone.NotApplicable) Then
-            Dim tz As TimeZoneStatus = Parent.TimeZonesStatus.ToList.Find(Function(tz1) tz1.TimeZoneSetting.TimeZone.ID = AssignedTimeZone.ID)
+            Dim tz As TimeZoneStatus = Parent.TimeZonesStatus.ToList.Find(Function(tz1) tz1.TimeZoneSetting IsNot Nothing AndAlso tz1.TimeZoneSetting.TimeZone.ID = AssignedTimeZone.ID)
             If tz Is Nothing Then Return
             shouldBeArmed = Not tz.Status
         End If

@@ -454,9 +454,9 @@ Imports System.ComponentModel.DataAnnotations
                 Dim tzs As TimeZoneStatus = Nothing
                 Select Case Parent.GetType()
                     Case GetType(Valvivio.ACU)
-                        tzs = CType(Parent, ACU).TimeZonesStatus.ToList().Find(Function(tz) tz.TimeZoneSetting.TimeZone.ID = AssignedTimeZone.ID)
+                        tzs = CType(Parent, ACU).TimeZonesStatus.ToList().Find(Function(tz) tz.TimeZoneSetting IsNot Nothing AndAlso tz.TimeZoneSetting.TimeZone.ID = AssignedTimeZone.ID)
                     Case GetType(Valvivio.ECU)
-                        tzs = CType(Parent, ECU).TimeZonesStatus.ToList().Find(Function(tz) tz.TimeZoneSetting.TimeZone.ID = AssignedTimeZone.ID)
+                        tzs = CType(Parent, ECU).TimeZonesStatus.ToList().Find(Function(tz) tz.TimeZoneSetting IsNot Nothing AndAlso tz.TimeZoneSetting.TimeZone.ID = AssignedTimeZone.ID)
                 End Select
 
                 If tzs IsNot Nothing Then
