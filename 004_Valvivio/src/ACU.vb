@@ -1162,6 +1162,7 @@ Public Class ACU
     ' reloaded, and the flag saved here is restored afterwards. OriginalRowVersion is captured
     ' before the reload so CheckForChanges can tell whether the database row is newer.
     IsRefreshing = True
+    Try
     previousWasModified = _wasModified
     maxRowVersion = OriginalRowVersion
     RefreshPanel(keepChanges, Me.WasModified)
@@ -1173,7 +1174,9 @@ Public Class ACU
     If maxRowVersion < 0 Then
       _wasModified = False
     End If
+    Finally
     IsRefreshing = False
+    End Try
   End Sub
 
   Public Overrides Sub RefreshChildren(Optional ByVal keepChanges As Boolean = False)
