@@ -326,6 +326,23 @@ Public Class HardwareTests
     End Sub
 
     <Fact>
+    Public Sub ADoorRevertsToItsScheduleWhileItsPanelHoldsTheStatusOfAScheduleTheSiteNoLongerHas()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "CanRevertToSchedule"))
+        Dim door As Door = SeedDoor(site)
+        Dim assignedID As Guid = Guid.NewGuid, goneID As Guid = Guid.NewGuid
+        For Each zoneID As Guid In {assignedID, goneID}
+            TestData.Execute("INSERT INTO TimeZone (ID, Name, Type, Deleted) VALUES (@ID, N'Zone', @Type, 0)", "@ID", zoneID, "@Type", CInt(Enums.ScheduleTypes.ValvivioSchedule))
+        Next
+        TestData.Execute("INSERT INTO SiteTimeZones (Site_ID, TimeZone_ID, TimeZoneNumber) VALUES (@Site, @ID, 1)", "@Site", site.ID, "@ID", assignedID)
+        TestData.Execute("INSERT INTO TimeZoneStatus (TimeZone_ID, Panel_ID, Status) VALUES (@ID, @Panel, 1)", "@ID", goneID, "@Panel", door.Parent.ID)
+        door.AssignedTimeZone = site.TimeZones.Single(Function(t) t.TimeZone.ID = assignedID).TimeZone
+
+        door.RevertToTimeZoneAssigned()   ' the assigned schedule has no status, so nothing is sent
+
+        Assert.Null(TestData.Execute("SELECT Package FROM ServerPackage WHERE AccessType_ID = @ID", "@ID", door.ID))
+    End Sub
+
+    <Fact>
     Public Sub ADoorGroupRefreshedWithItsChangesKeepsATimeZoneTakenOffIt()
         Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-Doors"))
         Dim doorGroupID As Guid = Guid.NewGuid
