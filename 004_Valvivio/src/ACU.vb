@@ -1505,7 +1505,7 @@ Public Class ACU
     Dim transaction As SystemTransaction
 
     ' Only the Master or Administrator roles may upload.
-    If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") AndAlso
+    If Not TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") AndAlso
        Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Administrator") Then
       Throw New Security.SecurityException
     End If
@@ -1562,7 +1562,7 @@ Public Class ACU
 
   ''' <summary>Creates the package to refresh the door status.</summary>
   Public Sub RefreshDoorStatus()
-    If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-DoorStatus") Then
+    If Not TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-DoorStatus") Then
       Throw New Security.SecurityException
     End If
     Comms.CreateDoorStatusPackage(Me)
@@ -1570,7 +1570,7 @@ Public Class ACU
 
   ''' <summary>Creates the package to refresh the input status.</summary>
   Public Sub RefreshInputStatus()
-    If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-InputStatus") Then
+    If Not TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-InputStatus") Then
       Throw New Security.SecurityException
     End If
     Comms.CreateInputStatusPackage(Me)
@@ -1578,7 +1578,7 @@ Public Class ACU
 
   ''' <summary>Creates the package to refresh the output status.</summary>
   Public Sub RefreshAuxiliaryOutputStatus()
-    If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-OutputStatus") Then
+    If Not TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-OutputStatus") Then
       Throw New Security.SecurityException
     End If
     Comms.CreateAuxOutStatusPackage(Me)
@@ -1586,7 +1586,7 @@ Public Class ACU
 
   ''' <summary>Creates the package to refresh the IOCB input status.</summary>
   Public Sub RefreshIOCBInputStatus()
-    If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-IOCBInputStatus") Then
+    If Not TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-IOCBInputStatus") Then
       Throw New Security.SecurityException
     End If
     Comms.CreateIOCBInputStatusPackage(Me)
@@ -1594,7 +1594,7 @@ Public Class ACU
 
   ''' <summary>Creates the package to refresh the IOCB output status.</summary>
   Public Sub RefreshIOCBOutputStatus()
-    If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-IOCBOutputStatus") Then
+    If Not TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-IOCBOutputStatus") Then
       Throw New Security.SecurityException
     End If
     Comms.CreateIOCBOutputStatusPackage(Me)

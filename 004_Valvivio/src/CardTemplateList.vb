@@ -14,7 +14,7 @@ Public Class CardTemplateList
     Public Function Delete(item As CardTemplate) As Boolean
         ' The role check runs before the lookup, so a caller without the permission gets a
         ' SecurityException even for items not in the list.
-        If Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Delete-CardTemplates") Then Throw New SecurityException
+        If Not TypeOf Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Delete-CardTemplates") Then Throw New SecurityException
 
         Dim index As Integer = MyBase.Items.IndexOf(item)
 

@@ -667,7 +667,7 @@ Public Class ECU
 
         ' Uploads need the Master or Administrator role.
         Dim currentPrincipal As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
-        If Not currentPrincipal.IsInRole("Master") AndAlso Not currentPrincipal.IsInRole("Administrator") Then
+        If currentPrincipal Is Nothing OrElse (Not currentPrincipal.IsInRole("Master") AndAlso Not currentPrincipal.IsInRole("Administrator")) Then
             Throw New SecurityException()
         End If
 
@@ -713,7 +713,7 @@ Public Class ECU
     ''' </summary>
     Public Sub GetFloorsStatus()
         ' The role is checked first, so even a CA150EVKX panel needs View-FloorStatus.
-        If Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-FloorStatus") Then
+        If Not TypeOf Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-FloorStatus") Then
             Throw New Security.SecurityException()
         ElseIf Me.PanelType = Enums.PanelType.CA150EVKX Then
             Return 'Disconnected mask takes care of the disable

@@ -88,7 +88,7 @@ Public Class EPlexOperationList
 
     Public Sub Delete()
         ' Only Master users may delete. The check runs before anything is removed.
-        If Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") Then Throw New SecurityException
+        If Not TypeOf Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") Then Throw New SecurityException
         Try
             ' The audit transaction is saved only after the DAL delete succeeds. Any failure is
             ' logged and not rethrown, so callers see no exception.

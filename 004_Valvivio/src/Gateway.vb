@@ -639,7 +639,7 @@ Public Class Gateway
         ' Only Master or Administrator may send this. The principal must be a
         ' ValvivioPrincipal; otherwise TryCast gives Nothing and the call throws
         ' NullReferenceException instead of SecurityException.
-        If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") _
+        If Not TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") _
             AndAlso Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Administrator") Then
             Throw New SecurityException
         End If
@@ -656,7 +656,7 @@ Public Class Gateway
         tr.Save()
     End Sub
     Public Sub ZigbeeNetworkTopology()
-        If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") _
+        If Not TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") _
             AndAlso Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Administrator") Then
             Throw New SecurityException
         End If
@@ -667,7 +667,7 @@ Public Class Gateway
         tr.Save()
     End Sub
     Public Sub Reboot()
-        If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") _
+        If Not TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") _
             AndAlso Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Administrator") Then
             Throw New SecurityException
         End If
@@ -678,7 +678,7 @@ Public Class Gateway
         tr.Save()
     End Sub
     Public Sub RebootRouters()
-        If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") _
+        If Not TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") _
             AndAlso Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Administrator") Then
             Throw New SecurityException
         End If
@@ -689,7 +689,7 @@ Public Class Gateway
         tr.Save()
     End Sub
     Public Sub ChangeZigbeeChannel(ByVal channel As Integer)
-        If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") _
+        If Not TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") _
             AndAlso Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Administrator") Then
             Throw New SecurityException
         End If
@@ -741,7 +741,7 @@ Public Class Gateway
     End Sub
 
     Public Sub Identify()
-        If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") _
+        If Not TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") _
             AndAlso Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Administrator") Then
             Throw New SecurityException
         End If
@@ -752,7 +752,7 @@ Public Class Gateway
         tr.Save()
     End Sub
     Public Sub IdentifyAllRouters()
-        If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") _
+        If Not TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") _
             AndAlso Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Administrator") Then
             Throw New SecurityException
         End If
@@ -763,7 +763,7 @@ Public Class Gateway
         tr.Save()
     End Sub
     Public Sub IdentifyAllLocks()
-        If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") _
+        If Not TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") _
             AndAlso Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Administrator") Then
             Throw New SecurityException
         End If
@@ -774,7 +774,7 @@ Public Class Gateway
         tr.Save()
     End Sub
     Public Sub IdentifyAll()
-        If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") _
+        If Not TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") _
             AndAlso Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Administrator") Then
             Throw New SecurityException
         End If
@@ -785,7 +785,7 @@ Public Class Gateway
         tr.Save()
     End Sub
     Public Sub IdentityandStatusofAllDevices()
-        If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") _
+        If Not TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") _
             AndAlso Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Administrator") Then
             Throw New SecurityException
         End If
@@ -799,25 +799,25 @@ Public Class Gateway
     Public Sub RefreshGatewayStatus()
         ' Status refreshes need only View-GatewayStatus, not Master or Administrator, and
         ' write no audit record.
-        If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-GatewayStatus") Then
+        If Not TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-GatewayStatus") Then
             Throw New SecurityException
         End If
         EPlexIntegration.SendGatewayCommand(Threading.Thread.CurrentPrincipal, WirelessTools.eWirelessCommandType.EPLNETOOLS_COMMANDFROMMANAGER_GATEWAY_STATUS, Me, 0)
     End Sub
     Public Sub RefreshAllRoutersStatus()
-        If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-GatewayStatus") Then
+        If Not TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-GatewayStatus") Then
             Throw New SecurityException
         End If
         EPlexIntegration.SendGatewayCommand(Threading.Thread.CurrentPrincipal, WirelessTools.eWirelessCommandType.EPLNETOOLS_COMMANDFROMMANAGER_ALL_ROUTER_STATUS, Me, 0)
     End Sub
     Public Sub RefreshAllLockStatus()
-        If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-GatewayStatus") Then
+        If Not TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-GatewayStatus") Then
             Throw New SecurityException
         End If
         EPlexIntegration.SendGatewayCommand(Threading.Thread.CurrentPrincipal, WirelessTools.eWirelessCommandType.EPLNETOOLS_COMMANDFROMMANAGER_ALL_LOCKS_STATUS, Me, 0)
     End Sub
     Public Sub RefreshAllStatus()
-        If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-GatewayStatus") Then
+        If Not TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-GatewayStatus") Then
             Throw New SecurityException
         End If
         EPlexIntegration.SendGatewayCommand(Threading.Thread.CurrentPrincipal, WirelessTools.eWirelessCommandType.EPLNETOOLS_COMMANDFROMMANAGER_BEGIN_NETWORK_STATUS, Me, 0)
@@ -881,7 +881,7 @@ Public Class Gateway
     End Function
 
     Public Sub UpdateFirmware()
-        If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") _
+        If Not TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") _
             AndAlso Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Administrator") Then
             Throw New SecurityException
         End If

@@ -645,7 +645,7 @@ Public Class ICU
 
   Public Overrides Sub PanelUpload(type As UploadType)
 
-    If Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") AndAlso Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Administrator") Then
+    If Not TypeOf Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") AndAlso Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Administrator") Then
       Throw New SecurityException()
     End If
     If Not DAL.DbExtensions.DatabaseState.CanConnect Then

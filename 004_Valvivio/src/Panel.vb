@@ -905,7 +905,7 @@ Public MustInherit Class Panel
     ''' only when the delete succeeds.
     ''' </summary>
     Public Sub DeletePanelServerPackages()
-        If Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") Then Throw New Security.SecurityException
+        If Not TypeOf Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") Then Throw New Security.SecurityException
         Try
             Comms.DeleteServerPackages(Me)
             Dim srvTrans As New SystemTransaction(Enums.SystemTransactionType.PanelPendingPackagesDeleted, "Delete Pending Packages", New List(Of Object)(New Object() {Me}), CType(Parent, Site), "", Nothing)
@@ -965,13 +965,13 @@ Public MustInherit Class Panel
     End Sub
 
     Public Sub ViewMemory(ByVal Bank As Integer, ByVal MemLoc As Integer)
-        If Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") Then Throw New Security.SecurityException
+        If Not TypeOf Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") Then Throw New Security.SecurityException
         If TypeOf Me Is ICU Then Exit Sub
         Comms.CreateMemoryViewerPackage(Me, Bank, MemLoc)
     End Sub
 
     Public Sub DisasterRecovery(ByVal Options As Byte)
-        If Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") Then Throw New Security.SecurityException
+        If Not TypeOf Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") Then Throw New Security.SecurityException
         Comms.CreateDisasterRecoveryPackage(Me, Options)
     End Sub
 
@@ -998,12 +998,12 @@ Public MustInherit Class Panel
 
     Public Sub RefreshReaderStatus()
         If TypeOf Me Is ICU Then Exit Sub
-        If Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-DoorStatus") Then Throw New Security.SecurityException
+        If Not TypeOf Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-DoorStatus") Then Throw New Security.SecurityException
         Comms.CreateReaderStatusModePackage(Me)
     End Sub
 
     Public Sub ChangeLockDownState(ByVal newState As Enums.LockDownStatus)
-        If Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("CanLockdown") Then Throw New Security.SecurityException
+        If Not TypeOf Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("CanLockdown") Then Throw New Security.SecurityException
         ' 91 is sent for NotLockedDown and 90 for LockedDown; any other state queues nothing.
         If newState = Enums.LockDownStatus.NotLockedDown Then
             Comms.CreateLockDownPackage(Me, 91)
@@ -1023,7 +1023,7 @@ Public MustInherit Class Panel
                 Exit Sub
             End If
         End If
-        If Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Edit-Hardware") Then Throw New Security.SecurityException
+        If Not TypeOf Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Edit-Hardware") Then Throw New Security.SecurityException
         DAL.Panel.ChangeStatusDirect(ID, status)
         If StatusRow IsNot Nothing AndAlso StatusRow.RowState <> DataRowState.Deleted AndAlso StatusRow.RowState <> DataRowState.Detached Then
             StatusRow("Status") = status

@@ -1075,7 +1075,7 @@ Public Class Site
 	Protected Friend Overrides Sub Delete()
 		Dim deleteGood As Boolean = False
 		Dim principal As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
-		If Not principal.IsInRole("Master") Then Throw New Security.SecurityException()
+		If principal Is Nothing OrElse Not principal.IsInRole("Master") Then Throw New Security.SecurityException()
 		'check that there are more than 1 site, already enrolled in before offering the user the ability to delete a site
 		If principal.EnrolledSites.Count <= 1 Then
 			Throw New ArgumentException(GetResource("UserMustHave1Site"))
@@ -1396,7 +1396,7 @@ Public Class Site
 	''' </summary>
 	Public Sub SaveGroupAccessLevels(Optional ByVal typeToSave As Enums.GroupAccessLevelTypes = Enums.GroupAccessLevelTypes.All)
 
-		If TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Edit-GroupAccessLevels") = False Then Throw New Security.SecurityException(String.Format(GetResource("NoPermissionToEdit"), GetResource("GroupAccessLevels")))
+		If TypeOf (Threading.Thread.CurrentPrincipal) IsNot ValvivioPrincipal OrElse TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Edit-GroupAccessLevels") = False Then Throw New Security.SecurityException(String.Format(GetResource("NoPermissionToEdit"), GetResource("GroupAccessLevels")))
 
 		Dim tmpList As New List(Of ValvivioValidationError)
 

@@ -911,7 +911,7 @@ Public Class TimeZone
     Protected Friend Overrides Sub Delete()
         ' Requires the Delete-TimeZones role on the current principal, which must be a
         ' ValvivioPrincipal.
-        If Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Delete-TimeZones") Then Throw New Security.SecurityException
+        If Not TypeOf Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Delete-TimeZones") Then Throw New Security.SecurityException
         If Object.Equals(_row("ID"), DAL.TimeZone.AllDayTimeZoneID) OrElse Object.Equals(_row("ID"), DAL.TimeZone.NATimeZoneID) OrElse Object.Equals(_row("ID"), DAL.TimeZone.AlwaysTimeZoneID) Then
             Throw New InvalidOperationException("You are not permitted to delete the NA or 24hr schedules")
         End If

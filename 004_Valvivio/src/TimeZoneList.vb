@@ -187,7 +187,7 @@ Public Class TimeZoneList
         If _parent Is Nothing Then
 
             'Before doing the delete, check for authorization
-            If (Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Delete-TimeZones")) Then _
+            If Not TypeOf Thread.CurrentPrincipal Is ValvivioPrincipal OrElse (Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Delete-TimeZones")) Then _
                 Throw New SecurityException
 
             'We must check if this timezone was added or an existing one
@@ -293,7 +293,7 @@ Public Class TimeZoneList
 
 
         'Before adding, check for authorization
-        If (Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Add-TimeZones")) Then _
+        If Not TypeOf Thread.CurrentPrincipal Is ValvivioPrincipal OrElse (Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Add-TimeZones")) Then _
             Throw New SecurityException
 
         ' The number comes from the count before adding, minus one. With 5 schedules, the new
@@ -490,7 +490,7 @@ Public Class TimeZoneList
             If _deletedRows.Count > 0 Then
 
                 'Before deleting, check for authorization
-                If (Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Delete-TimeZones")) Then _
+                If Not TypeOf Thread.CurrentPrincipal Is ValvivioPrincipal OrElse (Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Delete-TimeZones")) Then _
                     Throw New SecurityException
 
                 Dim eventString As New System.Text.StringBuilder

@@ -110,7 +110,7 @@ Public Class TimeZoneSettingsBySiteList
     ''' starts at 1; every other type starts at 1001.
     ''' </summary>
     Public Function Create(ByVal Type As ScheduleTypes) As TimeZoneSettingsBySite
-        If Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Add-TimeZones") Then Throw New SecurityException()
+        If Not TypeOf Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Add-TimeZones") Then Throw New SecurityException()
 
         ' Only the ValvivioSchedule type is limited. The check is an exact match on 255, so it
         ' fails once the count reaches the limit.
@@ -174,7 +174,7 @@ Public Class TimeZoneSettingsBySiteList
     ''' that zone picks the number range and decides whether the limit applies.
     ''' </summary>
     Public Function Clone(ByVal tzSettingsBySiteToClone As TimeZoneSettingsBySite) As TimeZoneSettingsBySite
-        If Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Add-TimeZones") Then Throw New SecurityException()
+        If Not TypeOf Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Add-TimeZones") Then Throw New SecurityException()
 
         If tzSettingsBySiteToClone.TimeZone.Type = ScheduleTypes.ValvivioSchedule AndAlso (From tz In Me.Items Where tz.TimeZone.Type = tzSettingsBySiteToClone.TimeZone.Type).Count = MaxTimeZones Then
             Throw New ArgumentOutOfRangeException(Nothing, String.Format("{0} ({1})", GetResource("ReachedMaxTimeZones"), MaxTimeZones))
@@ -355,7 +355,7 @@ Public Class TimeZoneSettingsBySiteList
     ''' input, IOCB point or floor.
     ''' </summary>
     Public Overloads Sub Delete(ByVal timeZoneSetting As TimeZoneSettingsBySite)
-        If Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Delete-TimeZones") Then Throw New SecurityException
+        If Not TypeOf Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Delete-TimeZones") Then Throw New SecurityException
 
         Dim success As Boolean = False
         Dim scheduleCount As Integer
@@ -636,7 +636,7 @@ Public Class TimeZoneSettingsBySiteList
     ''' without an error.
     ''' </summary>
     Protected Overrides Sub RemoveItem(ByVal index As Integer)
-        If Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Delete-TimeZones") Then Throw New SecurityException()
+        If Not TypeOf Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Delete-TimeZones") Then Throw New SecurityException()
 
         If Not (index = 0 Or index = 1 Or index = 2) Then
             Dim tzBySite = Me.Items(index)

@@ -353,7 +353,7 @@ Public Class TransactionSettings
     Public Sub Save()
         ' Editing needs the Edit-EventSettings role. A principal without it gets a
         ' SecurityException before validation.
-        If Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Edit-EventSettings") Then
+        If Not TypeOf Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Edit-EventSettings") Then
             Throw New SecurityException()
         End If
 
