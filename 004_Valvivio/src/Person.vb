@@ -1308,11 +1308,11 @@ Public Class Person
 					End If
 					' The new ID is trimmed and compared to the saved one ignoring case, so "ab12
 					' " against a stored "AB12" counts as unchanged and skips the database lookup.
-					If String.Compare(value.Trim, oldId, True) <> 0 AndAlso DAL.Person.CustomPersonIDExists(value) Then
+					If String.Compare(If(value, String.Empty).Trim, oldId, True) <> 0 AndAlso DAL.Person.CustomPersonIDExists(value) Then
 						Throw New ArgumentException(GetResource("CustomUniqueIdentifierAlreadyUsed"))
 					Else
 						Me._propertyHistory.Add("CustomUniqueIdentifier", Me.CustomUniqueIdentifier, Me, True, "", True, Nothing)
-						Me._row("CustomID") = value.Trim
+						Me._row("CustomID") = If(value Is Nothing, CObj(DBNull.Value), value.Trim)
 						Me.OnPropertyChanged(Person.CustomUniqueIdentifierEventArgs)
 						Me.OnPropertyChanged(Person.NameEventArgs)
 					End If
