@@ -324,10 +324,12 @@ Public Class AntiPassback
 
   Protected Overrides Sub RaisePropertyChangedEvents()
 
+    Dim keepGetCommsPackages As Boolean = _getCommsPackages
     OnPropertyChanged(GlobalExecutiveEventArgs)
     OnPropertyChanged(ModeEventArgs)
     OnPropertyChanged(TimedMinutesEventArgs)
     OnPropertyChanged(ExecutiveGroupsEventArgs)
+    _getCommsPackages = keepGetCommsPackages
 
   End Sub
 
