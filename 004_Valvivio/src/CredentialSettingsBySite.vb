@@ -621,9 +621,9 @@ Public Class CredentialSettingsBySite
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        ' The hash uses both IDs captured at construction, so it does not change when the row is
-        ' replaced or the site becomes unavailable.
-        Return _credentialID.GetHashCode() Xor _siteID.GetHashCode()
+        ' The hash uses the site ID captured at construction, so it agrees with Equals and does
+        ' not change when the row is replaced or the site becomes unavailable.
+        Return _siteID.GetHashCode()
     End Function
 
 #End Region
