@@ -80,12 +80,12 @@ Public Class AlarmWatch
         End Get
         Set(ByVal value As String)
             Validator.ValidateProperty(value, EmailValidationContext)
-            _propertyHistory.Add("Email", Email, Me, False, "", True, Nothing)
             If String.IsNullOrWhiteSpace(value) OrElse value Is Nothing Then
 
                 ' A blank address is stored as DBNull only while no panel is chosen. With a panel,
                 ' an alert address is mandatory.
                 If Panel Is Nothing Then
+                    _propertyHistory.Add("Email", Email, Me, False, "", True, Nothing)
                     _row.Item("Email") = DBNull.Value
                 Else
                     Throw New ValidationException(Utils.GetResource("ProvideValidEmails"))
@@ -95,6 +95,7 @@ Public Class AlarmWatch
                 If Not Utils.ValidateEmailAddresses(value) Then
                     Throw New ValidationException(Utils.GetResource("ProvideValidEmails"))
                 End If
+                _propertyHistory.Add("Email", Email, Me, False, "", True, Nothing)
                 _row.Item("Email") = value
             End If
 
