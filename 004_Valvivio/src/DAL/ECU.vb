@@ -426,7 +426,7 @@ Friend Class ECU
     ''' The new row is keyed by panelID and is not in the table until Add is called.
     ''' </summary>
     Public Shared Function Create(ByVal panelID As Guid) As DataRow
-        Return Common.CreateRow(tableName, "Panel_ID", panelID)
+        Return Common.CreateRow(tableName, "Panel_ID", panelID, "Deleted", False)
     End Function
 #End Region
 
