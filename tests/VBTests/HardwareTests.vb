@@ -456,6 +456,25 @@ Public Class HardwareTests
         Assert.True(ecu.WasModified)
     End Sub
 
+    ''' <summary>
+    ''' A new ECU added to a bank is stored when the bank is saved.
+    ''' </summary>
+    <Fact>
+    Public Sub ANewECUIsStoredWhenItsBankIsSaved()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
+        TestData.Execute("INSERT INTO Bank (ID, Site_ID, Name, Deleted) VALUES (@ID, @Site, N'Lifts', 0)", "@ID", Guid.NewGuid, "@Site", site.ID)
+        Dim bank As Bank = site.Banks.Single
+        Dim ecu As New ECU(site, bank, Enums.PanelType.EC2000)
+        bank.ECUs.Add(ecu)
+        ecu.SerialNumber = "FAA0001"
+        ecu.Communication.Type = Enums.PanelCommunicationType.Serial
+        ecu.Communication.CommsLocation = SeedCommunicationServer()
+
+        bank.Save()
+
+        Assert.Equal(1, CInt(TestData.Execute("SELECT COUNT(*) FROM ECU WHERE Bank_ID = @Bank AND Deleted = 0", "@Bank", bank.ID)))
+    End Sub
+
     <Fact>
     Public Sub SettingAGatewayChannelThatIsOnLeavesItOn()
         TestData.SignIn(Enums.UserType.User)
