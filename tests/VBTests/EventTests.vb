@@ -85,6 +85,21 @@ Public Class EventTests
         Assert.Equal(5, TestData.Execute("SELECT Delay FROM AlarmWatch WHERE Site_ID = @Site", "@Site", site.ID))
     End Sub
 
+    ''' <summary>
+    ''' A rejected email address leaves no change behind: saving then writes no audit record.
+    ''' </summary>
+    <Fact>
+    Public Sub ARejectedAlarmWatchEmailWritesNoAuditRecord()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-AlarmWatch"))
+        TestData.Execute("INSERT INTO AlarmWatch (Site_ID, Delay, Direction, ActiveOnly, NotUsedReader, IncludeReportSettings) VALUES (@Site, 0, 0, 1, 0, 0)", "@Site", site.ID)
+        Dim watch As AlarmWatch = site.AlarmWatch
+
+        Assert.Throws(Of ComponentModel.DataAnnotations.ValidationException)(Sub() watch.Email = "not an address")
+        watch.Save()
+
+        Assert.Equal(0, CInt(TestData.Execute("SELECT COUNT(*) FROM SystemTransaction WHERE Site_ID = @Site", "@Site", site.ID)))
+    End Sub
+
     <Fact>
     Public Sub AStoredAlarmWatchDelayOutOfItsRangeIsReported()
         Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-AlarmWatch"))
