@@ -50,7 +50,7 @@ Partial Public Class AuxiliaryOutputStatus
         UpdatePermissionBindings()
         ' Seeded on load, so a status notification that repeats the load-time value does not count
         ' as a change.
-        oldStatus = CType(CType(DataContext, AuxiliaryOutput), Device).Status
+        oldStatus = CType(DataContext, AuxiliaryOutput).Status
     End Sub
 
     Private Sub UpdatePermissionBindings()
@@ -67,21 +67,21 @@ Partial Public Class AuxiliaryOutputStatus
         Select Case e.PropertyName
             Case "Status"
                 'handle only status property changes for ViewModels
-                If Not Object.Equals(CType(CType(DataContext, AuxiliaryOutput), Device).Status, oldStatus) Then
-                    If Object.Equals(CType(CType(DataContext, AuxiliaryOutput), Device).Status, Enums.DeviceStatus.AlarmActive) Then
+                If Not Object.Equals(CType(DataContext, AuxiliaryOutput).Status, oldStatus) Then
+                    If Object.Equals(CType(DataContext, AuxiliaryOutput).Status, Enums.DeviceStatus.AlarmActive) Then
                         ' Plays in the background so the UI thread is not blocked. The sound plays
                         ' only on a change into AlarmActive, not each time the same status is
                         ' raised.
                         My.Computer.Audio.Play(My.Resources.AuroraResources.alarm, AudioPlayMode.Background)
                     End If
-                    oldStatus = CType(CType(DataContext, AuxiliaryOutput), Device).Status
+                    oldStatus = CType(DataContext, AuxiliaryOutput).Status
                 End If
         End Select
     End Sub
 
     Private Sub AuxiliaryOutputStatus_Unloaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
         ' Detaches the status handler from the current data context.
-        If TypeOf Me.DataContext Is AuxiliaryOutput Then RemoveHandler CType(CType(Me.DataContext, AuxiliaryOutput), UniqueBase).PropertyChanged, AddressOf PropertyHasChanged
+        If TypeOf Me.DataContext Is AuxiliaryOutput Then RemoveHandler CType(Me.DataContext, AuxiliaryOutput).PropertyChanged, AddressOf PropertyHasChanged
     End Sub
 
 End Class
