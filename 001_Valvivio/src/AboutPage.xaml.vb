@@ -51,9 +51,9 @@ Public Class AboutPage
     ''' page is shown. The versions set in the constructor are not.
     ''' </summary>
     Private Sub AboutPage_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
-        Dim baseClassLatest As Boolean? = DatabaseMaintenance.BaseClassLibraryIsOutOfDate()
+        Dim baseClassOutOfDate As Boolean? = DatabaseMaintenance.BaseClassLibraryIsOutOfDate()
         ' Only an explicit False hides the warning. A Nothing result still shows it.
-        If baseClassLatest.HasValue AndAlso (Not baseClassLatest.Value) Then
+        If baseClassOutOfDate.HasValue AndAlso (Not baseClassOutOfDate.Value) Then
             DBNewerThanClient.Visibility = Visibility.Collapsed
         Else
             DBNewerThanClient.Visibility = Visibility.Visible
