@@ -45,8 +45,8 @@ Public Class ForcedWorkingSites
             Dim identifierText As String = String.Empty
             ' AndAlso skips the cast when there are no settings. The label text stays empty unless
             ' the custom identifier is enabled.
-            If ApplicationSettings.AppSettings IsNot Nothing AndAlso (CType(ApplicationSettings.AppSettings.CustomSiteIdentifier, CustomUniqueIdentifier)).IsEnabled = True Then
-                identifierText = CType(ApplicationSettings.AppSettings.CustomSiteIdentifier, CustomUniqueIdentifier).Name
+            If ApplicationSettings.AppSettings IsNot Nothing AndAlso ApplicationSettings.AppSettings.CustomSiteIdentifier.IsEnabled = True Then
+                identifierText = ApplicationSettings.AppSettings.CustomSiteIdentifier.Name
             End If
 
             Return identifierText
@@ -168,10 +168,10 @@ Public Class ForcedWorkingSites
             languageResources.LanguageChanged()
         End If
 
-        If ApplicationSettings.AppSettings IsNot Nothing AndAlso (CType(ApplicationSettings.AppSettings.CustomSiteIdentifier, CustomUniqueIdentifier)).IsEnabled = True Then
+        If ApplicationSettings.AppSettings IsNot Nothing AndAlso ApplicationSettings.AppSettings.CustomSiteIdentifier.IsEnabled = True Then
             ' The indexer replaces existing entries, so repeated language changes update the
             ' labels without adding duplicate keys.
-            _sortByOptions("CustomUniqueIdentifier") = CType(ApplicationSettings.AppSettings.CustomSiteIdentifier, CustomUniqueIdentifier).Name
+            _sortByOptions("CustomUniqueIdentifier") = ApplicationSettings.AppSettings.CustomSiteIdentifier.Name
             _sortByOptions("Name") = CStr(ResourceTools.LocalizationExtension.GetResource("Name", Nothing))
             SortBy.ItemsSource = _sortByOptions
         End If
@@ -194,7 +194,7 @@ Public Class ForcedWorkingSites
         CustomSiteIDLabel.Visibility = Visibility.Collapsed
         CustomSiteIDFilterTextBox.Visibility = Visibility.Collapsed
 
-        If ApplicationSettings.AppSettings IsNot Nothing AndAlso (CType(ApplicationSettings.AppSettings.CustomSiteIdentifier, CustomUniqueIdentifier)).IsEnabled = True Then
+        If ApplicationSettings.AppSettings IsNot Nothing AndAlso ApplicationSettings.AppSettings.CustomSiteIdentifier.IsEnabled = True Then
             CustomSiteIDLabel.Visibility = Visibility.Visible
             CustomSiteIDFilterTextBox.Visibility = Visibility.Visible
         End If
@@ -234,8 +234,8 @@ Public Class ForcedWorkingSites
 
         Dim workingSitesVM As UserWorkingSitesVM = TryCast(FindResource("UserWorkingSitesVM"), UserWorkingSitesVM)
 
-        If ApplicationSettings.AppSettings IsNot Nothing AndAlso (CType(ApplicationSettings.AppSettings.CustomSiteIdentifier, CustomUniqueIdentifier)).IsEnabled = True Then
-            _sortByOptions("CustomUniqueIdentifier") = CType(ApplicationSettings.AppSettings.CustomSiteIdentifier, CustomUniqueIdentifier).Name
+        If ApplicationSettings.AppSettings IsNot Nothing AndAlso ApplicationSettings.AppSettings.CustomSiteIdentifier.IsEnabled = True Then
+            _sortByOptions("CustomUniqueIdentifier") = ApplicationSettings.AppSettings.CustomSiteIdentifier.Name
             _sortByOptions("Name") = CStr(ResourceTools.LocalizationExtension.GetResource("Name", Nothing))
             SortBy.ItemsSource = _sortByOptions
             ' This assumes the keys enumerate in the order they were first added, with
