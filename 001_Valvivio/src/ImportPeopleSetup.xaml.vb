@@ -33,8 +33,8 @@ Partial Public Class ImportPeopleSetup
     Private TargetPhotoSize As Integer
 
     Private Sub ImportPeopleSetup_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
-        OriginalPhotoSize = CInt(ApplicationSettings.AppSettings.ReducePhotosOverSize) * 256 * 1024 'to bytes
-        TargetPhotoSize = CInt(ApplicationSettings.AppSettings.ReducePhotosToSize) * 256 * 1024 'to bytes
+        OriginalPhotoSize = ApplicationSettings.AppSettings.ReducePhotosOverSize * 256 * 1024 'to bytes
+        TargetPhotoSize = ApplicationSettings.AppSettings.ReducePhotosToSize * 256 * 1024 'to bytes
         ClearData()
 
         'ensures the import page is updated with the correct credentials allowed for the current software registration
