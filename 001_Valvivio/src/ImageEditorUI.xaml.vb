@@ -218,7 +218,7 @@ Partial Public Class ImageEditorUI
                             End Select
 
                         Finally
-                            If stream IsNot Nothing Then DirectCast(stream, IDisposable).Dispose()
+                            If stream IsNot Nothing Then stream.Dispose()
                         End Try
 
                         ' The photo is already on the record, so no save goes through the editor.
