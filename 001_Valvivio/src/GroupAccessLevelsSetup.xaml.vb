@@ -826,9 +826,9 @@ Partial Public Class GroupAccessLevelsSetup
                     ' counterpart keeps its current time zone. With duplicate readers the
                     ' first copied match wins. Only TimeZone is carried over.
                     For Each currentGal In gals
-                        Dim reader_id = CType(CType(currentGal, DoorGroupAccessLevel).Reader, Base).ID
+                        Dim reader_id = CType(currentGal, DoorGroupAccessLevel).Reader.ID
                         Dim newGal As GroupAccessLevel = Me._copiedGroupAccessLevels.FirstOrDefault(Function(g) _
-                                CType(CType(g, DoorGroupAccessLevel).Reader, Base).ID = reader_id)
+                                CType(g, DoorGroupAccessLevel).Reader.ID = reader_id)
                         If newGal IsNot Nothing Then
                             currentGal.TimeZone = newGal.TimeZone
                         End If
@@ -841,9 +841,9 @@ Partial Public Class GroupAccessLevelsSetup
                     ' Floors are matched by ID the same way. DestinationFront and
                     ' DestinationRear are not copied, only the time zone.
                     For Each currentGal In gals
-                        Dim floor_id = CType(CType(currentGal, ElevatorGroupAccessLevel).Floor, Base).ID
+                        Dim floor_id = CType(currentGal, ElevatorGroupAccessLevel).Floor.ID
                         Dim newGal As GroupAccessLevel = Me._copiedGroupAccessLevels.FirstOrDefault(Function(g) _
-                                CType(CType(g, ElevatorGroupAccessLevel).Floor, Base).ID = floor_id)
+                                CType(g, ElevatorGroupAccessLevel).Floor.ID = floor_id)
                         If newGal IsNot Nothing Then
                             currentGal.TimeZone = newGal.TimeZone
                         End If
