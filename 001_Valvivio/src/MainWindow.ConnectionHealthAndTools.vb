@@ -62,7 +62,7 @@ Partial Public Class MainWindow
 
     Private Sub ValvivioWindowClosed(ByVal sender As Object, ByVal e As EventArgs)
         ' Clearing Content lets the closed window release the page it was showing.
-        Dim closedWindow As ValvivioDialogWindow = CType(CType(sender, System.Windows.Window), ValvivioDialogWindow)
+        Dim closedWindow As ValvivioDialogWindow = CType(sender, ValvivioDialogWindow)
         closedWindow.Content = Nothing
 
     End Sub
