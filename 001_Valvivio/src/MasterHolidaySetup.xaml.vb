@@ -289,8 +289,8 @@ Public Class MasterHolidaySetup
 
 #Region "List Changed Handler"
 
-    Private Delegate Sub AddItemDelegate(ptype As MasterHoliday, list As Collections.ObjectModel.ObservableCollection(Of MasterHoliday))
-    Private Delegate Sub RemoveItemDelegate(ptype As MasterHoliday, list As Collections.ObjectModel.ObservableCollection(Of MasterHoliday))
+    Private Delegate Sub AddItemDelegate(holiday As MasterHoliday, list As Collections.ObjectModel.ObservableCollection(Of MasterHoliday))
+    Private Delegate Sub RemoveItemDelegate(holiday As MasterHoliday, list As Collections.ObjectModel.ObservableCollection(Of MasterHoliday))
     Private Sub MasterHolidayListChanged(ByVal sender As Object, ByVal e As System.Collections.Specialized.NotifyCollectionChangedEventArgs)
 
         ' FindResource throws when "applicationSettings" is not in scope.
