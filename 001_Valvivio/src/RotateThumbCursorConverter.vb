@@ -17,8 +17,8 @@ Public Class RotateThumbCursorConverter
 
         Dim el = TryCast(value, FrameworkElement)
         If el IsNot Nothing Then
-            Dim aa As Double = RotateInkThumb.RetrieveRotationAngle(el) * 100
-            aa = If(aa < 0, aa * -1, aa)
+            Dim angle As Double = RotateInkThumb.RetrieveRotationAngle(el) * 100
+            angle = If(angle < 0, angle * -1, angle)
             ' Opposite edges and opposite corners share a cursor because they resize along the
             ' same axis.
             If parameter = "TopLine" Or parameter = "BottomLine" Then
