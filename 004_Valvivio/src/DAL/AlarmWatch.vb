@@ -107,7 +107,7 @@ Namespace DAL
 
             '===========>>Remove: deleted and AcceptChanged (not added) rows, not populated
 
-            Dim allRows = From row As DataRow In ds.Tables(tableName) Where DirectCast(row, DataRow)("Site_ID") = Site_ID Select row
+            Dim allRows = From row As DataRow In ds.Tables(tableName) Where row("Site_ID") = Site_ID Select row
 
 
             ' ToArray takes a snapshot, because removing rows while enumerating the live query

@@ -87,7 +87,7 @@ Namespace DAL
 
             ' Deleted rows are excluded because reading their fields throws
             ' DeletedRowInaccessibleException.
-            Dim allRows = From r As DataRow In ds.Tables(tableName) Where (Not r.RowState = DataRowState.Deleted) AndAlso (DirectCast(r, DataRow)("ID") = antiPassbackID) Select r
+            Dim allRows = From r As DataRow In ds.Tables(tableName) Where (Not r.RowState = DataRowState.Deleted) AndAlso (r("ID") = antiPassbackID) Select r
 
             If keepChanges Then
                 ' modifiedIDs is consulted only when keepChanges is set.

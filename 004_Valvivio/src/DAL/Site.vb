@@ -166,7 +166,7 @@ Friend Class Site
 
         ' The copy is taken before the merge so the comparison below still sees the RowVersion
         ' values held before this call.
-        Dim originalTable As DataTable = DirectCast(table.Copy, DataTable)
+        Dim originalTable As DataTable = table.Copy
 
         SyncLock table
             'Merge in the changes that were read from the database.
@@ -661,7 +661,7 @@ Friend Class Site
         End Using
 
         'Get a copy of the table so we know exactly what is changing.
-        Dim originalTable As DataTable = DirectCast(table.Copy, DataTable)
+        Dim originalTable As DataTable = table.Copy
 
         SyncLock table
             'Merge in the changes that were read from the database.
