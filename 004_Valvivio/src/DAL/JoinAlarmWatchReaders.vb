@@ -143,7 +143,7 @@ Namespace DAL
                     ' Deleted rows have no current values and modified rows may have changed keys,
                     ' so both are compared by their original Site_ID and Reader_ID, as the
                     ' database still holds them.
-                    Dim q As DataRowVersion = CType(If(dr.RowState = DataRowState.Deleted Or dr.RowState = DataRowState.Modified, DataRowVersion.Original, DataRowVersion.Default), DataRowVersion)
+                    Dim q As DataRowVersion = If(dr.RowState = DataRowState.Deleted Or dr.RowState = DataRowState.Modified, DataRowVersion.Original, DataRowVersion.Default)
                     Dim match As DataRow = tempTable.Rows.Find(New Object() {dr("Site_ID", q), dr("Reader_ID", q)})
                     ' A local row the database no longer returns is dropped, unless keepChanges
                     ' and wasModified are both set and the row is unchanged. Then it is marked
@@ -181,7 +181,7 @@ Namespace DAL
 
                 Dim dr As DataRow = notOnNewDtReaderAlarmWatch.FirstOrDefault(
                     Function(row As DataRow)
-                        Dim version As DataRowVersion = CType(If(row.RowState = DataRowState.Deleted Or row.RowState = DataRowState.Modified, DataRowVersion.Original, DataRowVersion.Default), DataRowVersion)
+                        Dim version As DataRowVersion = If(row.RowState = DataRowState.Deleted Or row.RowState = DataRowState.Modified, DataRowVersion.Original, DataRowVersion.Default)
                         Return Not (row.RowState = DataRowState.Detached OrElse
                                     Not (Object.Equals(row("Site_ID", version), siteID) And Object.Equals(row("Reader_ID", version), readerID)))
                     End Function)

@@ -122,7 +122,7 @@ Namespace DAL
                         ' A deleted row only exposes its Original version, and a modified row is
                         ' matched by its Original key because the key columns may have been edited
                         ' locally since the last load.
-                        Dim theVersion As DataRowVersion = CType(If(existingRow.RowState = DataRowState.Deleted Or existingRow.RowState = DataRowState.Modified, DataRowVersion.Original, DataRowVersion.Current), DataRowVersion)
+                        Dim theVersion As DataRowVersion = If(existingRow.RowState = DataRowState.Deleted Or existingRow.RowState = DataRowState.Modified, DataRowVersion.Original, DataRowVersion.Current)
                         Dim newRow As DataRow = theDataTable.Rows.Find( _
                                 New Object() _
                                         { _
@@ -185,7 +185,7 @@ Namespace DAL
                     ' Rows removed in the loop above are Detached but still sit in this list, and
                     ' a Detached row cannot be read, so they are skipped here.
                     If existingRow.RowState <> DataRowState.Detached Then
-                        Dim theVersion As DataRowVersion = CType(If(existingRow.RowState = DataRowState.Deleted Or existingRow.RowState = DataRowState.Modified, DataRowVersion.Original, DataRowVersion.Current), DataRowVersion)
+                        Dim theVersion As DataRowVersion = If(existingRow.RowState = DataRowState.Deleted Or existingRow.RowState = DataRowState.Modified, DataRowVersion.Original, DataRowVersion.Current)
                         Dim newRow As DataRow = theDataTable.Rows.Find( _
                         New Object() _
                                 { _
@@ -253,7 +253,7 @@ Namespace DAL
                     ' if the server still has it, it is reported as added again.
                     Dim existingRow As DataRow = existingDataRows.FirstOrDefault(
                         Function(x As DataRow)
-                            Dim rowVersion As DataRowVersion = CType(If(x.RowState = DataRowState.Deleted Or x.RowState = DataRowState.Modified, DataRowVersion.Original, DataRowVersion.Current), DataRowVersion)
+                            Dim rowVersion As DataRowVersion = If(x.RowState = DataRowState.Deleted Or x.RowState = DataRowState.Modified, DataRowVersion.Original, DataRowVersion.Current)
                             Return x.RowState <> DataRowState.Detached AndAlso
                                 (Object.Equals(x("Bank_ID", rowVersion), newBankID) And Object.Equals(x("Floor_ID", rowVersion), newFloorID))
                         End Function)
