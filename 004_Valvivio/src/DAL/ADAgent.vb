@@ -509,7 +509,6 @@ Friend Class ADAgent
         Dim Credential_ID As Guid = Guid.Empty
         Dim Site_ID As Guid = Guid.Empty
         Dim sb1 As New StringBuilder
-        '(BZ #5581)
         Using cn As DbConnection = Common.GetNewConnection
             cn.Open()
 
@@ -784,7 +783,6 @@ Friend Class ADAgent
                 HasChanges = True
             End Using
         End Using
-        '### BZ #5581-5584/5589
         If HasChanges Then
             For Each site As KeyValuePair(Of Guid, String) In sitesEnrolled
                 SystemTransaction.InsertNew(SystemTransaction.CategoryName.UserChanges, Enums.ObjectType.ADPeople, Guid.Empty, site.Key, DateTime.MinValue, Guid.Empty, Nothing, site.Value, agent.GetPropertyInfo(Enums.ADAgentProperties.FullName, User))

@@ -17,13 +17,13 @@ Partial Friend Class CreateReport
         With dtSiteNames
             ' The table is keyed on ID so callers can look names up with Rows.Find. A repeated ID
             ' would make this assignment throw.
-            .PrimaryKey = {dtSiteNames.Columns(0)}    'CDP 2702
+            .PrimaryKey = {dtSiteNames.Columns(0)}
         End With
         Return dtSiteNames
     End Function
 
     Private Shared Function GetPanelNames(ByVal conn As DbConnection) As DataTable
-        Dim dtPanels As New DataTable("PanelNames")           'CDP 2721 Added panel names table so reports can use panel default site changes.
+        Dim dtPanels As New DataTable("PanelNames")           'Panel names table so reports can use panel default site changes.
         Dim q = "SELECT ID, Name FROM Panel"
         Using comm = GetNewCommand(q, conn, 90)
             Using adapter = GetNewDataAdapter(comm, 90)
@@ -56,7 +56,7 @@ Partial Friend Class CreateReport
                         "UNION SELECT ID, [Name], 0 FROM IntrusionArea " & _
                         "UNION SELECT ID, [Name], 0 FROM EPlexDoor"
         Using comm = GetNewCommand(q, conn, 90)
-            Using adapter = GetNewDataAdapter(comm, ReportTimeout)  ' we noticed after translating a few get device report commands that it starts timing out at 90 seconds.  CP-4284
+            Using adapter = GetNewDataAdapter(comm, ReportTimeout)  ' we noticed after translating a few get device report commands that it starts timing out at 90 seconds.
                 adapter.Fill(dtAllDevices)
             End Using
         End Using
@@ -70,7 +70,7 @@ Partial Friend Class CreateReport
 
     Private Shared Function GetTransactionNames(ByVal conn As DbConnection) As DataTable
 
-        'CDP 2725 added device type to this query and the return dataset
+        'This query and the returned dataset include the device type
         Dim dtTransactionNames As New DataTable()
         dtTransactionNames = EnumToDataTable(GetType(TransactionType))
         ' DeviceType stays DBNull for any transaction without a custom name row.
@@ -112,7 +112,7 @@ Partial Friend Class CreateReport
     ''' sits above its entries. Returns Nothing when the database cannot be reached or opened. A
     ''' schedule type other than the two handled gives an empty view.
     ''' </summary>
-    Friend Shared Function TimeZoneAssignment(ByVal siteID As Guid, timeZoneID As Guid, timeZoneType As ScheduleTypes) As DataView    'CDP 2702
+    Friend Shared Function TimeZoneAssignment(ByVal siteID As Guid, timeZoneID As Guid, timeZoneType As ScheduleTypes) As DataView
 
         If Not DatabaseState.CanConnect Then Return Nothing
 
@@ -120,14 +120,14 @@ Partial Friend Class CreateReport
         Dim dt As New DataTable
         dt.Columns.Add(New DataColumn("RowType", GetType(Integer)))
         dt.Columns.Add(New DataColumn("AssignedTo", GetType(String)))
-        dt.Columns.Add(New DataColumn("Name", GetType(String)))          'CDP 2990
-        dt.Columns.Add(New DataColumn("Name2", GetType(String)))         'CDP 2990
+        dt.Columns.Add(New DataColumn("Name", GetType(String)))
+        dt.Columns.Add(New DataColumn("Name2", GetType(String)))
 
         Select Case timeZoneType
             Case ScheduleTypes.ValvivioSchedule
                 Dim dtEvents As New DataTable
-                dtEvents.Columns.Add(New DataColumn("Name", GetType(String)))          'CDP 2702
-                dtEvents.Columns.Add(New DataColumn("Name2", GetType(String)))         'CDP 2990
+                dtEvents.Columns.Add(New DataColumn("Name", GetType(String)))
+                dtEvents.Columns.Add(New DataColumn("Name2", GetType(String)))
 
                 'get general parameters valid for std system gtz and exception time zones - door times, reader times, lock times, auxout times etc.
                 Dim q = "DECLARE @Readers TABLE (ID uniqueidentifier NOT NULL, TimeZone_ID uniqueidentifier NOT NULL, " &
@@ -149,8 +149,8 @@ Partial Friend Class CreateReport
                         "WHERE TimeZone_ID = @TimeZone_ID " &
                         "UNION SELECT 30 AS RowType, '' AS AssignedTo, '#' + FORMAT(AuxiliaryOutput.Number, '00') + ' - ' + AuxiliaryOutput.Name AS Name, p.Name AS Name2 FROM AuxiliaryOutput JOIN @Panels p ON AuxiliaryOutput.Panel_ID = p.ID " &
                         "WHERE TimeZone_ID = @TimeZone_ID " &
-                        "UNION SELECT 40 AS RowType, '' AS AssignedTo, '#' + FORMAT(Input.Number, '000') + ' - ' + Input.Name AS Name, p.Name AS Name2 FROM Input JOIN @Panels p ON Input.Panel_ID = p.ID " &    'CDP 2702
-                        "WHERE TimeZone_ID = @TimeZone_ID " &    'CDP 2702
+                        "UNION SELECT 40 AS RowType, '' AS AssignedTo, '#' + FORMAT(Input.Number, '000') + ' - ' + Input.Name AS Name, p.Name AS Name2 FROM Input JOIN @Panels p ON Input.Panel_ID = p.ID " &
+                        "WHERE TimeZone_ID = @TimeZone_ID " &
                         "UNION SELECT 50 AS RowType, '' AS AssignedTo,'#' + FORMAT(IOCB.Number, '000') + ' - ' + IOCB.Name AS Name, p.Name AS Name2 FROM IOCB JOIN @Panels p ON IOCB.Panel_ID = p.ID " &
                         "WHERE TimeZone_ID = @TimeZone_ID AND [Type] = 1 " &
                         "UNION SELECT 60 AS RowType, '' AS AssignedTo,'#' + FORMAT(IOCB.Number, '000') + ' - ' + IOCB.Name AS Name, p.Name AS Name2 FROM IOCB JOIN @Panels p ON IOCB.Panel_ID = p.ID " &
@@ -232,7 +232,7 @@ Partial Friend Class CreateReport
                     Using comm = GetNewCommand(q, conn, 90)
                         comm.Parameters.Add(CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, siteID))
                         comm.Parameters.Add(CreateParameterWithValue("@TimeZone_ID", DbDataType.UniqueIdentifier, timeZoneID))
-                        Using ad = GetNewDataAdapter(comm, ReportTimeout)  ' we noticed after translating a few get device report commands that it starts timing out at 90 seconds.  CP-4284
+                        Using ad = GetNewDataAdapter(comm, ReportTimeout)  ' we noticed after translating a few get device report commands that it starts timing out at 90 seconds.
                             ' Fill maps result columns to the columns of dt by name, so the query
                             ' aliases must stay RowType, AssignedTo, Name and Name2.
                             ad.Fill(dt)
@@ -241,85 +241,85 @@ Partial Friend Class CreateReport
                     ' The event query returns no result set when the site has no
                     ' TransactionSettings row. That leaves dtEvents empty and skips the event
                     ' section.
-                    Using commE = GetNewCommand(qSETTINGS, conn, 90)    'CDP 3215
+                    Using commE = GetNewCommand(qSETTINGS, conn, 90)
                         commE.Parameters.Add(CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, siteID))
                         commE.Parameters.Add(CreateParameterWithValue("@TimeZone_ID", DbDataType.UniqueIdentifier, timeZoneID))
-                        Using adE = GetNewDataAdapter(commE, ReportTimeout)  ' we noticed after translating a few get device report commands that it starts timing out at 90 seconds.  CP-4284
+                        Using adE = GetNewDataAdapter(commE, ReportTimeout)  ' we noticed after translating a few get device report commands that it starts timing out at 90 seconds.
                             adE.Fill(dtEvents)
                         End Using
                     End Using
                 End Using
 
                 'add category header rows based on the row types returned above, disregarding the first row index, which is [TimeZoneAssignment]
-                If dt.Select("RowType >= 10 AND RowType <= 70").Count > 0 Then  'CDP 2715
+                If dt.Select("RowType >= 10 AND RowType <= 70").Count > 0 Then
                     ' The overall title at 1 is added only when a row from 10 to 70 exists. The
                     ' later sections carry their own titles at 77, 87, 97, 107 and 115.
-                    AddRow(dt, 1, "TimeZoneAssignment", String.Empty, String.Empty)   'CDP 2990
+                    AddRow(dt, 1, "TimeZoneAssignment", String.Empty, String.Empty)
                 End If
                 ' Each header row takes its category's RowType minus one, so the final RowType
                 ' sort puts it directly above its data. For example, Door rows are 10 and their
                 ' header is 9.
                 If dt.Select("RowType = 10").Count > 0 Then
-                    AddRow(dt, 9, String.Empty, "Door", "ACU")    'CDP 2990
+                    AddRow(dt, 9, String.Empty, "Door", "ACU")
                 End If
                 If dt.Select("RowType = 20").Count > 0 Then
-                    AddRow(dt, 19, String.Empty, "Reader", "ACU")    'CDP 2990
+                    AddRow(dt, 19, String.Empty, "Reader", "ACU")
                 End If
                 If dt.Select("RowType = 30").Count > 0 Then
-                    AddRow(dt, 29, String.Empty, "AuxiliaryOutput", "ACU")    'CDP 2990
+                    AddRow(dt, 29, String.Empty, "AuxiliaryOutput", "ACU")
                 End If
-                If dt.Select("RowType = 40").Count > 0 Then        'CDP 2702
-                    AddRow(dt, 39, String.Empty, "Input", "ACU")    'CDP 2702   'CDP 2990
+                If dt.Select("RowType = 40").Count > 0 Then
+                    AddRow(dt, 39, String.Empty, "Input", "ACU")
                 End If
 
                 ' IOCB rows with [Type] = 1 fall under this IOCBInput header. Rows with [Type] = 0
                 ' get RowType 60 and fall under IOCBOutput.
                 If dt.Select("RowType = 50").Count > 0 Then
-                    AddRow(dt, 49, String.Empty, "IOCBInput", "ACU")  'CDP 2740 changed name from Exceptions to Exceptions for IOCB "#" devices  'CDP 2990
+                    AddRow(dt, 49, String.Empty, "IOCBInput", "ACU")
                 End If
                 If dt.Select("RowType = 60").Count > 0 Then
-                    AddRow(dt, 59, String.Empty, "IOCBOutput", "ACU")  'CDP 2740 changed name from Exceptions to Exceptions for IOCB "#" devices  'CDP 2990
+                    AddRow(dt, 59, String.Empty, "IOCBOutput", "ACU")
                 End If
                 If dt.Select("RowType = 70").Count > 0 Then
-                    AddRow(dt, 69, String.Empty, "Floor", "Bank")    'CDP 2990
+                    AddRow(dt, 69, String.Empty, "Floor", "Bank")
                 End If
                 If dt.Select("RowType = 80").Count > 0 Then
                     ' Sections that have a title put it at RowType minus three, followed by the
                     ' column header at minus one. Here that is 77 and 79 above data at 80.
-                    AddRow(dt, 77, "DoorGroupAccess", String.Empty, String.Empty)   'CDP 2990
-                    AddRow(dt, 79, String.Empty, "Group", "Reader")    'CDP 2990
+                    AddRow(dt, 77, "DoorGroupAccess", String.Empty, String.Empty)
+                    AddRow(dt, 79, String.Empty, "Group", "Reader")
                 End If
                 If dt.Select("RowType = 90").Count > 0 Then
-                    AddRow(dt, 87, "ElevatorGroupAccess", String.Empty, String.Empty)   'CDP 2990
-                    AddRow(dt, 89, String.Empty, "Group", "Floor")    'CDP 2990
+                    AddRow(dt, 87, "ElevatorGroupAccess", String.Empty, String.Empty)
+                    AddRow(dt, 89, String.Empty, "Group", "Floor")
                 End If
                 If dt.Select("RowType = 100").Count > 0 Then
-                    AddRow(dt, 97, "DualCustody", String.Empty, String.Empty)    'CDP 2990
-                    AddRow(dt, 99, String.Empty, "Door", "ACU")    'CDP 2990
+                    AddRow(dt, 97, "DualCustody", String.Empty, String.Empty)
+                    AddRow(dt, 99, String.Empty, "Door", "ACU")
                 End If
                 If dt.Select("RowType = 110").Count > 0 Then
-                    AddRow(dt, 107, "Present3", String.Empty, String.Empty)    'CDP 2990
-                    AddRow(dt, 109, String.Empty, "Reader", "ACU")    'CDP 2990
+                    AddRow(dt, 107, "Present3", String.Empty, String.Empty)
+                    AddRow(dt, 109, String.Empty, "Reader", "ACU")
                 End If
                 If dtEvents.Rows.Count > 0 Then
-                    AddRow(dt, 115, "EventSettings", String.Empty, String.Empty)    'CDP 2990    CDP 2702
+                    AddRow(dt, 115, "EventSettings", String.Empty, String.Empty)
                     ' Row 116 is an empty row between the event title and the events.
-                    AddRow(dt, 116, String.Empty, String.Empty, String.Empty)    'CDP 2990    CDP 2702
+                    AddRow(dt, 116, String.Empty, String.Empty, String.Empty)
 
                     ' Event rows start at 118 and step by 2, so each has its own RowType. The name
                     ' order from the query therefore survives the later sort. With three events
                     ' the rows get 118, 120 and 122.
                     Dim a = 118
                     Dim dr As DataRow
-                    Dim firstName2 As String = CStr(dtEvents.Rows(0).Item("Name2"))      'CDP 2990    CDP 2702
+                    Dim firstName2 As String = CStr(dtEvents.Rows(0).Item("Name2"))
                     For Each drI As DataRow In dtEvents.Rows
                         Dim drII As DataRow = drI
                         dr = dt.NewRow()
                         dr.Item("RowType") = a
-                        dr.Item("Name") = drII.Item("Name")  'CDP 2702   'CDP 2990
+                        dr.Item("Name") = drII.Item("Name")
                         ' Name2 holds the action type key from the query, passed through
                         ' GetResource for display.
-                        dr.Item("Name2") = GetResource(CStr(drII.Item("Name2")))      'CDP 2990    CDP 2702
+                        dr.Item("Name2") = GetResource(CStr(drII.Item("Name2")))
                         dt.Rows.Add(dr)
                         a += 2
                     Next
@@ -342,13 +342,13 @@ Partial Friend Class CreateReport
                     If Not OpenConnection(conn) Then Return Nothing
                     Using comm = GetNewCommand(qEpl, conn, 90)
                         comm.Parameters.Add(CreateParameterWithValue("@TimeZone_ID", DbDataType.UniqueIdentifier, timeZoneID))
-                        Using ad = GetNewDataAdapter(comm, ReportTimeout)  ' we noticed after translating a few get device report commands that it starts timing out at 90 seconds.  CP-4284
+                        Using ad = GetNewDataAdapter(comm, ReportTimeout)  ' we noticed after translating a few get device report commands that it starts timing out at 90 seconds.
                             ad.Fill(dt)
                         End Using
                     End Using
                     Using commI = GetNewCommand(qEpGr, conn, 90)
                         commI.Parameters.Add(CreateParameterWithValue("@TimeZone_ID", DbDataType.UniqueIdentifier, timeZoneID))
-                        Using adI = GetNewDataAdapter(commI, ReportTimeout)  ' we noticed after translating a few get device report commands that it starts timing out at 90 seconds.  CP-4284
+                        Using adI = GetNewDataAdapter(commI, ReportTimeout)  ' we noticed after translating a few get device report commands that it starts timing out at 90 seconds.
                             adI.Fill(dt)
                         End Using
                     End Using
