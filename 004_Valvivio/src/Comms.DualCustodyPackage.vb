@@ -55,35 +55,35 @@ Partial Class Comms
 
                     Case 1
 
-                        Mid$(MasterRange, 1, 2) = ChrW(CType(d.DualCustody.MasterRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.MasterRange.EndingGroup.Number, Integer))
+                        Mid$(MasterRange, 1, 2) = ChrW(d.DualCustody.MasterRange.BeginningGroup.Number) & ChrW(d.DualCustody.MasterRange.EndingGroup.Number)
 
                     Case 2
 
-                        Mid$(MasterRange, 3, 2) = ChrW(CType(d.DualCustody.MasterRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.MasterRange.EndingGroup.Number, Integer))
+                        Mid$(MasterRange, 3, 2) = ChrW(d.DualCustody.MasterRange.BeginningGroup.Number) & ChrW(d.DualCustody.MasterRange.EndingGroup.Number)
 
                     Case 3
 
-                        Mid$(MasterRange, 5, 2) = ChrW(CType(d.DualCustody.MasterRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.MasterRange.EndingGroup.Number, Integer))
+                        Mid$(MasterRange, 5, 2) = ChrW(d.DualCustody.MasterRange.BeginningGroup.Number) & ChrW(d.DualCustody.MasterRange.EndingGroup.Number)
 
                     Case 4
 
-                        Mid$(MasterRange, 7, 2) = ChrW(CType(d.DualCustody.MasterRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.MasterRange.EndingGroup.Number, Integer))
+                        Mid$(MasterRange, 7, 2) = ChrW(d.DualCustody.MasterRange.BeginningGroup.Number) & ChrW(d.DualCustody.MasterRange.EndingGroup.Number)
 
                     Case 5
 
-                        Mid$(MasterRange, 9, 2) = ChrW(CType(d.DualCustody.MasterRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.MasterRange.EndingGroup.Number, Integer))
+                        Mid$(MasterRange, 9, 2) = ChrW(d.DualCustody.MasterRange.BeginningGroup.Number) & ChrW(d.DualCustody.MasterRange.EndingGroup.Number)
 
                     Case 6
 
-                        Mid$(MasterRange, 11, 2) = ChrW(CType(d.DualCustody.MasterRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.MasterRange.EndingGroup.Number, Integer))
+                        Mid$(MasterRange, 11, 2) = ChrW(d.DualCustody.MasterRange.BeginningGroup.Number) & ChrW(d.DualCustody.MasterRange.EndingGroup.Number)
 
                     Case 7
 
-                        Mid$(MasterRange, 13, 2) = ChrW(CType(d.DualCustody.MasterRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.MasterRange.EndingGroup.Number, Integer))
+                        Mid$(MasterRange, 13, 2) = ChrW(d.DualCustody.MasterRange.BeginningGroup.Number) & ChrW(d.DualCustody.MasterRange.EndingGroup.Number)
 
                     Case 8
 
-                        Mid$(MasterRange, 15, 2) = ChrW(CType(d.DualCustody.MasterRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.MasterRange.EndingGroup.Number, Integer))
+                        Mid$(MasterRange, 15, 2) = ChrW(d.DualCustody.MasterRange.BeginningGroup.Number) & ChrW(d.DualCustody.MasterRange.EndingGroup.Number)
 
                 End Select
             End If
@@ -93,35 +93,35 @@ Partial Class Comms
 
                     Case 1
 
-                        Mid$(SupervisorRange, 1, 2) = ChrW(CType(d.DualCustody.SupervisorRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.SupervisorRange.EndingGroup.Number, Integer))
+                        Mid$(SupervisorRange, 1, 2) = ChrW(d.DualCustody.SupervisorRange.BeginningGroup.Number) & ChrW(d.DualCustody.SupervisorRange.EndingGroup.Number)
 
                     Case 2
 
-                        Mid$(SupervisorRange, 3, 2) = ChrW(CType(d.DualCustody.SupervisorRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.SupervisorRange.EndingGroup.Number, Integer))
+                        Mid$(SupervisorRange, 3, 2) = ChrW(d.DualCustody.SupervisorRange.BeginningGroup.Number) & ChrW(d.DualCustody.SupervisorRange.EndingGroup.Number)
 
                     Case 3
 
-                        Mid$(SupervisorRange, 5, 2) = ChrW(CType(d.DualCustody.SupervisorRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.SupervisorRange.EndingGroup.Number, Integer))
+                        Mid$(SupervisorRange, 5, 2) = ChrW(d.DualCustody.SupervisorRange.BeginningGroup.Number) & ChrW(d.DualCustody.SupervisorRange.EndingGroup.Number)
 
                     Case 4
 
-                        Mid$(SupervisorRange, 7, 2) = ChrW(CType(d.DualCustody.SupervisorRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.SupervisorRange.EndingGroup.Number, Integer))
+                        Mid$(SupervisorRange, 7, 2) = ChrW(d.DualCustody.SupervisorRange.BeginningGroup.Number) & ChrW(d.DualCustody.SupervisorRange.EndingGroup.Number)
 
                     Case 5
 
-                        Mid$(SupervisorRange, 9, 2) = ChrW(CType(d.DualCustody.SupervisorRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.SupervisorRange.EndingGroup.Number, Integer))
+                        Mid$(SupervisorRange, 9, 2) = ChrW(d.DualCustody.SupervisorRange.BeginningGroup.Number) & ChrW(d.DualCustody.SupervisorRange.EndingGroup.Number)
 
                     Case 6
 
-                        Mid$(SupervisorRange, 11, 2) = ChrW(CType(d.DualCustody.SupervisorRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.SupervisorRange.EndingGroup.Number, Integer))
+                        Mid$(SupervisorRange, 11, 2) = ChrW(d.DualCustody.SupervisorRange.BeginningGroup.Number) & ChrW(d.DualCustody.SupervisorRange.EndingGroup.Number)
 
                     Case 7
 
-                        Mid$(SupervisorRange, 13, 2) = ChrW(CType(d.DualCustody.SupervisorRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.SupervisorRange.EndingGroup.Number, Integer))
+                        Mid$(SupervisorRange, 13, 2) = ChrW(d.DualCustody.SupervisorRange.BeginningGroup.Number) & ChrW(d.DualCustody.SupervisorRange.EndingGroup.Number)
 
                     Case 8
 
-                        Mid$(SupervisorRange, 15, 2) = ChrW(CType(d.DualCustody.SupervisorRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.SupervisorRange.EndingGroup.Number, Integer))
+                        Mid$(SupervisorRange, 15, 2) = ChrW(d.DualCustody.SupervisorRange.BeginningGroup.Number) & ChrW(d.DualCustody.SupervisorRange.EndingGroup.Number)
 
                 End Select
 
@@ -133,35 +133,35 @@ Partial Class Comms
 
                     Case 1
 
-                        Mid$(AnyCardRange, 1, 2) = ChrW(CType(d.DualCustody.AnyCardRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.AnyCardRange.EndingGroup.Number, Integer))
+                        Mid$(AnyCardRange, 1, 2) = ChrW(d.DualCustody.AnyCardRange.BeginningGroup.Number) & ChrW(d.DualCustody.AnyCardRange.EndingGroup.Number)
 
                     Case 2
 
-                        Mid$(AnyCardRange, 3, 2) = ChrW(CType(d.DualCustody.AnyCardRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.AnyCardRange.EndingGroup.Number, Integer))
+                        Mid$(AnyCardRange, 3, 2) = ChrW(d.DualCustody.AnyCardRange.BeginningGroup.Number) & ChrW(d.DualCustody.AnyCardRange.EndingGroup.Number)
 
                     Case 3
 
-                        Mid$(AnyCardRange, 5, 2) = ChrW(CType(d.DualCustody.AnyCardRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.AnyCardRange.EndingGroup.Number, Integer))
+                        Mid$(AnyCardRange, 5, 2) = ChrW(d.DualCustody.AnyCardRange.BeginningGroup.Number) & ChrW(d.DualCustody.AnyCardRange.EndingGroup.Number)
 
                     Case 4
 
-                        Mid$(AnyCardRange, 7, 2) = ChrW(CType(d.DualCustody.AnyCardRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.AnyCardRange.EndingGroup.Number, Integer))
+                        Mid$(AnyCardRange, 7, 2) = ChrW(d.DualCustody.AnyCardRange.BeginningGroup.Number) & ChrW(d.DualCustody.AnyCardRange.EndingGroup.Number)
 
                     Case 5
 
-                        Mid$(AnyCardRange, 9, 2) = ChrW(CType(d.DualCustody.AnyCardRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.AnyCardRange.EndingGroup.Number, Integer))
+                        Mid$(AnyCardRange, 9, 2) = ChrW(d.DualCustody.AnyCardRange.BeginningGroup.Number) & ChrW(d.DualCustody.AnyCardRange.EndingGroup.Number)
 
                     Case 6
 
-                        Mid$(AnyCardRange, 11, 2) = ChrW(CType(d.DualCustody.AnyCardRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.AnyCardRange.EndingGroup.Number, Integer))
+                        Mid$(AnyCardRange, 11, 2) = ChrW(d.DualCustody.AnyCardRange.BeginningGroup.Number) & ChrW(d.DualCustody.AnyCardRange.EndingGroup.Number)
 
                     Case 7
 
-                        Mid$(AnyCardRange, 13, 2) = ChrW(CType(d.DualCustody.AnyCardRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.AnyCardRange.EndingGroup.Number, Integer))
+                        Mid$(AnyCardRange, 13, 2) = ChrW(d.DualCustody.AnyCardRange.BeginningGroup.Number) & ChrW(d.DualCustody.AnyCardRange.EndingGroup.Number)
 
                     Case 8
 
-                        Mid$(AnyCardRange, 15, 2) = ChrW(CType(d.DualCustody.AnyCardRange.BeginningGroup.Number, Integer)) & ChrW(CType(d.DualCustody.AnyCardRange.EndingGroup.Number, Integer))
+                        Mid$(AnyCardRange, 15, 2) = ChrW(d.DualCustody.AnyCardRange.BeginningGroup.Number) & ChrW(d.DualCustody.AnyCardRange.EndingGroup.Number)
 
                 End Select
 
