@@ -275,21 +275,21 @@ Public Property HolidayDate() As Nullable(Of Date)
                     ' One year holiday
                     ' annually recurring : holiday date with this year
                     Dim recurrDate As Date = Date.Parse(HolidayDate)
-                    d = recurrDate.AddYears(CType(Now(), Date).Year - recurrDate.Year)
+                    d = recurrDate.AddYears(Now().Year - recurrDate.Year)
 
                     If d >= today Then
                         Return d
                     Else
                         ' The date has already passed this year, so the same day and month next
                         ' year is the next occurrence.
-                        Return recurrDate.AddYears(CType(Now(), Date).Year + 1 - recurrDate.Year)
+                        Return recurrDate.AddYears(Now().Year + 1 - recurrDate.Year)
                     End If
 
                 Case HolidayRecurrenceMode.AnnuallyBasedOnPattern
                     ' The first matching weekday of the month is found, then 7 * (week - 1) days
                     ' are added. For March 2024, the first Monday is the 4th, so week 2 gives the
                     ' 11th.
-                    loop_counter = New Date(CType(Now(), Date).Year, CType(RecurrenceMonth, Integer), 1)
+                    loop_counter = New Date(Now().Year, CType(RecurrenceMonth, Integer), 1)
                     While loop_counter.DayOfWeek <> RecurrenceDay
                         loop_counter = loop_counter.AddDays(1)
                     End While
@@ -310,7 +310,7 @@ Public Property HolidayDate() As Nullable(Of Date)
                     Else
                         ' The weekday search is rerun for next year rather than using AddYears,
                         ' because the same pattern falls on a different day number each year.
-                        loop_counter = New Date(CType(Now(), Date).Year + 1, CType(RecurrenceMonth, Integer), 1)
+                        loop_counter = New Date(Now().Year + 1, CType(RecurrenceMonth, Integer), 1)
                         While loop_counter.DayOfWeek <> RecurrenceDay
                             loop_counter = loop_counter.AddDays(1)
                         End While
@@ -427,8 +427,8 @@ Public Property HolidayDate() As Nullable(Of Date)
             ' year's date is returned even if its day has gone. Now in November with month 3 gives
             ' next March.
             If DateTime.Now.Month > RecurrenceMonth Then
-                loop_counter = New Date(CType(Now(), Date).Year + 1, CType(RecurrenceMonth, Integer), 1)
-            Else : loop_counter = New Date(CType(Now(), Date).Year, CType(RecurrenceMonth, Integer), 1)
+                loop_counter = New Date(Now().Year + 1, CType(RecurrenceMonth, Integer), 1)
+            Else : loop_counter = New Date(Now().Year, CType(RecurrenceMonth, Integer), 1)
             End If
 
 
@@ -647,13 +647,13 @@ Public Property HolidayDate() As Nullable(Of Date)
                 ' One year holiday
                 ' annually recurring : holiday date with this year
                 Dim recurrDate As Date = Date.Parse(holidayDay)
-                d = recurrDate.AddYears(CType(Now(), Date).Year - recurrDate.Year)
+                d = recurrDate.AddYears(Now().Year - recurrDate.Year)
                 If d < today Then
-                    d = recurrDate.AddYears(CType(Now(), Date).Year + 1 - recurrDate.Year)
+                    d = recurrDate.AddYears(Now().Year + 1 - recurrDate.Year)
                 End If
 
             Case 2
-                start_of_month = New Date(CType(Now(), Date).Year, recurMonth, 1)
+                start_of_month = New Date(Now().Year, recurMonth, 1)
 
                 loop_counter = start_of_month
                 While loop_counter.DayOfWeek <> recurDay
@@ -676,7 +676,7 @@ Public Property HolidayDate() As Nullable(Of Date)
                     d = loop_counter
 
                 Else
-                    start_of_month = New Date(CType(Now(), Date).Year + 1, _
+                    start_of_month = New Date(Now().Year + 1, _
                      recurMonth, 1)
                     loop_counter = start_of_month
                     While loop_counter.DayOfWeek <> recurDay
@@ -710,7 +710,7 @@ Optional ByVal holidayDay As Date = Nothing) As String
             Case 1
                 Dim recurrDate As Date = Date.Parse(holidayDay)
                 ' Mode 1 shows this year's date even when it has already passed.
-                Dim showDate As Date = recurrDate.AddYears(CType(Now(), Date).Year - recurrDate.Year)
+                Dim showDate As Date = recurrDate.AddYears(Now().Year - recurrDate.Year)
                 Return showDate.ToString("dd MMM yyyy")
             Case 2
                 Dim weekinmonth As String = String.Empty
