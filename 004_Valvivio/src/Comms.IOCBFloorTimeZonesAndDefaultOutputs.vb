@@ -23,7 +23,7 @@ Partial Class Comms
                     Case TimeZone.NotApplicable
                         Mid(Package, io.Number, 1) = Chr(0)
                     Case Else
-                        caw = CType(io, IOCB)
+                        caw = io
                         ' DirectCast throws InvalidCastException if panel.Parent is not a Site.
                         ' Time zones are matched by Description, not by object, and the first
                         ' match wins.
@@ -48,7 +48,7 @@ Partial Class Comms
                     Case TimeZone.NotApplicable
                         Mid(Package, io.Number, 1) = Chr(0)
                     Case Else
-                        caw = CType(io, IOCB)
+                        caw = io
                         Dim z = DirectCast(panel.Parent, Site).TimeZones.FirstOrDefault(Function(c) c.Description = caw.AssignedTimeZone.Description)
                         If z IsNot Nothing Then
                             Mid(Package, io.Number, 1) = ChrW(z.Number)
@@ -80,7 +80,7 @@ Partial Class Comms
                     Case TimeZone.NotApplicable
                         Mid(Package, io.Number, 1) = Chr(0)
                     Case Else
-                        caw = CType(io, IOCB)
+                        caw = io
                         Dim z = DirectCast(panel.Parent, Site).TimeZones.FirstOrDefault(Function(c) c.Description = caw.AssignedTimeZone.Description)
                         If z IsNot Nothing Then
                             Mid(Package, io.Number, 1) = ChrW(z.Number)
@@ -96,7 +96,7 @@ Partial Class Comms
                     Case TimeZone.NotApplicable
                         Mid(Package, io.Number, 1) = Chr(0)
                     Case Else
-                        caw = CType(io, IOCB)
+                        caw = io
                         Dim z = DirectCast(panel.Parent, Site).TimeZones.FirstOrDefault(Function(c) c.Description = caw.AssignedTimeZone.Description)
                         If z IsNot Nothing Then
                             Mid(Package, io.Number, 1) = ChrW(z.Number)
