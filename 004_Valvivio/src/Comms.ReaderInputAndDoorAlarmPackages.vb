@@ -80,18 +80,18 @@ Partial Friend Class Comms
                         ' start, group B end. Reader 2 uses positions 5 to 8. The group number is
                         ' the character code itself, so group 5 becomes ChrW(5); Format followed
                         ' by CInt returns the same integer.
-                        Mid(present3GroupAssignmentsString, CInt(reader.Number * 4 - 4 + 1), 1) = ChrW(CInt(Format(reader.Present3.GroupA.BeginningGroup.Number, "000")))
+                        Mid(present3GroupAssignmentsString, reader.Number * 4 - 4 + 1, 1) = ChrW(CInt(Format(reader.Present3.GroupA.BeginningGroup.Number, "000")))
                     End If
                     If reader.Present3.GroupA.EndingGroup IsNot Nothing Then
-                        Mid(present3GroupAssignmentsString, CInt(reader.Number * 4 - 4 + 2), 1) = ChrW(CInt(Format(reader.Present3.GroupA.EndingGroup.Number, "000")))
+                        Mid(present3GroupAssignmentsString, reader.Number * 4 - 4 + 2, 1) = ChrW(CInt(Format(reader.Present3.GroupA.EndingGroup.Number, "000")))
                     End If
                 End If
                 If reader.Present3.GroupB IsNot Nothing Then
                     If reader.Present3.GroupB.BeginningGroup IsNot Nothing Then
-                        Mid(present3GroupAssignmentsString, CInt(reader.Number * 4 - 4 + 3), 1) = ChrW(CInt(Format(reader.Present3.GroupB.BeginningGroup.Number, "000")))
+                        Mid(present3GroupAssignmentsString, reader.Number * 4 - 4 + 3, 1) = ChrW(CInt(Format(reader.Present3.GroupB.BeginningGroup.Number, "000")))
                     End If
                     If reader.Present3.GroupB.EndingGroup IsNot Nothing Then
-                        Mid(present3GroupAssignmentsString, CInt(reader.Number * 4 - 4 + 4), 1) = ChrW(CInt(Format(reader.Present3.GroupB.EndingGroup.Number, "000")))
+                        Mid(present3GroupAssignmentsString, reader.Number * 4 - 4 + 4, 1) = ChrW(CInt(Format(reader.Present3.GroupB.EndingGroup.Number, "000")))
                     End If
                 End If
 
@@ -104,7 +104,7 @@ Partial Friend Class Comms
                             ' The zone is matched by id against the site's time zones and its site
                             ' Number is sent. If the site has no match, Find returns Nothing and
                             ' this line throws. Only four toggle zones fit in a reader's slots.
-                            Mid(present3ToggleTimeZonesString, CInt(reader.Number * 4 - 4 + i), 1) = ChrW(CInt(Format(DirectCast(p.Parent, Site).TimeZones.ToList.Find(Function(r) r.timezone.id = cTz.id).Number, "000")))
+                            Mid(present3ToggleTimeZonesString, reader.Number * 4 - 4 + i, 1) = ChrW(CInt(Format(DirectCast(p.Parent, Site).TimeZones.ToList.Find(Function(r) r.timezone.id = cTz.id).Number, "000")))
                         End If
                         ' The counter advances even for Nothing entries, so later zones keep their
                         ' own slot and a gap stays code 0.
