@@ -263,7 +263,7 @@ Partial Friend Class Comms
                     ' site; if none matches, the slot keeps its zero.
                     Dim TimeZoneSetting = CType(a.Parent, Site).TimeZones.FirstOrDefault(Function(t) t.ID = I.AssignedTimeZone.ID)
                     If TimeZoneSetting IsNot Nothing Then
-                        Mid(payload1, I.Number, 1) = ChrW(CInt(TimeZoneSetting.Number))
+                        Mid(payload1, I.Number, 1) = ChrW(TimeZoneSetting.Number)
                     End If
             End Select
             Select Case I.Mode
