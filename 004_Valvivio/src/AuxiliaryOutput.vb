@@ -249,7 +249,7 @@ Public Class AuxiliaryOutput
             Dim transaction As SystemTransaction
             ' With no schedule assigned, the relay is flipped only when ArmedStatus is 2, and
             ' the attempt is audited as Armed.
-            If (Equals(AssignedTimeZone, TimeZone.NotApplicable) And Convert.ToInt32(ArmedStatus) = 2) Then
+            If (Equals(AssignedTimeZone, TimeZone.NotApplicable) And Convert.ToInt32(ArmedStatus) = Enums.ArmedStatus.Disarmed) Then
                 Comms.CreateAuxOutputFlipRelayPackage(Me)
                 transaction = New SystemTransaction(SystemTransactionType.Armed, "Revert To Assigned Schedule Attempted", New List(Of Object) From {Me}, CType(Me.Parent.Parent, Site), "", Nothing)
                 transaction.Save()
@@ -262,13 +262,13 @@ Public Class AuxiliaryOutput
                     ' schedule calls for. An active schedule expects 1 and is audited as
                     ' DisArmed. An inactive schedule expects 2 and is audited as Armed.
                     If tz.Status Then
-                        If Convert.ToInt32(ArmedStatus) <> 1 Then
+                        If Convert.ToInt32(ArmedStatus) <> Enums.ArmedStatus.Armed Then
                             Comms.CreateAuxOutputFlipRelayPackage(Me)
                             transaction = New SystemTransaction(SystemTransactionType.DisArmed, "Revert To Assigned Schedule Attempted", New List(Of Object) From {Me}, CType(Me.Parent.Parent, Site), "", Nothing)
                             transaction.Save()
                         End If
                     Else
-                        If Convert.ToInt32(ArmedStatus) <> 2 Then
+                        If Convert.ToInt32(ArmedStatus) <> Enums.ArmedStatus.Disarmed Then
                             Comms.CreateAuxOutputFlipRelayPackage(Me)
                             transaction = New SystemTransaction(SystemTransactionType.Armed, "Revert To Assigned Schedule Attempted", New List(Of Object) From {Me}, CType(Me.Parent.Parent, Site), "", Nothing)
                             transaction.Save()

@@ -340,7 +340,7 @@ Public Class Floor
         End If
 
         ' When ArmedStatus is zero nothing is sent, nothing is logged and no error is raised.
-        If Convert.ToInt32(ArmedStatus) <> 0 Then
+        If Convert.ToInt32(ArmedStatus) <> Enums.ArmedStatus.Unknown Then
             Dim delta As TimeSpan = untilTime.Subtract(Now)
 
             Dim minutes As Integer = 0
