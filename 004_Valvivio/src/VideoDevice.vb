@@ -342,7 +342,7 @@ Public Class VideoDevice
     End Select
     ' Set through the property, so it is validated and enters the audit history. A site with 2
     ' devices gives the suffix "# 3".
-    Name = String.Format("{0} # {1}", Utils.GetResource("VideoDevice"), CType(parentSite, Site).VideoDevices.Count + 1)
+    Name = String.Format("{0} # {1}", Utils.GetResource("VideoDevice"), parentSite.VideoDevices.Count + 1)
     _row("Type") = type
     _row("Port") = defaultPort
     _type = type
