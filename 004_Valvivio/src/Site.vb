@@ -1058,7 +1058,7 @@ Public Class Site
 				_alarmWatch = New AlarmWatch(Me)
 				_alarmWatch.Save(transaction)
 
-				_masks = New KONEGlobalMaskList(Me, DirectCast(KONEGlobalMaskList.Create(Me), ObjectModel.ObservableCollection(Of KONEGlobalMask)))
+				_masks = New KONEGlobalMaskList(Me, KONEGlobalMaskList.Create(Me))
 				_masks.Save(transaction)
 
 				_totalPeopleByHourReport = New TotalPeopleByHourReport(Me)
