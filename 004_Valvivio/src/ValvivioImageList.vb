@@ -313,8 +313,8 @@ Public Class ValvivioImageList
             ' Each settings unit is 256 KB (262,144 bytes), so a setting of 4 gives 1,048,576
             ' bytes. The product is Integer arithmetic, so a setting of 8192 or more overflows
             ' and throws.
-            Dim resizeOver = CInt(ApplicationSettings.AppSettings.ReducePhotosOverSize) * 256 * 1024
-            Dim resizeTo = CInt(ApplicationSettings.AppSettings.ReducePhotosToSize) * 256 * 1024
+            Dim resizeOver = ApplicationSettings.AppSettings.ReducePhotosOverSize * 256 * 1024
+            Dim resizeTo = ApplicationSettings.AppSettings.ReducePhotosToSize * 256 * 1024
             ' Resizing happens only when the image is over the threshold and both settings are
             ' above zero. Setting either one to 0 turns resizing off.
             If objectImage.Length > resizeOver And resizeOver > 0 And resizeTo > 0 Then
