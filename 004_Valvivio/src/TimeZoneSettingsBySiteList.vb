@@ -526,7 +526,7 @@ Public Class TimeZoneSettingsBySiteList
 
 #Region "Contains"
     Public Function Contains(ByVal timeZone As TimeZone) As Boolean
-        Return Me.Items.FirstOrDefault(Function(item) CType(item, TimeZoneSettingsBySite).TimeZone = timeZone) IsNot Nothing
+        Return Me.Items.FirstOrDefault(Function(item) item.TimeZone = timeZone) IsNot Nothing
     End Function
 #End Region
 
