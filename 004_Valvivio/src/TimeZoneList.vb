@@ -478,10 +478,10 @@ Public Class TimeZoneList
                 If _addedSystemTransaction Is Nothing Then
 
                     Dim transactionItems As New List(Of Object)
-                    transactionItems.Add(CType(_parent.Parent, Reader))
+                    transactionItems.Add(_parent.Parent)
                     transactionItems.AddRange(addedItems)
 
-                    _addedSystemTransaction = PropertyHistory.CreateSystemTransaction(Enums.SystemTransactionType.Updated, transactionItems, Nothing, CType(CType(CType(_parent.Parent, Reader).Parent, ACU).Parent, Site), eventString.ToString(), "")
+                    _addedSystemTransaction = PropertyHistory.CreateSystemTransaction(Enums.SystemTransactionType.Updated, transactionItems, Nothing, CType(CType(_parent.Parent.Parent, ACU).Parent, Site), eventString.ToString(), "")
 
                 End If
             End If
@@ -511,10 +511,10 @@ Public Class TimeZoneList
                 If _deletedSystemTransaction Is Nothing Then
 
                     Dim transactionItems As New List(Of Object)
-                    transactionItems.Add(CType(_parent.Parent, Reader))
+                    transactionItems.Add(_parent.Parent)
                     transactionItems.AddRange(removedItems)
 
-                    _deletedSystemTransaction = PropertyHistory.CreateSystemTransaction(Enums.SystemTransactionType.Updated, transactionItems, Nothing, CType(CType(CType(_parent.Parent, Reader).Parent, ACU).Parent, Site), eventString.ToString(), "")
+                    _deletedSystemTransaction = PropertyHistory.CreateSystemTransaction(Enums.SystemTransactionType.Updated, transactionItems, Nothing, CType(CType(_parent.Parent.Parent, ACU).Parent, Site), eventString.ToString(), "")
                 End If
 
             End If
