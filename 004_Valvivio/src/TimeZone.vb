@@ -802,7 +802,7 @@ Public Class TimeZone
         ' The Days parts are reset after the rewrite. The item then compares correctly with this
         ' holiday's keys, which all carry holidayNumber as their day.
         item.StartTime = item.StartTime.Subtract(New TimeSpan(item.StartTime.Days, 0, 0, 0))
-        item.StartTime = item.StartTime.Add(New TimeSpan(CInt(holidayNumber), 0, 0, 0))
+        item.StartTime = item.StartTime.Add(New TimeSpan(holidayNumber, 0, 0, 0))
         item.EndTime = item.EndTime.Subtract(New TimeSpan(item.EndTime.Days, 0, 0, 0))
         item.EndTime = item.EndTime.Add(New TimeSpan(holidayNumber + daysBetweenStartAndEndDay, 0, 0, 0))
 
