@@ -141,7 +141,7 @@ Imports System.ComponentModel.DataAnnotations
             If Not _row.RowState = DataRowState.Deleted AndAlso Not IsDBNull(_row("TimeZoneOffMode")) Then
                 Return _row("TimeZoneOffMode")
             Else
-                Return CType(0, Enums.TimeZoneMode)
+                Return Enums.TimeZoneMode.CardOrKeypad
             End If
         End Get
         Set(value As TimeZoneMode)
@@ -161,7 +161,7 @@ Imports System.ComponentModel.DataAnnotations
             If Not _row.RowState = DataRowState.Deleted AndAlso Not IsDBNull(_row("TimeZoneOnMode")) Then
                 Return _row("TimeZoneOnMode")
             Else
-                Return CType(0, Enums.TimeZoneMode)
+                Return Enums.TimeZoneMode.CardOrKeypad
             End If
         End Get
         Set(value As TimeZoneMode)
