@@ -40,9 +40,6 @@ Public Class HardwareTests
     End Function
 
     ''' <summary>
-    ''' Seeds a communication server and returns it as the program lists it.
-    ''' </summary>
-    ''' <summary>
     ''' Seeds an ICU of the site with one intrusion user, its installer (code 1234).
     ''' </summary>
     Private Shared Sub SeedICU(ByVal site As Site)
@@ -53,6 +50,9 @@ Public Class HardwareTests
         TestData.Execute("INSERT INTO IntrusionUser (ID, Panel_ID, Name, Number, PIN, IsActive, Deleted) VALUES (@ID, @Panel, N'Installer', 1, 1234, 0, 0)", "@ID", Guid.NewGuid, "@Panel", icuID)
     End Sub
 
+    ''' <summary>
+    ''' Seeds a communication server and returns it as the program lists it.
+    ''' </summary>
     Private Shared Function SeedCommunicationServer() As CommunicationServer
         Dim serverID As Guid = Guid.NewGuid
         TestData.Execute("INSERT INTO CommunicationServers (ID, Name) VALUES (@ID, @Name)", "@ID", serverID, "@Name", "Comms " & serverID.ToString("N").Substring(0, 8))
