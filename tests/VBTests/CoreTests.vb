@@ -189,7 +189,7 @@ Public Class CoreTests
     <Fact>
     Public Sub ASiteSavedAfterRejectedChangesQueuesNoAntiPassbackReset()
         Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-SiteInformation"))
-        Dim panelID As Guid = DirectCast(HardwareTests.SeedDoor(site).Parent, Panel).ID
+        Dim panelID As Guid = HardwareTests.SeedDoor(site).Parent.ID
         site.Description = "Rejected"
         site.RejectChanges()
 

@@ -144,7 +144,7 @@ Public Class EventTests
         Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-EventSettings"))
         Dim door As Door = HardwareTests.SeedDoor(site)
         TestData.Execute("INSERT INTO AuxiliaryOutput (ID, Panel_ID, Number, Name, Deleted) VALUES (@ID, @Panel, 3, N'Siren', 0)", "@ID", Guid.NewGuid, "@Panel", door.Parent.ID)
-        Dim output As AuxiliaryOutput = DirectCast(door.Parent, ACU).AuxiliaryOutputs.Single
+        Dim output As AuxiliaryOutput = door.Parent.AuxiliaryOutputs.Single
         Dim settings As TransactionSettings = site.TransactionSettings.Create()
         settings.Name = "Front door"
         settings.Active = True

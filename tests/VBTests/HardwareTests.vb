@@ -23,7 +23,7 @@ Public Class HardwareTests
     ''' ACU loads it.
     ''' </summary>
     Private Shared Function SeedReader(ByVal door As Door) As Reader
-        Dim acu As ACU = DirectCast(door.Parent, ACU)
+        Dim acu As ACU = door.Parent
         Dim site As Site = DirectCast(acu.Parent, Site)
         Dim readerID As Guid = Guid.NewGuid
         Dim present3ID As Guid = Guid.NewGuid
@@ -320,7 +320,7 @@ Public Class HardwareTests
         Next
         door.AssignedTimeZone = site.TimeZones.Single(Function(t) t.Number = 2).TimeZone
 
-        Dim package As String = CStr(DirectCast(Comms.CreateAssignTZToDoorsPackageRow(DirectCast(door.Parent, ACU)), DataRow)("Package"))
+        Dim package As String = CStr(DirectCast(Comms.CreateAssignTZToDoorsPackageRow(door.Parent), DataRow)("Package"))
 
         Assert.Equal(ChrW(2), package(door.Number))   ' after the shunt byte, one byte per door
     End Sub
