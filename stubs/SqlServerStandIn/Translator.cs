@@ -353,7 +353,7 @@ sealed class Translator
             return t;
         }
         if (d is XmlDataTypeReference) return SqlType.Of("nvarchar", -1);
-        var n = ((DataTypeReference)d).Name.BaseIdentifier.Value.ToLowerInvariant();
+        var n = d.Name.BaseIdentifier.Value.ToLowerInvariant();
         return n switch
         {
             "sysname" => SqlType.Of("nvarchar", 128),
