@@ -370,7 +370,7 @@ sealed class Translator
             case StringLiteral s: return SqlType.Of(s.IsNational ? "nvarchar" : "varchar", Math.Max(1, s.Value.Length));
             case IntegerLiteral: return SqlType.Of("int");
             case NumericLiteral: return SqlType.Of("decimal", 0, 18, 4);
-            case VariableReference v: { var t = _s.Variable(v.Name, _scope).Type; return t; }
+            case VariableReference v: return _s.Variable(v.Name, _scope).Type;
             case ParenthesisExpression p: return StaticType(p.Expression);
             case CastCall c: return TypeOf(c.DataType);
             case ConvertCall c: return TypeOf(c.DataType);
