@@ -329,7 +329,7 @@ namespace EPLEXW950CardAssembler
 
             for (i = 0; i < 4; i++)
             {
-                RetVal = (Int32)(LocalData & (byte)1);
+                RetVal = LocalData & (byte)1;
                 if (RetVal != 0)
                     OnesCount++;
                 LocalData = (byte)(LocalData >> 1);
