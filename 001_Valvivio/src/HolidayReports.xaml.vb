@@ -29,9 +29,9 @@ Public Class HolidayReports
     ' Select the first site in the list
     SiteComboBox.SelectedIndex = 0
 
-    ' Preferred is null safety here. On 13240 I forgot to comment this combobox within the
-    ' xaml so every time this page's code is loaded it goes into the preferred site report
-    ' then fails on the null value. Commented this during OnSite Bugfixes for 13555
+    ' Preferred is null safety here. When this combobox is commented out in the xaml, every
+    ' load of this page's code would go into the preferred site report and fail on the null
+    ' value.
     If Not ReportComboBox Is Nothing Then
 
       ' Select the first report on the list

@@ -121,7 +121,6 @@ Partial Public Class PersonPage
     ''' <param name="errorMessages"></param>
     ''' <returns>Whether the controls are valid. If there are validation errors they will
     ''' be added to the provided list.</returns>
-    ''' <remarks>Fix for RallyTask 1326</remarks>
     Private Function ValidateCardNumber(ByVal errorMessages As List(Of String)) As Boolean
         ' The function returns False on any error. When errorMessages is Nothing, as from the
         ' LostFocus handler, the caller only gets the flag.
@@ -195,17 +194,17 @@ Partial Public Class PersonPage
             ' NavigationService is Nothing when the page is not hosted in a navigating frame. In
             ' that case there is no message and no navigation, but the DataContext is still
             ' cleared.
-            If Not Me.NavigationService Is Nothing Then 'Fix for RallyTask 1504
+            If Not Me.NavigationService Is Nothing Then
                 'this only occurs when someone is deleted using the contact manager datagrid. 
                 MessageBox.Show(ResourceTools.GetResource("PersonDeletedMessage"), FileAttributes.AssemblyTitle, MessageBoxButton.OK, MessageBoxImage.Information)
                 ' GoBack needs an entry in the back journal.
                 Me.NavigationService.GoBack()
             End If
             'Before OK button is pressed, the above Binding removes the Credentialgrid from the UI. We must clear the Datacontext to disable
-            'any UI element (button) that causes a processor intensive Reload (Bug fix #1968)
+            'any UI element (button) that causes a processor intensive Reload
             Me.DataContext = Nothing
 
-            'Bug fix #1327, credential information doesn't show up when entering a number from the keypadenter.  Changing arguments for the updatetarget function.
+            'Credential information doesn't show up when entering a number from the keypadenter.  Changing arguments for the updatetarget function.
             BindingOperations.GetBindingExpressionBase(CredentialInfo, FrameworkElement.DataContextProperty).UpdateTarget()
         End If
 
@@ -214,7 +213,7 @@ Partial Public Class PersonPage
     Private Sub POFVMChanged(sender As System.Object, e As System.ComponentModel.PropertyChangedEventArgs)
         ' Only a change to the field name affects the item's place in the view.
         If e.PropertyName = "OptionalFieldName" Then
-            'Refreshing the whole view blows up and causes a phantom add message (rally 1401, 1468).
+            'Refreshing the whole view blows up and causes a phantom add message.
             'I manually tell the grid to refresh which is safe and doesnt cause the VS crash that causes phantom add message.
             Dim cv As IEditableCollectionView = CollectionViewSource.GetDefaultView(_personfieldVMs)
             ' EditItem and CommitEdit on one item make the view re-place only that item. sender
@@ -307,7 +306,6 @@ Partial Public Class PersonPage
                 ' Only the sites of the current principal are changed. Unlike the visibility
                 ' handler, this DirectCast throws when the principal is not a ValvivioPrincipal.
                 For Each site As Site In DirectCast(Thread.CurrentPrincipal, ValvivioPrincipal).Sites
-                    'Fix for rally1125
                     If box.IsChecked.GetValueOrDefault Then
                         Try
                             ' An ArgumentException for one site is ignored and the loop moves on

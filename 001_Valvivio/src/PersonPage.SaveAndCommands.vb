@@ -358,7 +358,6 @@ Partial Public Class PersonPage
             End If
 
             'Pass the SelectedCredential to the new CardPrintPreviewViewModel.  That way the Credential is not null the CardTemplate can print the credential number.
-            '#743 Also # 1866
             Dim cardPreviewModel As CardPrintPreviewViewModel
             ' Passing the selected credential lets the card template print its number; without it
             ' the preview has no credential.
@@ -416,7 +415,6 @@ Partial Public Class PersonPage
                 stylesDictionary.Source = New Uri("pack://application:,,,/Resources/ValvivioDialogStyles.xaml")
             End If
 
-            '#743
             Dim cardPreviewModel As New CardPrintPreviewViewModel(thisPerson, thisVisit)
             window.DataContext = cardPreviewModel
 

@@ -136,7 +136,6 @@ Namespace DAL
                     ' without preserving changes, so database values replace them. Rows with local
                     ' edits keep those edits.
                     If keepChanges AndAlso existentRowInMemory.RowState = DataRowState.Unchanged Then
-                        ' fix bug #1135
                         unchangedRows.Add(row)
                         newOrModifiedRows.Remove(row)
                     End If
