@@ -616,7 +616,7 @@ Friend Class ADAgent
     Public Shared Function ADToDBAddGroup(ByVal agent As Valvivio.ADAgent, ByVal Person_ID As Guid, ByVal User As DirectoryEntry, ByVal CredentialNumber As String) As Boolean
 
         Dim sitesEnrolled As New Dictionary(Of Guid, String)
-        Dim SendByeBye As New Dictionary(Of Guid, Integer)
+        Dim siteGroupCounts As New Dictionary(Of Guid, Integer)
         Dim sb As New StringBuilder
         Dim HasChanges As Boolean = False
         Dim Credential_ID As Guid = Guid.Empty
@@ -642,7 +642,7 @@ Friend Class ADAgent
                     Using rdr = cmd.ExecuteReader
                         If rdr.HasRows Then
                             While rdr.Read
-                                SendByeBye.Add(rdr("Site_ID"), rdr("GroupCount"))
+                                siteGroupCounts.Add(rdr("Site_ID"), rdr("GroupCount"))
                             End While
                         End If
                     End Using
@@ -664,14 +664,14 @@ Friend Class ADAgent
                 Dim EPlexDoorsOverCap As List(Of Guid) = EPlexDoor.ADAgentPushingEPlexDoorOverCap(Credential.GetCredentialID(Valvivio.Credential.FormatCredentialToRawHex(CredentialNumber, agent.CredentialType)), agent.GetGroups(User))
                 Dim CapCheck As String = String.Empty
                 If EPlexDoorsOverCap.Count > 0 Then
-                    For Each EPlexDoor As Guid In EPlexDoorsOverCap
-                        SendByeBye.Remove(EPlexDoor)
+                    For Each overCapSiteID As Guid In EPlexDoorsOverCap
+                        siteGroupCounts.Remove(overCapSiteID)
                     Next
                     ' The temporary table is created and dropped within the same batch, so nothing
                     ' of it outlives this command.
                     CapCheck &= "CREATE TABLE #siteIDs([ID] [uniqueidentifier] NOT NULL); "
-                    For Each B4NaughtyList As Guid In EPlexDoorsOverCap
-                        CapCheck &= String.Format("INSERT INTO #siteIDs (id) VALUES('{0}'); ", B4NaughtyList.ToString)
+                    For Each overCapSiteID As Guid In EPlexDoorsOverCap
+                        CapCheck &= String.Format("INSERT INTO #siteIDs (id) VALUES('{0}'); ", overCapSiteID.ToString)
                     Next
                 End If
 
@@ -730,7 +730,7 @@ Friend Class ADAgent
                                 ' This is the existing group count for the site just reached. Find
                                 ' returns a default pair with Value 0 when the site has no entry,
                                 ' so a site with no groups yet starts from 0.
-                                GroupsAdded = SendByeBye.ToList.Find(Function(x) x.Key = CType(rdr2("Site_ID"), Guid)).Value
+                                GroupsAdded = siteGroupCounts.ToList.Find(Function(x) x.Key = CType(rdr2("Site_ID"), Guid)).Value
                                 If GroupsAdded >= agent.MaxGroups Then
                                     Continue While
                                 End If
