@@ -65,15 +65,15 @@ Public Class SiteInformation : Inherits Page : Implements IAuroraSetupControl
                 SiteSelectionSection.Visibility = Windows.Visibility.Visible
             End If
 
-            CustomSiteIDLabel.Content = CType(ApplicationSettings.AppSettings.CustomSiteIdentifier, CustomUniqueIdentifier).Name
-            CustomSiteIDLabel.Visibility = If(CType(ApplicationSettings.AppSettings.CustomSiteIdentifier, CustomUniqueIdentifier).IsEnabled,
+            CustomSiteIDLabel.Content = ApplicationSettings.AppSettings.CustomSiteIdentifier.Name
+            CustomSiteIDLabel.Visibility = If(ApplicationSettings.AppSettings.CustomSiteIdentifier.IsEnabled,
                                                    Windows.Visibility.Visible,
                                                    Windows.Visibility.Collapsed)
-            CustomSiteIdentifierValue.Visibility = If(CType(ApplicationSettings.AppSettings.CustomSiteIdentifier, CustomUniqueIdentifier).IsEnabled,
+            CustomSiteIdentifierValue.Visibility = If(ApplicationSettings.AppSettings.CustomSiteIdentifier.IsEnabled,
                                                        Windows.Visibility.Visible,
                                                        Windows.Visibility.Collapsed)
             ' Moves focus off SiteName, which was focused at the start of Loaded.
-            If CType(ApplicationSettings.AppSettings.CustomSiteIdentifier, CustomUniqueIdentifier).IsEnabled Then
+            If ApplicationSettings.AppSettings.CustomSiteIdentifier.IsEnabled Then
                 CustomSiteIdentifierValue.Focus()
             End If
 
@@ -271,7 +271,7 @@ Public Class SiteInformation : Inherits Page : Implements IAuroraSetupControl
                     If String.Compare(err.Instance.Name, "CustomUniqueIdentifier", True) <> 0 Then
                         errorValue = String.Format("{0}: {1}", err.Instance.Name, err.ErrorMessage)
                     Else
-                        errorValue = String.Format("{0}: {1}", CType(ApplicationSettings.AppSettings.CustomSiteIdentifier, CustomUniqueIdentifier).Name, err.ErrorMessage)
+                        errorValue = String.Format("{0}: {1}", ApplicationSettings.AppSettings.CustomSiteIdentifier.Name, err.ErrorMessage)
                     End If
                 Else
                     errorValue = String.Format("{0}: {1}", err.Instance.GetType.Name, err.ErrorMessage)
