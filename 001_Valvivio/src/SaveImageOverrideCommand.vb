@@ -21,8 +21,8 @@ Inherits ImageEditorCommandBase
 
         ' Both settings count in 256 KB steps, e.g. a setting of 4 gives 4 * 256 * 1024 =
         ' 1,048,576 bytes.
-        Dim MaxPhotoSize As Integer = CType(ApplicationSettings.AppSettings.ReducePhotosOverSize, Integer) * 256 * 1024
-        Dim ReduceAmmount As Integer = CType(ApplicationSettings.AppSettings.ReducePhotosToSize, Integer) * 256 * 1024
+        Dim MaxPhotoSize As Integer = ApplicationSettings.AppSettings.ReducePhotosOverSize * 256 * 1024
+        Dim ReduceAmmount As Integer = ApplicationSettings.AppSettings.ReducePhotosToSize * 256 * 1024
         ' A setting of zero or less turns off the size prompt.
         If resultStream.Length > MaxPhotoSize And MaxPhotoSize > 0 And ReduceAmmount > 0 Then
             Dim msgResult As MessageBoxResult = MessageBox.Show(CStr(LocalizationExtension.GetResource("ImageSizeWarning", Nothing)), CStr(LocalizationExtension.GetResource("ImageEditor", Nothing)), MessageBoxButton.YesNo, MessageBoxImage.Exclamation, MessageBoxResult.Yes)
