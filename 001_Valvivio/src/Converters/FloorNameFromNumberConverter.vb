@@ -12,7 +12,7 @@ Friend Class FloorNameFromNumberConverter
 
         Dim currentMask As KONEMask = TryCast(value, KONEMask)
         If currentMask IsNot Nothing AndAlso TypeOf currentMask.Parent Is ECU Then
-            Return DirectCast(DirectCast(currentMask.Parent, ECU).Bank.Floors, IEnumerable(Of Floor)).FirstOrDefault(Function(f) f.Number = currentMask.FloorNumber)
+            Return DirectCast(currentMask.Parent.Bank.Floors, IEnumerable(Of Floor)).FirstOrDefault(Function(f) f.Number = currentMask.FloorNumber)
         Else
             Return Nothing
         End If
