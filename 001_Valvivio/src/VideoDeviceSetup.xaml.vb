@@ -75,13 +75,13 @@ Public Class VideoDeviceSetup
 
     Private Sub AuthenticationComboBox_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles AuthenticationComboBox.SelectionChanged
         ' Login is shown by default and hidden only for a Milestone device whose Authentication is
-        ' not 0.
+        ' not Basic.
         Me.LoginGroupBox.Visibility = Windows.Visibility.Visible
         If Me.DataContext IsNot Nothing AndAlso TypeOf Me.DataContext Is VideoDevice Then 'check datatype = VideoDevice
             Dim device As VideoDevice
             device = Me.DataContext
             If device IsNot Nothing AndAlso device.Type = Enums.VideoDeviceManufacturerEnum.Milestone Then
-                If device.Authentication <> 0 Then
+                If device.Authentication <> Enums.MilestoneAuthenticationTypeEnum.Basic Then
                     Me.LoginGroupBox.Visibility = Windows.Visibility.Collapsed
                 End If
             End If
