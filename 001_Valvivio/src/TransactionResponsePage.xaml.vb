@@ -189,8 +189,8 @@ Public Class TransactionResponsePage
     End Sub
 
     Private Sub CollectionViewSource_Filter(sender As Object, e As System.Windows.Data.FilterEventArgs)
-        ' Keeps the value 13 out of the Transaction Class list.
-        If CInt(e.Item) <> 13 Then
+        ' Keeps Camera out of the Transaction Class list.
+        If CInt(e.Item) <> Enums.GeneralTransactionType.Camera Then
             e.Accepted = True
         Else
             e.Accepted = False
