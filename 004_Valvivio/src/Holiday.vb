@@ -637,13 +637,13 @@ Public Property HolidayDate() As Nullable(Of Date)
         ' Clock today at 00:00:00
         Dim today As New Date(DateTime.Now.Year, DateTime.Now.Month, DateTime.Now.Day, 0, 0, 0)
         Select Case recurMode
-            Case 0
+            Case HolidayRecurrenceMode.Once
 
                 ' One year holiday
                 Dim onceDate As Date = Date.Parse(holidayDay)
 
                 If onceDate >= today Then d = onceDate
-            Case 1
+            Case HolidayRecurrenceMode.Annually
                 ' One year holiday
                 ' annually recurring : holiday date with this year
                 Dim recurrDate As Date = Date.Parse(holidayDay)
@@ -652,7 +652,7 @@ Public Property HolidayDate() As Nullable(Of Date)
                     d = recurrDate.AddYears(Now().Year + 1 - recurrDate.Year)
                 End If
 
-            Case 2
+            Case HolidayRecurrenceMode.AnnuallyBasedOnPattern
                 start_of_month = New Date(Now().Year, recurMonth, 1)
 
                 loop_counter = start_of_month
@@ -705,14 +705,14 @@ Public Property HolidayDate() As Nullable(Of Date)
 Integer, ByVal recurWeek As Integer, ByVal recurMonth As Integer, _
 Optional ByVal holidayDay As Date = Nothing) As String
         Select Case recurMode
-            Case 0
+            Case HolidayRecurrenceMode.Once
                 Return holidayDay.ToString("dd MMM yyyy")
-            Case 1
+            Case HolidayRecurrenceMode.Annually
                 Dim recurrDate As Date = Date.Parse(holidayDay)
                 ' Mode 1 shows this year's date even when it has already passed.
                 Dim showDate As Date = recurrDate.AddYears(Now().Year - recurrDate.Year)
                 Return showDate.ToString("dd MMM yyyy")
-            Case 2
+            Case HolidayRecurrenceMode.AnnuallyBasedOnPattern
                 Dim weekinmonth As String = String.Empty
                 Select Case recurWeek
                     Case 1
