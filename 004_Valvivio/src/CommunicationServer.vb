@@ -133,7 +133,7 @@ Public Class CommunicationServer
         Set(value As String)
             Validator.ValidateProperty(value, OutputFilePathValidationContext)
             _propertyHistory.Add("OutputFilePath", OutputFilePath, Me, False, "", True, Nothing)
-            _row("OutputFilePath") = CType(value, Object)
+            _row("OutputFilePath") = value
             OnPropertyChanged(OutputFilePathEventArgs)
         End Set
     End Property
@@ -158,7 +158,7 @@ Public Class CommunicationServer
                     Throw New ArgumentException(Utils.GetResource("SelectValidPortNumber"))
                 Else
                     _propertyHistory.Add("UDPRemotePort", UDPRemotePort, Me, False, "", True, Nothing)
-                    _row("UDPRemotePort") = CType(value, Object)
+                    _row("UDPRemotePort") = value
                 End If
             End If
             OnPropertyChanged(UDPRemotePortEventArgs)
@@ -178,7 +178,7 @@ Public Class CommunicationServer
         Set(value As String)
             Validator.ValidateProperty(value, UDPRemoteHostValidationContext)
             _propertyHistory.Add("UDPRemoteHost", UDPRemoteHost, Me, False, "", True, Nothing)
-            _row("UDPRemoteHost") = CType(value, Object)
+            _row("UDPRemoteHost") = value
             OnPropertyChanged(UDPRemoteHostEventArgs)
         End Set
     End Property
@@ -202,7 +202,7 @@ Public Class CommunicationServer
                     Throw New ArgumentException(Utils.GetResource("SelectValidPortNumber"))
                 Else
                     _propertyHistory.Add("UDPLocalPort", UDPLocalPort, Me, False, "", True, Nothing)
-                    _row("UDPLocalPort") = CType(value, Object)
+                    _row("UDPLocalPort") = value
                 End If
             End If
             OnPropertyChanged(UDPLocalPortEventArgs)
@@ -222,7 +222,7 @@ Public Class CommunicationServer
         Set(value As String)
             Validator.ValidateProperty(value, UDPLocalHostValidationContext)
             _propertyHistory.Add("UDPLocalHost", UDPLocalHost, Me, False, "", True, Nothing)
-            _row("UDPLocalHost") = CType(value, Object)
+            _row("UDPLocalHost") = value
             OnPropertyChanged(UDPLocalHostEventArgs)
         End Set
     End Property
@@ -310,7 +310,7 @@ Public Class CommunicationServer
         Set(value As String)
             Validator.ValidateProperty(value, KONEPrimaryHostValidationContext)
             _propertyHistory.Add("KONEPrimaryHost", KONEPrimaryHost, Me, False, "", True, Nothing)
-            _row("KONEPrimaryHost") = CType(value, Object)
+            _row("KONEPrimaryHost") = value
             OnPropertyChanged(KONEPrimaryHostEventArgs)
         End Set
     End Property
@@ -334,7 +334,7 @@ Public Class CommunicationServer
                     Throw New ArgumentException(Utils.GetResource("SelectValidPortNumber"))
                 Else
                     _propertyHistory.Add("KONEPrimaryPort", KONEPrimaryPort, Me, False, "", True, Nothing)
-                    _row("KONEPrimaryPort") = CType(value, Object)
+                    _row("KONEPrimaryPort") = value
                 End If
             End If
 
@@ -355,7 +355,7 @@ Public Class CommunicationServer
         Set(value As String)
             Validator.ValidateProperty(value, KONEBackupHostValidationContext)
             _propertyHistory.Add("KONEBackupHost", KONEBackupHost, Me, False, "", True, Nothing)
-            _row("KONEBackupHost") = CType(value, Object)
+            _row("KONEBackupHost") = value
             OnPropertyChanged(KONEBackupHostEventArgs)
         End Set
     End Property
@@ -379,7 +379,7 @@ Public Class CommunicationServer
                     Throw New ArgumentException(Utils.GetResource("SelectValidPortNumber"))
                 Else
                     _propertyHistory.Add("KONEBackupPort", KONEBackupPort, Me, False, "", True, Nothing)
-                    _row("KONEBackupPort") = CType(value, Object)
+                    _row("KONEBackupPort") = value
                 End If
             End If
             OnPropertyChanged(KONEBackupPortEventArgs)
