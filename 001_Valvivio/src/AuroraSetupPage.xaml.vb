@@ -369,12 +369,12 @@ Partial Public Class HardwareSetup
 
         ' Enter adds the highlighted hardware type. This is the keyboard route to the same add as
         ' HardwareTypes_PreviewMouseUp, and it also closes the popup afterwards.
-        If e.Key = Key.Enter AndAlso sender.GetType Is GetType(ComboBox) Then
+        If e.Key = Key.Enter AndAlso sender.GetType Is GetType(RadSplitButton) Then
             clickSenderPopup = CType(sender.DropDownContent, FrameworkElement).ParentOfType(Of System.Windows.Controls.Primitives.Popup)()
             Dim viewModel = TryCast(DataContext, SiteViewModel)
             If viewModel IsNot Nothing Then
                 Try
-                    viewModel.NewHardwareType = sender.dropdowncontent.SelectedItems(0)
+                    viewModel.NewHardwareType = sender.dropdowncontent.SelectedItem
                     viewModel.AddNewHardware()
                 Catch ex As ValvivioDatabaseConnectionLostException
                     MessageBox.Show(CType(GetResource("DatabaseConnectionAddFail", Nothing), String), CStr(GetResource("DatabaseConnectionLost", Nothing)), MessageBoxButton.OK, MessageBoxImage.Error)
