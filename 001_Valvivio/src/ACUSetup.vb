@@ -65,7 +65,7 @@ Partial Public Class HardwareSetup
                     End If
                 ElseIf (e.Key = Key.Right Or e.Key = Key.Down) Then
                     Dim _parent As Object = e.OriginalSource.Parent
-                    If _parent.selectedindex + 1 < (_parent.Items.Count + 2) Then
+                    If _parent.selectedindex + 1 < _parent.Items.Count Then
                         _parent.SelectedIndex += 1 'move the selection down
                         e.Handled = True
                     End If
@@ -78,7 +78,7 @@ Partial Public Class HardwareSetup
                     ' The search starts from the expander's visual parent and climbs until it
                     ' meets a ListBox.
                     Dim _listBox = ParentOfTypeExtensions.GetVisualParent(Of ListBox)(VisualTreeHelper.GetParent(e.OriginalSource))
-                    If _listBox.SelectedIndex + 1 <= _listBox.Items.Count Then
+                    If _listBox.SelectedIndex + 1 < _listBox.Items.Count Then
                         _listBox.SelectedIndex += 1
                         e.Handled = True 'this marks the event as handled so that the view doesnt scroll down
                     End If
