@@ -139,6 +139,7 @@ Partial Public Class DoorStatus
 
     Private Sub UnlockUntil_SelectionChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs)
         Dim picker As RadDateTimePicker = CType(e.OriginalSource, RadDateTimePicker)
+        If Not picker.SelectedValue.HasValue Then Exit Sub
         ' Keeps the typed text equal to the selection, so the parse in LostFocus yields this same
         ' value.
         picker.DateTimeText = picker.SelectedValue
