@@ -190,6 +190,7 @@ Partial Public Class DoorStatusContent
 
     Private Sub UnlockUntil_SelectionChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs)
         Dim dateTimePicker = CType(e.OriginalSource, RadDateTimePicker)
+        If Not dateTimePicker.SelectedValue.HasValue Then Exit Sub
         dateTimePicker.DateTimeText = CType(dateTimePicker.SelectedValue, DateTime)
         ' SelectedValue must hold a value here, because .Value on an empty selection throws.
         unlockUntilValue = dateTimePicker.SelectedValue.Value

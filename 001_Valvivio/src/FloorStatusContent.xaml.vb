@@ -193,6 +193,7 @@ Public Class FloorStatusContent
     Private Sub UnlockUntil_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
 
         Dim dateTimePicker = DirectCast(e.OriginalSource, RadDateTimePicker)
+        If Not dateTimePicker.SelectedValue.HasValue Then Exit Sub
         ' The picker is a shared resource and is not bound to any floor, so the chosen time is
         ' kept in a field for the command handler.
         dateTimePicker.DateTimeText = CType(dateTimePicker.SelectedValue, DateTime)
