@@ -150,9 +150,9 @@ Partial Public Class ADSearchTextBox
 
         If (tmpSID IsNot Nothing) Then
             Try
-                ' SmartcardIdentity looks the SID up in the domain; any other mode searches local
-                ' machine accounts.
-                Using pc As New PrincipalContext(If(SearchMode = Enums.IdentityType.SmartcardIdentity, ContextType.Domain, ContextType.Machine))
+                ' User mode looks the SID up in the domain, as ADSearch found it there; any other
+                ' mode searches local machine accounts.
+                Using pc As New PrincipalContext(If(SearchMode = Enums.IdentityType.User, ContextType.Domain, ContextType.Machine))
                     Dim UP As UserPrincipal = UserPrincipal.FindByIdentity(pc, IdentityType.Sid, tmpSID)
                     If UP IsNot Nothing Then
                         User = New DSPrincipal(UP)
