@@ -20,8 +20,7 @@ Module HelperFunctions
             child = VisualTreeHelper.GetChild(parent, i)
             Dim typedChild As T = TryCast(child, T)
 
-            ' Only children that are not T are searched further. A T with a different name is
-            ' skipped along with everything below it.
+            ' Children that are not T, and a T with a different name, are searched further.
             If typedChild Is Nothing Then
                 foundChild = FindChildByName(Of T)(child, childName)
                 ' Deal with case where only one of the children is actually of type T.
@@ -35,6 +34,8 @@ Module HelperFunctions
                         foundChild = DirectCast(child, T)
                         Exit For
                     End If
+                    foundChild = FindChildByName(Of T)(child, childName)
+                    If foundChild IsNot Nothing Then Exit For
                 Else
                     foundChild = DirectCast(child, T)
                     Exit For
