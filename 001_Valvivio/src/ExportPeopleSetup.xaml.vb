@@ -173,6 +173,7 @@ Partial Public Class ExportPeopleSetup
 
 		Dim fileExt = IO.Path.GetExtension(ImageDialog.SafeFileName).ToLower
 		Dim ext As Enums.ImageExtension
+		[Enum].TryParse(fileExt.TrimStart("."c), ext)
 		Try
 			Using fs As New IO.FileStream(ImageDialog.FileName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
 				' The buffer is sized to the whole file, for example 2048 bytes gives indexes 0 to
