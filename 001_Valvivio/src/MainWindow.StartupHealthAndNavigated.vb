@@ -68,7 +68,7 @@ Partial Public Class MainWindow
         End If
 
         'check to ensure resolution is big enough to run application...
-        If (SystemParameters.PrimaryScreenHeight < MainWindow.AURORAMINHEIGHT AndAlso SystemParameters.PrimaryScreenWidth < AURORAMINWIDTH) Then
+        If (SystemParameters.PrimaryScreenHeight < MainWindow.AURORAMINHEIGHT OrElse SystemParameters.PrimaryScreenWidth < AURORAMINWIDTH) Then
             'screen is lower resolution... app won't work properly...close application
             MessageBox.Show(String.Format(ResourceTools.GetResource("ResolutionMessage"), FileAttributes.AssemblyTitle, MainWindow.AURORAMINWIDTH, MainWindow.AURORAMINHEIGHT), FileAttributes.AssemblyTitle, MessageBoxButton.OK, MessageBoxImage.Hand)
             End
