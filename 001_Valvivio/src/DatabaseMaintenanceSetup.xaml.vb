@@ -303,8 +303,16 @@ Public Class DatabaseMaintenanceSetup
 
     Public Sub dbTimer_Elapsed(sender As Object, e As ElapsedEventArgs)
         ' System.Timers.Timer raises Elapsed on a thread-pool thread, so BackupStatus is written
-        ' from a thread other than the one polling it in BackupButton_Click.
-        BackupStatus = Valvivio.Agent.ManualBackupStatus()
+        ' from a thread other than the one polling it in BackupButton_Click. The timer swallows
+        ' what this throws, and an unreachable database reads as 0, so either one reports the
+        ' backup failed (3), or that wait would never end.
+        Try
+            BackupStatus = Valvivio.Agent.ManualBackupStatus()
+            If Not DbExtensions.DatabaseState.CanConnect Then BackupStatus = 3
+        Catch ex As Exception
+            ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Manual Database Backup", Environment.NewLine, ex.ToString, ex.StackTrace))
+            BackupStatus = 3
+        End Try
     End Sub
 #End Region
 

@@ -499,8 +499,15 @@ Partial Public Class PanelStatusContent
 
     Public Sub dbTimer_Elapsed(sender As Object, e As ElapsedEventArgs)
         ' Runs on a thread-pool thread, not the UI thread. Only the BackupStatus field is touched
-        ' here.
-        BackupStatus = Agent.ManualBackupStatus()
+        ' here. The timer swallows what this throws, and an unreachable database reads as 0, so
+        ' either one reports the backup failed (3), or the wait in DR would never end.
+        Try
+            BackupStatus = Agent.ManualBackupStatus()
+            If Not DAL.DbExtensions.DatabaseState.CanConnect Then BackupStatus = 3
+        Catch ex As Exception
+            ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Manual Database Backup", Environment.NewLine, ex.ToString, ex.StackTrace))
+            BackupStatus = 3
+        End Try
     End Sub
 #End Region
 
