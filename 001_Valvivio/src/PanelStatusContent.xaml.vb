@@ -392,7 +392,7 @@ Partial Public Class PanelStatusContent
             Select Case res
                 Case MessageBoxResult.Yes
                     ' Does the user have the DR agent running?
-                    If Agent.IsAgentRunning() <> True Then
+                    If Agent.IsAgentRunning() <> Enums.ReturnStatus.Yes Then
                         BackupMsg = GetResource("DRAgentNotRunning")
                         res = MessageBox.Show(BackupMsg, tt,
                                               MessageBoxButton.YesNo,
