@@ -162,4 +162,34 @@ Public Class EventTests
         Assert.IsType(Of Date)(TestData.Execute("SELECT AuxiliaryOutputLastSend FROM EscalationStatus WHERE Escalation_ID = @ID", "@ID", escalation.ID))
     End Sub
 
+    ''' <summary>
+    ''' The door's escalating setting is for held-open doors; a denial alarm on it, whose own
+    ''' setting has no escalation, sets no output.
+    ''' </summary>
+    <Fact>
+    Public Sub AnAlarmOfAnotherTypeThanTheEscalatingSettingsSetsNoOutput()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-EventSettings"))
+        Dim door As Door = HardwareTests.SeedDoor(site)
+        TestData.Execute("INSERT INTO AuxiliaryOutput (ID, Panel_ID, Number, Name, Deleted) VALUES (@ID, @Panel, 3, N'Siren', 0)", "@ID", Guid.NewGuid, "@Panel", door.Parent.ID)
+        Dim output As AuxiliaryOutput = door.Parent.AuxiliaryOutputs.Single
+        For Each type In {Enums.DoorTransactions.DoorHeldOpen, Enums.DoorTransactions.AccessDenied}
+            Dim settings As TransactionSettings = site.TransactionSettings.Create()
+            settings.Name = type.ToString
+            settings.Active = True
+            settings.DeviceTransactions.Create(door, type)
+            If type = Enums.DoorTransactions.DoorHeldOpen Then
+                Dim escalation As Escalation = settings.Escalations.Create()
+                escalation.AuxiliaryOutputTime = 5
+                escalation.AuxiliaryOutputs.Add(output)
+            End If
+            settings.Save()
+        Next
+        TestData.Execute("INSERT INTO Alarm (ID, Site_ID, Panel_ID, TransType, DateTime, Status, DeviceType, AccessType_ID) VALUES (@ID, @Site, @Panel, @Type, @Time, N'N', @Device, @Door)",
+                         "@ID", Guid.NewGuid, "@Site", site.ID, "@Panel", door.Parent.ID, "@Type", CInt(Enums.DoorTransactions.AccessDenied), "@Time", Date.UtcNow.AddMinutes(-6), "@Device", CInt(Enums.DeviceType.Door), "@Door", door.ID)
+
+        DAL.Agent.HasNewEscalations()
+
+        Assert.Equal(0, CInt(TestData.Execute("SELECT COUNT(*) FROM ServerPackage WHERE AccessType_ID = @ID", "@ID", output.ID)))
+    End Sub
+
 End Class

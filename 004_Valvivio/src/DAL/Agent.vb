@@ -240,8 +240,9 @@ Friend Class Agent
 
     ''' <summary>
     ''' This walks every alarm with Status N or H whose device has active transaction settings with
-    ''' escalations. For each escalation row that is inside its time zone, it fires auxiliary
-    ''' outputs and e-mails whose interval has passed, then records when they were sent.
+    ''' escalations for the alarm's transaction type. For each escalation row that is inside its
+    ''' time zone, it fires auxiliary outputs and e-mails whose interval has passed, then records
+    ''' when they were sent.
     ''' </summary>
     Public Shared Function HasNewEscalations() As Boolean
         ''first check if db is there...
@@ -285,7 +286,7 @@ Friend Class Agent
                                         & "WHERE Reader.ID = Alarm.AccessType_ID) " _
                                         & "OR dtDevice.Device_ID = Alarm.AccessType_ID) " _
                                         & "INNER JOIN DeviceTransaction dtType " _
-                                        & "ON dtType.TransactionType = Alarm.TransType " _
+                                        & "ON dtType.ID = dtDevice.ID AND dtType.TransactionType = Alarm.TransType " _
                                         & "INNER JOIN TransactionSettings ts " _
                                         & "ON ts.ID = dtDevice.TransactionSettings_ID " _
                                         & "INNER JOIN TransactionSettingsEscalations tse " _
