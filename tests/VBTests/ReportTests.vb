@@ -344,6 +344,31 @@ Public Class ReportTests
     End Sub
 
     ''' <summary>
+    ''' The transaction report with the graph and the selected hours only: the graph counts only
+    ''' the events the rows list, those in the hours of the start and end.
+    ''' </summary>
+    <Fact>
+    Public Sub TheTransactionGraphCountsOnlyTheEventsOfTheSelectedHours()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "CanRunReports"))
+        Dim panelID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO Panel (ID, Site_ID, Name, Deleted) VALUES (@ID, @Site, N'Yard ACU', 0)", "@ID", panelID, "@Site", site.ID)
+        Dim dayBefore As Date = Date.UtcNow.Date.AddDays(-2)
+        For Each time As Date In {dayBefore.AddHours(34), dayBefore.AddHours(15)}
+            TestData.Execute("INSERT INTO Alarm (ID, Type, Site_ID, Panel_ID, TransType, [DateTime], Location) VALUES (@ID, 1, @Site, @Panel, @Type, @Time, N'Yard')",
+                             "@ID", Guid.NewGuid, "@Site", site.ID, "@Panel", panelID, "@Type", CInt(Enums.TransactionType.AccessGranted), "@Time", time)
+        Next
+        Dim report As New TransactionReport With {.Name = "Mornings", .IncludeGraph = True, .SelectedTimeOnly = True,
+                                                  .FromDate = Utils.ConvertDateFromUTCDate(dayBefore.AddHours(9)), .ToDate = Utils.ConvertDateFromUTCDate(dayBefore.AddHours(35))}
+        report.AddFilter(Enums.ReportFilterType.Site, site.ID, Nothing)
+        report.AddFilter(Enums.ReportFilterType.Transaction, Nothing, Enums.TransactionType.AccessGranted)
+
+        Dim generator As TransactionReportGenerator = report.MakeReport()
+
+        Assert.Single(DirectCast(generator.DataSource, DataTable).Rows)
+        Assert.Equal(1, DirectCast(generator.Graph1.DataSource, DataTable).Rows.Cast(Of DataRow).Single()("TransNo"))
+    End Sub
+
+    ''' <summary>
     ''' An active person of a new person type, with no site settings, holding an active credential
     ''' of the number; returns the person's ID.
     ''' </summary>
