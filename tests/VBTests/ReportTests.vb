@@ -369,6 +369,36 @@ Public Class ReportTests
     End Sub
 
     ''' <summary>
+    ''' The visitor counts per month and per week count a visit in the period of its arrival: one on
+    ''' a month's last day, and one on the Sunday after the hour the report starts at.
+    ''' </summary>
+    <Fact>
+    Public Sub TheVisitorCountsPerMonthAndWeekCountAVisitInThePeriodItArrivesIn()
+        Dim monthEnd As String = SeedVisitor(New Date(2025, 3, 31, 8, 0, 0))
+        Dim sunday As String = SeedVisitor(New Date(2025, 3, 16, 12, 0, 0))
+
+        Dim months As DataTable = DAL.CreateReport.VisitInformation(2, -1, Utils.ConvertDateFromUTCDate(New Date(2025, 3, 10)), Utils.ConvertDateFromUTCDate(New Date(2025, 3, 20)), "", monthEnd, False, Nothing)
+        Dim weeks As DataTable = DAL.CreateReport.VisitInformation(3, -1, Utils.ConvertDateFromUTCDate(New Date(2025, 3, 12, 10, 0, 0)), Utils.ConvertDateFromUTCDate(New Date(2025, 3, 16, 20, 0, 0)), "", sunday, False, Nothing)
+
+        Assert.Equal(1, months.Rows.Cast(Of DataRow).Single()("TotalVisitors"))
+        Assert.Equal(1, weeks.Rows.Cast(Of DataRow).Single()("TotalVisitors"))
+    End Sub
+
+    ''' <summary>
+    ''' A person of a surname of his own with one visit of an hour from the arrival (UTC); returns
+    ''' the surname.
+    ''' </summary>
+    Private Shared Function SeedVisitor(ByVal arrival As Date) As String
+        Dim personID As Guid = Guid.NewGuid
+        Dim visitID As Guid = Guid.NewGuid
+        Dim surname As String = "Visitor" & personID.ToString("N").Substring(0, 12)
+        TestData.Execute("INSERT INTO Person (ID, GivenName, Surname, Deleted) VALUES (@ID, N'Vic', @Surname, 0)", "@ID", personID, "@Surname", surname)
+        TestData.Execute("INSERT INTO Visit (ID, Arrival, Departure, Status, Deleted) VALUES (@ID, @Arrival, @Departure, 0, 0)", "@ID", visitID, "@Arrival", arrival, "@Departure", arrival.AddHours(1))
+        TestData.Execute("INSERT INTO PeopleByVisit (Visit_ID, Person_ID) VALUES (@Visit, @Person)", "@Visit", visitID, "@Person", personID)
+        Return surname
+    End Function
+
+    ''' <summary>
     ''' An active person of a new person type, with no site settings, holding an active credential
     ''' of the number; returns the person's ID.
     ''' </summary>
