@@ -243,4 +243,27 @@ Public Class CoreTests
         Assert.Contains(user.EnrolledSites, Function(s) s Is site)
     End Sub
 
+    ''' <summary>
+    ''' Threads reading the same new users' preferences at once, while the database is marked
+    ''' unreachable, get one cached row per user.
+    ''' </summary>
+    <Fact>
+    Public Sub PreferencesReadByThreadsAtOnceGiveOneRowPerUser()
+        Dim ids As Guid() = Enumerable.Range(0, 500).Select(Function(i) Guid.NewGuid).ToArray()
+        ' The table's schema is read while the database is reachable.
+        DAL.ValvivioPrincipalPreferences.GetPreferences(Guid.NewGuid)
+        DAL.DatabaseState.CanConnect = False
+        Try
+            Parallel.For(0, 4, Sub(thread)
+                                   For Each id As Guid In ids
+                                       DAL.ValvivioPrincipalPreferences.GetPreferences(id)
+                                   Next
+                               End Sub)
+        Finally
+            DAL.DatabaseState.CanConnect = True
+        End Try
+
+        Assert.All(ids, Sub(id) Assert.Single(DAL.Common.ds.Tables("ValvivioPrincipalPreferences").Select(String.Format("ValvivioPrincipal_ID = '{0}'", id))))
+    End Sub
+
 End Class

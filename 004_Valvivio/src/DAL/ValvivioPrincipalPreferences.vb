@@ -112,13 +112,17 @@ Friend Class ValvivioPrincipalPreferences
         Populate(principalID)
         If table.Columns.Count = 0 Then Return Nothing
 
-        ' Equals compares the boxed Guid by value, and a DBNull key never matches.
-        Dim rows = ds.Tables(tableName).AsEnumerable.Where(Function(row) Equals(row("ValvivioPrincipal_ID"), principalID))
+        ' Populate's lock is held, so no other caller fills the table, or adds a row for the same
+        ' principal, between the lookup and the add.
+        SyncLock theAdapter.SelectCommand
+            ' Equals compares the boxed Guid by value, and a DBNull key never matches.
+            Dim rows = ds.Tables(tableName).AsEnumerable.Where(Function(row) Equals(row("ValvivioPrincipal_ID"), principalID))
 
-        ' If the table holds more than one row for the ID, only the first is used.
-        If rows.Count <> 0 Then Return rows(0)
+            ' If the table holds more than one row for the ID, only the first is used.
+            If rows.Count <> 0 Then Return rows(0)
 
-        Return Create(principalID)
+            Return Create(principalID)
+        End SyncLock
     End Function
 
     ''' <summary>
