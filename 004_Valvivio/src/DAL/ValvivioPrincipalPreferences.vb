@@ -181,10 +181,10 @@ Friend Class ValvivioPrincipalPreferences
     ''' caller owns the transaction and must commit or roll it back.
     ''' </summary>
     Public Shared Sub SaveStatusLayout(ByVal row As DataRow, ByVal statusLayout As Byte(), ByVal transaction As DbTransaction)
-        ' This is captured before the edit below. If the row had no pending changes, it is
-        ' accepted after the save and ends Unchanged. If it already had changes, they stay
-        ' pending, so a Modified row is still Modified after this call.
-        Dim acceptChangesDuringUpdate As Boolean = row.RowState = DataRowState.Unchanged
+        ' This is captured before the edit below. If the row had no pending changes, or is new and
+        ' this save inserts it, it is accepted after the save and ends Unchanged. If it already had
+        ' changes, they stay pending, so a Modified row is still Modified after this call.
+        Dim acceptChangesDuringUpdate As Boolean = row.RowState = DataRowState.Unchanged OrElse row.RowState = DataRowState.Added
 
         ' This edit turns an Unchanged row Modified, so Update runs the update command. Update
         ' reads values for parameters that have a source column from the row, so the value must be
@@ -229,7 +229,7 @@ Friend Class ValvivioPrincipalPreferences
     ''' Follows the same pattern as SaveStatusLayout, for RememberedPreferencesXML only.
     ''' </summary>
     Public Shared Sub SaveRememberedPreferences(ByVal row As DataRow, ByVal rememberedPreferences As Byte(), ByVal transaction As DbTransaction)
-        Dim acceptChangesDuringUpdate As Boolean = row.RowState = DataRowState.Unchanged
+        Dim acceptChangesDuringUpdate As Boolean = row.RowState = DataRowState.Unchanged OrElse row.RowState = DataRowState.Added
 
         row("RememberedPreferencesXML") = rememberedPreferences
 
@@ -267,7 +267,7 @@ Friend Class ValvivioPrincipalPreferences
     ''' Follows the same pattern as SaveStatusLayout, for PreferencesXML only.
     ''' </summary>
     Public Shared Sub SavePreferences(ByVal row As DataRow, ByVal preferences As Byte(), ByVal transaction As DbTransaction)
-        Dim acceptChangesDuringUpdate As Boolean = row.RowState = DataRowState.Unchanged
+        Dim acceptChangesDuringUpdate As Boolean = row.RowState = DataRowState.Unchanged OrElse row.RowState = DataRowState.Added
 
         row("PreferencesXML") = preferences
 
