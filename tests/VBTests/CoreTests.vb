@@ -243,6 +243,24 @@ Public Class CoreTests
         Assert.Contains(user.EnrolledSites, Function(s) s Is site)
     End Sub
 
+    <Fact>
+    Public Sub SavingEmptyPreferencesClearsALoadedRow()
+        Dim principalID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO ValvivioPrincipalPreferences (ValvivioPrincipal_ID, StatusLayoutXML) VALUES (@ID, @Layout)", "@ID", principalID, "@Layout", New Byte() {1, 2, 3})
+        Dim row As DataRow = DAL.ValvivioPrincipalPreferences.GetPreferences(principalID)
+
+        Using connection As Common.DbConnection = DAL.Common.GetNewConnection()
+            connection.Open()
+            Using transaction As Common.DbTransaction = connection.BeginTransaction()
+                DAL.ValvivioPrincipalPreferences.SaveEmptyPreferences(row, transaction)
+                transaction.Commit()
+            End Using
+        End Using
+
+        Assert.True(IsDBNull(TestData.Execute("SELECT StatusLayoutXML FROM ValvivioPrincipalPreferences WHERE ValvivioPrincipal_ID = @ID", "@ID", principalID)))
+        Assert.True(IsDBNull(row("StatusLayoutXML")))
+    End Sub
+
     ''' <summary>
     ''' Threads reading the same new users' preferences at once, while the database is marked
     ''' unreachable, get one cached row per user.

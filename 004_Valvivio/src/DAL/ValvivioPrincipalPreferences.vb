@@ -142,14 +142,17 @@ Friend Class ValvivioPrincipalPreferences
     End Sub
 
     ''' <summary>
-    ''' Clears all three columns for the principal. The adapter acts only on Added or Modified rows:
-    ''' a Modified row gets the update that sets the columns to null, and an Added row inserts the
-    ''' ID alone. An Unchanged row is skipped, so nothing is written. transaction must not be
+    ''' Clears all three columns for the principal. They are cleared on the row first, so an
+    ''' Unchanged or Modified row gets the update that sets the columns to null, an Added row
+    ''' inserts the ID alone, and the row holds the nulls it saved. transaction must not be
     ''' Nothing, because its connection is read when the commands are built.
     ''' </summary>
     Public Shared Sub SaveEmptyPreferences(ByVal row As DataRow, ByVal transaction As DbTransaction)
         ' Always True here, so after a successful save the row ends Unchanged.
         Dim acceptChangesDuringUpdate As Boolean = True
+        row("PreferencesXML") = DBNull.Value
+        row("StatusLayoutXML") = DBNull.Value
+        row("RememberedPreferencesXML") = DBNull.Value
         Using updateCommand As DbCommand = GetNewCommand("UPDATE ValvivioPrincipalPreferences SET [PreferencesXML] = null, [StatusLayoutXML] = null, [RememberedPreferencesXML] = null " & _
         "WHERE ValvivioPrincipal_ID = @ValvivioPrincipal_ID", transaction.Connection, 90)
             Using insertCommand As DbCommand = GetNewCommand("INSERT INTO ValvivioPrincipalPreferences ([ValvivioPrincipal_ID]) VALUES (@ValvivioPrincipal_ID)", transaction.Connection, 90)
