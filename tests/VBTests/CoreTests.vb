@@ -284,4 +284,17 @@ Public Class CoreTests
         Assert.All(ids, Sub(id) Assert.Single(DAL.Common.ds.Tables("ValvivioPrincipalPreferences").Select(String.Format("ValvivioPrincipal_ID = '{0}'", id))))
     End Sub
 
+    <Fact>
+    Public Sub AcceptingTheChangesOfAnEventSettingRemovesItsDeletedMapActions()
+        Dim settingsID As Guid = Guid.NewGuid, mapActionID As Guid = Guid.NewGuid
+        Dim row As DataRow = DAL.JoinTransactionSettingsMapActions.Create(settingsID, mapActionID)
+        DAL.JoinTransactionSettingsMapActions.Add(row)
+        DAL.JoinTransactionSettingsMapActions.AcceptChanges(row)
+
+        DAL.JoinTransactionSettingsMapActions.Delete(row)
+        DAL.JoinTransactionSettingsMapActions.AcceptChanges(settingsID)
+
+        Assert.Null(DAL.JoinTransactionSettingsMapActions.Find(settingsID, mapActionID))
+    End Sub
+
 End Class

@@ -198,7 +198,7 @@ Namespace DAL
         End Sub
 
         Friend Shared Sub AcceptChanges(ByVal transactionSettingsID As System.Guid)
-            For Each row In From row1 As DataRow In ds.Tables(tableName) Where row1("TransactionSettings_ID").Equals(transactionSettingsID)
+            For Each row In (From row1 As DataRow In ds.Tables(tableName) Where row1("TransactionSettings_ID", If(row1.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)).Equals(transactionSettingsID)).ToArray
                 Common.AcceptChanges(row)
             Next
         End Sub
