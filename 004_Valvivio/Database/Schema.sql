@@ -4740,6 +4740,7 @@ AS
         SELECT [RowVersion] FROM [PersonCredentialsHistory] WHERE [Person_ID] = @Person_ID AND [Credential_ID] = @Credential_ID AND [Assigned] = @Assigned
 GO
 
+-- A NULL @Original_RowVersion (a new row retried as an update) skips the concurrency check.
 CREATE PROCEDURE [UpdatePersonOptionalFields]
     @Person_ID uniqueidentifier,
     @OptionalField_ID uniqueidentifier,
@@ -4753,7 +4754,7 @@ AS
         [OptionalField_ID] = @OptionalField_ID,
         [Site_ID] = @Site_ID,
         [Value] = @Value
-    WHERE [ID] = @Original_ID AND [RowVersion] = @Original_RowVersion
+    WHERE [ID] = @Original_ID AND (@Original_RowVersion IS NULL OR [RowVersion] = @Original_RowVersion)
     IF @@ROWCOUNT > 0
         SELECT [RowVersion] FROM [PersonOptionalFields] WHERE [ID] = @Original_ID
 GO

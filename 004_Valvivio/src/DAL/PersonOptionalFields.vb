@@ -57,7 +57,8 @@ Namespace DAL
             updateCommand.Parameters.Add(Common.CreateParameter("@Site_ID", DbDataType.UniqueIdentifier, 16, "Site_ID", DataRowVersion.Current, True, ParameterDirection.Input))
             updateCommand.Parameters.Add(Common.CreateParameter("@Value", DbDataType.NVarChar, 100, "Value", DataRowVersion.Current, False, ParameterDirection.Input))
             ' The original ID and RowVersion identify the row as it was read, so a concurrent
-            ' change is detected rather than overwritten.
+            ' change is detected rather than overwritten. A new row has no RowVersion, so its retry
+            ' as an update in Save matches on the ID alone.
             updateCommand.Parameters.Add(Common.CreateParameter("@Original_ID", DbDataType.UniqueIdentifier, 16, "ID", DataRowVersion.Original, False, ParameterDirection.Input))
             updateCommand.Parameters.Add(Common.CreateParameter("@Original_RowVersion", DbDataType.Image, 8, "RowVersion", DataRowVersion.Original, False, ParameterDirection.Input))
             CreatePersonOptionalFieldsDataAdapter.UpdateCommand = updateCommand

@@ -55,7 +55,7 @@ Friend Class PersonOptionalFieldsSite
         ' 
         ' updateCommand
         ' 
-        updateCommand.CommandText = "UPDATE PersonOptionalFields SET    Person_ID = @Person_ID, OptionalField_ID = @OptionalField_ID, Site_ID = @Site_ID, Value = @Value WHERE  ID = @Original_ID AND [RowVersion] = @Original_RowVersion"
+        updateCommand.CommandText = "UPDATE PersonOptionalFields SET    Person_ID = @Person_ID, OptionalField_ID = @OptionalField_ID, Site_ID = @Site_ID, Value = @Value WHERE  ID = @Original_ID AND (@Original_RowVersion IS NULL OR [RowVersion] = @Original_RowVersion)"
 
         Dim updateCommandParameter1 As System.Data.Common.DbParameter = CreateParameter("@Person_ID", DbDataType.UniqueIdentifier, 16, "Person_ID", DataRowVersion.Current, False, ParameterDirection.Input)
         updateCommand.Parameters.Add(updateCommandParameter1)
@@ -66,7 +66,8 @@ Friend Class PersonOptionalFieldsSite
         Dim updateCommandParameter4 As System.Data.Common.DbParameter = CreateParameter("@Value", DbDataType.NVarChar, 100, "Value", DataRowVersion.Current, False, ParameterDirection.Input)
         updateCommand.Parameters.Add(updateCommandParameter4)
         ' The update matches on the loaded ID and RowVersion; if the row changed in the database
-        ' since loading, no row is affected and the adapter raises a concurrency error.
+        ' since loading, no row is affected and the adapter raises a concurrency error. A new row
+        ' has no RowVersion, so its retry as an update in Save matches on the ID alone.
         Dim updateCommandParameter5 As System.Data.Common.DbParameter = CreateParameter("@Original_ID", DbDataType.UniqueIdentifier, 16, "ID", DataRowVersion.Original, False, ParameterDirection.Input)
         updateCommand.Parameters.Add(updateCommandParameter5)
         Dim updateCommandParameter6 As System.Data.Common.DbParameter = CreateParameter("@Original_RowVersion", DbDataType.Image, 8, "RowVersion", DataRowVersion.Original, False, ParameterDirection.Input)
