@@ -14,6 +14,17 @@ Public Class RowVersionTests
         Assert.Equal(CByte(1), newer(6))
     End Sub
 
+    <Fact>
+    Public Sub TheMaxRowVersionOfAPanelsBoardsOfOneTypeLeavesTheOtherTypeOut()
+        Dim panelID As Guid = Guid.NewGuid
+        For Each type As Valvivio.Enums.IOCBType In {Valvivio.Enums.IOCBType.Input, Valvivio.Enums.IOCBType.Output}
+            TestData.Execute("INSERT INTO IOCB (ID, Panel_ID, Number, Name, Type, Deleted) VALUES (@ID, @Panel, 1, N'Board', @Type, 0)", "@ID", Guid.NewGuid, "@Panel", panelID, "@Type", CInt(type))
+            IOCB.Populate(panelID, type)
+        Next
+
+        Assert.True(IOCB.GetMaxRowVersion(panelID, Valvivio.Enums.IOCBType.Input) < IOCB.GetMaxRowVersion(panelID, Valvivio.Enums.IOCBType.Output))
+    End Sub
+
     ''' <summary>
     ''' A new optional field value whose insert fails because its ID is stored already is saved by
     ''' the update that follows, for a site value and for a common one.

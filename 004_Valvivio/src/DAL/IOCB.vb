@@ -202,7 +202,8 @@ Namespace DAL
         End Sub
 
         Public Shared Function GetMaxRowVersion(panelID As Guid, type As Enums.IOCBType) As Long
-            Return Common.GetMaxRowVersion(tableName, "Panel_ID", panelID)
+            Return Common.GetMaxRowVersion(From row As DataRow In ds.Tables(tableName).Rows.Cast(Of DataRow)()
+                                           Where row.HasVersion(DataRowVersion.Original) AndAlso Equals(row("Panel_ID", DataRowVersion.Original), panelID) AndAlso Equals(row("Type", DataRowVersion.Original), CInt(type)))
         End Function
 
         ''' <summary>
