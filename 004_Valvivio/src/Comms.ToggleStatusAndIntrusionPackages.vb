@@ -50,7 +50,7 @@ Partial Class Comms
                 If io Is i Then
                     If io.ArmedStatus.ToString = Enums.ArmedStatus.Disarmed.ToString Then
                         Mid(Response, io.Number, 1) = ChrW(&H40)
-                    ElseIf io.ArmedStatus.ToString = Enums.ArmedStatus.Disarmed.ToString Then
+                    ElseIf io.ArmedStatus.ToString = Enums.ArmedStatus.Armed.ToString Then
                         Mid(Response, io.Number, 1) = ChrW(&HC0)
                     End If
                 ElseIf io.ArmedStatusReason = Enums.ArmedStatusReason.Manual AndAlso io.ArmedStatus.ToString = Enums.ArmedStatus.Disarmed.ToString Then

@@ -94,6 +94,20 @@ Public Class HardwareTests
     End Sub
 
     <Fact>
+    Public Sub TogglingAnArmedIOCBInputSendsItTheToggledCode()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "CanDisarm"))
+        Dim acu As ACU = SeedDoor(site).Parent
+        Dim inputID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO IOCB (ID, Panel_ID, Number, Name, Timer, Type, Deleted) VALUES (@ID, @Panel, 1, N'Input', 0, @Type, 0)", "@ID", inputID, "@Panel", acu.ID, "@Type", CInt(Enums.IOCBType.Input))
+        TestData.Execute("INSERT INTO DeviceStatus (Device_ID, ArmedStatus, ArmedStatusReason) VALUES (@ID, @Status, @Reason)", "@ID", inputID, "@Status", CInt(Enums.ArmedStatus.Armed), "@Reason", CInt(Enums.ArmedStatusReason.Manual))
+
+        acu.IOCBInputs.Single.Toggle()
+
+        Dim package As String = CStr(TestData.Execute("SELECT Package FROM ServerPackage WHERE AccessType_ID = @ID", "@ID", inputID))
+        Assert.Equal(ChrW(&H40 Or &H20), package(0))   ' the toggled code's low bits, then its lock state
+    End Sub
+
+    <Fact>
     Public Sub SavingAnACUQueuesItsPasswordPackageButSavingAnICUQueuesNone()
         Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
         SeedICU(site)
