@@ -218,19 +218,18 @@ Public Class Visit
 			' With Add-Visits alone, only a visit that has not been saved yet may be saved.
 			If Not principal.IsInRole("Add-Visits") OrElse Not IsNew Then Throw New Security.SecurityException(DataValidationResourceManager.GetString("NoFeaturePermission"))
 		End If
-		' Once the database is marked unreachable, Save returns without saving and without an
-		' error.
-		If DAL.DbExtensions.DatabaseState.CanConnect = False Then Exit Sub
+		' Once the database is marked unreachable, Save throws without trying to save.
+		If DAL.DbExtensions.DatabaseState.CanConnect = False Then Throw New ValvivioDatabaseConnectionLostException
 		Dim Success As Boolean = False
 		Using dbConn As DbConnection = DAL.Common.GetNewConnection
 			Try
 				dbConn.Open()
 			Catch ex As Exception
 				ErrorManagement.LogError(ex.ToString)
-				' A failure to open the connection is logged and marks the database
-				' unreachable for later saves.
+				' A failure to open the connection is logged, marks the database
+				' unreachable for later saves and is reported to the caller.
 				DAL.DbExtensions.DatabaseState.CanConnect = False
-				Exit Sub
+				Throw New ValvivioDatabaseConnectionLostException
 			End Try
 			' If Save throws, Commit is skipped, the transaction is disposed uncommitted, and
 			' Success stays False.

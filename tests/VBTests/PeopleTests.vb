@@ -11,6 +11,23 @@ Public Class PeopleTests
     End Sub
 
     <Fact>
+    Public Sub SavingAVisitWhileTheDatabaseCannotBeOpenedThrowsThenAndAfter()
+        Dim principal As ValvivioPrincipal = TestData.SignIn(Enums.UserType.User, "Edit-Visits")
+        Dim visit As New Visit()
+        Assert.True(principal.IsInRole("Edit-Visits"))   ' roles load from the database on first use
+        Dim connectionString As String = ApplicationSettings.ConnectionString
+        Try
+            ApplicationSettings.ConnectionString = "Data Source=127.0.0.1,1;Initial Catalog=Valvivio;User ID=sa;Password=x;Connect Timeout=1;Pooling=false"
+
+            Assert.Throws(Of ValvivioDatabaseConnectionLostException)(Sub() visit.Save(principal))
+            Assert.Throws(Of ValvivioDatabaseConnectionLostException)(Sub() visit.Save(principal))
+        Finally
+            ApplicationSettings.ConnectionString = connectionString
+            DAL.DatabaseState.CanConnect = True
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub CorporateNumbersWithoutBatchTakeTheCorporateID()
         TestData.Execute("UPDATE ApplicationSettings SET CorporateID = N'ABC'")
         ApplicationSettings.Refresh()
