@@ -381,7 +381,7 @@ Public Property HolidayDate() As Nullable(Of Date)
         _isMaster = CBool(row("IsMaster"))
 
         ' These DAL events are shared, so every instance receives every holiday's notification,
-        ' and the handlers filter by ID.
+        ' and the handlers filter by ID. Dispose removes them.
         AddHandler Valvivio.DAL.Holiday.ModifiedHolidayRemoved, AddressOf ModifiedRowDeleted
         AddHandler Valvivio.DAL.Holiday.HolidayDeleted, AddressOf HolidayDeletedHandler
 
@@ -771,6 +771,14 @@ Optional ByVal holidayDay As Date = Nothing) As String
         OnPropertyChanged(RecurrenceMonthEventArgs)
         OnPropertyChanged(RecurrenceWeekEventArgs)
 
+    End Sub
+
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing AndAlso Not disposedValue Then
+            RemoveHandler Valvivio.DAL.Holiday.ModifiedHolidayRemoved, AddressOf ModifiedRowDeleted
+            RemoveHandler Valvivio.DAL.Holiday.HolidayDeleted, AddressOf HolidayDeletedHandler
+        End If
+        MyBase.Dispose(disposing)
     End Sub
 
 #End Region

@@ -165,6 +165,24 @@ Public Class ScheduleTests
         Assert.Equal(holiday.Name, TestData.Execute("SELECT Name FROM Holiday WHERE ID = @ID AND IsMaster = 1 AND Deleted = 0", "@ID", holiday.ID))
     End Sub
 
+    <Fact>
+    Public Sub ADisposedHolidayNoLongerHearsOfItsDeletion()
+        TestData.SignIn(Enums.UserType.User)
+        Dim holidayID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO Holiday (ID, IsMaster, Name, HolidayDate, RecurrenceMode, Deleted) VALUES (@ID, 1, N'Easter', @Date, @Mode, 0)",
+                         "@ID", holidayID, "@Date", New Date(Date.Today.Year + 1, 4, 1), "@Mode", CInt(Enums.HolidayRecurrenceMode.Once))
+        DAL.Holiday.Populate(Nothing)
+        Dim holiday As New MasterHoliday(DAL.Holiday.Find(holidayID))
+        Dim heard As Boolean = False
+        AddHandler holiday.HolidayDeleted, Sub(item) heard = True
+        holiday.Dispose()
+
+        TestData.Execute("UPDATE Holiday SET Deleted = 1 WHERE ID = @ID", "@ID", holidayID)
+        DAL.Holiday.Populate(Nothing)
+
+        Assert.False(heard)
+    End Sub
+
     ''' <summary>
     ''' A master holiday removed and not yet saved stays removed through a refresh that keeps the
     ''' changes, and the save then deletes it.
