@@ -302,6 +302,14 @@ Imports Valvivio.Enums
         End If
     End Sub
 
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing AndAlso Not disposedValue Then
+            RemoveHandler CommonOptionalField.ModifiedOptionalFieldRemoved, AddressOf ModifiedRowDeleted
+            RemoveHandler SiteOptionalField.ModifiedSiteOptionalFieldRemoved, AddressOf ModifiedRowDeleted
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
     Protected Overrides Sub RaisePropertyChangedEvents()
         Me.OnPropertyChanged(NameEventArgs)
         Me.OnPropertyChanged(ValueTypeEventArgs)

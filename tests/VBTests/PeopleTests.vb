@@ -174,6 +174,22 @@ Public Class PeopleTests
     End Sub
 
     <Fact>
+    Public Sub ADisposedOptionalFieldNoLongerTakesOverItsRemovedRow()
+        TestData.SignIn(Enums.UserType.User)
+        Dim fieldID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO OptionalField (ID, Name, Type, IsGlobal, SecurityLevel) VALUES (@ID, @Name, N'String', 1, 0)", "@ID", fieldID, "@Name", "Field " & fieldID.ToString("N").Substring(0, 8))
+        DAL.CommonOptionalField.Populate()
+        Dim field As New OptionalField(DAL.CommonOptionalField.Find(fieldID))
+        Dim row As Data.DataRow = field._row
+        field.Dispose()
+
+        TestData.Execute("DELETE FROM OptionalField WHERE ID = @ID", "@ID", fieldID)
+        DAL.CommonOptionalField.Populate(True, New List(Of Guid) From {fieldID})
+
+        Assert.Same(row, field._row)
+    End Sub
+
+    <Fact>
     Public Sub ACardTemplateDeletedButNotYetSavedIsLeftOutOfANewList()
         TestData.SignIn(Enums.UserType.User, "Add-CardTemplates", "Edit-CardTemplates", "Delete-CardTemplates")
         ' A newer template is saved after it, so a reload does not bring the deleted one back.
