@@ -540,6 +540,17 @@ Public Class SiteHoliday
     ' Filters by holiday ID only, so every site's item for that holiday raises the event.
     If Object.Equals(_holiday.ID, id) Then RaiseEvent SiteHolidayDeleted(Me)
   End Sub
+
+  Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+    If disposing AndAlso Not disposedValue Then
+      RemoveHandler _holiday.HolidayRejected, AddressOf HolidayRejected
+      RemoveHandler _holiday.PropertyChanged, AddressOf HolidayPropertyWasChanged
+      RemoveHandler _holiday.HolidayDeleted, AddressOf HolidayDeleted
+      RemoveHandler DAL.JoinSiteHolidays.ModifiedSiteHolidayRemoved, AddressOf ModifiedSiteHolidayRowDeleted
+      RemoveHandler DAL.JoinSiteHolidays.HolidayDeleted, AddressOf HolidayDeletedHandler
+    End If
+    MyBase.Dispose(disposing)
+  End Sub
 #Region "Override Equals and GetHashCode"
   ' SiteHoliday objects are equal if the parent site's and child holidays are equal.
   ' Override Equals()

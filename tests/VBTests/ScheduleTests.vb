@@ -183,6 +183,24 @@ Public Class ScheduleTests
         Assert.False(heard)
     End Sub
 
+    <Fact>
+    Public Sub ADisposedSiteHolidayNoLongerHearsOfItsDeletion()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User))
+        Dim holidayID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO Holiday (ID, IsMaster, Name, HolidayDate, RecurrenceMode, Deleted) VALUES (@ID, 0, N'Closure', @Date, @Mode, 0)",
+                         "@ID", holidayID, "@Date", New Date(Date.Today.Year + 1, 8, 1), "@Mode", CInt(Enums.HolidayRecurrenceMode.Once))
+        TestData.Execute("INSERT INTO SiteHolidays (Site_ID, Holiday_ID, HolidayType) VALUES (@Site, @ID, 0)", "@Site", site.ID, "@ID", holidayID)
+        Dim siteHoliday As SiteHoliday = site.Holidays.Single
+        Dim heard As Boolean = False
+        AddHandler siteHoliday.SiteHolidayDeleted, Sub(item) heard = True
+        siteHoliday.Dispose()
+
+        TestData.Execute("DELETE FROM SiteHolidays WHERE Holiday_ID = @ID", "@ID", holidayID)
+        DAL.JoinSiteHolidays.Populate(site)
+
+        Assert.False(heard)
+    End Sub
+
     ''' <summary>
     ''' A master holiday removed and not yet saved stays removed through a refresh that keeps the
     ''' changes, and the save then deletes it.
