@@ -257,6 +257,17 @@ Public Class ScheduleTests
     End Sub
 
     <Fact>
+    Public Sub AReportTaskWithoutAMailHostLeavesTheNextTaskToRun()
+        Dim tasks As New List(Of RunTask) From {
+            New RunTask(Guid.NewGuid, Enums.ScheduleType.TransactionReport, Guid.NewGuid, "guard@example.com", "First", False, False),
+            New RunTask(Guid.NewGuid, Enums.ScheduleType.TransactionReport, Guid.NewGuid, "guard@example.com", "Second", False, False)}
+
+        DAL.Agent.RunScheduledTasks(tasks, Date.Now)
+
+        Assert.Equal(1, CInt(TestData.Execute("SELECT COUNT(*) FROM ScheduledTaskLastRun WHERE ScheduledTask_ID = @ID", "@ID", tasks(1).ID)))
+    End Sub
+
+    <Fact>
     Public Sub AHolidayDateChangesWhileAnotherHolidayOfTheSiteIsRemoved()
         Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "Edit-Holidays"))
         For Each name As String In {"Removed", "Moved"}

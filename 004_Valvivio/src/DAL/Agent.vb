@@ -1151,9 +1151,9 @@ Friend Class Agent
 
                 Case ScheduleType.TransactionReport
 
-                    ' Exit Sub ends the whole loop, not just this task. Tasks later in the list
-                    ' are neither stamped nor run on this call.
-                    If Not SMTP.HostExists() Then Exit Sub
+                    ' Without a mail host only this task is skipped, after its stamp above. Tasks
+                    ' later in the list are still stamped and run.
+                    If Not SMTP.HostExists() Then Continue For
 
                     '-----been added to run headless report in agent-------------
                     Dim report As TransactionReport = Nothing
