@@ -261,6 +261,26 @@ Public Class CoreTests
         Assert.True(IsDBNull(row("StatusLayoutXML")))
     End Sub
 
+    <Fact>
+    Public Sub ThePreferencesAdapterDeletesADeletedRow()
+        Dim principalID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO ValvivioPrincipalPreferences (ValvivioPrincipal_ID) VALUES (@ID)", "@ID", principalID)
+        Dim row As DataRow = DAL.ValvivioPrincipalPreferences.GetPreferences(principalID)
+        Dim adapter As Common.DbDataAdapter = DirectCast(GetType(DAL.ValvivioPrincipalPreferences).GetField("theAdapter", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Common.DbDataAdapter)
+        DAL.ValvivioPrincipalPreferences.Delete(row)
+
+        Using connection As Common.DbConnection = DAL.Common.GetNewConnection()
+            connection.Open()
+            Using transaction As Common.DbTransaction = connection.BeginTransaction()
+                DAL.Common.Save(row, adapter, transaction)
+                transaction.Commit()
+            End Using
+        End Using
+        DAL.Common.AcceptChanges(row)
+
+        Assert.Equal(0, CInt(TestData.Execute("SELECT COUNT(*) FROM ValvivioPrincipalPreferences WHERE ValvivioPrincipal_ID = @ID", "@ID", principalID)))
+    End Sub
+
     ''' <summary>
     ''' Threads reading the same new users' preferences at once, while the database is marked
     ''' unreachable, get one cached row per user.

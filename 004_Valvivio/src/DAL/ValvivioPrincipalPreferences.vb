@@ -63,7 +63,7 @@ Friend Class ValvivioPrincipalPreferences
 
         ' DELETE
         deleteCommand.CommandText = "DELETE FROM ValvivioPrincipalPreferences WHERE ValvivioPrincipal_ID = @ValvivioPrincipal_ID"
-        deleteCommand.Parameters.Add(CreateParameter("@Original_ValvivioPrincipal_ID", Enums.DbDataType.UniqueIdentifier, 16, "ValvivioPrincipal_ID", DataRowVersion.Original, True, ParameterDirection.Input))
+        deleteCommand.Parameters.Add(CreateParameter("@ValvivioPrincipal_ID", Enums.DbDataType.UniqueIdentifier, 16, "ValvivioPrincipal_ID", DataRowVersion.Original, True, ParameterDirection.Input))
         da.DeleteCommand = deleteCommand
 
 
