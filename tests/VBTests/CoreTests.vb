@@ -281,6 +281,20 @@ Public Class CoreTests
         Assert.Equal(0, CInt(TestData.Execute("SELECT COUNT(*) FROM ValvivioPrincipalPreferences WHERE ValvivioPrincipal_ID = @ID", "@ID", principalID)))
     End Sub
 
+    <Fact>
+    Public Sub AFailedPreferencesReadGivesNoNewRow()
+        Dim principalID As Guid = Guid.NewGuid
+        TestData.Execute("INSERT INTO ValvivioPrincipalPreferences (ValvivioPrincipal_ID) VALUES (@ID)", "@ID", principalID)
+        Dim command As Common.DbCommand = DirectCast(GetType(DAL.ValvivioPrincipalPreferences).GetField("theAdapter", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Common.DbDataAdapter).SelectCommand
+        Dim text As String = command.CommandText
+        command.CommandText = "SELECT * FROM MissingTable WHERE ValvivioPrincipal_ID = @ValvivioPrincipal_ID"
+        Try
+            Assert.Null(DAL.ValvivioPrincipalPreferences.GetPreferences(principalID))
+        Finally
+            command.CommandText = text
+        End Try
+    End Sub
+
     ''' <summary>
     ''' Threads reading the same new users' preferences at once, while the database is marked
     ''' unreachable, get one cached row per user.

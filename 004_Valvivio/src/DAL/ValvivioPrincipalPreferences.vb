@@ -76,22 +76,24 @@ Friend Class ValvivioPrincipalPreferences
     ''' <summary>
     ''' Loads the principal's row into the shared dataset. It does nothing when the database is
     ''' marked unreachable or the schema still cannot be read, and the cache keeps what it held
-    ''' before.
+    ''' before. Returns False when the schema or the row could not be read, and True when the row
+    ''' was read or the database is marked unreachable.
     ''' </summary>
-    Private Shared Sub Populate(ByVal principalID As Guid)
-        If Not DatabaseState.CanConnect Then Return
+    Private Shared Function Populate(ByVal principalID As Guid) As Boolean
+        If Not DatabaseState.CanConnect Then Return True
 
-        If table.Columns.Count = 0 AndAlso Not FillSchema(table) Then Exit Sub
+        If table.Columns.Count = 0 AndAlso Not FillSchema(table) Then Exit Function
 
         ' All threads share this parameter. Without the lock, another caller could change the ID
         ' between setting it and Fill.
         SyncLock theAdapter.SelectCommand
             theAdapter.SelectCommand.Parameters("@ValvivioPrincipal_ID").Value = principalID
             If OpenConnection(theAdapter.SelectCommand.Connection) Then
-                ' A failed Fill is logged and swallowed, so callers cannot tell an empty result
-                ' from an error.
+                ' A failed Fill is logged and Populate returns False, so callers can tell an empty
+                ' result from an error.
                 Try
                     theAdapter.Fill(ds, tableName)
+                    Populate = True
                 Catch ex As Exception
                     ErrorManagement.LogError(ex.ToString)
                 End Try
@@ -99,18 +101,18 @@ Friend Class ValvivioPrincipalPreferences
                 theAdapter.SelectCommand.Connection.Close()
             End If
         End SyncLock
-    End Sub
+    End Function
 
 #End Region
 
     ''' <summary>
     ''' Returns the principal's cached row, or a new row added to the table when none exists; the
-    ''' new row is not written to the database here. Returns Nothing only when the table schema is
-    ''' unavailable. Because Populate can return early, the row may come from an earlier load.
+    ''' new row is not written to the database here. Returns Nothing when the table schema is
+    ''' unavailable or the row could not be read. Because Populate can return early, the row may
+    ''' come from an earlier load.
     ''' </summary>
     Public Shared Function GetPreferences(ByVal principalID As Guid) As DataRow
-        Populate(principalID)
-        If table.Columns.Count = 0 Then Return Nothing
+        If Not Populate(principalID) OrElse table.Columns.Count = 0 Then Return Nothing
 
         ' Populate's lock is held, so no other caller fills the table, or adds a row for the same
         ' principal, between the lookup and the add.
