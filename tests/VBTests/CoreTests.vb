@@ -331,4 +331,9 @@ Public Class CoreTests
         Assert.Null(DAL.JoinTransactionSettingsMapActions.Find(settingsID, mapActionID))
     End Sub
 
+    <Fact>
+    Public Sub NoPeopleHaveNoCredentials()
+        Assert.Empty(DAL.JoinPersonCredentials.GetPeopleCredentials(New List(Of Guid)))
+    End Sub
+
 End Class

@@ -177,6 +177,7 @@ Friend Class JoinPersonCredentials
    Public Overloads Shared Function GetPeopleCredentials(ByVal peopleIDs As List(Of Guid)) As List(Of System.Guid)
 
       Dim returnList As New List(Of Guid)
+      If peopleIDs.Count = 0 Then Return returnList
 
       Using dbConnection As DbConnection = GetNewConnection()
 
