@@ -336,4 +336,9 @@ Public Class CoreTests
         Assert.Empty(DAL.JoinPersonCredentials.GetPeopleCredentials(New List(Of Guid)))
     End Sub
 
+    <Fact>
+    Public Sub NoConfiguredADAgentGivesNothing()
+        Assert.Null(DAL.ADAgent.GetADAgent())
+    End Sub
+
 End Class

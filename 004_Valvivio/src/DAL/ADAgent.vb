@@ -151,9 +151,9 @@ Friend Class ADAgent
     Public Shared Function GetADAgent() As Valvivio.ADAgent
 
         Populate()
-        ' The agent is built from the first row only, so the table must hold at least one row or
-        ' this line throws.
-        If table.Columns.Count = 0 Then Return Nothing
+        ' The agent is built from the first row only. Nothing is returned when the schema is
+        ' missing or no row is held, as when none is configured or the database is unreachable.
+        If table.Columns.Count = 0 OrElse table.Rows.Count = 0 Then Return Nothing
         Return New Valvivio.ADAgent(Common.ds.Tables(tableName).Rows(0))
 
     End Function
