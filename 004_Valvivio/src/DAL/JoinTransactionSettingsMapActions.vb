@@ -110,24 +110,26 @@ Namespace DAL
                 ' survived removal. Rows marked Deleted are never counted as present.
                 additionalRows = (From row As DataRow In ds.Tables(tableName) Where row.RowState <> DataRowState.Deleted AndAlso Equals(row("TransactionSettings_ID"), transactionSettingsID))
 
-                For Each row As System.Data.DataRow In additionalRows.ToArray
-                    ' A row in memory but no longer in the database is reported and then dropped.
-                    ' Rows.Remove detaches it instead of marking it Deleted, so a later save does
-                    ' not try to delete it from the database.
-                    If dbTable.Rows.Find(New Object() {row("TransactionSettings_ID"), row("MapAction_ID")}) Is Nothing Then
-                        RaiseEvent RowDeletedEvent(CType(row("TransactionSettings_ID"), System.Guid), CType(row("MapAction_ID"), System.Guid))
-                        SyncLock ds.Tables(tableName)
+                SyncLock ds.Tables(tableName)
+                    For Each row As System.Data.DataRow In additionalRows.ToArray
+                        ' A row in memory but no longer in the database is reported and then dropped.
+                        ' Rows.Remove detaches it instead of marking it Deleted, so a later save does
+                        ' not try to delete it from the database.
+                        If dbTable.Rows.Find(New Object() {row("TransactionSettings_ID"), row("MapAction_ID")}) Is Nothing Then
+                            RaiseEvent RowDeletedEvent(CType(row("TransactionSettings_ID"), System.Guid), CType(row("MapAction_ID"), System.Guid))
                             ds.Tables(tableName).Rows.Remove(row)
-                        End SyncLock
-                    End If
-                Next
+                        End If
+                    Next
+                End SyncLock
 
                 Dim newRows As List(Of System.Data.DataRow)
 
                 ' Matching on MapAction_ID alone is enough because additionalRows is already
                 ' limited to this TransactionSettings_ID. Database rows with no in-memory match
                 ' are reported as added and merged.
-                newRows = New List(Of System.Data.DataRow)(From row As DataRow In dbTable.AsEnumerable() Where additionalRows.FirstOrDefault(Function(x) Equals(x("MapAction_ID"), row("MapAction_ID"))) Is Nothing Select row)
+                SyncLock ds.Tables(tableName)
+                    newRows = New List(Of System.Data.DataRow)(From row As DataRow In dbTable.AsEnumerable() Where additionalRows.FirstOrDefault(Function(x) Equals(x("MapAction_ID"), row("MapAction_ID"))) Is Nothing Select row)
+                End SyncLock
 
                 For Each row As System.Data.DataRow In newRows
                     RaiseEvent RowAddedEvent(CType(row("TransactionSettings_ID"), System.Guid), CType(row("MapAction_ID"), System.Guid))
