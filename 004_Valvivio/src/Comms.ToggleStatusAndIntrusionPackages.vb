@@ -336,8 +336,8 @@ Partial Class Comms
     Public Shared Sub CreateArmPartitionPackage(ByVal partition As IntrusionPartition, Optional ByVal PowSerWMaster As Boolean = False)
 
         ' Arm and disarm pick the first user with Updated = True, the opposite of the user-sync
-        ' packages. At least one such user must exist.
-        Dim intruUserNumber As Integer = partition.Parent.Users.ToList().Find(Function(iu) iu.Updated = True).PIN
+        ' packages, and fall back to the first user not yet updated when there is none.
+        Dim intruUserNumber As Integer = If(partition.Parent.Users.ToList().Find(Function(iu) iu.Updated = True), partition.Parent.Users.ToList().Find(Function(iu) iu.Updated = False)).PIN
         Dim packageCommRef As Integer
         ' Command 203 is used only when PowSerWMaster is set and the panel is neither XR550 nor
         ' Maxsys. In every other case 200 is used.
@@ -350,7 +350,7 @@ Partial Class Comms
         ServerPackage.NewPackage(partition.Parent.Parent.ID, partition.Parent.ID, 0, Nothing, data, packageCommRef, CStr(partition.Number), 1, intruUserNumber)
     End Sub
     Public Shared Sub CreateDisarmPartitionPackage(ByVal partition As IntrusionPartition)
-        Dim intruUserNumber As Integer = partition.Parent.Users.ToList().Find(Function(iu) iu.Updated = True).PIN
+        Dim intruUserNumber As Integer = If(partition.Parent.Users.ToList().Find(Function(iu) iu.Updated = True), partition.Parent.Users.ToList().Find(Function(iu) iu.Updated = False)).PIN
         Dim packageCommRef As Integer = 204  'Disarm Partition
         Dim data As String = Nothing
         ServerPackage.NewPackage(partition.Parent.Parent.ID, partition.Parent.ID, 0, Nothing, data, packageCommRef, CStr(partition.Number), 1, intruUserNumber)

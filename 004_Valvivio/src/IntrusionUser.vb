@@ -5,8 +5,8 @@ Imports Valvivio.Enums
 
 ''' <summary>
 ''' A user (code holder) of an intrusion panel, known to the panel by its number and PIN. The arm
-''' and disarm commands send the code of a user the panel already has; the user uploads that of a
-''' user it has not received yet (see Updated).
+''' and disarm commands send the code of a user the panel already has, where there is one; the user
+''' uploads that of a user it has not received yet (see Updated).
 ''' </summary>
 Public Class IntrusionUser
     Inherits UniqueBase

@@ -144,6 +144,19 @@ Public Class HardwareTests
         Assert.Equal(1234, CInt(TestData.Execute("SELECT MemoryAmount FROM ServerPackage WHERE Panel_ID = @ID AND RequestedAction = 209", "@ID", icu.ID)))
     End Sub
 
+    <Fact>
+    Public Sub APartitionIsArmedWhileEveryUserOfItsPanelIsEdited()
+        Dim site As Site = TestData.SeedSite(TestData.SignIn(Enums.UserType.User, "CanArm"))
+        SeedICU(site)
+        Dim icu As ICU = site.Panels.OfType(Of ICU).Single
+        TestData.Execute("INSERT INTO IntrusionPartition (ID, Panel_ID, Number, Name, Deleted) VALUES (@ID, @Panel, 1, N'Ground', 0)", "@ID", Guid.NewGuid, "@Panel", icu.ID)
+        icu.Users.Single.Description = "Edited"
+
+        icu.Partitions.Single.Arm()
+
+        Assert.Equal(1234, CInt(TestData.Execute("SELECT MemoryAmount FROM ServerPackage WHERE Panel_ID = @ID AND RequestedAction = 200", "@ID", icu.ID)))
+    End Sub
+
     ''' <summary>
     ''' A zone removed from one intrusion panel and not yet saved does not keep another panel's zones
     ''' from loading.
